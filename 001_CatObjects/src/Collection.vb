@@ -1,0 +1,169 @@
+Imports System.Collections
+
+''' <summary>
+''' Keeps objects in order plus a map from upper-cased key to zero-based position; the public
+''' integer index is one-based. Each removal shifts the stored positions to stay in step.
+''' </summary>
+Public Class Collection
+    Implements IEnumerable
+    'local variable to hold collection
+    Private mCol As New ArrayList
+    Private keys As New Dictionary(Of String, Integer)
+
+    ''' <summary>
+    ''' The argument is not upper-cased here, unlike Item and Remove, so only the upper-case form of
+    ''' a key matches.
+    ''' </summary>
+    Public Function Contains(ByVal value As String) As Boolean
+        Try
+            Return keys.ContainsKey(value)
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+    Public Sub Remove(ByVal vntIndexKey As Integer)
+        Try
+            Dim obj As Object = mCol.Item(vntIndexKey - 1)
+            Dim Entry As KeyValuePair(Of String, Integer)
+
+            mCol.Remove(obj)
+            ' Exit For is required because the dictionary cannot be enumerated after Remove;
+            ' positions are shifted through a copy for the same reason.
+            For Each Entry In keys
+                If Entry.Value = vntIndexKey - 1 Then
+                    keys.Remove(Entry.Key)
+                    Exit For
+                End If
+            Next
+            Dim auxkeys As New Dictionary(Of String, Integer)
+            For Each Entry In keys
+                If Entry.Value > vntIndexKey - 1 Then
+                    auxkeys.Add(Entry.Key, Entry.Value)
+                End If
+            Next
+            For Each Entry In auxkeys
+                keys(Entry.Key) = Entry.Value - 1
+            Next
+        Catch ex As Exception
+            ShowError("Remove", ex, True)
+        End Try
+
+    End Sub
+    ''' <summary>
+    ''' An unknown key shows an error dialog and removes nothing.
+    ''' </summary>
+    Public Sub Remove(ByVal vntIndexKey As String)
+        Try
+            Dim obj As Integer = keys.Item(UCase(vntIndexKey))
+            Dim Entry As KeyValuePair(Of String, Integer)
+            mCol.RemoveAt(obj)
+            keys.Remove(UCase(vntIndexKey))
+            Dim auxkeys As New Dictionary(Of String, Integer)
+            For Each Entry In keys
+                If Entry.Value > obj Then
+                    auxkeys.Add(Entry.Key, Entry.Value)
+                End If
+            Next
+            For Each Entry In auxkeys
+                keys(Entry.Key) = Entry.Value - 1
+            Next
+        Catch ex As Exception
+            ShowError("Error en Collection.Remove.", ex)
+        End Try
+
+    End Sub
+
+    Public Sub Clear()
+        'remove all objects from the collection
+        mCol.Clear()
+        keys.Clear()
+    End Sub
+
+    Public ReadOnly Property Count() As Integer
+        Get
+            Return mCol.Count
+        End Get
+    End Property
+    Default Public ReadOnly Property Item(ByVal vntIndexKey As String) As Object
+        Get
+            Try
+                Dim index As Integer
+                If keys.TryGetValue(UCase(vntIndexKey), index) Then
+                    Return mCol.Item(index)
+                ElseIf UCase(vntIndexKey) = "FEATUREID" Then
+                    Return mCol.Item(keys("NINTERNO"))
+                End If
+            Catch ex As Exception
+
+            End Try
+        End Get
+    End Property
+    ''' <summary>
+    ''' Here i is the zero-based position, unlike Item(Integer).
+    ''' </summary>
+    Public ReadOnly Property Key(ByVal i As Integer) As String
+        Get
+            For Each Entry As KeyValuePair(Of String, Integer) In keys
+                If Entry.Value = i Then
+                    Return Entry.Key
+                End If
+            Next
+        End Get
+    End Property
+    Default Public ReadOnly Property Item(ByVal vntIndexKey As Integer) As Object
+        Get
+            Return mCol.Item(vntIndexKey - 1) ' miramos si nos han dado un numero para leer el objeto
+        End Get
+    End Property
+    Public Function GetEnumerator() As System.Collections.IEnumerator _
+              Implements System.Collections.IEnumerable.GetEnumerator
+        Return mCol.GetEnumerator()
+    End Function
+
+    Public Function Add(ByVal objeto As Object, Optional ByVal Key As String = "", Optional ByVal Before As String = "") As Boolean
+        Try
+            If Key <> "" Then
+                Dim index As Integer
+                ' A duplicate key, compared upper-cased, is rethrown as an Exception with an empty
+                ' message.
+                If keys.TryGetValue(UCase(Key), index) = False Then
+                    keys.Add(UCase(Key), mCol.Count)
+                    mCol.Add(objeto)
+                Else
+                    Throw New Exception("")
+                End If
+            ElseIf Before <> "" Then
+                Try
+                    Dim index As Integer
+                    ' A numeric Before is a one-based position; an unknown key name appends, and
+                    ' an out-of-range position returns False.
+                    If EsNumero(Before) Then
+                        index = Val(Before) - 1
+                    Else
+                        index = keys(UCase(Before))
+                    End If
+                    mCol.Insert(index, objeto)
+                Catch ex As System.Collections.Generic.KeyNotFoundException
+                    mCol.Add(objeto)
+                End Try
+
+            Else
+                If (TypeOf (objeto) Is ParametroOracle) Then
+                    ' Objects of this type are keyed by parametername; a duplicate name returns
+                    ' False without adding.
+                    keys.Add(UCase(objeto.parametername), mCol.Count)
+                    mCol.Add(objeto)
+                Else
+                    mCol.Add(objeto)
+                End If
+            End If
+            Return True
+        Catch ex As ArgumentException
+            Exit Try
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
+        End Try
+    End Function
+
+
+End Class

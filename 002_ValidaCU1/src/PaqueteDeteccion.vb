@@ -1,0 +1,6 @@
+Public Class PaqueteDeteccion
+    ''' <summary>
+    ''' PaqueteSigca is an untyped field and starts as Nothing.
+    ''' </summary>
+    Public PaqueteSigca
+End Class

@@ -1,0 +1,5 @@
+''' <summary>
+''' No members, so only creating instances and type checks are possible.
+''' </summary>
+Public Class PaqueteOVC
+End Class

@@ -1,0 +1,7 @@
+Public Class pMapa
+    ''' <summary>
+    ''' Three untyped fields declared on one line.
+    ''' </summary>
+    Public proye, ExtentPantalla, Precision
+    
+End Class

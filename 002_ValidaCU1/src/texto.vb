@@ -1,0 +1,7 @@
+''' <summary>
+''' No members, so only creating instances and type checks are possible.
+''' </summary>
+Public Class texto
+
+    
+End Class
