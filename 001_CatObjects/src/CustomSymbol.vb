@@ -62,8 +62,8 @@ Public MustInherit Class CustomSymbol
         End Try
     End Function
 
-    MustOverride Sub Draw(ByVal hdc As Graphics, ByVal points As Point(), ByVal partCounts As Integer(), ByVal numParts As Integer)
-    MustOverride Sub Draw(ByVal hdc As ObjPrinter, ByVal points As Point(), ByVal partCounts As Integer(), ByVal numParts As Integer)
+    MustOverride Sub Draw(ByVal hdc As Graphics, ByVal points As System.Drawing.Point(), ByVal partCounts As Integer(), ByVal numParts As Integer)
+    MustOverride Sub Draw(ByVal hdc As ObjPrinter, ByVal points As System.Drawing.Point(), ByVal partCounts As Integer(), ByVal numParts As Integer)
 
     Sub SetupDC(ByVal hdc As Graphics, ByVal dpi As Double, baseSym As Object)
         Try

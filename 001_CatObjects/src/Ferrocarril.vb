@@ -13,7 +13,7 @@ Public Class Ferrocarril
     Inherits CustomSymbol
 #Region "Ferrocarril"
 
-    Public Overrides Sub Draw(hdc As Graphics, points As Point(), partCounts As Integer(), numParts As Integer)
+    Public Overrides Sub Draw(hdc As Graphics, points As System.Drawing.Point(), partCounts As Integer(), numParts As Integer)
         Try
 
             Dim iPart As Integer
@@ -37,7 +37,7 @@ Public Class Ferrocarril
     ''' Printer counterpart of the Graphics overload, with the same part walk and error
     ''' handling.
     ''' </summary>
-    Public Overrides Sub Draw(prn As ObjPrinter, points As Point(), partCounts As Integer(), numParts As Integer)
+    Public Overrides Sub Draw(prn As ObjPrinter, points As System.Drawing.Point(), partCounts As Integer(), numParts As Integer)
         Try
 
             Dim iPart As Integer
@@ -92,7 +92,7 @@ Public Class Ferrocarril
     ''' part's first point and lCount its point count; the chevron branch needs at least 2
     ''' points.
     ''' </summary>
-    Private Sub DrawTies(ByRef hdc As Object, ByRef l As Point(), Inicio As Integer, lCount As Integer)
+    Private Sub DrawTies(ByRef hdc As Object, ByRef l As System.Drawing.Point(), Inicio As Integer, lCount As Integer)
         Try
 
             Dim runningLength As Double = 0
@@ -108,7 +108,7 @@ Public Class Ferrocarril
             Dim sinAngle As Double
             Dim cosAngle As Double
             Dim runningTieLength As Double
-            Dim tiePts As Point()
+            Dim tiePts As System.Drawing.Point()
             Dim j As Integer
             Dim lineSeg As LineSegment
             ' A spacing of zero selects the end markers instead. Ties cannot be drawn with it,
@@ -117,7 +117,7 @@ Public Class Ferrocarril
 
             If drawTerminadores = True Then
 
-                tiePts = New Point(1) {}
+                tiePts = New System.Drawing.Point(1) {}
 
                 For j = Inicio + 1 To Inicio + lCount - 1
                     lineSeg.X1 = l(j - 1).X
@@ -155,7 +155,7 @@ Public Class Ferrocarril
 
                 ' Three-point chevron with its vertex on the end point. Its arms reach tieLen
                 ' back along the line and tieLen/2 to either side.
-                tiePts = New Point(2) {}
+                tiePts = New System.Drawing.Point(2) {}
 
                 lineSeg.X1 = l(Inicio).X
                 lineSeg.Y1 = l(Inicio).Y
@@ -196,7 +196,7 @@ Public Class Ferrocarril
             Else 'Terminador cuadrado
                 ' Axis-aligned square of side 2 * tieLen around each end point; it is not
                 ' turned with the line. The fifth point repeats the first to close it.
-                tiePts = New Point(4) {}
+                tiePts = New System.Drawing.Point(4) {}
 
                 tiePts(0).X = CInt((l(Inicio).X - tieLen))
                 tiePts(0).Y = CInt((l(Inicio).Y + tieLen))

@@ -153,7 +153,7 @@ Public Class Flecha
     ''' <param name="points">Lista de vertices del Vector.</param>
     ''' <param name="partCounts">Número de vertices de cada parte del Vector.</param>
     ''' <param name="numParts">Número de partes que tiene el Vector.</param>
-    Public Overrides Overloads Sub Draw(ByVal hdc As Graphics, ByVal points() As Point, ByVal partCounts() As Integer, ByVal numParts As Integer)
+    Public Overrides Overloads Sub Draw(ByVal hdc As Graphics, ByVal points() As System.Drawing.Point, ByVal partCounts() As Integer, ByVal numParts As Integer)
         Dim iIndex As Integer
         Dim firstPoint As Integer
 
@@ -175,7 +175,7 @@ Public Class Flecha
             ShowError("Flecha.Draw")
         End Try
     End Sub
-    Public Overrides Overloads Sub Draw(ByVal prn As CatObjects.ObjPrinter, ByVal points() As Point, ByVal partCounts() As Integer, ByVal numParts As Integer)
+    Public Overrides Overloads Sub Draw(ByVal prn As CatObjects.ObjPrinter, ByVal points() As System.Drawing.Point, ByVal partCounts() As Integer, ByVal numParts As Integer)
         Dim iIndex As Integer
         Dim firstPoint As Integer
 
@@ -203,11 +203,11 @@ Public Class Flecha
     ''' <param name="Inicio">Segmento de inicio del Vector respecto a la lista de puntos.</param>
     ''' <param name="lCount">Número de segmentos a tratar para cada Vector.</param>
     ''' <remarks></remarks>
-    Private Sub DrawTies(ByRef hdc As Object, ByRef l() As Point, ByVal Inicio As Integer, ByVal lCount As Integer)
+    Private Sub DrawTies(ByRef hdc As Object, ByRef l() As System.Drawing.Point, ByVal Inicio As Integer, ByVal lCount As Integer)
         ' hdc is late bound, so DrawLines goes to either Graphics or ObjPrinter. An arrow end
         ' reads two vertices, so a part needs at least 2 points.
         Dim Angulo As Double
-        Dim pl() As Point
+        Dim pl() As System.Drawing.Point
         Dim TieLen As Double
         Dim TieAngle As Double
         Dim lineas As LineSegment

@@ -32,7 +32,7 @@ Public Class MapLayer
     Private mvarFinDibujoBmp As Boolean 'control de final del dibujo asincrono
     Private mvarCancelarBmp As Boolean 'control de final del dibujo asincrono
     Private mvarDatosDXF As DataTable 'datos asociados a la entidad dxf
-    Private mvar_Helmert As CatGeomShapes.Helmert
+    Private mvar_Helmert As Helmert
     Private mvar_Proyeccion As Object
     Private mvar_EscalaMax As Integer
     Private mvar_EscalaMin As Integer
@@ -257,7 +257,7 @@ Public Class MapLayer
                     Else
                         ' The extent is moved as a polygon and its bounding box is taken,
                         ' because a rotated or scaled rectangle is no longer axis-aligned.
-                        Dim tmpPoli As Polygon = CatGeomShapes.ExtentAsPolygon(Extent)
+                        Dim tmpPoli As Polygon = GeomShapeLib.ExtentAsPolygon(Extent)
                         tmpPoli = mvar_Helmert.PoliMove(tmpPoli)
                         mvarExtentHuso = tmpPoli.Extent
                     End If
@@ -422,12 +422,12 @@ Public Class MapLayer
             SyncLock mvar_localObj
                 Dim tmpPoli As Polygon
                 If shape.shapetype = ShapeTypeConstants.moShapeTypePoint Then
-                    tmpPoli = CatGeomShapes.CircleAsPolygon(DirectCast(shape, Point), distance, 24)
+                    tmpPoli = GeomShapeLib.CircleAsPolygon(DirectCast(shape, Point), distance, 24)
                 Else
                     If shape.Parts(0).Count > 30 Then
-                        tmpPoli = CatGeomShapes.PoliExpand(0, distance, shape.ShapeType, shape, 0.001, 0.00005)
+                        tmpPoli = GeomShapeLib.PoliExpand(0, distance, shape.ShapeType, shape, 0.001, 0.00005)
                     Else
-                        tmpPoli = CatGeomShapes.PoliExpand(1, distance, shape.ShapeType, shape, 0.001, 0.00005)
+                        tmpPoli = GeomShapeLib.PoliExpand(1, distance, shape.ShapeType, shape, 0.001, 0.00005)
                     End If
                 End If
                 ShowInfo("SearchByDistance - Tabla:" & mvarGeodataSet.TablaName & ", query = " & expression)
@@ -659,7 +659,7 @@ Public Class MapLayer
             If mvar_Helmert Is Nothing Then
                 tmpCatRecset = SearchShape(Extension, SearchMethodConstants.moExtentOverlap, mvarFilterExpression)
             Else
-                Dim tmpPoli = CatGeomShapes.ExtentAsPolygon(Extension)
+                Dim tmpPoli = GeomShapeLib.ExtentAsPolygon(Extension)
                 Dim iTmpPoli = mvar_Helmert.iPolyMove(tmpPoli)
                 tmpCatRecset = SearchShape(iTmpPoli, SearchMethodConstants.moExtentOverlap, mvarFilterExpression)
             End If
@@ -781,7 +781,7 @@ Public Class MapLayer
                 mvarFinDibujoBmp = False
 
                 Dim miObjPrinter As New ObjPrinter
-                Dim bmpDib As CatShapeLib.cDIBSection
+                Dim bmpDib As cDIBSection
                 bmpDib = miObjPrinter.CreaBMPTransparente(bmpAncho, bmpAlto, Resolucion)
 
                 ' The drawing area is the bitmap size multiplied by Resolucion, the same
@@ -800,7 +800,7 @@ Public Class MapLayer
                     tmpCatRecset = SearchShape(Extension, SearchMethodConstants.moExtentOverlap, mvarFilterExpression)
                 Else
 
-                    Dim tmpPoli = CatGeomShapes.ExtentAsPolygon(Extension)
+                    Dim tmpPoli = GeomShapeLib.ExtentAsPolygon(Extension)
                     Dim iTmpPoli = mvar_Helmert.iPolyMove(tmpPoli)
                     tmpCatRecset = SearchShape(iTmpPoli, SearchMethodConstants.moExtentOverlap, mvarFilterExpression)
                 End If
@@ -1097,7 +1097,7 @@ Public Class MapLayer
                 End If
             End If
         End If
-        mvar_Helmert = New CatGeomShapes.Helmert
+        mvar_Helmert = New Helmert
         mvar_Helmert.AX = AX
         mvar_Helmert.BX = BX
         ' The offsets are read only here. For example, CX=10 with Xoffset=2 gives cx=12.
