@@ -885,7 +885,7 @@ Public Class DataConnection
                     Case Else
                         MessageBox.Show("NO PROGRAMADO")
                 End Select
-                TbDesc.FieldSize(i) = Campo.Fieldlen
+                TbDesc.FieldLength(i) = Campo.Fieldlen
                 ' "0" & FieldDec gives "02" for 2 and "0" when empty, which converts back to a
                 ' number on assignment.
                 TbDesc.FieldPrecision(i) = 0 & Campo.FieldDec
@@ -938,7 +938,7 @@ Public Class DataConnection
                         Case Else
                             MessageBox.Show("NO PROGRAMADO")
                     End Select
-                    TbDesc.FieldSize(i) = row("columnsize")
+                    TbDesc.FieldLength(i) = row("columnsize")
                     ' Concatenating with "0" turns a null precision into "0" and a value of 2
                     ' into "02", which then converts to 2.
                     TbDesc.FieldPrecision(i) = 0 & row("numericprecision")

@@ -57,7 +57,7 @@ Module DrawLib
             imm1.RotateFlip(Rotation)
 
             Dim ia As New ImageAttributes()
-            Dim rc As New Rectangle(x, y, Width, Height)
+            Dim rc As New System.Drawing.Rectangle(x, y, Width, Height)
 
             ' Only alpha is scaled, by valorTransparencia / 255, which is floating division in
             ' VB. A value of 255 keeps the layer's own alpha, and 128 multiplies it by about
@@ -296,7 +296,7 @@ Module DrawLib
             Dim grafico As Graphics = System.Drawing.Graphics.FromImage(bitmap)
             ' White background, because the metafile may leave areas unpainted.
             grafico.Clear(System.Drawing.Color.White)
-            grafico.DrawImage(emf, New Rectangle(0, 0, bitmapWidth, bitmapHeight), recF, GraphicsUnit.Pixel)
+            grafico.DrawImage(emf, New System.Drawing.Rectangle(0, 0, bitmapWidth, bitmapHeight), recF, GraphicsUnit.Pixel)
             grafico.Dispose()
 
             Return bitmap

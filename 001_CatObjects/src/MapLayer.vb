@@ -56,7 +56,7 @@ Public Class MapLayer
     ''' GeoDataSet must already be set. A non-empty table also makes getSuperposicionExtent
     ''' compute an overlap instead of returning its input.
     ''' </summary>
-    Public Sub setDatos(ByVal dtDatos As DataTable, ByVal extension As Rectangle, ByVal Proyeccion As Object)
+    Public Sub setDatos(ByVal dtDatos As DataTable, ByVal extension As Rectangle, Optional ByVal Proyeccion As Object = Nothing)
 
         Try
             mvarDatosDXF = dtDatos

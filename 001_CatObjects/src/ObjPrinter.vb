@@ -36,6 +36,7 @@ Public Class ObjPrinter
     Private mvarfrmPrinter As Object
     Private Const LF_FACESIZE As Short = 32
     Private Const OUT_TT_ONLY_PRECIS As Short = 7
+    Private Const BS_SOLID As Integer = 0 'Estilo de SetBrush: relleno sólido
     Private Structure LOGFONT
         Dim lfHeight As Integer
         Dim lfWidth As Integer

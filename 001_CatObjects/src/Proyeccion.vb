@@ -989,7 +989,7 @@ ErrorHandler:
          Dim X0 As Double
          Dim Y0 As Double
 
-         Call gsbread(Elipsoide, Geograficas_Oficiales.X, Geograficas_Oficiales.Y, _
+         Call ProjLib.gsbread(Elipsoide, Geograficas_Oficiales.X, Geograficas_Oficiales.Y, _
             X0, Y0)
 
          ' X0 = 0 from the grid reader is taken as no grid value, and the point falls back to a

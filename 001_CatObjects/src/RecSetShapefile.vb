@@ -820,7 +820,7 @@ Public Class RecSetShapefile
                 kk = New Field
                 kk.Name = mvarTableDesc.FieldName(i)
                 kk.Type = mvarTableDesc.FieldType(i)
-                kk.DefinedSize = mvarTableDesc.Item(i)
+                kk.DefinedSize = mvarTableDesc.FieldLength(i)
                 kk.NumericScale = mvarTableDesc.FieldPrecision(i)
                 ' The collection is keyed by name, so a repeated field name throws and the
                 ' function returns False.

@@ -806,6 +806,37 @@ ErrorHandler:
     End Function
 
     ''' <summary>
+    ''' A JPG whose longer side passes MAX_LADO_JPG pixels is stored scaled down to that side, so
+    ''' sSal receives it re-encoded that way and True comes back. Any other image, or a stream that
+    ''' is no JPG, gives False with the reason in Motivo.
+    ''' </summary>
+    Private Const MAX_LADO_JPG As Integer = 2048
+    Private Function repixelaSiEsNecesarioJPG(sEntrada As IO.Stream, ByRef sSal As IO.Stream, ByRef Motivo As String) As Boolean
+        Try
+            sEntrada.Position = 0
+            Using Imagen As Image = Image.FromStream(sEntrada)
+                If Not Imagen.RawFormat.Equals(Imaging.ImageFormat.Jpeg) Then
+                    Motivo = "No es un JPG"
+                    Return False
+                End If
+                Dim Lado As Integer = Math.Max(Imagen.Width, Imagen.Height)
+                If Lado <= MAX_LADO_JPG Then
+                    Motivo = "El JPG no necesita repixelarse"
+                    Return False
+                End If
+                Using Reducida As New Bitmap(Imagen, CInt(Imagen.Width * MAX_LADO_JPG / Lado), CInt(Imagen.Height * MAX_LADO_JPG / Lado))
+                    sSal = New IO.MemoryStream
+                    Reducida.Save(sSal, Imaging.ImageFormat.Jpeg)
+                End Using
+            End Using
+            Return True
+        Catch ex As Exception
+            Motivo = ex.Message
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Both streams are rewound before reading and again on exit, whatever the outcome.
     ''' </summary>
     Public Function FicheroIgualOracle(sReader1 As IO.Stream, sReader2 As IO.Stream) As Boolean

@@ -441,6 +441,44 @@ Namespace Utils
                 Return Nothing
             End Try
         End Function
+
+        ''' <summary>
+        ''' Delaunay triangulation of the points 1..N of VCL (VCL(1, i) = X, VCL(2, i) = Y), handed on
+        ''' to NetTopologySuite. NTRI receives the triangle count, TIL(1..3, t) the counterclockwise
+        ''' vertex numbers IND(i) of triangle t and TNBR(1..3, t) the triangle across each edge (0 on
+        ''' the hull). IERR is 0, or 1 when fewer than three distinct points can be triangulated.
+        ''' </summary>
+        Private Sub DTRIW2(ByVal N As Integer, ByVal VCL(,) As Double, ByVal IND() As Integer, ByRef NTRI As Integer, ByVal TIL(,) As Integer, ByVal TNBR(,) As Integer, ByRef IERR As Integer)
+            Dim Indices As New Dictionary(Of NetTopologySuite.Geometries.Coordinate, Integer)
+            For i = 1 To N
+                Dim c As New NetTopologySuite.Geometries.Coordinate(VCL(1, i), VCL(2, i))
+                If Not Indices.ContainsKey(c) Then Indices.Add(c, IND(i))
+            Next
+            Dim Builder As New NetTopologySuite.Triangulate.DelaunayTriangulationBuilder
+            Builder.SetSites(Indices.Keys.ToList())
+            Dim Triangulos = Builder.GetTriangles(New NetTopologySuite.Geometries.GeometryFactory())
+            NTRI = Triangulos.NumGeometries
+            IERR = If(NTRI = 0, 1, 0)
+            Dim Aristas As New Dictionary(Of String, Integer)
+            For t = 1 To NTRI
+                Dim Anillo = Triangulos.GetGeometryN(t - 1).Coordinates
+                If Not NetTopologySuite.Algorithm.Orientation.IsCCW(Anillo) Then Array.Reverse(Anillo)
+                For k = 1 To 3
+                    TIL(k, t) = Indices(Anillo(k - 1))
+                Next
+                For k = 1 To 3
+                    Dim a = TIL(k, t), b = TIL(k Mod 3 + 1, t)
+                    Dim Vecino As Integer
+                    If Aristas.TryGetValue(b & "-" & a, Vecino) Then
+                        TNBR(k, t) = Vecino
+                        For m = 1 To 3
+                            If TIL(m, Vecino) = b And TIL(m Mod 3 + 1, Vecino) = a Then TNBR(m, Vecino) = t
+                        Next
+                    End If
+                    Aristas(a & "-" & b) = t
+                Next
+            Next
+        End Sub
     End Class
 
     ''' <summary>
