@@ -1,0 +1,32 @@
+''' <summary>
+''' Geometry through CatObjects' own classes: a polygon's area and perimeter, point in polygon, and
+''' the JSON round trip of Shape.
+''' </summary>
+Public Class GeometryTests
+
+    Friend Shared Function Cuadrado(x0 As Double, y0 As Double, lado As Double) As Polygon
+        Dim X() As Double = {x0, x0, x0 + lado, x0 + lado, x0}
+        Dim Y() As Double = {y0, y0 + lado, y0 + lado, y0, y0}
+        Return New Polygon(1, 5, {0}, X, Y)
+    End Function
+
+    <Fact>
+    Public Sub PolygonAreaPerimeterAndPointIn()
+        Dim p = Cuadrado(0, 0, 10)
+        Assert.Equal(100, Math.Abs(p.Area), 6)
+        Assert.Equal(40, p.Perimeter, 6)
+        Dim dentro As New Point With {.X = 5, .Y = 5}
+        Dim fuera As New Point With {.X = 15, .Y = 5}
+        Assert.True(p.IsPointIn(dentro))
+        Assert.False(p.IsPointIn(fuera))
+    End Sub
+
+    <Fact>
+    Public Sub ShapeJsonRoundTrip()
+        Dim p = Cuadrado(2, 3, 4)
+        Dim copia = Shape.FromJsonString(p.toJsonString())
+        Assert.IsType(Of Polygon)(copia)
+        Assert.Equal(p.Area, DirectCast(copia, Polygon).Area, 6)
+        Assert.Equal(p.Extent.Left, copia.Extent.Left, 6)
+    End Sub
+End Class
