@@ -76,7 +76,7 @@ Public Module GeomLib
             ParteAcutal = ParteAcutal + 1
 
             'm: numero de lados 
-            If ShapeType = enumCatGeometryType.Polygono Then
+            If ShapeType = ShapeTypeConstants.moShapeTypePolygon Then
                 ' A polygon part has as many edges as vertices, the last one closing back to
                 ' vertex 0. A line part has one edge fewer.
                 ValuesTotal = P.Count
@@ -92,7 +92,7 @@ Public Module GeomLib
                     p1 = P.Item(ip1)
                     If ip1 = ValuesTotal - 1 Then
                         'Si es la última parte de la shape
-                        If ShapeType = enumCatGeometryType.Polygono Then
+                        If ShapeType = ShapeTypeConstants.moShapeTypePolygon Then
                             'cerramos el polígono
                             ip2 = 0
                             p2 = P.Item(ip2)
@@ -1526,7 +1526,7 @@ D140:
                 End If
                 If Rcode = 1 Then
 
-                    Dim psha As Polygon = GeomShapeLib.ShapeCreate2(enumCatGeometryType.Polygono, ValuesLine, ValuesTotal, LineArray, XS, YS)
+                    Dim psha As Polygon = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, ValuesLine, ValuesTotal, LineArray, XS, YS)
 
                     ' Reversing every part turns a negative-area result round, so the kept polygon
                     ' has non-negative area.
@@ -2183,7 +2183,7 @@ L0:
             ParteAcutal = ParteAcutal + 1
 
             'm: numero de lados 
-            If ShapeType = enumCatGeometryType.Polygono Then
+            If ShapeType = ShapeTypeConstants.moShapeTypePolygon Then
                 ValuesTotal = P.Count
             Else
                 ValuesTotal = P.Count - 1
@@ -2194,7 +2194,7 @@ L0:
                     p1 = P.Item(ip1)
                     If ip1 = ValuesTotal - 1 Then
                         'Si es la última parte de la shape
-                        If ShapeType = enumCatGeometryType.Polygono Then
+                        If ShapeType = ShapeTypeConstants.moShapeTypePolygon Then
                             'cerramos el polígono
                             ip2 = 0
                             p2 = P.Item(ip2)
@@ -2594,7 +2594,7 @@ SiguienteIp:
                         If PolIntermed.Parts.Count = 0 Then
                             PolIntermed = GeomShapeLib.CircleAsPolygon(PolMasQueExp(Pos).Parts(0)(0), PasAreaTem / 2, 24)
                         Else
-                            PolIntermed = GeomShapeLib.PoliExpand(3, PasAreaTem / 2, enumCatGeometryType.Polygono, PolIntermed, 0.01, 0.001)
+                            PolIntermed = GeomShapeLib.PoliExpand(3, PasAreaTem / 2, ShapeTypeConstants.moShapeTypePolygon, PolIntermed, 0.01, 0.001)
                         End If
                         ' Holes of the buffer are filled, so ground inside a ring-shaped mass can
                         ' be taken.

@@ -200,7 +200,7 @@ Partial Public Module GeomShapeLib
                 NumSubTra = tramificador.GetTramo(tipotramo, NumVtesIn, NumParIn, Rigidez(0), PartIn(0), YpIn(0))
             End If
             If NumSubTra = 1 Then
-                    Dim shape As Line = ShapeCreate2(CatObjects.modGlobales.Shape_Type.ShTpPOLILINEA, NumVtesIn, NumParIn, Rigidez, PartIn, YpIn)
+                    Dim shape As Line = ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, NumVtesIn, NumParIn, Rigidez, PartIn, YpIn)
                     LineasUnion.Add(shape)
             End If
         End While
@@ -292,7 +292,7 @@ error_handler:
 
                 If TipoTramo = 2 Then   'Si no es de contorno exterior
 
-                    Dim shape As Line = ShapeCreate2(CatObjects.modGlobales.Shape_Type.ShTpPOLILINEA, NumVtesIn, NumParIn, Rigidez, _
+                    Dim shape As Line = ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, NumVtesIn, NumParIn, Rigidez, _
                         PartIn, YpIn)
                     LineasDiferencia.Add(shape)
                 End If
@@ -451,12 +451,12 @@ error_handler:
                     'Coordenadas del centroide del poligono inicial
                     Dim cxy As Point
                     If TypeOf (Poligono) Is Polygon Then
-                        cxy = get_CentroideRapido(Poligono, tolerancia)
+                        cxy = CentroideRapido(Poligono, tolerancia)
                     Else
                         cxy = Nothing
                     End If
 
-                    Newpoly = ShapeCreate2(CatObjects.modGlobales.Shape_Type.ShTpPOLIGONO, NumVtes, NumParts, _
+                    Newpoly = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumVtes, NumParts, _
                         Rigidez, PartIn, YpIn)
 
                     ' A rebuilt polygon is kept if its centroid lies within |Buffer| of the input.
@@ -509,7 +509,7 @@ error_handler:
         'Primero generamos una linea cerrada y tramificamos
         lista = New Collection
         'Creamos un punto cada arco
-        If TipoShape = CatObjects.modGlobales.Shape_Type.ShTpPOLILINEA Then
+        If TipoShape = ShapeTypeConstants.moShapeTypeLine Then
             For Each part In Poligono.Parts
                 For i = 0 To part.Count - 2
                     lista.Add(segment_buffer(Buffer, part.Item(i), part.Item(i + 1)), "", "")
@@ -521,9 +521,9 @@ error_handler:
                     lista.Add(point_buffer(Buffer, part.Item(part.Count - 1)), "", "")
                 End If
             Next
-        ElseIf TipoShape = CatObjects.modGlobales.Shape_Type.ShTpRectang Then
+        ElseIf TipoShape = ShapeTypeConstants.moShapeTypeRectangle Then
             'Cambiamos el rectangulo por su envolvente
-            Return PoliExpand(Tipo, Buffer, Shape_Type.ShTpPOLIGONO, ExtentAsPolygon(Poligono))
+            Return PoliExpand(Tipo, Buffer, ShapeTypeConstants.moShapeTypePolygon, ExtentAsPolygon(Poligono))
         Else
             Dim absBuffer As Double
             ' Polygons use |Buffer| and also buffer the closing segment from the last vertex back
@@ -565,7 +565,7 @@ error_handler:
             Next
         End If
         If Buffer < 0 Then
-            If TipoShape = CatObjects.modGlobales.Shape_Type.ShTpPOLIGONO Then
+            If TipoShape = ShapeTypeConstants.moShapeTypePolygon Then
                 PoliExpand = PoliOper(3, tolerancia, Poligono, PoliExpand)
             End If
         End If

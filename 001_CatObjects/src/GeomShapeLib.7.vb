@@ -89,7 +89,7 @@ Partial Public Module GeomShapeLib
             End If
 
             lError = nSalida.AddPoliLinea(1, numVert, nPartes, nPartesInc(0), Xs(0), Ys(0))
-            Dim PoligonoComplementario As Polygon = ShapeCreate2(Geometry.ePointType.ePolygon, numVert, nPartes, nPartesInc, Xs, Ys)
+            Dim PoligonoComplementario As Polygon = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, numVert, nPartes, nPartesInc, Xs, Ys)
 
             ' First pass: each polygon built from the subjects is tested at an interior point.
             ' Polygons that no subject covers, inside or on its border, are added to nSalida next
@@ -211,7 +211,7 @@ Partial Public Module GeomShapeLib
                                     escribir = True
                                     Exit For
                                 ElseIf Inside1 = 0 Then
-                                    Dim poligonoQueda As Polygon = ShapeCreate2(Geometry.ePointType.ePolygon, numVert, nPartes, nPartesInc, Xs, Ys)
+                                    Dim poligonoQueda As Polygon = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, numVert, nPartes, nPartesInc, Xs, Ys)
                                     ' 4·Area/Perimeter is a width measure, and only border hits on
                                     ' polygons wider than 1.5·tolerance are counted. With
                                     ' tolerancia 0.0099 the threshold is 0.01485. A 1 x 1 square
@@ -234,7 +234,7 @@ Partial Public Module GeomShapeLib
                         Else
                             'Hay un número impar de bailes y no pertenece a ningún sujeto (es el único polígono que debe notenecer)
                             'Para comprobarlo recalculamos el punto central del polígono
-                            Dim poligono As Polygon = ShapeCreate2(Geometry.ePointType.ePolygon, numVert, nPartes, nPartesInc, Xs, Ys)
+                            Dim poligono As Polygon = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, numVert, nPartes, nPartesInc, Xs, Ys)
                             Centro = GeomLib.polyCentroid(poligono)
                             xc = Centro.X
                             yc = Centro.Y
@@ -281,14 +281,14 @@ Partial Public Module GeomShapeLib
                         End If
                     End If
                     If escribir Then
-                        Dim Poligono As Polygon = ShapeCreate2(Geometry.ePointType.ePolygon, numVert, nPartes, nPartesInc, Xs, Ys)
+                        Dim Poligono As Polygon = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, numVert, nPartes, nPartesInc, Xs, Ys)
                         UnePoligonos.Add(Poligono)
                     Else
                         ' The first dropped polygon is remembered only when it is the first one
                         ' read. It is returned only if it turns out to be the only polygon and
                         ' none was kept.
                         If nPoligonos = 1 Then
-                            PoligoValido = ShapeCreate2(Geometry.ePointType.ePolygon, numVert, nPartes, nPartesInc, Xs, Ys)
+                            PoligoValido = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, numVert, nPartes, nPartesInc, Xs, Ys)
                         End If
                     End If
                 End If
@@ -533,7 +533,7 @@ ErrHandler:
                         End If
                         If Escribir Then
                             Dim Linea1 As Line
-                            Linea1 = ShapeCreate2(Geometry.ePointType.eLine, numVert, nPartes, nPartesInc, Xs, Ys)
+                            Linea1 = ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, numVert, nPartes, nPartesInc, Xs, Ys)
                             InterseccionLineaPoligono.Add(Linea1)
                         End If
                     End If

@@ -244,6 +244,15 @@ Public Enum SymbolTypeConstants
     moFillSymbol = 2
 End Enum
 ''' <summary>
+''' TTGGSS codes for Tramifica.AddPoliLinea and GetPolilinea, as the same calls elsewhere pass them:
+''' the subject goes in as 3, the cutting outline as 1, and polyline 0 is read back.
+''' </summary>
+Public Enum TipoLinea
+    plTramificada = 0
+    plCorta = 1
+    plTramificar = 3
+End Enum
+''' <summary>
 ''' Numbering starts at 1, so the default value 0 is not a valid TIPO_SHAPE.
 ''' </summary>
 Public Enum TIPO_SHAPE
