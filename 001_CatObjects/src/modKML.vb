@@ -21,7 +21,7 @@ Module modKML
         End Try
 
     End Function
-    Private Function CreaEstructura(ByRef mvarKMLArea As DataTable, ByRef mvarKMLLine As DataTable, ByRef mvarKMLText As DataTable, ByRef mvarKMLPoint As DataTable) As Boolean
+    Friend Function CreaEstructura(ByRef mvarKMLArea As DataTable, ByRef mvarKMLLine As DataTable, ByRef mvarKMLText As DataTable, ByRef mvarKMLPoint As DataTable) As Boolean
 
         Try
 
