@@ -771,7 +771,7 @@ salir:
             Dim Parte As Points
             Dim tipoShape As Integer
             Dim numPtosParte As Integer
-            Dim punto As ESRI.ArcGIS.Geometry.Point
+            Dim punto As Point
             tipoShape = Shape.ShapeType
             numPtosParte = 2
             NumPartes = Shape.Parts.Count

@@ -1,4 +1,4 @@
-' Stand-in for ESRI ArcObjects' ESRI.ArcGIS.Geometry: the two names geomShapeLib.vb uses.
+' Stand-in for ESRI ArcObjects' ESRI.ArcGIS.Geometry: the one name geomShapeLib.vb uses.
 ' There is no ArcObjects here; the shapes are CatObjects' own.
 Namespace ESRI.ArcGIS.Geometry
 
@@ -9,14 +9,5 @@ Namespace ESRI.ArcGIS.Geometry
     Public Enum esriGeometryType
         esriGeometryPolygon = 23
     End Enum
-
-    ''' <summary>
-    ''' A point read for its coordinates. An interface, as in ArcObjects, so that a shape's point
-    ''' object converts to it where the caller declares one.
-    ''' </summary>
-    Public Interface Point
-        ReadOnly Property X As Double
-        ReadOnly Property Y As Double
-    End Interface
 
 End Namespace
