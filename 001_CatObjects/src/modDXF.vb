@@ -215,4 +215,183 @@ Public Module modDXF
         If ext.Top > extension.Top Then extension.Top = ext.Top
     End Sub
 
+    ' Lectores de una entidad para quien recorre él mismo la sección ENTITIES, par a par (ValidaCU1).
+
+    ''' <summary>
+    ''' Called just after the group 0 pair of a LINE. Reads up to its end point (code 21), so the
+    ''' caller's next read is the pair after it, and adds the Line to dt. n counts the lines read
+    ''' (two a pair), code and entidad keep the last pair, and minX…maxY widen over the points.
+    ''' </summary>
+    Public Sub Linea(ByVal dt As DataTable, ByVal sr As System.IO.StreamReader, ByRef n As Integer, ByRef code As String, ByRef entidad As String, ByRef minX As Double, ByRef minY As Double, ByRef maxX As Double, ByRef maxY As Double)
+        Try
+            Dim codigo As Integer, capa As String = "0"
+            Dim xs As New List(Of Double), ys As New List(Of Double)
+            Do While LeeParN(sr, n, code, entidad, codigo)
+                Select Case codigo
+                    Case 8
+                        capa = entidad
+                    Case 10, 11
+                        xs.Add(MiVal(entidad))
+                        ys.Add(0)
+                    Case 20, 21
+                        If ys.Count > 0 Then ys(ys.Count - 1) = MiVal(entidad)
+                End Select
+                If codigo = 21 Or codigo = 0 Then Exit Do
+            Loop
+            AgregaLinea(dt, capa, xs, ys, False, minX, minY, maxX, maxY)
+        Catch ex As Exception
+            ShowError("Linea", ex, True)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Called just after the group 0 pair of a POINT. Reads up to its Y (code 20) and only widens
+    ''' minX…maxY: the point is not kept.
+    ''' </summary>
+    Public Sub Punto(ByVal sr As System.IO.StreamReader, ByRef n As Integer, ByRef code As String, ByRef entidad As String, ByRef minX As Double, ByRef minY As Double, ByRef maxX As Double, ByRef maxY As Double)
+        Try
+            Dim codigo As Integer, x As Double
+            Do While LeeParN(sr, n, code, entidad, codigo)
+                If codigo = 10 Then x = MiVal(entidad)
+                If codigo = 20 Then Amplia(x, MiVal(entidad), minX, minY, maxX, maxY)
+                If codigo = 20 Or codigo = 0 Then Exit Do
+            Loop
+        Catch ex As Exception
+            ShowError("Punto", ex, True)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Called just after the group 0 pair of a TEXT. Reads up to the group 0 pair of the next
+    ''' entity, which stays in code and entidad for the caller to handle, and always adds one row
+    ''' to dt: X and Y (the second point, 11/21, when justified by 72 or 73), TEXTO and the layer.
+    ''' False when the text has no point, a group code is not valid or the file ends first.
+    ''' </summary>
+    Public Function texto(ByVal dt As DataTable, ByVal sr As System.IO.StreamReader, ByRef n As Integer, ByRef code As String, ByRef entidad As String, ByRef minX As Double, ByRef minY As Double, ByRef maxX As Double, ByRef maxY As Double) As Boolean
+        Dim codigo As Integer = -1
+        Dim atr As New Dictionary(Of Integer, String)
+        Try
+            Do While LeeParN(sr, n, code, entidad, codigo)
+                If codigo = 0 Then Exit Do
+                If Not atr.ContainsKey(codigo) Then atr(codigo) = entidad
+            Loop
+        Catch ex As Exception
+            ShowError("texto", ex, True)
+            codigo = -1
+        End Try
+        Dim i As Integer = 0
+        If atr.ContainsKey(11) And (Numero(atr, 72) <> 0 Or Numero(atr, 73) <> 0) Then i = 1
+        Dim fila As DataRow = dt.NewRow()
+        fila("X") = Numero(atr, 10 + i)
+        fila("Y") = Numero(atr, 20 + i)
+        fila("TEXTO") = If(atr.ContainsKey(1), atr(1), "")
+        AsignaCapa(fila, If(atr.ContainsKey(8), atr(8), "0"))
+        dt.Rows.Add(fila)
+        If atr.ContainsKey(10) Then Amplia(fila("X"), fila("Y"), minX, minY, maxX, maxY)
+        texto = codigo = 0 And atr.ContainsKey(10) And atr.ContainsKey(20)
+    End Function
+
+    ''' <summary>
+    ''' Called just after the group 0 pair of a POLYLINE. Reads its VERTEX entities up to the
+    ''' group 0 pair that ends them (SEQEND), so the caller's next read is the pair after it, and
+    ''' adds the Line (closed when flag 70 has bit 1) to dt. capa returns the POLYLINE's layer,
+    ''' empty when it has none.
+    ''' </summary>
+    Public Sub Polilinea(ByVal dt As DataTable, ByVal sr As System.IO.StreamReader, ByRef n As Integer, ByRef code As String, ByRef entidad As String, ByRef minX As Double, ByRef minY As Double, ByRef maxX As Double, ByRef maxY As Double, ByRef capa As String)
+        capa = ""
+        Try
+            Dim codigo As Integer, flag As Integer, enVertice As Boolean = False
+            Dim xs As New List(Of Double), ys As New List(Of Double)
+            Do While LeeParN(sr, n, code, entidad, codigo)
+                If codigo = 0 Then
+                    If entidad <> "VERTEX" Then Exit Do
+                    enVertice = True
+                ElseIf Not enVertice Then
+                    If codigo = 8 Then capa = entidad
+                    If codigo = 70 Then flag = CInt(MiVal(entidad))
+                ElseIf codigo = 10 Then
+                    xs.Add(MiVal(entidad))
+                    ys.Add(0)
+                ElseIf codigo = 20 And ys.Count > 0 Then
+                    ys(ys.Count - 1) = MiVal(entidad)
+                End If
+            Loop
+            AgregaLinea(dt, capa, xs, ys, (flag And 1) = 1, minX, minY, maxX, maxY)
+        Catch ex As Exception
+            ShowError("Polilinea", ex, True)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Called just after the group 0 pair of a LWPOLYLINE. Reads up to the group 0 pair of the
+    ''' next entity, which stays in code and entidad for the caller to handle, and adds the Line
+    ''' (closed when flag 70 has bit 1) to dt.
+    ''' </summary>
+    Public Sub LwPolilinea(ByVal dt As DataTable, ByVal sr As System.IO.StreamReader, ByRef n As Integer, ByRef code As String, ByRef entidad As String, ByRef minX As Double, ByRef minY As Double, ByRef maxX As Double, ByRef maxY As Double)
+        Try
+            Dim codigo As Integer, flag As Integer, capa As String = "0"
+            Dim xs As New List(Of Double), ys As New List(Of Double)
+            Do While LeeParN(sr, n, code, entidad, codigo)
+                Select Case codigo
+                    Case 0
+                        Exit Do
+                    Case 8
+                        capa = entidad
+                    Case 70
+                        flag = CInt(MiVal(entidad))
+                    Case 10
+                        xs.Add(MiVal(entidad))
+                        ys.Add(0)
+                    Case 20
+                        If ys.Count > 0 Then ys(ys.Count - 1) = MiVal(entidad)
+                End Select
+            Loop
+            AgregaLinea(dt, capa, xs, ys, (flag And 1) = 1, minX, minY, maxX, maxY)
+        Catch ex As Exception
+            ShowError("LwPolilinea", ex, True)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' LeePar for the entity readers: counts two lines in n and leaves the code as text in code.
+    ''' </summary>
+    Private Function LeeParN(ByVal sr As System.IO.StreamReader, ByRef n As Integer, ByRef code As String, ByRef valor As String, ByRef codigo As Integer) As Boolean
+        If Not LeePar(sr, codigo, valor) Then Return False
+        n = n + 2
+        code = CStr(codigo)
+        Return True
+    End Function
+
+    Private Sub AgregaLinea(ByVal dt As DataTable, ByVal capa As String, ByVal xs As List(Of Double), ByVal ys As List(Of Double), ByVal cerrada As Boolean, ByRef minX As Double, ByRef minY As Double, ByRef maxX As Double, ByRef maxY As Double)
+        If xs.Count < 2 Then Exit Sub
+        Dim linea As New Line()
+        linea.Parts.Add(CreaPuntos(xs, ys, cerrada), "")
+        Dim fila As DataRow = dt.NewRow()
+        fila("SHAPE") = linea
+        AsignaCapa(fila, capa)
+        dt.Rows.Add(fila)
+        For i As Integer = 0 To xs.Count - 1
+            Amplia(xs(i), ys(i), minX, minY, maxX, maxY)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' LAYER, and the floor and type read from it as the callers do: before the first dash, less
+    ''' its first two characters, the floor; the last two characters, the type. "PG-LP" gives
+    ''' PLANTA 0 and TIPO LP, "AB3-AS" PLANTA 3 and TIPO AS; without a dash, 0 and "".
+    ''' </summary>
+    Private Sub AsignaCapa(ByVal fila As DataRow, ByVal capa As String)
+        Dim i As Integer = InStr(capa, "-")
+        fila("LAYER") = capa
+        fila("PLANTA") = If(i > 0, CInt(MiVal(Mid(Trim(Left(capa, i - 1)), 3))), 0)
+        fila("TIPO") = If(i > 0, Right(capa, 2), "")
+    End Sub
+
+    Private Sub Amplia(ByVal x As Double, ByVal y As Double, ByRef minX As Double, ByRef minY As Double, ByRef maxX As Double, ByRef maxY As Double)
+        If x < minX Then minX = x
+        If y < minY Then minY = y
+        If x > maxX Then maxX = x
+        If y > maxY Then maxY = y
+    End Sub
+
 End Module
