@@ -2,8 +2,34 @@ Option Explicit On
 Option Strict On
 
 Imports System.Runtime.InteropServices
+Imports Tramificador.Exportaciones
 
 Namespace Tramificador
+    ''' <summary>
+    ''' The library's return codes, in the forms the callers use. A tramo's code is the Or of the
+    ''' codes of the polylines it lies on, and ConstruyePoligonos' mask picks the tramos by those
+    ''' bits: CapaTramif and TipoLinea name the codes the callers give their polylines.
+    ''' </summary>
+    Public Enum RetornosTramificador
+        trOK = Retorno.OK
+        trBufferInsuficiente = Retorno.BufferInsuficiente
+    End Enum
+    Public Enum Estado
+        ESTADO_OK = Retorno.OK
+        ESTADO_ERR_NOENTRA = Retorno.BufferInsuficiente
+    End Enum
+    Public Enum CapaTramif
+        ICAPA_RIGIDA = 1
+        ICAPA_CORTE = 2
+        ' A tramo of both layers belongs to neither alone.
+        ICAPA_NOEXISTE = ICAPA_RIGIDA Or ICAPA_CORTE
+    End Enum
+    Public Enum TipoLinea
+        plCorta = 1
+        plTramificar = 3
+        plTramificada = plTramificar
+    End Enum
+
     ''' <summary>
     ''' Wrapper around a native object handle from the tramificador library. Every call passes
     ''' mvarObjeto as its first argument.
@@ -26,138 +52,15 @@ Namespace Tramificador
         ''' Kept as Integer, not Boolean, because it is passed to the library as an Integer.
         ''' </summary>
         Dim mvarPrimeraLineaRigida As Integer
+        Public Enum Resultados
+            Tramo = Retorno.OK
+            MemoriaInsuficiente = Retorno.BufferInsuficiente
+        End Enum
 
         ' Declaraciones de la librería
-        Private Declare Ansi Function mvarCreaObjeto Lib "tramificador" Alias "CreaObjeto" _
-            (ByVal Precision As Double, _
-             ByVal TolPuntos As Double, _
-             ByVal TolLineas As Double, _
-             ByVal TolRedondeo As Double, _
-             ByVal XOffset As Double, _
-             ByVal YOffset As Double, _
-             ByVal PrimeraLineaRigida As Integer) As IntPtr
-        Private Declare Ansi Function BorraObjetoTramificador Lib "tramificador" Alias "BorraObjeto" _
-            (ByVal objeto As IntPtr) As Integer
-        ''' <summary>
-        ''' Partes, X and Y are ByRef, so the library receives the address of what is passed.
-        ''' TTGGSS, NumPartes and NumPuntos go in by value.
-        ''' </summary>
-        Private Declare Ansi Function mvarAddPoliLinea Lib "tramificador" Alias "AddPoliLinea" _
-            (ByVal objeto As IntPtr, _
-             ByVal TTGGSS As Integer, _
-             ByVal NumPartes As Integer, _
-             ByVal NumPuntos As Integer, _
-             ByRef Partes As Integer, _
-             ByRef X As Double, _
-             ByRef Y As Double) As Integer
-        ''' <summary>
-        ''' Binds the same AddPoliLinea export a second time, taking raw pointers for Partes, X and
-        ''' Y. Its argument order must stay identical to mvarAddPoliLinea.
-        ''' </summary>
-        Private Declare Ansi Function mvarAddPoliLineaPtr Lib "tramificador" Alias "AddPoliLinea" _
-            (ByVal objeto As IntPtr, _
-             ByVal TTGGSS As Integer, _
-             ByVal NumPartes As Integer, _
-             ByVal NumPuntos As Integer, _
-             ByVal Partes As IntPtr, _
-             ByVal X As IntPtr, _
-             ByVal Y As IntPtr) As Integer
-        ''' <summary>
-        ''' Every argument after objeto is ByRef, so the library writes its results into the
-        ''' caller's variables. The other Get declarations below follow the same pattern.
-        ''' </summary>
-        Private Declare Ansi Function mvarGetTramo Lib "tramificador" Alias "GetTramo" _
-            (ByVal objeto As IntPtr, _
-             ByRef TTGGSS As Integer, _
-             ByRef NumPartes As Integer, _
-             ByRef NumPuntos As Integer, _
-             ByRef Partes As Integer, _
-             ByRef X As Double, _
-             ByRef Y As Double) As Integer
-        Private Declare Ansi Function mvarEjecutaTramificacion Lib "tramificador" Alias "EjecutaTramificacion" _
-            (ByVal objeto As IntPtr) As Integer
-        Private Declare Ansi Function mvarGetPoliLinea Lib "tramificador" Alias "GetPoliLinea" _
-            (ByVal objeto As IntPtr, _
-             ByRef TTGGSS As Integer, _
-             ByRef NumPartes As Integer, _
-             ByRef NumPuntos As Integer, _
-             ByRef Partes As Integer, _
-             ByRef X As Double, _
-             ByRef Y As Double) As Integer
-        Private Declare Ansi Function mvarGetPoligono Lib "tramificador" Alias "GetPoligono" _
-            (ByVal objeto As IntPtr, _
-             ByRef NumPartes As Integer, _
-             ByRef NumPuntos As Integer, _
-             ByRef Partes As Integer, _
-             ByRef X As Double, _
-             ByRef Y As Double) As Integer
-        ''' <summary>
-        ''' The centre coordinates go in by value. Only the counts and the Partes, X and Y buffers
-        ''' are ByRef.
-        ''' </summary>
-        Private Declare Ansi Function mvarGetPoligonoCentroide Lib "tramificador" Alias "GetPoligonoCentroide" _
-            (ByVal objeto As IntPtr, _
-             ByVal CentroX As Double, _
-             ByVal CentroY As Double, _
-             ByRef NumPartes As Integer, _
-             ByRef NumPuntos As Integer, _
-             ByRef Partes As Integer, _
-             ByRef X As Double, _
-             ByRef Y As Double) As Integer
-        Private Declare Ansi Function mvarGetDangle Lib "tramificador" Alias "GetDangle" _
-            (ByVal objeto As IntPtr, _
-             ByRef TTGGSS As Integer, _
-             ByRef NumPartes As Integer, _
-             ByRef NumPuntos As Integer, _
-             ByRef Partes As Integer, _
-             ByRef X As Double, _
-             ByRef Y As Double) As Integer
-        Private Declare Ansi Function mvarPlancharVertices Lib "tramificador" Alias "PlancharVertices" _
-        (ByVal objeto As IntPtr) As Integer
-        Private Declare Ansi Function mvarConstruyePoligonos Lib "tramificador" Alias "ConstruyePoligonos" _
-            (ByVal objeto As IntPtr, _
-             ByVal Mascara As Integer) As Integer
-        ''' <summary>
-        ''' X and Y are ByRef, so any change the library makes to the point is seen by the caller.
-        ''' </summary>
-        Private Declare Ansi Function mvarPlanchaPunto Lib "tramificador" Alias "PlanchaPunto" _
-           (ByVal objeto As IntPtr, _
-            ByRef X As Double, _
-            ByRef Y As Double, _
-            ByVal Tolerancia As Double) As Integer
-        Private Declare Ansi Function mvarGetPoligonoComplementario Lib "tramificador" Alias "GetPoligonoComplementario" _
-           (ByVal objeto As IntPtr, _
-            ByRef NumPartes As Integer, _
-            ByRef NumPuntos As Integer, _
-            ByRef Partes As Integer, _
-            ByRef X As Double, _
-            ByRef Y As Double) As Integer
-
-        Private Declare Ansi Function mvarClear Lib "tramificador" Alias "Clear" _
-            (ByVal objeto As IntPtr) As Integer
-        Private Declare Ansi Function mvarCreaObjetoVacio Lib "tramificador" Alias "CreaObjetoVacio" _
-            () As IntPtr
-        Private Declare Ansi Function mvarSetTolLineas Lib "tramificador" Alias "SetTolLineas" _
-            (ByVal objeto As IntPtr, _
-             ByVal TolLineas As Double) As Integer
-        Private Declare Ansi Function mvarSetTolPuntos Lib "tramificador" Alias "SetTolPuntos" _
-             (ByVal objeto As IntPtr, _
-             ByVal TolPuntos As Double) As Integer
-        Private Declare Ansi Function mvarSetTolRedondeo Lib "tramificador" Alias "SetTolRedondeo" _
-            (ByVal objeto As IntPtr, _
-             ByVal TolRedondeo As Double) As Integer
-        Private Declare Ansi Function mvarSetXOffset Lib "tramificador" Alias "SetXOffset" _
-            (ByVal objeto As IntPtr, _
-             ByVal XOffset As Double) As Integer
-        Private Declare Ansi Function mvarSetYOffset Lib "tramificador" Alias "SetYOffset" _
-            (ByVal objeto As IntPtr, _
-             ByVal YOffset As Double) As Integer
-        Private Declare Ansi Function mvarSetPrecision Lib "tramificador" Alias "SetPrecision" _
-            (ByVal objeto As IntPtr, _
-             ByVal Precision As Double) As Integer
-        Private Declare Ansi Function mvarSetPrimeraLineaRigida Lib "tramificador" Alias "SetPrimeraLineaRigida" _
-            (ByVal objeto As IntPtr, _
-             ByVal PrimeraLineaRigida As Integer) As Integer
+        ' The library's functions are those of stubs/Tramificador (module Tramificador.Exportaciones,
+        ' imported above), under the names and with the signatures of the Declares that stood here;
+        ' mvarAddPoliLineaPtr, which nothing called, is gone.
 
         ''' <summary>
         ''' Returns a new handle as Integer without storing it in mvarObjeto, so this instance keeps
@@ -305,6 +208,11 @@ Namespace Tramificador
             PlancharVertices = mvarPlancharVertices(mvarObjeto)
         End Function
 
+        ' The library's object goes with this instance.
+        Protected Overrides Sub Finalize()
+            BorraObjetoTramificador(mvarObjeto)
+            MyBase.Finalize()
+        End Sub
         ' Constructor por defecto. Puede usar las propiedades y luego
         ' inicializar el objeto
         Public Sub New()
