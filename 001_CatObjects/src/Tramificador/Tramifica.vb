@@ -8,7 +8,7 @@ Namespace Tramificador
     ''' <summary>
     ''' The library's return codes, in the forms the callers use. A tramo's code is the Or of the
     ''' codes of the polylines it lies on, and ConstruyePoligonos' mask picks the tramos by those
-    ''' bits: CapaTramif and TipoLinea name the codes the callers give their polylines.
+    ''' bits: CapaTramif and TipoLinea (InvierteLog.vb) name the codes the callers give their polylines.
     ''' </summary>
     Public Enum RetornosTramificador
         trOK = Retorno.OK
@@ -23,11 +23,6 @@ Namespace Tramificador
         ICAPA_CORTE = 2
         ' A tramo of both layers belongs to neither alone.
         ICAPA_NOEXISTE = ICAPA_RIGIDA Or ICAPA_CORTE
-    End Enum
-    Public Enum TipoLinea
-        plCorta = 1
-        plTramificar = 3
-        plTramificada = plTramificar
     End Enum
 
     ''' <summary>
