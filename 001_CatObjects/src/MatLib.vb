@@ -1,7 +1,7 @@
 Option Explicit On
 
 
-Module MatLib
+Public Module MatLib
     ''' <summary>
     ''' Gaussian elimination with back substitution over indices 1..N. Arrays are read as (column,
     ''' row), so AA(j, i) is column j of row i. ConstA and ConstC are copied and stay untouched;

@@ -57,7 +57,7 @@ Public Class ficheroShapes
         End Try
     End Sub
 
-    Friend Sub CerrarFichero()
+    Public Sub CerrarFichero()
         Try
 
             Static key As New Object()
@@ -263,7 +263,7 @@ Public Class ficheroShapes
         End Try
     End Function
 
-    Friend Function AbrirFicheroEscritura() As Boolean
+    Public Function AbrirFicheroEscritura() As Boolean
         Try
             If ifOpen Or ifOpenWrite Then
                 CerrarFichero()
@@ -329,7 +329,7 @@ Public Class ficheroShapes
         NombreFicheroIndex = ""
     End Sub
 
-    Friend Sub Dispose() Implements IDisposable.Dispose
+    Public Sub Dispose() Implements IDisposable.Dispose
         CerrarFichero()
     End Sub
 
@@ -682,7 +682,7 @@ SalirMove:
 
     End Function
 
-    Friend Sub WriteShape(shape)
+    Public Sub WriteShape(shape)
 
         Dim ContenidoLength As Integer
 
@@ -1005,7 +1005,7 @@ error1:
 
     End Function
 
-    Friend Sub WritePoly(Tipo As Integer, numParts As Integer, numPoints As Integer, Parts() As Integer, PointsX() As Double, PointsY() As Double)
+    Public Sub WritePoly(Tipo As Integer, numParts As Integer, numPoints As Integer, Parts() As Integer, PointsX() As Double, PointsY() As Double)
         Dim ContenidoLength As Integer
         Dim Tipo2 As Integer
         If Tipo = 21 Then

@@ -71,8 +71,8 @@ Partial Class frmPaciencia
         Me.ResumeLayout(False)
 
     End Sub
-    Friend WithEvents ProgressBar1 As System.Windows.Forms.ProgressBar
-    Friend WithEvents btnCancelar As System.Windows.Forms.Button
-    Friend WithEvents lblArriba As System.Windows.Forms.Label
-    Friend WithEvents lblAbajo As System.Windows.Forms.Label
+    Public WithEvents ProgressBar1 As System.Windows.Forms.ProgressBar
+    Public WithEvents btnCancelar As System.Windows.Forms.Button
+    Public WithEvents lblArriba As System.Windows.Forms.Label
+    Public WithEvents lblAbajo As System.Windows.Forms.Label
 End Class

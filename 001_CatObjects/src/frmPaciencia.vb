@@ -70,7 +70,7 @@ Public Class frmPaciencia
     End Function
 
 
-    Friend Sub AumentaBarraProceso()
+    Public Sub AumentaBarraProceso()
         Try
             ' At Maximum the bar wraps back to Minimum, and the time estimate is then computed
             ' from the restarted value.

@@ -1,6 +1,6 @@
 Imports CatObjects.declaresSDE
-Module modCatObjects
-    Friend G_Paquete As Object
+Public Module modCatObjects
+    Public G_Paquete As Object
     Public G_DirectorioTemporal As String
 
     ''' <summary>

@@ -22,7 +22,7 @@ Public Class dBASEField
         Formato = "F" & Trim(mvarFieldDec)
     End Sub
 
-    Friend Property FieldDec As Integer
+    Public Property FieldDec As Integer
         Get
             Return mvarFieldDec
         End Get
@@ -32,7 +32,7 @@ Public Class dBASEField
         End Set
     End Property
 
-    Friend Property Fieldlen As Integer
+    Public Property Fieldlen As Integer
         Get
             Return mvarFieldLen
         End Get
@@ -151,7 +151,7 @@ Public Class FicheroDBASE
             ShowDebug("FicherodBase.Fluch " & ex.Message)
         End Try
     End Sub
-    Friend Sub CerrarFichero()
+    Public Sub CerrarFichero()
 
         ' Static in an instance method gives one lock per object, serialising closes of this
         ' table.
@@ -239,7 +239,7 @@ Public Class FicheroDBASE
         ifOpen = True
     End Function
 
-    Friend Function AbrirFicheroEscritura() As Boolean
+    Public Function AbrirFicheroEscritura() As Boolean
         Try
             If ifOpen Or ifOpenWrite Then CerrarFichero()
             ' The existing table is deleted and rebuilt from Fields, which must already describe
@@ -607,7 +607,7 @@ error_:
         Next
 
     End Function
-    Friend Function WriteRecord()
+    Public Function WriteRecord()
         Dim field As dBASEField
         ' Writes at the current stream position, which must be the end of the data. The new total
         ' reaches the header only through EscribeCabecera or CerrarFichero.

@@ -9,7 +9,7 @@ Imports CatObjects.Collection
 ''' URLs. Dir, GetDirTemp and DirTempWindows keep module-level or Static state shared by the whole
 ''' process.
 ''' </summary>
-Module modFileSystem
+Public Module modFileSystem
 
     ''' <summary>
     ''' These structures mirror Win32 layouts passed to the Declare functions, so field order and

@@ -1,6 +1,6 @@
 Imports System.Windows.Forms
 
-Module modSDO
+Public Module modSDO
 #If SIN_GDAL = 0 Then
 ''' <summary>
 ''' Builds an Oracle SDO_GEOMETRY from shape parts. Partes holds the zero-based index of each part's

@@ -1,4 +1,4 @@
-Module modTrazas
+Public Module modTrazas
 
     Public mvarSource As TraceSource
     Public mvarVersion As String

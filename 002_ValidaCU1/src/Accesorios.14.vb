@@ -10,10 +10,8 @@ Imports CanvasObjects
 
 
 Partial Public Module Accesorios
-    Const SWP_NOACTIVATE% = 16, SWP_SHOWWINDOW% = 64
 
     '2.0R2 Color de los registros de 'construccion'
-    Public Const colorDiferenteConstru As Integer = 65535 'Amarillo
 
 
     ''' <summary>

@@ -13,7 +13,6 @@ Imports ValidaCU1.modCatObjects
 Imports ValidaCU1.modContabilidad
 Imports ValidaCU1.LibCatastro
 Partial Public Module Accesorios
-    Public Const SWP_FLAGS As Integer = &H53
 
     Private contadorAuxiliar As Integer
 

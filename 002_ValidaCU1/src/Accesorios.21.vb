@@ -11,7 +11,6 @@ Imports Proj4Net
 Partial Public Module Accesorios
     Private t As String
 
-    Public Delegate Function EnumWindowsDelegate(ByVal hWnd As IntPtr, ByVal parametro As Integer) As Boolean
 
     Public Enum edEstadoObjetoEdicion
         edbloqueado = 0

@@ -89,6 +89,17 @@ Module modValCU1
 
     Public frmHerramientasAdmin = Nothing
     Public G_Traza As Traza
+    Friend mvarFrmPaciencia As frmPaciencia
+    ''' <summary>
+    ''' The program's one progress window (CatObjects' frmPaciencia), made anew once closed, as a
+    ''' form's default instance would be.
+    ''' </summary>
+    Public ReadOnly Property frmPaciencia As frmPaciencia
+        Get
+            If mvarFrmPaciencia Is Nothing OrElse mvarFrmPaciencia.IsDisposed Then mvarFrmPaciencia = New CatObjects.frmPaciencia
+            Return mvarFrmPaciencia
+        End Get
+    End Property
     ''' <summary>
     ''' G_Traza must exist before the first form opens, because ShowError and the Show helpers call
     ''' it without a Nothing check.

@@ -118,7 +118,7 @@ Partial Public Class validarFXCU1
     ''' <summary>
     ''' ER_NoDatosOracle (52) is the code logged above when either source has no data.
     ''' </summary>
-    Private Enum ListaDeErrores As Integer
+    Public Enum ListaDeErrores As Integer
         ER_Informacion = 0
         ER_Sintaxis = 1
         ER_DePrograma = 2

@@ -1812,7 +1812,7 @@ Partial Public Class validarFXCU1
         Finally
             ' Runs on every exit path, including the early Exit Sub calls, so the log is closed
             ' whenever it was opened.
-            If Not My.Forms.m_frmPaciencia Is Nothing Then frmPaciencia.Dispose()
+            If Not mvarFrmPaciencia Is Nothing Then frmPaciencia.Dispose()
             If Not MyStreamWriterLog Is Nothing Then
                 MyStreamWriterLog.Close()
                 MyStreamWriterLog.Dispose()

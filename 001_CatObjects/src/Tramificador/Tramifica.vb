@@ -29,7 +29,7 @@ Namespace Tramificador
     ''' Wrapper around a native object handle from the tramificador library. Every call passes
     ''' mvarObjeto as its first argument.
     ''' </summary>
-    Friend Class Tramifica
+    Public Class Tramifica
 
         ''' <summary>
         ''' Holds the handle returned by CreaObjeto or CreaObjetoVacio. Clear treats IntPtr.Zero as
