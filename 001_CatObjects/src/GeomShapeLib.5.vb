@@ -370,6 +370,14 @@ error_handler:
     End Function
 
     ''' <summary>
+    ''' PoliExpand's Tipo as the callers name it: ctIntersection is 3, the offset of the outline,
+    ''' which grows or, with a negative Buffer, shrinks the polygon (HayPasillos needs both).
+    ''' </summary>
+    Public Enum ClipType
+        ctIntersection = 3
+    End Enum
+
+    ''' <summary>
     ''' Tipo 3 offsets the outline with ShapeParalela and cleans it through the engine. Any other
     ''' Tipo takes the union of segment buffers, plus point buffers when Tipo is 1. Returns Nothing
     ''' on failure.

@@ -3,6 +3,13 @@ Imports System.Windows.Forms
 Imports CatObjects.Tramificador
 Partial Public Module GeomShapeLib
     ''' <summary>
+    ''' LineOper's Operacion: 2 keeps the pieces the two lines share.
+    ''' </summary>
+    Public Enum LineOperType
+        Interseccionar = 2
+    End Enum
+
+    ''' <summary>
     ''' Operacion 1 joins the two lines. Any other value splits both lines against each other in the
     ''' engine and keeps only some pieces: 2 keeps pieces of type 3, and 3 keeps pieces of type 1.
     ''' </summary>

@@ -265,7 +265,7 @@ Friend Class RecsetMemory
 
         ' Conditions are combined with AND. An empty list accepts every row.
         For Each cond In Me.mvarListaCondiciones
-            valCampo = nvl(lRow(cond.Campo), Nothing)
+            valCampo = nvl(lRow(cond.Campo))
             Select Case cond.Condicion
                 Case "="
                     If Not valCampo = cond.Valor Then

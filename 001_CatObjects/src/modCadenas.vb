@@ -99,7 +99,7 @@ L0:
     ''' Returns ValorNulo for DBNull, Nothing or a null OracleString. Any other value is returned
     ''' unchanged.
     ''' </summary>
-    Public Function nvl(Valor, ValorNulo)
+    Public Function nvl(Valor, Optional ValorNulo = Nothing)
         If System.DBNull.Value.Equals(Valor) Then
             Return ValorNulo
         ElseIf Valor Is Nothing Then

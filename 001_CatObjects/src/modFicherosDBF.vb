@@ -302,7 +302,7 @@ Public Class FicheroDBASE
         NullChar = Convert.ToChar(0)
     End Sub
 
-    Friend Sub Dispose()
+    Public Sub Dispose()
         CerrarFichero()
     End Sub
 

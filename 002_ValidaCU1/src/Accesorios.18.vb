@@ -209,9 +209,9 @@ Partial Public Module Accesorios
                     If error_ = 1 Then 'OK
                         If numparSUNAU = 3 Then ' Hay dangle
                             'Tengo que hacer cada uno de los tramos para ver cual provoca
-                            arcos.Add(ShapeCreate2(ShpAPI.eShapeType.SHPT_ARC, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU))
+                            arcos.Add(ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU))
                         Else
-                            dangles.Add(ShapeCreate2(ShpAPI.eShapeType.SHPT_ARC, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU))
+                            dangles.Add(ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU))
                         End If
                     End If
                 Loop 'Get Polygons
@@ -241,7 +241,7 @@ Partial Public Module Accesorios
                     BD.NombreFicheroShapes = sNombreFicheroShpEncontrado & ".SHP"
                     BD.NombreFicheroIndex = sNombreFicheroShpEncontrado & ".SHX"
                     dbf.NombreFichero = sNombreFicheroShpEncontrado & ".DBF"
-                    BD.TipoShape = ShpAPI.eShapeType.SHPT_ARC
+                    BD.TipoShape = ShapeTypeConstants.moShapeTypeLine
                     BD.AbrirFicheroEscritura()
                     dbf.AbrirFicheroEscritura()
 
@@ -274,7 +274,7 @@ Partial Public Module Accesorios
                     BD.NombreFicheroShapes = sNombreFicheroShpEncontrado & ".SHP"
                     BD.NombreFicheroIndex = sNombreFicheroShpEncontrado & ".SHX"
                     dbf.NombreFichero = sNombreFicheroShpEncontrado & ".DBF"
-                    BD.TipoShape = ShpAPI.eShapeType.SHPT_ARCZ
+                    BD.TipoShape = ShapeTypeConstants.moShapeTypeLine
                     BD.AbrirFicheroEscritura()
                     dbf.AbrirFicheroEscritura()
 
@@ -344,7 +344,7 @@ Partial Public Module Accesorios
             BDC.NombreFicheroShapes = sNombreFicheroShpEncontradoC & ".SHP"
             BDC.NombreFicheroIndex = sNombreFicheroShpEncontradoC & ".SHX"
             dbfC.NombreFichero = sNombreFicheroShpEncontradoC & ".DBF"
-            BDC.TipoShape = ShpAPI.eShapeType.SHPT_POLY
+            BDC.TipoShape = ShapeTypeConstants.moShapeTypePolygon
             BDC.AbrirFicheroEscritura()
             dbfC.AbrirFicheroEscritura()
 
@@ -405,7 +405,7 @@ Partial Public Module Accesorios
                 ' 0 case lets the scan continue, while the failure is added to Motivo.
                 If error_ = 1 Then 'OK
                     PrimerPoligono = True
-                    recinto = ShapeCreate2(ShpAPI.eShapeType.SHPT_POLY, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
+                    recinto = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
                     PolyCollection.Add(recinto)
                     NumRecinto = NumRecinto + 1
                     Superficie = Superficie + recinto.Area
@@ -414,7 +414,7 @@ Partial Public Module Accesorios
                     dbfC.Fields("ATRIBUTO").Value = IIf(IsNull(RsSUNAU.ValorCampo("Atributo")), "", RsSUNAU.ValorCampo("Atributo"))
                     dbfC.Fields("COORX").Value = coordX
                     dbfC.Fields("COORY").Value = coordY
-                    BDC.WritePoly(ShpAPI.eShapeType.SHPT_POLY, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
+                    BDC.WritePoly(ShapeTypeConstants.moShapeTypePolygon, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
                     dbfC.WriteRecord()
                 ElseIf error_ <> 0 Then
                     Motivo = "ERROR descargando polígonos, código= " & error_
@@ -448,7 +448,7 @@ Partial Public Module Accesorios
                     error_ = NewTramifi.GetPoligono(sistem1, sistem2, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
                 End If
                 If error_ = 1 Then 'OK
-                    recinto = ShapeCreate2(ShpAPI.eShapeType.SHPT_POLY, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
+                    recinto = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
                     ' Once any centroid has found a polygon, each polygon at distance 0 from one
                     ' already collected counts as already written and is left out of the file. It
                     ' is still added to the count and area totals below.
@@ -485,7 +485,7 @@ Partial Public Module Accesorios
                     centroideAtributo = GetCentroide(recinto, 0)
                     dbfC.Fields("COORX").Value = centroideAtributo.X
                     dbfC.Fields("COORY").Value = centroideAtributo.Y
-                    BDC.WritePoly(ShpAPI.eShapeType.SHPT_POLY, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
+                    BDC.WritePoly(ShapeTypeConstants.moShapeTypePolygon, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
                     dbfC.WriteRecord()
                 End If
             Loop 'Get Polygons

@@ -174,7 +174,7 @@ Partial Public Module Accesorios
             'Abrimos los ficheros
             oShape.NombreFicheroShapes = Path & ".SHP"
             oShape.NombreFicheroIndex = Path & ".SHX"
-            oShape.TipoShape = TipoGeometria.Poligono
+            oShape.TipoShape = ShapeTypeConstants.moShapeTypePolygon
 
             oShape.AbrirFicheroEscritura()
 

@@ -137,7 +137,7 @@ ControlError:
         'HOJA CARTOGRAFICA ES: 6 N3
         '**********
 
-        If modCadenas.InStr(modCadenas.LCase(ConexionCarto.ToString), "dbase", CompareMethod.Binary) > 0 Then
+        If modCadenas.InStr(modCadenas.LCase(ConexionCarto.ToString), "dbase", General.CompareMethod.Binary) > 0 Then
             ' For a dBase connection the table is named without the prefix or the host.
             sSql = "SELECT HOJA FROM MASA  WHERE DELEGACIO = " & Delegacion & " AND MUNICIPIO = " & Municipio & " AND TIPO ='R' AND FECHABAJA = 99999999"
         Else
@@ -195,7 +195,7 @@ ControlError:
                 If Trim(DT.Rows(0)("Estado")) = "E" Then
                     Dim Feca As Date
                     Feca = FechaActual(Nothing)
-                    CompruebaFechaEstable = Year(Feca) * 10000 + Month(Feca) * 100 + Day(Feca)
+                    CompruebaFechaEstable = Year(Feca) * 10000 + Month(Feca) * 100 + General.Day(Feca)
                 Else
                     Dim Feca As Date
                     Feca = FechaActual(Nothing)
@@ -208,7 +208,7 @@ ControlError:
                     If DT.Rows.Count > 0 Then
                         Feca = DT.Rows(0)("Fecha")
                     End If
-                    CompruebaFechaEstable = Year(Feca) * 10000 + Month(Feca) * 100 + Day(Feca)
+                    CompruebaFechaEstable = Year(Feca) * 10000 + Month(Feca) * 100 + General.Day(Feca)
                 End If
             End If
         End If

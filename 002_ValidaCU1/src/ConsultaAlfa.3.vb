@@ -25,7 +25,7 @@ Partial Public Module ConsultaAlfa
 		' the map table's search expression is used, with the same filter.
 		If (UCase(G_Paquete.TipoCartoConnector) = "SDE" Or UCase(G_Paquete.TipoCartoConnector) = "SDO") And Not G_Paquete.ODBCCartoConnector Is Nothing Then
             Dim dtDescMun As New DataTable
-            dtDescMun = ValidaCU1.ejecutaQuery("select descrip from " & G_Paquete.PrefijoODBCCartoConnector & "mapa where " & sWhere, G_Paquete.ODBCCartoConnector, 0)
+            dtDescMun = CatObjects.ejecutaQuery("select descrip from " & G_Paquete.PrefijoODBCCartoConnector & "mapa where " & sWhere, G_Paquete.ODBCCartoConnector, 0)
             If dtDescMun.Rows.Count <> 0 Then
                 sNombreMap = Trim$(dtDescMun.Rows(0).Item("Descrip"))
             End If
@@ -67,7 +67,7 @@ Partial Public Module ConsultaAlfa
 
                 sBus = "select DELEGACIO, MUNICIPIO from " & G_Paquete.PrefijoODBCCartoConnector & "mapa " & _
                             "where MAPA = " & mapa & " and " & G_Paquete.Filtro
-                dTemp = ValidaCU1.ejecutaQuery(sBus, G_Paquete.ODBCCartoConnector, 0)
+                dTemp = CatObjects.ejecutaQuery(sBus, G_Paquete.ODBCCartoConnector, 0)
                 If dTemp.Rows.Count = 0 Then
                     Return False
                 End If
@@ -129,7 +129,7 @@ Partial Public Module ConsultaAlfa
 
             sBus &= " and MUNICIPIO= " & CodigoMunicipio
             Dim dTemp As DataTable = New DataTable
-            dTemp = ValidaCU1.ejecutaQuery(sBus, G_Paquete.ODBCAlfaConnector, 0)
+            dTemp = CatObjects.ejecutaQuery(sBus, G_Paquete.ODBCAlfaConnector, 0)
 
             ' Keys are stored only after the query succeeds. With no row, 0 is cached and the
             ' function returns its default value of 0.
@@ -169,7 +169,7 @@ Partial Public Module ConsultaAlfa
             sBus &= G_Paquete.PrefijoODBCAlfaConnector & "MUNICIPIO"
 
             Dim dTemp As DataTable = New DataTable
-            dTemp = ValidaCU1.ejecutaQueryOptimizado(G_Paquete.ODBCAlfaConnector, sBus & " Where PROVINCIAINE=:PROVINE and MUNICIPIOINE=:MUNINE", New String() {sProvIne, sMunIne})
+            dTemp = CatObjects.ejecutaQueryOptimizado(G_Paquete.ODBCAlfaConnector, sBus & " Where PROVINCIAINE=:PROVINE and MUNICIPIOINE=:MUNINE", New String() {sProvIne, sMunIne})
             If dTemp.Rows.Count <> 0 Then
                 G_retencionduraAlfa_DelIne = nvl(dTemp.Rows(0).Item("DELEGACION"), 0)
                 G_retencionduraAlfa_MunIne = nvl(dTemp.Rows(0).Item("MUNICIPIO"), 0)
@@ -202,7 +202,7 @@ Partial Public Module ConsultaAlfa
 					Dim cn As Object = New System.Data.OleDb.OleDbConnection(sCnString)
 					cn.ConnectionString = sCnString
 					cn.Open()
-					Dim dTemp As DataTable = ValidaCU1.ejecutaQuery("SELECT DESTINO, DENOMINACION FROM DESTINO", cn, 0)
+					Dim dTemp As DataTable = CatObjects.ejecutaQuery("SELECT DESTINO, DENOMINACION FROM DESTINO", cn, 0)
 					G_rsUsos = New DataTable
 					With G_rsUsos
 						' The local copy is reshaped to DESTINO, SIMBOL and DESC, with SIMBOL
@@ -230,7 +230,7 @@ Partial Public Module ConsultaAlfa
 								" OR DESTINO IN ('BCR','BCT','BIG','JAM','JAS','JBD','JCH','JGR','JIN','YDG','YDL','YSL', 'YOU','ZBE','ZCT','ZDE','ZDG','ZDL','ZGV','ZMA','ZME','ZPC','ZSL','ZVR') " & _
 								" ORDER BY DESTINO "
 					Dim dTemp As DataTable = New DataTable
-					dTemp = ValidaCU1.ejecutaQuery(sSQLGrupos, G_Paquete.ODBCAlfaConnector, 0)
+					dTemp = CatObjects.ejecutaQuery(sSQLGrupos, G_Paquete.ODBCAlfaConnector, 0)
 					G_rsUsos = dTemp
 					dTemp = Nothing
 				End If
@@ -249,7 +249,7 @@ Partial Public Module ConsultaAlfa
 
             sSQL = "select DENOMINACION from " & G_Paquete.PrefijoODBCAlfaConnector & "provincia " & _
                     "where PROVINCIA = " & CodigoProvincia
-            dTemp = ValidaCU1.ejecutaQuery(sSQL, G_Paquete.ODBCAlfaConnector, 0)
+            dTemp = CatObjects.ejecutaQuery(sSQL, G_Paquete.ODBCAlfaConnector, 0)
 
             ' A null DENOMINACION cannot convert to String. The exception is caught and "" is
             ' returned, the same as when no row is found.
@@ -270,7 +270,7 @@ Partial Public Module ConsultaAlfa
 
             sSQL = "select DENOMINACION from " & G_Paquete.PrefijoODBCAlfaConnector & "pais " & _
                     "where PAIS = " & CodigoPais
-            dTemp = ValidaCU1.ejecutaQuery(sSQL, G_Paquete.ODBCAlfaConnector, 0)
+            dTemp = CatObjects.ejecutaQuery(sSQL, G_Paquete.ODBCAlfaConnector, 0)
 
             If dTemp.Rows.Count > 0 Then
                 NombrePaisAlfa = dTemp.Rows(0).Item("denominacion")

@@ -25,7 +25,7 @@ Partial Public Class Parcelario
         Tag = CInt(SupParcelario)
 
         'Si ya subparcela no compute
-        If Estado = EstadoParcela.Segregada Then Exit Sub
+        If Estado = e_estado.Segregada Then Exit Sub
         'Si no tiene hijos, no hay nada que ajustar
         If mvarHijos.Count = 0 Then Exit Sub
 
@@ -34,7 +34,7 @@ Partial Public Class Parcelario
             Objeto.Tag = CInt(Objeto.area)
 
             'Si ya subparcela no compute
-            If Objeto.Estado = EstadoParcela.Segregada Then Continue For
+            If Objeto.Estado = e_estado.Segregada Then Continue For
 
             'Suma la suoerficie de las subparcelas
             If mvarShape.IsPointIn(Objeto.Centroide) Then
@@ -55,7 +55,7 @@ Partial Public Class Parcelario
         Dim SupTotal As Double = Tag
         Dim SupParcela As Double = 0
 
-        Dim Sort As New clsSort
+        Dim Sort As New Utils.clsSort
 
         Sort.MaxItems = coll.Count
 

@@ -50,7 +50,7 @@ Partial Public Class Parcelario
 		
 		Dim UnCentroide As CatObjects.Point 'No hay que liberar memoria de objetos que se devuelven como resultado
 		
-		Dim InfoTramos As ValidaCU1.Tramificador.Tramifica
+		Dim InfoTramos As CatObjects.Tramificador.Tramifica
 		
 		Dim PListaCoordenadasX() As Double
 		Dim PListaCoordenadasY() As Double
@@ -63,7 +63,7 @@ Partial Public Class Parcelario
 		Dim ContorAQuitarHuecos As CatObjects.Polygon, Distancia As Double
 		
 		' Variables del Tramificador
-		Dim InfoTramos2 As ValidaCU1.Tramificador.Tramifica
+		Dim InfoTramos2 As CatObjects.Tramificador.Tramifica
 		Dim LineaPerimetroCU1 As CatObjects.Line
 		Dim SegmentoMasCercano As CatObjects.Line
 		Dim POBJH As Parcelario
@@ -117,7 +117,7 @@ Partial Public Class Parcelario
             End If
             LineaPerimetroCU1 = Nothing
 
-            InfoTramos = New ValidaCU1.Tramificador.Tramifica
+            InfoTramos = New CatObjects.Tramificador.Tramifica
 			
             InfoTramos.Precision = 0.0005
             InfoTramos.TolPuntos = 0.0095
@@ -248,7 +248,7 @@ Partial Public Class Parcelario
 
             SHPParcelaAsLine = GeomShapeLib.PoliAsLine(SHPParcela)
             'Detecta lo que se aporta
-            InfoTramos2 = New ValidaCU1.Tramificador.Tramifica
+            InfoTramos2 = New CatObjects.Tramificador.Tramifica
             InfoTramos2.Precision = 0.0005
             InfoTramos2.TolPuntos = 0.0095
             InfoTramos2.TolLineas = 0.009

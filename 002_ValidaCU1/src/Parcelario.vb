@@ -4,6 +4,14 @@ Imports GeoAPI
 Partial Public Class Parcelario
     Public Atributo
     Public Estado As Integer
+    ''' <summary>
+    ''' States of Estado besides 0, not modified: a parcel deleted, or one already segregated, is
+    ''' left out of the area sums and checks.
+    ''' </summary>
+    Public Enum e_estado
+        Borrada = 1
+        Segregada = 2
+    End Enum
 
     Private mvarTabla As String
 
@@ -663,7 +671,7 @@ error_handler:
     ''' Reads one tag/value line pair. It returns False if the stream ends before both lines are
     ''' read, and nReg only advances by 2 on success.
     ''' </summary>
-    Private Function Lee2dxf(ByVal srDXF As StreamReader, ByRef nReg As Integer, ByRef Tag As String, ByRef Valor As String)
+    Friend Shared Function Lee2dxf(ByVal srDXF As StreamReader, ByRef nReg As Integer, ByRef Tag As String, ByRef Valor As String)
 
         On Error GoTo error_handler
 
@@ -686,7 +694,7 @@ error_handler:
         ShowError("Lee2dxf", Nothing, False)
     End Function
 
-    Private Function Lee2dxf(sr As StreamReader, ByRef Tag As String, ByRef Valor As String) As Boolean
+    Friend Shared Function Lee2dxf(sr As StreamReader, ByRef Tag As String, ByRef Valor As String) As Boolean
 
         On Error GoTo error_handler
 

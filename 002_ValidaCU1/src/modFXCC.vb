@@ -1018,4 +1018,52 @@ Public Module modFXCC
         End Try
     End Function
 
+    ''' <summary>
+    ''' The bytes of a document of the SIGCA2_FXCC store, by its NINTERNO (as listed by
+    ''' SIGCA2_FXCC.LISTADOCUMENTOS), or Nothing when the store does not answer.
+    ''' </summary>
+    Public Function GetBytesDocumento(ByVal nInterno As Object) As Byte()
+        Dim Salida() As Object
+        If EjecutaProcedimientoOracleNet(G_Paquete.ODBCCartoConnector, "SIGCA2_FXCC.RECUPERADOCUMENTO", 1, 1, Salida, nInterno, New Byte(0) {}) Then Return Salida(0)
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Stores an FXCC file (ASC, DXF or image) of the parcel in the SIGCA2_FXCC store. With
+    ''' validarFechas the edition and start dates must lie between 01/01/1900 and 01/01/3000.
+    ''' </summary>
+    Public Function GuardaFXCCEnOracleExp(ByVal sReader As Stream, ByVal NombreFile As String, ByVal Extension As String, ByVal FechaEdicion As String, ByVal FechaDesde As String, ByVal objParcela As Parcelario, ByVal Proyec As String, ByVal aplicacionOrigen As String, ByRef motivoError As String, ByVal validarFechas As Boolean) As Boolean
+        If validarFechas Then
+            For Each Fecha In {FechaEdicion, FechaDesde}
+                If Fecha <> "" AndAlso (Not IsDate(Fecha) OrElse CDate(Fecha) < #1/1/1900# OrElse CDate(Fecha) > #1/1/3000#) Then
+                    motivoError = "Fecha '" & Fecha & "' fuera del rango 01/01/1900 - 01/01/3000"
+                    Return False
+                End If
+            Next
+        End If
+        Return GuardaDocumento("SIGCA2_FXCC.INSERTADOCUMENTO", sReader, motivoError, objParcela.Delegacion, objParcela.Municipio, objParcela.pCatastral1, objParcela.pCatastral2, NombreFile, Extension, FechaEdicion, FechaDesde, Proyec, aplicacionOrigen)
+    End Function
+
+    ''' <summary>
+    ''' Stores a scan or plan (SCAN_, PLAN_) of the parcel among its scanned documents.
+    ''' </summary>
+    Public Function CopiaAEscaneados(ByVal sReader As Stream, ByVal Delegacion As String, ByVal Municipio As String, ByVal pc1 As String, ByVal pc2 As String, ByVal NombreFichero As String, ByVal FechaEdicion As String, ByVal insertarEnHistoria As Boolean, ByRef motivoError As String) As Boolean
+        Return GuardaDocumento("SIGCA2_FXCC.INSERTAESCANEADO", sReader, motivoError, Delegacion, Municipio, pc1, pc2, NombreFichero, FechaEdicion, If(insertarEnHistoria, 1, 0))
+    End Function
+
+    Private Function GuardaDocumento(ByVal Procedimiento As String, ByVal sReader As Stream, ByRef motivoError As String, ByVal ParamArray Datos() As Object) As Boolean
+        Try
+            Dim Bytes(CInt(sReader.Length) - 1) As Byte
+            sReader.Position = 0
+            sReader.Read(Bytes, 0, Bytes.Length)
+            Dim Parametros As New List(Of Object)(Datos)
+            Parametros.Add(Bytes)
+            Dim Salida() As Object
+            If EjecutaProcedimientoOracleNet(G_Paquete.ODBCCartoConnector, Procedimiento, Parametros.Count, 0, Salida, Parametros.ToArray()) Then Return True
+            motivoError = "No se ha podido guardar " & Procedimiento
+        Catch ex As Exception
+            motivoError = ex.Message
+        End Try
+        Return False
+    End Function
 End Module

@@ -829,7 +829,7 @@ fin:
         On Error GoTo fin
         Dim Instruccion As String
         Dim Campos As String
-        Dim NomCampos As Collection
+        Dim NomCampos As Microsoft.VisualBasic.Collection
         Dim i As Integer
         Dim j As Integer
 

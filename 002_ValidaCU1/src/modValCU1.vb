@@ -89,6 +89,12 @@ Module modValCU1
 
     Public frmHerramientasAdmin = Nothing
     Public G_Traza As Traza
+    ''' <summary>
+    ''' The internet services of the first parcel's province and autonomy, loaded once, and whether
+    ''' Google Earth opens .kml files (0 not yet checked, 1 yes, -1 no).
+    ''' </summary>
+    Public Tv_SINAI As DataTable
+    Public G_GoogleEarthInstalado As Integer
     Friend mvarFrmPaciencia As frmPaciencia
     ''' <summary>
     ''' The program's one progress window (CatObjects' frmPaciencia), made anew once closed, as a

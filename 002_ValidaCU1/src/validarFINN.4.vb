@@ -11,6 +11,16 @@ Partial Public Class validarFINN
 #Region "SUELO"
 
     ''' <summary>
+    ''' A unidad constructiva record (13, 23, 33) holds nothing that the later checks read, so its
+    ''' 718 characters after the type are passed over and the next record starts in place; records
+    ''' are 720 characters long, as the trailer's fields show.
+    ''' </summary>
+    Private Function getDatosUnidadConstructiva(ByRef sr As IO.StreamReader) As Boolean
+        Dim dato As String
+        Return LeeDato(sr, dato, 718)
+    End Function
+
+    ''' <summary>
     ''' Reads one soil record from the stream and files it in mvarSuelo. Field errors wait in a
     ''' local list and reach the report only if the record links to a finca through its cadastral
     ''' reference and case file; otherwise they are dropped.

@@ -9,7 +9,7 @@ Partial Public Class validarFXCU1
     ''' is set, or when the DXF cannot be reopened as layers. On plant 0 it stores the plot outline
     ''' in recintoFXCU1("SHAPE").
     ''' </summary>
-    Private Sub gi(ByRef contador As Integer, ByRef sw As StreamWriter, ByRef fileEn As String, ByRef Ruta As String, ByRef DirTmp As String, _
+    Private Sub Validar(ByRef contador As Integer, ByRef sw As StreamWriter, ByRef fileEn As String, ByRef Ruta As String, ByRef DirTmp As String, _
     ByRef EstrucDir As Boolean, ByRef ComprobarTopologia As Boolean, ByRef soloEsenciales As Boolean, ByRef noValidarDXF As Boolean, ByRef SoloPlantaGeneral As Boolean, _
     ByRef recintoFXCU1 As DataRow, ByRef generarKML As Boolean, ByRef procesarMasivo As Boolean, ByRef comprobarPG As Boolean, Optional ByVal restoDatos As CatObjects.Strings = Nothing)
         ' sr reads the .DXF and sa reads the .ASC.
@@ -656,9 +656,9 @@ Partial Public Class validarFXCU1
                                     Case "LINE", "LWLINE"
                                         Linea(dtPla, sr, K, CodE, Cab, d, e, f, g)
                                     Case "POINT"
-                                        Punto(sr, K, CodE, Cab, d, e, f, g)
+                                        modDXF.Punto(sr, K, CodE, Cab, d, e, f, g)
                                     Case "TEXT"
-                                        If Not texto(dtCen, sr, K, CodE, Cab, d, e, f, g) Then
+                                        If Not modDXF.texto(dtCen, sr, K, CodE, Cab, d, e, f, g) Then
                                             ' This message reads the last row of dtCen, so texto
                                             ' must have added its row before reporting the
                                             ' failure. An empty dtCen would throw here.

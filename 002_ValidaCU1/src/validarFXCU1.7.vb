@@ -94,9 +94,9 @@ Partial Public Class validarFXCU1
                                     Case "LINE", "LWLINE"   'Es una linea
                                         Linea(MatrizLineaS, stFich, nLinea, valor, tipo_dato, coorx1, coory1, coorx2, coory2)
                                     Case "POINT"   'Es un punto
-                                        Punto(stFich, nLinea, valor, tipo_dato, coorx1, coory1, coorx2, coory2)
+                                        modDXF.Punto(stFich, nLinea, valor, tipo_dato, coorx1, coory1, coorx2, coory2)
                                     Case "TEXT"   'Es un texto
-                                        If Not texto(MatrizTextoS, stFich, nLinea, valor, tipo_dato, coorx1, coory1, coorx2, coory2) Then
+                                        If Not modDXF.texto(MatrizTextoS, stFich, nLinea, valor, tipo_dato, coorx1, coory1, coorx2, coory2) Then
                                             GenLog(swLog, ListaDeErrores.ER_Topologia, sName & "Texto erróneo en (o justo a continuación de) coordenadas " & MatrizTextoS.Rows(0)("X") & ", " & MatrizTextoS.Rows(0)("Y") & " " & MatrizTextoS.Rows(0)("texto"), "")
                                         End If
                                         ' texto returns with the next entity's opening pair

@@ -396,7 +396,7 @@ Partial Public Class validarFXCU1
                         ' yields 0 for non-numeric text.
                         Dim gerencia As Integer = Val(Left(cabe1, 2))
                         Dim Municipio2 As Integer = Val(cabe22)
-                        Dim CatastralAntigua As String = modFXCC.FXCU1BuenoParcela(gerencia, Municipio2, fxcu3, fxcu31)
+                        Dim CatastralAntigua As String = modValCU1.FXCU1BuenoParcela(gerencia, Municipio2, fxcu3, fxcu31)
                         ' A non-empty return is the error text from marking the file as delivered.
                         ' This step runs only when frmHerramientasAdmin exists.
                         If CatastralAntigua <> "" Then Call GenLog(MyStreamWriterLog, ER_MarcarFXCCEnSIGECA, "No se ha podido marcar como entregado el FXCC en Oracle. Causa del error: " & CatastralAntigua, expediente)
@@ -732,10 +732,10 @@ Partial Public Class validarFXCU1
                                                 Call Linea(dtDXF, sr1, numLinea, codigodxf, contenidodxf, xMin, yMin, xMax, yMax)
 
                                             Case "POINT" 'Centroide
-                                                Call Punto(sr1, numLinea, codigodxf, contenidodxf, xMin, yMin, xMax, yMax)
+                                                Call modDXF.Punto(sr1, numLinea, codigodxf, contenidodxf, xMin, yMin, xMax, yMax)
 
                                             Case "TEXT" 'textos
-                                                If Not texto(dtTXTDXF, sr1, numLinea, codigodxf, contenidodxf, xMin, yMin, xMax, yMax) Then
+                                                If Not modDXF.texto(dtTXTDXF, sr1, numLinea, codigodxf, contenidodxf, xMin, yMin, xMax, yMax) Then
                                                     Call GenLog(MyStreamWriterLog, ER_Topologia, tramo & "Texto erróneo en (o justo a continuación de) coordenadas " & dtTXTDXF.Rows(dtTXTDXF.Rows.Count - 1)("X") & ", " & dtTXTDXF.Rows(dtTXTDXF.Rows.Count - 1)("Y") & " " & dtTXTDXF.Rows(dtTXTDXF.Rows.Count - 1)("texto"), expediente)
                                                 End If
 

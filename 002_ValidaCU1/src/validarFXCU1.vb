@@ -645,7 +645,7 @@ Partial Public Class validarFXCU1
 
         Exit Function
 L0:
-        GenResumenFichero = ListaDeErrores.ER_DirectorioVacio
+        GenResumenFichero = ListaDeErrores.ER_DirVacio
         ShowError("GenResumenFichero", Err.GetException(), False)
         mifichero.Close()
         mifichero.Dispose()

@@ -30,7 +30,7 @@ Imports NetTopologySuite.Noding
 Imports NetTopologySuite.Noding.Snap
 Imports NetTopologySuite.Operation.Polygonize
 
-Namespace Tramificador
+Namespace LibTramificador
 
     Public Module Exportaciones
 

@@ -2,7 +2,7 @@ Option Explicit On
 Option Strict On
 
 Imports System.Runtime.InteropServices
-Imports Tramificador.Exportaciones
+Imports LibTramificador.Exportaciones
 
 Namespace Tramificador
     ''' <summary>
@@ -53,7 +53,7 @@ Namespace Tramificador
         End Enum
 
         ' Declaraciones de la librería
-        ' The library's functions are those of stubs/Tramificador (module Tramificador.Exportaciones,
+        ' The library's functions are those of stubs/Tramificador (module LibTramificador.Exportaciones,
         ' imported above), under the names and with the signatures of the Declares that stood here;
         ' mvarAddPoliLineaPtr, which nothing called, is gone.
 
