@@ -26,6 +26,40 @@ Public Module General
         LEVEL_LEVE = 2
         LEVEL_GRAVE = 3
         LEVEL_FATAL = 4
+        LEVEL_WARNING = LEVEL_AVISO
+        ''' <summary>
+        ''' Rows at LEVEL_GRAVE and above count as elements with errors.
+        ''' </summary>
+        LEVEL_ERROR = LEVEL_GRAVE
+        ''' <summary>
+        ''' In the FIN report the level is a slot of validarFINN's error list: 20 is code 016 (no
+        ''' parcel reference), 77 code 074 (wrong case file), 78 code 075 (record of no finca) and 79
+        ''' code 076 (duplicate record). The other record readers pass 20, 77 and 78 as numbers for
+        ''' the same messages.
+        ''' </summary>
+        LEVEL_MUY_GRAVE = 20
+        LEVEL_GRAVISIMO = LEVEL_MUY_GRAVE
+        ER_188 = LEVEL_MUY_GRAVE
+        LEVEL_SIN_EXPEDIENTE = 77
+        ER_077 = LEVEL_SIN_EXPEDIENTE
+        LEVEL_SIN_ASOCIACION = 78
+        LEVEL_NOIMPORTANTE = LEVEL_SIN_ASOCIACION
+        ER_078 = LEVEL_SIN_ASOCIACION
+        LEVEL_GRAVE_8 = 79
+        ''' <summary>
+        ''' In the FIN/FXCC cross report the level is the code of frmVALCU1.ListaDeErrores: 5
+        ''' ER_NoHayFXCU1, 9 ER_SupParcela5, 10 ER_NoExpediente, 12 ER_FXCU1Sueltos, 13 ER_CodVia, 14
+        ''' ER_NumPolicia, 17 ER_EscPlantaPuerta, 18 ER_SuperficiesComunes.
+        ''' </summary>
+        LEVEL_ERROR_FXCC_AUSENTE = 5
+        LEVEL_ERROR_SUBPARCELA = 9
+        LEVEL_ERROR_EXPEDIENTE = 10
+        LEVEL_ERROR_FXCU1 = 12
+        LEVEL_ERROR_FXCC_SOBRANTE = LEVEL_ERROR_FXCU1
+        LEVEL_ERROR_CODVIA = 13
+        LEVEL_ERROR_NUMPOLICIA = 14
+        LEVEL_WARNING_FXCU1 = 17
+        LEVEL_WARNING_FIN = 18
     End Enum
 
     Enum ESTADO_LIBRERIA

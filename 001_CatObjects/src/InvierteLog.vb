@@ -9,6 +9,17 @@ Public Enum AlignmentConstants
     moAlignLeft = 3
     moAlignRight = 4
     moAlignTop = 1
+    catTopLeft = moAlignTop
+    catMiddleLeft = moAlignCenter
+    catBottomLeft = moAlignBottom
+    ''' <summary>
+    ''' LeeTextosDXF stores DXF horizontal justification 0, 1 and 2 (left, centre, right) as
+    ''' catCenter, catMiddleRight and catMiddleCenter, and anchors the text at its start, middle and
+    ''' end for them. The values follow that, not the names.
+    ''' </summary>
+    catCenter = moAlignLeft
+    catMiddleRight = moAlignCenter
+    catMiddleCenter = moAlignRight
 End Enum
 Public Enum CodePageConstants
     moDefaultCodePage = 0
@@ -89,6 +100,32 @@ Public Enum FieldTypeConstants
     moPoints = 24
     moPolygon = 23
     moString = 8
+    FIELDTYPE_INTEGER = moLong
+    FIELDTYPE_DOUBLE = moDouble
+    FIELDTYPE_STRING = moString
+    FIELDTYPE_DATE = moDate
+    adInteger = moLong
+    adReal = moDouble
+    adVarChar = moString
+    dBaseInteger = moLong
+    dBaseNumber = moDouble
+    dBaseString = moString
+    dBaseBoolean = moBoolean
+    dBaseDate = moDate
+    cgTypeLongInteger = moLong
+    CgTypeDoubleFloat = moDouble
+    ''' <summary>
+    ''' 17 is the VARIANT code for Byte, beside 3, 5, 7, 8 and 11 above. No TableDesc in CatObjects
+    ''' sets it.
+    ''' </summary>
+    GEN_BYTE = 17
+    GEN_LONG = moLong
+    GEN_STR = moString
+    GEN_BOOL = moBoolean
+    GEN_DATE = moDate
+    ecwPointShape = moPoint
+    ecwPolylineShape = moLine
+    ecwPolygonShape = moPolygon
 End Enum
 Public Enum FillStyleConstants
     moSolidFill = 0
@@ -177,6 +214,9 @@ Public Enum SearchMethodConstants
     moPointinPolygon = 12
     moCentroidInPolygon = 13
     moidentical = 14
+    INTERSECT = moAreaIntersect
+    loIntersect = moAreaIntersect
+    G_INTERSECT = moAreaIntersect
 End Enum
 ''' <summary>
 ''' Nothing enforces MinX &lt;= MaxX or MinY &lt;= MaxY. A default envelope is a zero-size box
@@ -212,12 +252,20 @@ Public Enum ShapeTypeConstants
     moShapeTypePoint = 21
     moShapeTypePolygon = 23
     moShapeTypeRectangle = 25
+    ''' <summary>
+    ''' Shapefile type codes. No CatObjects shape reports them, so a test against them is False and
+    ''' the whole shape goes on to ficheroShapes.WriteShape.
+    ''' </summary>
+    shpPoint = 1
+    shpPolygon = 5
+    EsriShapeTypeMultiPatch = 31
 End Enum
 Public Enum StringsOrderConstants
     moLexicalOrderAscending = 0
     moLexicalOrderDescending = 1
     moAsciiOrderAscending = 2
     moAsciiOrderDescending = 3
+    ORDER_ASC = moLexicalOrderAscending
 End Enum
 Public Enum SymbolTypeConstants
     moPointSymbol = 0

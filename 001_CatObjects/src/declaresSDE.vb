@@ -1256,8 +1256,8 @@ L0:
     'TIPOS DE GEOMETRIAS POSIBLES PARA LAS FEATURES
     Public Enum TiposObjetos
         ''' <summary>
-        ''' Geometry kinds run from 21 to 25 and the remaining kinds from 31 to 42, with 26 to 30
-        ''' unused. These values do not overlap the SDE column type codes 1 to 9.
+        ''' Geometry kinds run from 21 to 25 and the remaining kinds from 31 to 45, with 26 to 30
+        ''' unused; BASURA is 0. These values do not overlap the SDE column type codes 1 to 9.
         ''' </summary>
         miPunto = 21
         miLinea = 22
@@ -1276,6 +1276,33 @@ L0:
         miIndex = 40
         mimapa = 41
         miGenerico = 42
+        MASA = miMasa
+        cuMasa = miMasa
+        PARCELA = miParcela
+        ''' <summary>
+        ''' LeeFicheroAsc gives this type to the parcel it reads from the FXCC's ASC file.
+        ''' </summary>
+        asc = miParcela
+        SUBPARCELA = miSubparcela
+        cuSubparcela = miSubparcela
+        POligonoSubparcela = miSubparcela
+        CONSTRU = miConstru
+        cuConstru = miConstru
+        CONSTRUCCION = miConstru
+        Edificio = miConstru
+        edificacion = miConstru
+        NodoPunto = miPunto
+        ''' <summary>
+        ''' A Parcelario that has no type yet is 0, and the RefCat setter takes it for a parcel.
+        ''' </summary>
+        BASURA = 0
+        ''' <summary>
+        ''' Only PlanchaShape uses these (nothing outside it calls it): an Encl_Subparcela parent
+        ''' yields Encl_Construccion pieces, and an Encl_Municipio takes the new shape as it is.
+        ''' </summary>
+        Encl_Municipio = 43
+        Encl_Subparcela = 44
+        Encl_Construccion = 45
     End Enum
 
     'TIPOS DE RELLENO A USAR AL DIBUJAR

@@ -8,6 +8,7 @@ Public Enum OracleDbType
     Int16 = 111
     Int32 = 112
     Int64 = 113
+    [Long] = 109
     Char2 = 104
     Blob = 102
     RefCursor = 121
