@@ -194,12 +194,12 @@ Partial Public Module ConsultaAlfa
 			' Loaded once. While G_rsUsos is set, later calls return True without reloading.
 			If G_rsUsos Is Nothing Then
 				' With no package or a "PAQUETE SEDE" package, categories come from
-				' TablasSigeca.mdb in the executable's folder. Otherwise they come from the
-				' central DESTINO table.
+				' TablasSigeca.db (SQLite, through ODBC) in the executable's folder. Otherwise
+				' they come from the central DESTINO table.
 				If G_Paquete Is Nothing OrElse G_Paquete.TipoObjeto.ToUpper() = "PAQUETE SEDE" Then
-					Dim sCnString As String = "Provider = Microsoft.Jet.OLEDB.4.0;Data Source = " & _
-					dirName(System.Windows.Forms.Application.ExecutablePath) & "\TablasSigeca.mdb"
-					Dim cn As Object = New System.Data.OleDb.OleDbConnection(sCnString)
+					Dim sCnString As String = "Driver=SQLite3;NoCreat=1;Database=" & _
+					IO.Path.Combine(IO.Path.GetDirectoryName(System.Windows.Forms.Application.ExecutablePath), "TablasSigeca.db")
+					Dim cn As Object = New System.Data.Odbc.OdbcConnection(sCnString)
 					cn.ConnectionString = sCnString
 					cn.Open()
 					Dim dTemp As DataTable = CatObjects.ejecutaQuery("SELECT DESTINO, DENOMINACION FROM DESTINO", cn, 0)

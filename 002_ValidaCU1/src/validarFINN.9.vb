@@ -36,10 +36,10 @@ Partial Public Class validarFINN
 
             Dim oleconnectionstring As String
 
-            ' The Access database is expected next to the executable.
-            oleconnectionstring = "Provider = Microsoft.Jet.OLEDB.4.0;Data Source = " & dirName(Application.ExecutablePath) & "\TablasSigeca.mdb"
+            ' The tables' database (SQLite, through ODBC) is expected next to the executable.
+            oleconnectionstring = "Driver=SQLite3;NoCreat=1;Database=" & IO.Path.Combine(IO.Path.GetDirectoryName(Application.ExecutablePath), "TablasSigeca.db")
 
-            objCmd = New OleDb.OleDbConnection(oleconnectionstring)
+            objCmd = New Odbc.OdbcConnection(oleconnectionstring)
 
             objCmd.ConnectionString = oleconnectionstring
             objCmd.Open()
