@@ -216,9 +216,9 @@ ErrorHandler:
     End Function
 
     ''' <summary>
-    ''' Returns the text before the last backslash, or "" when there is none. "C:\a\b.txt" gives
-    ''' "C:\a", and "C:\b.txt" gives "C:" with no trailing backslash, so callers append "\"
-    ''' themselves.
+    ''' Returns the text before the last backslash (or slash, as in the paths Mono returns), or ""
+    ''' when there is none. "C:\a\b.txt" gives "C:\a", and "C:\b.txt" gives "C:" with no trailing
+    ''' backslash, so callers append "\" themselves.
     ''' </summary>
     Public Function dirName(ByVal FullFile As String) As String
 
@@ -247,7 +247,7 @@ ErrorHandler:
                 If index = 0 Then
                     index = i
                 End If
-            ElseIf letra = "\" Then
+            ElseIf letra = "\" Or letra = "/" Then
                 comp = True
             Else
                 If i = 1 Then
@@ -268,9 +268,9 @@ ErrorHandler:
     End Function
 
     ''' <summary>
-    ''' Returns the text after the last backslash, or the whole input when there is none. The last
-    ''' character is never examined, so "C:\a\" gives "a\"; Dir checks for a trailing backslash
-    ''' before calling this.
+    ''' Returns the text after the last backslash (or slash), or the whole input when there is none.
+    ''' The last character is never examined, so "C:\a\" gives "a\"; Dir checks for a trailing
+    ''' backslash before calling this.
     ''' </summary>
     Public Function FileName(ByVal FullFile As String) As String
 
@@ -294,12 +294,12 @@ ErrorHandler:
                     If index = 0 Then
                         index = i
                     End If
-                ElseIf letra = "\" Or i = 1 Then
+                ElseIf letra = "\" Or letra = "/" Or i = 1 Then
                     comp = True
                 End If
             End While
             fil = Left(FullFile, i - 1)
-            If letra = "\" Then
+            If letra = "\" Or letra = "/" Then
                 FileName = Mid(FullFile, i + 1, Len(FullFile) - i)
             Else
                 FileName = FullFile

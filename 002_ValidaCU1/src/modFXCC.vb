@@ -221,11 +221,12 @@ Public Module modFXCC
         Try
             Dim bytes As Byte()
 
+            ' The service's address is the setting DireccionSede (Sigca, Settings); the Sede's by default.
             If conPlantas Then
-                bytes = DownloadDataBytes("https://www.sedecatastro.gob.es/Cartografia/FXCC/DescargaFXCC.aspx?refcat=" & refCat & "&clave=CLAVE_SEDE_PLACEHOLDER", "GET")
+                bytes = DownloadDataBytes(General.GetSetting("Sigca", "Settings", "DireccionSede", "https://www.sedecatastro.gob.es/Cartografia/") & "FXCC/DescargaFXCC.aspx?refcat=" & refCat & "&clave=CLAVE_SEDE_PLACEHOLDER", "GET")
 
             Else
-                bytes = DownloadDataBytes("https://www.sedecatastro.gob.es/Cartografia/GeneraFXCU1.aspx?refcat=" & refCat & "&clave=CLAVE_SEDE_PLACEHOLDER", "GET")
+                bytes = DownloadDataBytes(General.GetSetting("Sigca", "Settings", "DireccionSede", "https://www.sedecatastro.gob.es/Cartografia/") & "GeneraFXCU1.aspx?refcat=" & refCat & "&clave=CLAVE_SEDE_PLACEHOLDER", "GET")
             End If
 
 

@@ -39,9 +39,10 @@ Partial Public Class validarFXCU1
             t = UBound(Subdirectorios)
             For I = 1 To t
                 'Busca Recursivamente
-                dir = UCase(Subdirectorios(I))
-                ' dir is upper-cased, so HISTORIA folders are skipped whatever their case.
-                If dir <> "HISTORIA" Then
+                dir = Subdirectorios(I)
+                ' dir keeps its case (a folder's name must be given as it is on a case-sensitive
+                ' file system); HISTORIA folders are skipped whatever their case.
+                If UCase(dir) <> "HISTORIA" Then
                     ' A False result from a subfolder ends this call without setting True, so the
                     ' failure passes up the chain.
                     If Not BUSCARfxcU1(DirectorioInicio & dir, LonDir, sw, DirTmp, EstrucDir, ComprobarTopologia, contador, soloEsenciales, noValidarDXF, SoloPlantaGeneral, recintoFXCU1, generarKML, generarASC, restoDatos, procesarMasivo, fechaINI, FechaFin, comprobarPG) Then
@@ -134,8 +135,10 @@ Partial Public Class validarFXCU1
                             getDatosASC(DirectorioInicio & prefAsc)
                             Dim fila As DataRow = recintoFXCU1.NewRow
                             Validar(contador, sw, prefAsc, DirectorioInicio, DirTmp, EstrucDir, ComprobarTopologia, soloEsenciales, noValidarDXF, SoloPlantaGeneral, fila, generarKML, procesarMasivo, comprobarPG, restoDatos)
-                            ' RUTA is set after Validar has filled the row.
+                            ' RUTA is set after Validar has filled the row, which joins the table
+                            ' (one row a geometry) when Validar found the outline.
                             fila("RUTA") = DirectorioInicio & prefAsc & ".DXF"
+                            If Not IsDBNull(fila("SHAPE")) Then recintoFXCU1.Rows.Add(fila)
                             ' Setting Value above Maximum throws, so the bar wraps to Minimum
                             ' instead. With Maximum 100 and Value 98, the next step goes back to
                             ' Minimum.
@@ -316,7 +319,8 @@ Partial Public Class validarFXCU1
                         End If
                     Next
                 Else
-                    datos = DownloadDataBytes("https://www.sedecatastro.gob.es/Cartografia/FXCC/DescargaFXCC.aspx?refcat=" & refCat & "&clave=CLAVE_SERVICIO_PLACEHOLDER", "GET")
+                    ' The service's address is the setting DireccionSede (Sigca, Settings); the Sede's by default.
+                    datos = DownloadDataBytes(General.GetSetting("Sigca", "Settings", "DireccionSede", "https://www.sedecatastro.gob.es/Cartografia/") & "FXCC/DescargaFXCC.aspx?refcat=" & refCat & "&clave=CLAVE_SERVICIO_PLACEHOLDER", "GET")
                     If datos Is Nothing Then
                         GenLog(sw, ListaDeErrores.ER_DescargaFXCCSede, " No se ha podido descargar el FXCC de la SEDE, bien porque no hay conexión, o bien porque no existe en la SEDE", elemento)
                         Exit Function

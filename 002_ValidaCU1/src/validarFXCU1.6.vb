@@ -404,9 +404,8 @@ Partial Public Class validarFXCU1
                 End If
                 sw.WriteLine(x.ToString().PadLeft(2, "0"))
                 sw.WriteLine(sPub)
-                ' This counts every row in dtLineas across all floors, not only the rows written
-                ' in the loop below.
-                numLineas = dtLineas.Rows.Count
+                ' The number of uses of the floor: the rows written in the loop below.
+                numLineas = dr.Length
 
                 sw.WriteLine(numLineas.ToString().PadLeft(2, "0"))
 

@@ -568,9 +568,9 @@ Partial Public Class validarFXCU1
 
         'Inicializamos
         rutaLog = DirTmp + "\valcu1.res"
-        ' This constructor overwrites the file and writes UTF-8, while GenResumen appends in code
-        ' page 1252.
-        Dim mifichero As New System.IO.StreamWriter(rutaLog)
+        ' One line a file, appended in code page 1252 after IniciaLog's header, as GenResumen
+        ' appends its tables.
+        Dim mifichero As New System.IO.StreamWriter(rutaLog, True, System.Text.Encoding.GetEncoding(1252))
 
         nivelMax = LEVEL_ERROR.LEVEL_INFORMACION
 

@@ -8,10 +8,14 @@ Public Class ExifWorks
 
    Const TagGPSMapDatum = &H12
 
-   Private img As Bitmap
+   Private img As Bitmap, copia As String
 
    Public Sub New(fileName As String)
-      img = New Bitmap(fileName)
+      ' libgdiplus reads the EXIF tags only from a file it opens itself, where MONO_IOMAP does not
+      ' reach (backslashes, case): it gets a copy made by managed code.
+      copia = IO.Path.GetTempFileName()
+      IO.File.Copy(fileName, copia, True)
+      img = New Bitmap(copia)
    End Sub
 
    ''' <summary>The GPS map datum tag (e.g. "WGS-84"), or "" where the photo has none.</summary>
@@ -25,5 +29,7 @@ Public Class ExifWorks
    Public Sub Dispose() Implements IDisposable.Dispose
       If img IsNot Nothing Then img.Dispose()
       img = Nothing
+      If copia IsNot Nothing Then IO.File.Delete(copia)
+      copia = Nothing
    End Sub
 End Class

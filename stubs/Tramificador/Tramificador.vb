@@ -385,6 +385,10 @@ Namespace LibTramificador
             Dim punto = Fabrica.CreatePoint(New Coordinate(CentroX - Ox, CentroY - Oy))
             Dim p = Poligonos.FirstOrDefault(Function(g) g.Covers(punto))
             If p Is Nothing Then Return Retorno.Fin
+            ' The polygon found is taken out of those GetPoligono has still to give (the callers
+            ' report what GetPoligono gives afterwards as polygons without a centroid).
+            Dim k = Poligonos.IndexOf(p)
+            If k >= iPoligono Then Poligonos(k) = Poligonos(iPoligono) : Poligonos(iPoligono) = p : iPoligono += 1
             Return Escribe(AnillosDe(p), NumPartes, NumPuntos, Partes, X, Y)
         End Function
 

@@ -1,0 +1,219 @@
+Imports System.Reflection
+Imports System.Text
+Imports System.Windows.Forms
+
+''' <summary>
+''' The FXCC jobs as a user runs them from frmVALCU1: "Validar FXCC" ticked and "Validar FIN"
+''' unticked, a folder (or a ZIP) and the work folder chosen, the advanced options set, and Validar
+''' pressed; cmdValidar_Click then calls validarFXCU1.ValidaDirectorioFXCU1 or validaFXCU1ZIP.
+''' Datos/FXCC/Carpeta holds a clean parcel (9872023VH5797S) and one with faults (9872024VH5797S:
+''' ASC line 23 not a number, built surface not lines 24 + 25, PG-LP outline left open).
+''' </summary>
+Public Class FxccTests
+    Implements IDisposable
+
+    Private Shared ReadOnly Datos As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Datos", "FXCC")
+    Private Shared ReadOnly Ansi As Encoding = Encoding.GetEncoding(1252)
+
+    ''' <summary>
+    ''' Closes every modal window (MessageBox, dialog) opened under Xvfb while it lives, keeping
+    ''' its texts in Vistos, so that no test waits for a click.
+    ''' </summary>
+    Private Class Guarda
+        Implements IDisposable
+        Public ReadOnly Vistos As New List(Of String)
+        Private ReadOnly t As System.Threading.Timer
+        Public Sub New()
+            t = New System.Threading.Timer(AddressOf Mira, Nothing, 300, 300)
+        End Sub
+        Private Sub Mira(o As Object)
+            Try
+                For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+                    If f.Modal OrElse f.GetType().Name.Contains("MessageBox") Then
+                        Dim txt = f.Text
+                        For Each c In f.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic).Where(Function(c1) c1.FieldType Is GetType(String))
+                            txt &= " | " & CStr(c.GetValue(f))
+                        Next
+                        SyncLock Vistos
+                            Vistos.Add(txt)
+                        End SyncLock
+                        f.BeginInvoke(New Action(AddressOf f.Close))
+                    End If
+                Next
+            Catch
+            End Try
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
+            t.Dispose()
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' What a run from the form left: the form enabled again, the texts of the windows it showed,
+    ''' whether the result window (FrmVentanaMensajes) opened, and the program's temporary folder
+    ''' (G_DirectorioTemporal, a new one each run).
+    ''' </summary>
+    Private Class Resultado
+        Public Habilitado, Ventana As Boolean
+        Public Dialogos As List(Of String)
+        Public Temp As String
+    End Class
+
+    Private Shared Function Ctl(Of T As Control)(f As Form, nombre As String) As T
+        Return DirectCast(f.Controls.Find(nombre, True).Single(), T)
+    End Function
+
+    Private ReadOnly Carpetas As New List(Of String)
+
+    Private Function NuevaCarpeta() As String
+        Dim d = Path.Combine(Path.GetTempPath(), "fxcc" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Directory.CreateDirectory(d)
+        Carpetas.Add(d)
+        Return d
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each d In Carpetas
+            Directory.Delete(d, True)
+        Next
+    End Sub
+
+    Private Function Valida(origen As String, zip As Boolean, trabajo As String, Optional opciones As Action(Of Form) = Nothing) As Resultado
+        Dim r As New Resultado With {.Temp = NuevaCarpeta()}
+        Dim antes = G_DirectorioTemporal
+        G_DirectorioTemporal = r.Temp
+        Using g As New Guarda, f As New frmVALCU1
+            Try
+                f.Show()
+                Ctl(Of CheckBox)(f, "chkValidarFXCU1").Checked = True
+                Ctl(Of CheckBox)(f, "chkValidaFINN").Checked = False
+                Ctl(Of RadioButton)(f, If(zip, "OptZIP", "optDirectorio")).Checked = True
+                Ctl(Of TextBox)(f, "txtDirectorio").Text = origen
+                Ctl(Of TextBox)(f, "txtDirTrabajo").Text = trabajo
+                Ctl(Of TextBox)(f, "txtTolerancia").Text = "10"
+                If opciones IsNot Nothing Then opciones(f)
+                Ctl(Of Button)(f, "cmdValidar").PerformClick()
+                Application.DoEvents()
+                r.Habilitado = f.Enabled
+                r.Dialogos = g.Vistos.ToList()
+                r.Ventana = Application.OpenForms.OfType(Of FrmVentanaMensajes).Any(Function(v) v.Visible)
+                Return r
+            Finally
+                G_DirectorioTemporal = antes
+                For Each v In Application.OpenForms.OfType(Of FrmVentanaMensajes).ToList()
+                    v.Dispose()
+                Next
+            End Try
+        End Using
+    End Function
+
+    ''' <summary>The error lines (level 1 to 4) of a valcu1.log.</summary>
+    Private Shared Function LineasDeError(log As String) As String()
+        Return File.ReadAllLines(log, Ansi).Where(Function(l) l.Length > 0 AndAlso "1234".Contains(l(0))).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub CarpetaDeFXCC()
+        Dim trabajo = NuevaCarpeta()
+        Dim r = Valida(Path.Combine(Datos, "Carpeta"), False, trabajo)
+        Assert.Empty(r.Dialogos)
+        Assert.True(r.Habilitado)
+        Assert.True(r.Ventana, "FrmVentanaMensajes")
+
+        Dim errores = LineasDeError(Path.Combine(trabajo, "valcu1.log"))
+        Assert.DoesNotContain(errores, Function(l) l.Contains("9872023VH5797S"))
+        For Each falta In {"La superficie de parcela no es numérico", "La superficie total construida no es igual a sobre rasante + bajo rasante", "La línea perimetral  en la Planta General no está cerrada"}
+            Assert.Contains(errores, Function(l) l.Contains("9872024VH5797S") AndAlso l.Contains(falta))
+        Next
+        ' The summary: one line a file, then the error codes of ListaDeErrores with their levels.
+        Dim res = File.ReadAllText(Path.Combine(trabajo, "valcu1.res"), Ansi)
+        Assert.Matches("9872023VH5797S\\9872023VH5797S\.dxf +Sin error", res)
+        Assert.Matches("9872024VH5797S\\9872024VH5797S\.dxf +Grave", res)
+        Assert.Matches(" 11 +Leve", res)
+        Assert.Matches(" 29 +Grave", res)
+        Assert.Matches(" 33 +Grave", res)
+
+        Dim informe = Path.Combine(trabajo, "validaFXCU1")
+        Dim parcelas = File.ReadAllText(Path.Combine(informe, "VistaParcelas.htm"), Ansi)
+        Assert.Contains("La línea perimetral  en la Planta General no está cerrada", parcelas)
+        Assert.Contains("La superficie total construida no es igual a sobre rasante + bajo rasante", parcelas)
+        For Each f In {"VistaResumen.htm", "VistaErroresTipo.htm", "HTML/9872023VH5797S.htm", "HTML/9872024VH5797S.htm"}
+            Assert.True(File.Exists(Path.Combine(informe, f)), f)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ZipDeFXCC()
+        Dim r = Valida(Path.Combine(Datos, "Entrega.zip"), True, NuevaCarpeta())
+        Assert.Empty(r.Dialogos)
+        Assert.True(r.Habilitado)
+        ' Unzipped to <temp>ValidacionesFXCU1\Entrega and validated there (the parcel sits in a
+        ' lower-case folder, obra), reports in the temp folder.
+        Assert.True(File.Exists(Path.Combine(r.Temp, "ValidacionesFXCU1", "Entrega", "obra", "9872023VH5797S", "9872023VH5797S.DXF")))
+        Dim log = Path.Combine(r.Temp, "valcu1.log")
+        Assert.Contains(File.ReadAllLines(log, Ansi), Function(l) l.Contains("Comenzamos a procesar los ficheros 9872023VH5797S.DXF"))
+        Assert.Empty(LineasDeError(log))
+        Assert.True(File.Exists(Path.Combine(r.Temp, "validaFXCU1", "HTML", "9872023VH5797S.htm")))
+    End Sub
+
+    ''' <summary>
+    ''' Two parcels whose outlines overlap (Datos/FXCC/Superpuesta/9872025VH5797S is the clean one
+    ''' moved 10 m east): validaSuperposicion logs ER_Superposicion once for each file.
+    ''' </summary>
+    <Fact>
+    Public Sub SuperposicionDeDosFXCC()
+        Dim origen = NuevaCarpeta()
+        For Each d In {Path.Combine(Datos, "Carpeta", "9872023VH5797S"), Path.Combine(Datos, "Superpuesta", "9872025VH5797S")}
+            Directory.CreateDirectory(Path.Combine(origen, Path.GetFileName(d)))
+            For Each f In Directory.GetFiles(d)
+                File.Copy(f, Path.Combine(origen, Path.GetFileName(d), Path.GetFileName(f)))
+            Next
+        Next
+        Dim trabajo = NuevaCarpeta()
+        Assert.Empty(Valida(origen, False, trabajo).Dialogos)
+        Dim superpuestas = LineasDeError(Path.Combine(trabajo, "valcu1.log")).Where(Function(l) l.Contains("Se superponen")).ToArray()
+        Assert.Equal(2, superpuestas.Length)
+        Assert.All(superpuestas, Sub(l) Assert.True(l.Contains("9872023VH5797S.DXF") AndAlso l.Contains("9872025VH5797S.DXF"), l))
+        Assert.Matches(" 36 +Grave", File.ReadAllText(Path.Combine(trabajo, "valcu1.res"), Ansi))
+    End Sub
+
+    ''' <summary>chkKML writes <temp>\KML\<name>.KML, the drawing in geographic coordinates.</summary>
+    <Fact>
+    Public Sub OpcionKML()
+        Dim r = Valida(Path.Combine(Datos, "Carpeta"), False, NuevaCarpeta(), Sub(f) Ctl(Of CheckBox)(f, "chkKML").Checked = True)
+        Assert.Empty(r.Dialogos)
+        Dim kml = File.ReadAllText(Path.Combine(r.Temp, "KML", "9872023VH5797S.KML"), Ansi)
+        ' X 725000, Y 4372000 (UTM 30) lies at about 0.384 W, 39.468 N (Valencia).
+        Assert.Matches("<coordinates>\s*-0\.38\d*,39\.46\d*,", kml)
+    End Sub
+
+    ''' <summary>
+    ''' chkPG: an FXCC of the general plan alone (Datos/FXCC/SoloPG, 0 significant floors) is
+    ''' compared with the one the download service gives for its reference, which has floors. The
+    ''' service is the stand-in stubs/CatastroFXCC/servidor.py serving Datos/FXCC/Carpeta, started
+    ''' here on a free port of 127.0.0.1, and the setting DireccionSede points at it.
+    ''' </summary>
+    <Fact>
+    Public Sub OpcionPGConElServicioDeDescarga()
+        Dim raiz = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Do Until Directory.Exists(Path.Combine(raiz.FullName, "stubs", "CatastroFXCC"))
+            raiz = raiz.Parent
+        Loop
+        Dim servidor = Path.Combine(raiz.FullName, "stubs", "CatastroFXCC", "servidor.py")
+        Using p = Process.Start(New ProcessStartInfo("python3", """" & servidor & """ """ & Path.Combine(Datos, "Carpeta") & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Try
+                Dim linea = p.StandardOutput.ReadLineAsync()
+                Assert.True(linea.Wait(20000), "el servidor no arranca")
+                CatObjects.General.SaveSetting("Sigca", "Settings", "DireccionSede", "http://127.0.0.1:" & linea.Result.Split(" "c)(1) & "/")
+                Dim trabajo = NuevaCarpeta()
+                Dim r = Valida(Path.Combine(Datos, "SoloPG"), False, trabajo, Sub(f) Ctl(Of CheckBox)(f, "chkPG").Checked = True)
+                Assert.Empty(r.Dialogos)
+                Assert.Contains(LineasDeError(Path.Combine(trabajo, "valcu1.log")), Function(l) l.Contains("9872023VH5797S") AndAlso l.Contains("El FXCC que viene es de SOLO PG, y el que hay en BD contiene plantas significativas"))
+            Finally
+                Interaction.DeleteSetting("Sigca", "Settings", "DireccionSede")
+                p.Kill()
+                p.WaitForExit(5000)
+            End Try
+        End Using
+    End Sub
+End Class
