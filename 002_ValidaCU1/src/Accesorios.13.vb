@@ -207,10 +207,11 @@ Partial Public Module Accesorios
 
                     prn.SetFont("courier", 0, 25, 0, False, False, False, 49)
                 End If
-                NuevaLinea = GetFirstWord(TextoCompleto, Convert.ToChar(13), True)
-                ' Lines are split at CR, so the LF of a CRLF pair is left at the start of the next
-                ' line and is dropped here.
-                If Left(NuevaLinea, 1) = Convert.ToChar(10) Then NuevaLinea = Right(NuevaLinea, Len(NuevaLinea) - 1)
+                NuevaLinea = GetFirstWord(TextoCompleto, Convert.ToChar(10), True)
+                ' Lines are split at LF, which ends them both where vbCrLf is CR LF and where it is
+                ' the LF of Environment.NewLine (CatObjects' vbCrLf under Mono); the CR of a CR LF
+                ' pair is left at the end of the line and is dropped here.
+                If Right(NuevaLinea, 1) = Convert.ToChar(13) Then NuevaLinea = Left(NuevaLinea, Len(NuevaLinea) - 1)
                 prn.DrawTexto(PosicionX, PosicionY, NuevaLinea)
                 PosicionY = PosicionY + 40
             Loop

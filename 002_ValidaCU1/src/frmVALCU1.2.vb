@@ -138,7 +138,7 @@ Partial Public Class frmVALCU1
             End If
             ' A backup is offered only when both the summary page and the CRUCE folder exist.
             ' Answering Yes copies nothing, and the run then overwrites the old files.
-            If File.Exists(dirTrabajo + "validaciones.htm") And Directory.Exists(dirTrabajo + "CRUCE") Then
+            If File.Exists(dirTrabajo + "Validaciones.htm") And Directory.Exists(dirTrabajo + "CRUCE") Then
                 Dim respuesta As Windows.Forms.DialogResult
                 respuesta = MessageBox.Show("Ya existe una validación anterior en el directorio de trabajo seleccionado." + vbCrLf + "Si elije 'SI', se sustituirán los ficheros de resumen de la validación anterior." + vbCrLf + "Si elije 'NO', se creará un directorio con la salvaguarda de la validación anterior", "Aviso de sustitución de resumen", MessageBoxButtons.YesNo, MessageBoxIcon.Asterisk)
                 If respuesta = Windows.Forms.DialogResult.No Then
@@ -155,8 +155,8 @@ Partial Public Class frmVALCU1
                     'Copiar los ficheros del resumen en el nuevo directorio
                     If File.Exists(dirTrabajo + "valcu1.log") Then CopiaFichero(dirTrabajo + "valcu1.log", rutaZIP + "\valcu1.log", False, False, "")
                     If File.Exists(dirTrabajo + "valcu1.res") Then CopiaFichero(dirTrabajo + "valcu1.res", rutaZIP + "\valcu1.res", False, False, "")
-                    If File.Exists(dirTrabajo + "valfinn.log") Then CopiaFichero(dirTrabajo + "valfinn.log", rutaZIP + "\valfinn.log", False, False, "")
-                    CopiaFichero(dirTrabajo + "validaciones.htm", rutaZIP + "\validaciones.htm", False, False, "")
+                    If File.Exists(dirTrabajo + "ValFinn.log") Then CopiaFichero(dirTrabajo + "ValFinn.log", rutaZIP + "\valfinn.log", False, False, "")
+                    CopiaFichero(dirTrabajo + "Validaciones.htm", rutaZIP + "\validaciones.htm", False, False, "")
                     'Copiar el directorio del cruce
                     CreaDirectorio(rutaZIP + "\CRUCE")
                     CopiaDirectorio(dirTrabajo + "CRUCE", rutaZIP + "\CRUCE", "", False, False)

@@ -31,6 +31,9 @@ Partial Public Class frmVALCU1
 
 
         Dim objFSO1 As System.IO.StreamWriter
+        ' The premises of this pass, one line each, for the report's CruceLocalesCU1vsFIN.txt or
+        ' CruceLocalesFINvsCU1.txt link.
+        Dim swTXT As System.IO.StreamWriter
 
         Dim rutaInform As String
         Dim rutaInformRefundido As String
@@ -78,6 +81,7 @@ Partial Public Class frmVALCU1
             Else
                 rutaInform = rutaTemp + "CruceLocalesFINvsCU1.xml"
             End If
+            swTXT = New System.IO.StreamWriter(IO.Path.ChangeExtension(rutaInform, ".txt"), False, System.Text.Encoding.GetEncoding(1252))
 
             For ifich = 0 To rsSemilla.Length - 1
                 ' Reset for each property, so a failure marks only its own entry in Estad.
@@ -134,8 +138,8 @@ Partial Public Class frmVALCU1
 
                         'primero leemos los locales del CU1 o del FIN
                         If Tipo = "CU1vFIN" Then
-                            ' The .asc file name is the Nombre column plus ".asc".
-                            rsLocales = libFXCU1.LeeLocalesAsc(rsSemilla(ifich).Item("Nombre") & ".asc", FicheroError, True, False, Nothing)
+                            ' The ASC file name is the Nombre column plus ".ASC", as the FXCC validation opens it.
+                            rsLocales = libFXCU1.LeeLocalesAsc(rsSemilla(ifich).Item("Nombre") & ".ASC", FicheroError, True, False, Nothing)
                             tratarRSLocalesFXCC(rsLocales)
                         Else
                             rsLocalesFIN = leeLocalesFIN(validacionFINN.Construcciones, Cat1, Cat2, rsSemilla(ifich).Item("EXPCATASTRAL"))
@@ -153,7 +157,7 @@ Partial Public Class frmVALCU1
                                 If Tipo = "CU1vFIN" Then
                                     rsLocalesFIN = leeLocalesFIN(validacionFINN.Construcciones, Cat1, Cat2, rsAsociado(i).Item("EXPCATASTRAL"))
                                 Else
-                                    rsLocales = libFXCU1.LeeLocalesAsc(rsAsociado(i).Item("Nombre") & ".asc", FicheroError, True, True, Nothing)
+                                    rsLocales = libFXCU1.LeeLocalesAsc(rsAsociado(i).Item("Nombre") & ".ASC", FicheroError, True, True, Nothing)
                                     tratarRSLocalesFXCC(rsLocales)
                                 End If
                                 If rsLocales.Rows.Count = 0 And rsLocalesFIN.Rows.Count = 0 Then
@@ -196,28 +200,28 @@ Partial Public Class frmVALCU1
                                                     ' still runs for every floor after a failure. It
                                                     ' keeps adding rows to rsNoCruzados, while cruzaRaiz
                                                     ' stays False once it is False.
-                                                    cruzaRaiz = cruzaRaiz And cruzaLocal(rsLocales, rsLocalesFIN, False, False, item, cadenaPcat, rsNoCruzados, Cat1, Cat2, "", Nothing)
+                                                    cruzaRaiz = cruzaRaiz And cruzaLocal(rsLocales, rsLocalesFIN, False, False, item, cadenaPcat, rsNoCruzados, Cat1, Cat2, "", swTXT)
                                                 Else
 
-                                                    cruzaRaiz = cruzaRaiz And cruzaLocal(rsLocalesFIN, rsLocales, False, False, item, cadenaPcat, rsNoCruzados, Cat1, Cat2, "", Nothing)
+                                                    cruzaRaiz = cruzaRaiz And cruzaLocal(rsLocalesFIN, rsLocales, False, False, item, cadenaPcat, rsNoCruzados, Cat1, Cat2, "", swTXT)
                                                 End If
 
                                             Else
                                                 If Tipo = "CU1vFIN" Then
-                                                    cruzaRaiz = cruzaRaiz And cruzaLocal(rsLocales, rsLocalesFIN, False, True, item, cadenaPcat, rsNoCruzados, Cat1, Cat2, "", Nothing)
+                                                    cruzaRaiz = cruzaRaiz And cruzaLocal(rsLocales, rsLocalesFIN, False, True, item, cadenaPcat, rsNoCruzados, Cat1, Cat2, "", swTXT)
                                                 Else
 
-                                                    cruzaRaiz = cruzaRaiz And cruzaLocal(rsLocalesFIN, rsLocales, False, True, item, cadenaPcat, rsNoCruzados, Cat1, Cat2, "", Nothing)
+                                                    cruzaRaiz = cruzaRaiz And cruzaLocal(rsLocalesFIN, rsLocales, False, True, item, cadenaPcat, rsNoCruzados, Cat1, Cat2, "", swTXT)
                                                 End If
 
                                             End If
                                         Else
                                             If Tipo = "CU1vFIN" Then
 
-                                                cruzaRaiz = cruzaRaiz And cruzaLocal(rsLocales, rsLocalesFIN, True, True, item, cadenaPcat, rsNoCruzados, Cat1, Cat2, "", Nothing)
+                                                cruzaRaiz = cruzaRaiz And cruzaLocal(rsLocales, rsLocalesFIN, True, True, item, cadenaPcat, rsNoCruzados, Cat1, Cat2, "", swTXT)
 
                                             Else
-                                                cruzaRaiz = cruzaRaiz And cruzaLocal(rsLocalesFIN, rsLocales, True, True, item, cadenaPcat, rsNoCruzados, Cat1, Cat2, "", Nothing)
+                                                cruzaRaiz = cruzaRaiz And cruzaLocal(rsLocalesFIN, rsLocales, True, True, item, cadenaPcat, rsNoCruzados, Cat1, Cat2, "", swTXT)
 
                                             End If
                                         End If
@@ -302,11 +306,11 @@ Partial Public Class frmVALCU1
                 objFSO1.Close()
                 objFSO1.Dispose()
             End If
-            Me.Close()
+            swTXT.Close()
 
         Catch ex As Exception
-            Me.Close()
             realizaCruce = False
+            If swTXT IsNot Nothing Then swTXT.Close()
             If Not objFSO1 Is Nothing Then
                 objFSO1.Close()
                 objFSO1.Dispose()

@@ -80,7 +80,11 @@ Module modValCU1
     Public GZipCompresion
     Public G_DirectorioEscaneado As String
     Public G_PrefijoCarto As String
-    Public G_LongitudConstru As Integer
+    ''' <summary>
+    ''' Width of a construction code (the CONSTRU field of the cadastral cartography), to which
+    ''' Parcelario cuts the codes it reads.
+    ''' </summary>
+    Public G_LongitudConstru As Integer = 16
     Public G_DirectorioRestringido As String
     ''' <summary>
     ''' False until something sets it.

@@ -192,9 +192,8 @@ Partial Public Class validarFINN
             cpcro.Close()
             cpcro.Dispose()
             frmPaciencia.Dispose()
-            ' Windows paths are case-insensitive, so this names the same file created as
-            ' ValFinn.log above.
-            FrmVentanaMensajes.G_Ficherolog = rutaTemp & "valfinn.log"
+            ' The log written above, named as written ("Ver Informe" shows it).
+            FrmVentanaMensajes.G_Ficherolog = rutaTemp & "ValFinn.log"
             FrmVentanaMensajes.G_FicheroResumen = rutaTemp & "valfinn.res"
             If conResultado Then
                 FrmVentanaMensajes.cmdVerInforme.Visible = True

@@ -1,0 +1,172 @@
+Imports System.Reflection
+Imports System.Text
+Imports System.Text.RegularExpressions
+Imports System.Windows.Forms
+
+''' <summary>
+''' The cross check as the default run makes it: "Validar FIN" and "Validar FXCC" ticked, a FIN 98
+''' file, a folder of FXCC and the work folder chosen, and Validar pressed (cmdValidar_Click: the FIN,
+''' then the FXCC, then realizarCruceFXCU1FINN and its two realizaCruce passes, then the summary);
+''' and the result windows: "Ver Informe" of FrmVentanaMensajes showing a log in FormFichero, its
+''' level boxes and its Imprimir.
+''' Datos/CRUCE/Coinciden holds a FIN and an FXCC of parcel 9872023VH5797S that agree;
+''' Datos/CRUCE/Difieren those of 9872024VH5797S, whose FIN gives 250 m2 of plot (FXCC 200), 230 m2
+''' built (FXCC 200, also its one premise) and street 00124 (FXCC 00123); Datos/CRUCE/valcu1.log a
+''' log with one line of each level.
+''' </summary>
+Public Class CruceTests
+
+    Private Shared ReadOnly Datos As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Datos", "CRUCE")
+    Private Shared ReadOnly Ansi As Encoding = Encoding.GetEncoding(1252)
+
+    ''' <summary>
+    ''' Answers No to every modal window opened while it lives (closing those that only inform) and
+    ''' keeps their texts, so that no test waits for a click. It also sets what the program expects
+    ''' of its host: Spanish dates (the FIN reader turns its dates with CDate) and its temporary
+    ''' folder (G_DirectorioTemporal), a new one, given back with the rest at the end.
+    ''' </summary>
+    Private Class Guarda
+        Implements IDisposable
+        Public ReadOnly Vistos As New List(Of String)
+        Public ReadOnly Temp As String = Path.Combine(Path.GetTempPath(), "cruce" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Private ReadOnly t As New System.Threading.Timer(AddressOf Mira, Nothing, 300, 300)
+        Private ReadOnly cultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Private ReadOnly tempAntes As String = G_DirectorioTemporal
+        Public Sub New()
+            Directory.CreateDirectory(Temp)
+            G_DirectorioTemporal = Temp
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
+        End Sub
+        Private Sub Mira(o As Object)
+            Try
+                For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+                    If f.Modal OrElse f.GetType().Name.Contains("MessageBox") Then
+                        Dim txt = f.Text
+                        For Each c In f.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic).Where(Function(c1) c1.FieldType Is GetType(String))
+                            txt &= " | " & CStr(c.GetValue(f))
+                        Next
+                        SyncLock Vistos
+                            Vistos.Add(txt)
+                        End SyncLock
+                        f.BeginInvoke(New Action(Sub() f.DialogResult = DialogResult.No))
+                    End If
+                Next
+            Catch
+            End Try
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
+            t.Dispose()
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+            G_DirectorioTemporal = tempAntes
+        End Sub
+    End Class
+
+    Private Shared Function Ctl(Of T As Control)(f As Form, nombre As String) As T
+        Return DirectCast(f.Controls.Find(nombre, True).Single(), T)
+    End Function
+
+    Private Shared Function Texto(ruta As String) As String
+        Return Regex.Replace(File.ReadAllText(ruta, Ansi), "(<[^>]*>|&nbsp;|\s)+", " ")
+    End Function
+
+    ''' <summary>The cross check's row of Validaciones.htm: avisos, leves, graves, fatales.</summary>
+    Private Shared Function FilaCruce(trabajo As String) As String
+        Return Regex.Match(Texto(Path.Combine(trabajo, "Validaciones.htm")), "Cruce\s+(\d+)\s+(\d+)\s+(\d+)\s+(\d+)").Value
+    End Function
+
+    ''' <summary>Presses Validar on the shown frmVALCU1 with the pair in Datos/CRUCE/carpeta.</summary>
+    Private Shared Sub Cruza(f As frmVALCU1, carpeta As String, trabajo As String)
+        Ctl(Of TextBox)(f, "txtFicheroFINN").Text = Path.Combine(Datos, carpeta, "FIN98.txt")
+        Ctl(Of TextBox)(f, "txtDirectorio").Text = Path.Combine(Datos, carpeta, "FXCC")
+        Ctl(Of TextBox)(f, "txtDirTrabajo").Text = trabajo
+        Ctl(Of Button)(f, "cmdValidar").PerformClick()
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>
+    ''' The agreeing pair gives no cross error and its premises cross; the differing pair, run in the
+    ''' same work folder, first saves the earlier summary and CRUCE (the answer is No), then reports
+    ''' each difference in CRUCE and counts them in the summary. The main form stays open.
+    ''' </summary>
+    <Fact>
+    Public Sub CruceFinFxccEscribeCruceYResumen()
+        Using g As New Guarda, f As New frmVALCU1
+            Dim trabajo = g.Temp
+            f.Show()
+            Cruza(f, "Coinciden", trabajo)
+            Assert.Equal("Cruce 0 0 0 0", FilaCruce(trabajo))
+            For Each fichero In {"CruceLocalesCU1vsFIN.xml", "CruceLocalesFINvsCU1.xml", "CruceLocalesRefundido.xml", "CruceLocalesRefundido.txt", "CRUCE/VistaParcelas.htm"}
+                Assert.True(File.Exists(Path.Combine(trabajo, fichero)), fichero)
+            Next
+            Assert.Matches("9872023VH5797S\t\s*\t00\t\s*\tV\s*\t200\tOK", File.ReadAllText(Path.Combine(trabajo, "CruceLocalesCU1vsFIN.txt"), Ansi))
+            Assert.Matches("9872023VH5797S\t\s*\t00\t\s*\tV\s*\t200\tOK", File.ReadAllText(Path.Combine(trabajo, "CruceLocalesFINvsCU1.txt"), Ansi))
+
+            Cruza(f, "Difieren", trabajo)
+            Assert.Contains(g.Vistos, Function(v) v.Contains("Ya existe una validación anterior"))
+            Dim copia = Directory.GetDirectories(trabajo, "valFXCCyFIN *").Single()
+            Assert.Equal("Cruce 0 0 0 0", FilaCruce(copia))
+            Assert.Contains("9872023VH5797S", Texto(Path.Combine(copia, "CRUCE", "VistaParcelas.htm")))
+            Dim cruce = Texto(Path.Combine(trabajo, "CRUCE", "VistaParcelas.htm"))
+            Assert.Contains("Las superficies de parcela del FIN y el FXCC son diferentes en 50 m2", cruce)
+            Assert.Contains("Las superficies construidas del FIN y el FXCC son diferentes en 30 m2", cruce)
+            Assert.Contains("Código de Vía distinto que su FXCU1. Valor = 00123", cruce)
+            Assert.Contains("Hay locales del CU1 que no cruzan con los FIN", cruce)
+            Assert.Matches("9872024VH5797S\t\s*\t00\t\s*\tV\s*\t200\tFALLO", File.ReadAllText(Path.Combine(trabajo, "CruceLocalesCU1vsFIN.txt"), Ansi))
+            Assert.Equal("Cruce 0 2 3 0", FilaCruce(trabajo))
+            Assert.False(f.IsDisposed)
+        End Using
+    End Sub
+
+    ''' <summary>"Ver Informe" of the result window: the log in FormFichero, shown as FormFichero is.</summary>
+    Private Shared Function VerInforme(log As String) As Form
+        Dim v As New FrmVentanaMensajes With {.G_Ficherolog = log}
+        v.Show()
+        Ctl(Of Button)(v, "cmdVerInforme").Visible = True
+        Ctl(Of Button)(v, "cmdVerInforme").PerformClick()
+        Application.DoEvents()
+        Return Application.OpenForms.Cast(Of Form).Single(Function(x) TypeOf x Is FormFichero)
+    End Function
+
+    Private Shared Function Lineas(f As Form) As String()
+        Return Ctl(Of RichTextBox)(f, "RichTextBox1").Text.Split({ControlChars.Lf, ControlChars.Cr}, StringSplitOptions.RemoveEmptyEntries)
+    End Function
+
+    ''' <summary>
+    ''' FormFichero shows the log lines whose leading level digit has its box ticked (at first leve,
+    ''' grave and fatal), without the digit, and shows them again as the boxes change.
+    ''' </summary>
+    <Fact>
+    Public Sub VerInformeFiltraElLogPorNivel()
+        Using g As New Guarda
+            Dim f = VerInforme(Path.Combine(Datos, "valcu1.log"))
+            Try
+                Assert.Equal({"Leve en 9872023VH5797S", "Grave en 9872024VH5797S", "Fatal en 9872024VH5797S"}, Lineas(f))
+                Ctl(Of CheckBox)(f, "chkNivelInform").Checked = True
+                Ctl(Of CheckBox)(f, "chkNivelErrorFatal").Checked = False
+                Assert.Equal({"    VALIDACION DE PRUEBA", "Leve en 9872023VH5797S", "Grave en 9872024VH5797S", "    FIN DEL INFORME"}, Lineas(f))
+            Finally
+                f.Dispose()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>Imprimir writes listado.pdf in the temporary folder with the lines shown, one a line.</summary>
+    <Fact>
+    Public Sub ImprimirEscribeLasLineasMostradasEnElPdf()
+        Using g As New Guarda
+            Dim f = VerInforme(Path.Combine(Datos, "valcu1.log"))
+            Try
+                Ctl(Of CheckBox)(f, "chkNivelErrorFatal").Checked = False
+                Ctl(Of Button)(f, "cmdImprimir").PerformClick()
+            Finally
+                f.Dispose()
+            End Try
+            Assert.Contains(g.Vistos, Function(v) v.Contains("¿Desea ver el fichero PDF resultante?"))
+            Dim pdf As New iTextSharp.text.pdf.PdfReader(Path.Combine(g.Temp, "listado.pdf"))
+            Dim contenido = Ansi.GetString(pdf.GetPageContent(1))
+            pdf.Close()
+            Dim escritas = Regex.Matches(contenido, "\((.*)\)\s*Tj").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToArray()
+            Assert.Equal({"Leve en 9872023VH5797S", "Grave en 9872024VH5797S"}, escritas)
+        End Using
+    End Sub
+End Class
