@@ -964,6 +964,7 @@ rellenar1:
                     End If
             End Select
         Next
-        Return Hex(myChecksum)
+        ' NMEA writes the checksum in upper case; modCadenas.Hex would give lower case.
+        Return Microsoft.VisualBasic.Conversion.Hex(myChecksum)
     End Function
 End Module

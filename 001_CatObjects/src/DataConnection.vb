@@ -172,6 +172,7 @@ Public Class DataConnection
             For i = 0 To TableDesc.FieldCount - 1
                 Dim campo As New dBASEField
                 campo.FieldName = TableDesc.FieldName(i)
+                campo.Fieldlen = TableDesc(i)
                 ' FieldDec is set for every type. Only moLong resets it to 0, so string fields
                 ' keep the TableDesc precision.
                 campo.FieldDec = TableDesc.FieldPrecision(i)

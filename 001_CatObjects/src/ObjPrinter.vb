@@ -30,7 +30,7 @@ Public Class ObjPrinter
     Public PageOpen As Boolean
     Protected nPag As Integer
     Protected mvarBaseName As String
-    Private WorkEMF As System.Drawing.Imaging.Metafile
+    Private WorkEMF As System.Drawing.Image
     Private WorkField As String
     Private AjustarImpresion As Boolean
     Private mvarfrmPrinter As Object
@@ -100,7 +100,7 @@ Public Class ObjPrinter
     Public Overridable Function NewPage(Optional ByVal SizeX As Integer = 0, Optional ByVal SizeY As Integer = 0) As Integer
         If PageOpen Then
             If mvarPrevisualizar Then
-                ' The current page's metafile is disposed first, which finishes its .emf file. Its
+                ' The current page is closed first, which writes its page file. Its
                 ' name is then stored before CreaEMF overwrites WorkField with the next page's
                 ' name, so these three steps must stay in this order.
                 CierraEMF()
@@ -213,8 +213,8 @@ Public Class ObjPrinter
 
     Private Sub CierraEMF()
         Try
-            ' Disposing the Metafile is what completes the .emf file. Errors here are only written
-            ' to the console.
+            ' Errors here are only written to the console.
+            WorkEMF.Save(WorkField, ImageFormat.Png)
             WorkEMF.Dispose()
         Catch ex As Exception
             System.Console.WriteLine("Error al cerrar EMF")
@@ -362,32 +362,26 @@ Public Class ObjPrinter
         End Try
     End Sub
 
-    Private Function CreaEMF(ByVal SizeX As Integer, ByVal SizeY As Integer) As System.Drawing.Imaging.Metafile
+    ''' <summary>
+    ''' libgdiplus (Mono) records no metafile, so each page is a bitmap of one pixel per tenth of a
+    ''' millimetre (254 dpi), written as PNG by CierraEMF. Without a size the page is A4 upright.
+    ''' </summary>
+    Private Function CreaEMF(ByVal SizeX As Integer, ByVal SizeY As Integer) As System.Drawing.Image
         Try
-
-            'p/ trabajar con el Metafile a pantalla
-            Dim mvarGraphics As System.Drawing.Graphics = Graphics.FromHwndInternal(IntPtr.Zero)
-            Dim hdc As IntPtr = mvarGraphics.GetHdc()
             ' The counter is bumped before the file is created, so the first page is "01" and a
             ' page whose creation fails still uses up a number. From page 100 on, the number has
             ' three digits.
             nPag += 1
-            WorkField = mvarBaseName & Trim(nPag.ToString("00")) & ".emf"
-            ' The frame is given in millimetres, so SizeX and SizeY are in tenths of a millimetre.
-            ' Example: 2100 x 2970 gives a 210 x 297 mm frame.
-            Dim emf As System.Drawing.Imaging.Metafile = New System.Drawing.Imaging.Metafile(WorkField, hdc, New System.Drawing.Rectangle(0, 0, SizeX / 10, SizeY / 10), MetafileFrameUnit.Millimeter)
+            WorkField = mvarBaseName & Trim(nPag.ToString("00")) & ".png"
+            If SizeX = 0 Or SizeY = 0 Then SizeX = 2100 : SizeY = 2970
+            Dim emf As New Bitmap(SizeX, SizeY)
+            emf.SetResolution(254, 254)
             mvarLienzo = Graphics.FromImage(emf)
             mvarLienzo.Clear(Color.White) 'de fondo blanco
-            Dim metaheader As MetafileHeader = emf.GetMetafileHeader()
-            ' There are 254 tenths of a millimetre in an inch, so this makes one drawing unit 0.1
-            ' mm. At 96 dpi that is 96/254 ≈ 0.378 device pixels per unit.
-            mvarLienzo.ScaleTransform(metaheader.DpiX / 254, metaheader.DpiY / 254)
             mvarLienzo.TextRenderingHint = System.Drawing.Text.TextRenderingHint.SingleBitPerPixelGridFit
             mvarLienzo.CompositingQuality = System.Drawing.Drawing2D.CompositingQuality.HighSpeed
             mvarLienzo.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.NearestNeighbor
             mvarLienzo.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.None
-            mvarGraphics.ReleaseHdc(hdc) '<- IMPORTANT: Release the device context
-            mvarGraphics.Dispose()
             Return emf
         Catch ex As Exception
             ' Any failure comes back as Nothing, which StartDoc and NewPage turn into a 0 result.
@@ -1566,7 +1560,9 @@ Public Class ObjPrinter
             '-----------------------------------------------------------------------------
 
             Dim hFont As System.Drawing.Font
-            hFont = System.Drawing.Font.FromLogFont(lf)
+            ' Mono's Font.FromLogFont takes only its own LOGFONT, so the same font is built from
+            ' the fields: -lfHeight world units of character height, in the symbol's style.
+            hFont = New System.Drawing.Font(Symbol.Font.FontFamily, -lf.lfHeight, Symbol.Font.Style, GraphicsUnit.World)
             Dim StringAlignmentH As String
             Dim StringAlignmentV As String
             Dim X, Y As Integer

@@ -160,8 +160,13 @@ Public Class RecSetGDAL
         End Get
     End Property
 
+    ''' <summary>
+    ''' Starts again before the first row, as the searches do, so the cursor lands on the first
+    ''' match.
+    ''' </summary>
     Public Overrides Sub MoveFirst()
-
+        mvarNReg = -1
+        MoveNext()
     End Sub
 
     Public Overrides Sub MoveNext()

@@ -46,11 +46,9 @@ Public Class TransformaGeom
         Try
             ' The quoted name is searched in the whole text, not only in the first 50 characters.
             If Not json.Contains("""MultiPolygon""") Then Return Nothing
-            ' IndexOf is zero-based but Mid is one-based, so pos points at the character just
-            ' before the first bracket. Parsing reaches the bracket only if skipChar can step over
-            ' that character, such as a space or a line break. A bracket as the very first
-            ' character gives 0 and returns Nothing.
-            Dim pos As Integer = json.IndexOf("[")
+            ' IndexOf is zero-based but Mid is one-based, so one is added to point at the first
+            ' bracket. No bracket gives 0 and returns Nothing.
+            Dim pos As Integer = json.IndexOf("[") + 1
             If pos <= 0 Then Return Nothing
             Return parsePolygons(json, pos)
         Catch ex As Exception
@@ -117,7 +115,7 @@ Public Class TransformaGeom
     Public Function JsonAsPolygon(json As String) As Polygon
         Try
             If Not json.Contains("""Polygon""") Then Return Nothing
-            Dim pos As Integer = json.IndexOf("[")
+            Dim pos As Integer = json.IndexOf("[") + 1
             If pos <= 0 Then Return Nothing
             Return parsePolygon(json, pos)
         Catch ex As Exception
@@ -127,7 +125,7 @@ Public Class TransformaGeom
     Public Function JsonAsLines(json As String) As List(Of Line)
         Try
             If Not json.Contains("""MultiLineString""") Then Return Nothing
-            Dim pos As Integer = json.IndexOf("[")
+            Dim pos As Integer = json.IndexOf("[") + 1
             If pos <= 0 Then Return Nothing
             Return parseLines(json, pos)
         Catch ex As Exception
@@ -187,7 +185,7 @@ Public Class TransformaGeom
     Public Function JsonAsLine(json As String) As Line
         Try
             If Not json.Contains("""LineString""") Then Return Nothing
-            Dim pos As Integer = json.IndexOf("[")
+            Dim pos As Integer = json.IndexOf("[") + 1
             If pos <= 0 Then Return Nothing
             ' parseLine expects the coordinates as a list of parts, each part a bracketed list of
             ' points.
@@ -199,7 +197,7 @@ Public Class TransformaGeom
     Public Function JsonAsPoints(json As String) As Points
         Try
             If Not json.Contains("""MultiPoint""") Then Return Nothing
-            Dim pos As Integer = json.IndexOf("[")
+            Dim pos As Integer = json.IndexOf("[") + 1
             If pos <= 0 Then Return Nothing
             Return parsePoints(json, pos)
         Catch ex As Exception
@@ -209,7 +207,7 @@ Public Class TransformaGeom
     Public Function JsonAsPoint(json As String) As Point
         Try
             If Not json.Contains("""Point""") Then Return Nothing
-            Dim pos As Integer = json.IndexOf("[")
+            Dim pos As Integer = json.IndexOf("[") + 1
             If pos <= 0 Then Return Nothing
             Return parsePoint(json, pos)
         Catch ex As Exception

@@ -216,9 +216,9 @@ ErrorHandler:
     End Function
 
     ''' <summary>
-    ''' Returns the text before the last backslash, or "" when there is none. "C:\a\b.txt" gives
-    ''' "C:\a", and "C:\b.txt" gives "C:" with no trailing backslash, so callers append "\"
-    ''' themselves.
+    ''' Returns the text before the last backslash or slash, or "" when there is none.
+    ''' "C:\a\b.txt" gives "C:\a", and "C:\b.txt" gives "C:" with no trailing backslash, so
+    ''' callers append "\" themselves.
     ''' </summary>
     Public Function dirName(ByVal FullFile As String) As String
 
@@ -247,7 +247,7 @@ ErrorHandler:
                 If index = 0 Then
                     index = i
                 End If
-            ElseIf letra = "\" Then
+            ElseIf letra = "\" Or letra = "/" Then
                 comp = True
             Else
                 If i = 1 Then
@@ -268,9 +268,9 @@ ErrorHandler:
     End Function
 
     ''' <summary>
-    ''' Returns the text after the last backslash, or the whole input when there is none. The last
-    ''' character is never examined, so "C:\a\" gives "a\"; Dir checks for a trailing backslash
-    ''' before calling this.
+    ''' Returns the text after the last backslash or slash, or the whole input when there is none.
+    ''' The last character is never examined, so "C:\a\" gives "a\"; Dir checks for a trailing
+    ''' backslash before calling this.
     ''' </summary>
     Public Function FileName(ByVal FullFile As String) As String
 
@@ -294,12 +294,12 @@ ErrorHandler:
                     If index = 0 Then
                         index = i
                     End If
-                ElseIf letra = "\" Or i = 1 Then
+                ElseIf letra = "\" Or letra = "/" Or i = 1 Then
                     comp = True
                 End If
             End While
             fil = Left(FullFile, i - 1)
-            If letra = "\" Then
+            If letra = "\" Or letra = "/" Then
                 FileName = Mid(FullFile, i + 1, Len(FullFile) - i)
             Else
                 FileName = FullFile
@@ -314,7 +314,7 @@ ErrorHandler:
 
     ''' <summary>
     ''' Drops the last extension and keeps the folder: "C:\d\f.tar.gz" gives "C:\d\f.tar". A dot
-    ''' before the last "\" or ":" does not count.
+    ''' before the last "\", "/" or ":" does not count.
     ''' </summary>
     Public Function Basename(ByVal FullFile As String) As String
 
@@ -333,7 +333,7 @@ ErrorHandler:
             If letra = "." Then
                 Basename = Left(FullFile, i - 1)
                 Exit Function
-            ElseIf letra = "\" Or letra = ":" Then
+            ElseIf letra = "\" Or letra = "/" Or letra = ":" Then
                 Basename = FullFile
                 Exit Function
             End If
@@ -364,7 +364,7 @@ ErrorHandler:
             If letra = "." Then
                 GetExtension = Right(FullFile, Len(FullFile) - i)
                 Exit Function
-            ElseIf letra = "\" Or letra = ":" Then
+            ElseIf letra = "\" Or letra = "/" Or letra = ":" Then
                 GetExtension = ""
                 Exit Function
             End If

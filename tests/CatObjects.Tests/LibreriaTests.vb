@@ -1,0 +1,204 @@
+''' <summary>
+''' CatObjects' purposes as a library, one test each through its own code: an overlay through the
+''' tramificador replacement, Helmert, a shapefile made, opened, queried and read, a GML through
+''' GDAL/OGR, an image with its world file, drawing with renderers and labels, printed pages,
+''' triangle transforms, TransformaGeom's JSON and a GPS log. Reads the hand-made files in Datos\
+''' and writes into a temporary folder of its own.
+''' </summary>
+Public Class LibreriaTests
+    Implements IDisposable
+
+    Private Shared ReadOnly Datos As String = Path.Combine(Path.GetDirectoryName(GetType(LibreriaTests).Assembly.Location), "Datos")
+    Private ReadOnly Carpeta As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "CatObjectsTests_" & Guid.NewGuid().ToString("N"))).FullName
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(Carpeta, True)
+    End Sub
+
+    Private Shared Function P(x As Double, y As Double) As Point
+        Return New Point With {.X = x, .Y = y}
+    End Function
+
+    <Fact>
+    Public Sub IntersectOverlayThroughTramificador()
+        Dim inter As Polygon = GeometryTests.Cuadrado(0, 0, 100).Intersect(GeometryTests.Cuadrado(50, 50, 100))
+        Assert.Equal(2500, Math.Abs(inter.Area), 3)
+        Assert.Equal(50, inter.Extent.Left, 3)
+        Assert.Equal(100, inter.Extent.Top, 3)
+    End Sub
+
+    <Fact>
+    Public Sub HelmertTurnsScalesAndMovesAPolygon()
+        Dim h As New Helmert
+        h.SetTraslacionGiroEscala(P(1000, 2000), Math.PI / 2, 2)
+        Dim movido = h.PoliMove(GeometryTests.Cuadrado(0, 0, 100))
+        Assert.Equal(40000, Math.Abs(movido.Area), 3)
+        Assert.Equal(1000, movido.Extent.Left, 6)
+        Assert.Equal(1800, movido.Extent.Bottom, 6)
+        Assert.Equal(1200, movido.Extent.Right, 6)
+        Assert.Equal(2000, movido.Extent.Top, 6)
+    End Sub
+
+    ''' <summary>
+    ''' Also catches AddGeoDataset writing its fields with no length (the values were lost) and
+    ''' the path functions that took only a backslash (a "/" path did not open).
+    ''' </summary>
+    <Fact>
+    Public Sub ShapefileCreatedOpenedQueriedAndRead()
+        Dim fichero = Path.Combine(Carpeta, "parcelas.shp")
+        Dim desc As New TableDesc With {.FieldCount = 1}
+        desc.FieldName(0) = "USO" : desc.FieldType(0) = FieldTypeConstants.moString : desc(0) = 12
+        Assert.NotNull(New DataConnection().AddGeoDataset(fichero, ShapeTypeConstants.moShapeTypePolygon, desc))
+        Dim capa = Conexiones.ConectaShapefile(fichero, False)
+        Dim rs = capa.SearchExpression("")
+        For Each uso In {"Residencial", "Agrario"}
+            rs.AddNew()
+            rs.fields("USO").Value = uso
+            rs.fields("SHAPE").Value = GeometryTests.Cuadrado(If(uso = "Agrario", 100, 0), 0, 100)
+            rs.Update()
+        Next
+        capa.Dispose()
+
+        capa = Conexiones.ConectaShapefile(fichero, False)
+        Assert.Equal(2, capa.Records.Count)
+        Assert.Equal("Agrario", capa.SearchShape(P(150, 50), SearchMethodConstants.moPointInPolygon, "").fields("USO").Value)
+        Dim tabla = capa.SearchExpression("USO = 'Residencial'").GetDataTable()
+        Assert.Equal(1, tabla.Rows.Count)
+        Assert.Equal(0, CType(tabla.Rows(0)("SHAPE"), Polygon).Extent.Left, 6)
+        capa.Dispose()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the layer to its end and back through MoveFirst, which was empty for GDAL layers.
+    ''' </summary>
+    <Fact>
+    Public Sub GmlLayersThroughGdal()
+        Dim poligonos, lineas, puntos, textos As MapLayer
+        Assert.True(modGDAL.conectaLayerGDAL(Path.Combine(Datos, "parcelas.gml"), poligonos, lineas, puntos, textos))
+        Dim rs = poligonos.SearchExpression("")
+        Do Until rs.EOF : rs.MoveNext() : Loop
+        rs.MoveFirst()
+        Dim tabla = rs.GetDataTable()
+        Assert.Equal({"0001001VK4740S", "0001002VK4740S"}, tabla.Rows.Cast(Of DataRow).Select(Function(f) CStr(f("REFCAT"))))
+        Assert.Equal(15000, Math.Abs(CType(tabla.Rows(1)("SHAPE"), Polygon).Area), 3)
+        Assert.Equal("Manzana 1", textos.SearchExpression("").fields("TEXT").Value)
+    End Sub
+
+    <Fact>
+    Public Sub ImageLayerPlacedByItsWorldFile()
+        Dim imagen = Path.Combine(Carpeta, "orto.png")
+        Using bmp As New Drawing.Bitmap(50, 20)
+            bmp.Save(imagen, Drawing.Imaging.ImageFormat.Png)
+        End Using
+        File.WriteAllLines(Path.Combine(Carpeta, "orto.pgw"), {"5", "0", "0", "-5", "440002.5", "4474197.5"})
+        Dim capa = Conexiones.ConectaImageFile(imagen, True)
+        Assert.True(capa.Valid)
+        Assert.Equal(440000, capa.Extent.Left, 3)
+        Assert.Equal(4474100, capa.Extent.Bottom, 3)
+        Assert.Equal(440250, capa.Extent.Right, 3)
+        Assert.Equal(4474200, capa.Extent.Top, 3)
+    End Sub
+
+    ''' <summary>
+    ''' Also catches the labels that were never drawn under Mono (Font.FromLogFont).
+    ''' </summary>
+    <Fact>
+    Public Sub DrawingFillsByValueAndLabels()
+        Dim dt As New DataTable
+        dt.Columns.Add("USO", GetType(String))
+        dt.Columns.Add("SHAPE", GetType(Object))
+        dt.Rows.Add("Agrario", GeometryTests.Cuadrado(0, 0, 100))
+        Dim capa As New MemoryLayer("parcelas", dt, Nothing)
+        Dim usos As New ValueMapRenderer With {.Field = "USO", .SymbolType = SymbolTypeConstants.moFillSymbol, .ValueCount = 1}
+        usos.Value(0) = "Agrario"
+        usos.Symbol(0).Color = Drawing.ColorTranslator.ToOle(Drawing.Color.Lime)
+        Dim rotulos As New LabelRenderer With {.Field = "USO"}
+        rotulos.Symbol(0).Font = New Drawing.Font("Arial", 4)
+        Dim grupo As New GroupRenderer
+        grupo.Add(usos)
+        grupo.Add(rotulos)
+        capa.Renderer = grupo
+
+        Using bmp As New Drawing.Bitmap(200, 200)
+            Dim prn As New ObjPrinter With {.Lienzo = Drawing.Graphics.FromImage(bmp)}
+            prn.Lienzo.Clear(Drawing.Color.White)
+            capa.DibujaImagen(prn, 0, 0, 200, 200, capa.Extent, 5000)
+            prn.Lienzo.Dispose()
+            Dim relleno = bmp.GetPixel(30, 30)
+            Assert.True(relleno.G = 255 And relleno.R < 128 And relleno.B < 128, "fill: " & relleno.ToString())
+            Dim letras = 0
+            For x = 60 To 140
+                For y = 90 To 110
+                    If bmp.GetPixel(x, y).G < 128 Then letras += 1
+                Next
+            Next
+            Assert.True(letras > 20, "label pixels: " & letras)
+        End Using
+    End Sub
+
+    Friend Class VistaPrevia
+        Inherits Windows.Forms.Form
+        Public objPrinter As ObjPrinter, FEscala As Double, Ancho_Minimo As Integer
+        Protected Overrides Sub OnShown(e As EventArgs)
+            Close()
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Also catches the pages that Mono could not record as metafiles (StartDoc gave 0).
+    ''' </summary>
+    <Fact>
+    Public Sub PrintingWritesOnePageFilePerPage()
+        Dim prn As New ObjPrinter With {.Basename = Path.Combine(Carpeta, "pagina")}
+        prn.SetPrevisualizar(New VistaPrevia)
+        Assert.Equal(1, prn.StartDoc("prueba", 2100, 2970))
+        prn.DrawTexto(200, 200, "página 1")
+        Assert.Equal(1, prn.NewPage(2970, 2100))
+        prn.EndDoc()
+        Dim paginas = prn.ColPaginas.Cast(Of String).ToList()
+        Assert.Equal(2, paginas.Count)
+        Using pagina = Drawing.Image.FromFile(paginas(1))
+            Assert.Equal(2970, pagina.Width)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TrianglesMoveShapesByTheirVectors()
+        Dim gt As New Utils.GeneraTriangulos
+        gt.AddPuntos(P(0, 0), P(1, 1))
+        gt.AddPuntos(P(100, 0), P(101, 0))
+        gt.AddPuntos(P(0, 100), P(0, 101))
+        Dim movido = New Utils.TransformaTriangulos(gt.LayerTriangulos()).TransformarShape(GeometryTests.Cuadrado(10, 10, 20))
+        Dim esquina As Point = movido.Parts(0)(2)
+        Assert.Equal(30.7, esquina.X, 6)
+        Assert.Equal(30.7, esquina.Y, 6)
+    End Sub
+
+    ''' <summary>
+    ''' Catches the readers that started one character before the first bracket, so the JSON the
+    ''' class writes itself was read as nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub TransformaGeomReadsTheJsonItWrites()
+        Dim tg As New TransformaGeom
+        Dim leidos = tg.JsonAsPolygons(tg.PolygonsAsJson({GeometryTests.Cuadrado(2, 3, 4)}))
+        Assert.Equal(1, leidos.Count)
+        Assert.Equal(16, Math.Abs(leidos(0).Area), 6)
+        Assert.Equal(2, leidos(0).Extent.Left, 6)
+    End Sub
+
+    ''' <summary>
+    ''' Also catches the checksum compared in lower case, which dropped the $GPGSA line ("*3D") and
+    ''' with it the DOP.
+    ''' </summary>
+    <Fact>
+    Public Sub GpsLogBecomesALayer()
+        Dim capa = Conexiones.ConectaFicheroGPS(Path.Combine(Datos, "ruta.nmea"), 30)
+        Dim tabla = capa.SearchExpression("").GetDataTable()
+        Assert.Equal(5, tabla.Rows.Count)
+        Assert.Equal(0.9, CDbl(tabla.Rows(0)("DOP")), 6)
+        Dim centro = CType(tabla.Rows(0)("SHAPE"), Line).Extent.center
+        Assert.Equal(440612.73, centro.X, 1)
+        Assert.Equal(4474240.02, centro.Y, 1)
+    End Sub
+End Class
