@@ -1,3 +1,6 @@
+' Drawing and printing share GDI+ state under Mono, so the tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Geometry through CatObjects' own classes: a polygon's area and perimeter, point in polygon, and
 ''' the JSON round trip of Shape.
