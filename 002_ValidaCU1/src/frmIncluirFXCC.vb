@@ -53,6 +53,8 @@ Public Class frmIncluirFXCC
         Try
             Dim erroreshtml As gestorErrores = New gestorErrores()
             erroreshtml.setGestorAsASimple()
+            ' The lines below carry their level as their code, so each level is registered as itself.
+            For nivel As Integer = 1 To 4 : erroreshtml.setElemListaErrores(nivel, "", nivel) : Next
             frmPaciencia.lblArriba.Text = "Crear FIN06"
             frmPaciencia.lblAbajo.Text = "Realizando validaciones sintácticas..."
 
@@ -63,7 +65,7 @@ Public Class frmIncluirFXCC
             ' when processing fails.
             iniciarProceso(erroreshtml, directorioDeTrabajo)
 
-            erroreshtml.getRutaInforme = directorioDeTrabajo & "GenerarFIN"
+            erroreshtml.getRutaInforme = directorioDeTrabajo & "\GenerarFIN"
             erroreshtml.generarInforme(directorioDeTrabajo, "Generacion de FIN", Nothing)
 
 
@@ -127,7 +129,7 @@ Public Class frmIncluirFXCC
             Dim settings As New XmlSchemaSet
             ' finentrada.xsd is a relative path, so it is looked up from the process's current
             ' directory.
-            settings.Add("http://www.catastro.meh.es/ws/esquemas/", "finentrada.xsd")
+            settings.Add("http://www.catastro.meh.es/", "finentrada.xsd")
             xmlDoc.Schemas = settings
             Dim eventHandler As ValidationEventHandler = New ValidationEventHandler(AddressOf ValidationEventHandler)
             ' The handler throws on any schema error. Validate then aborts, the Catch below
@@ -228,7 +230,7 @@ Public Class frmIncluirFXCC
                 If Directorio <> "." And Directorio <> ".." Then
                     ' Dir with the Directory attribute also returns plain files, so each entry is
                     ' checked to be a folder before it is stored.
-                    If (GetAttr(DirectorioInicio & Directorio) And FileAttribute.Directory) <> 0 Then
+                    If (GetAttr(DirectorioInicio & Directorio) And Microsoft.VisualBasic.FileAttribute.Directory) <> 0 Then
                         Directorios(Apunta) = Directorio
                         Apunta = Apunta + 1
 
@@ -445,10 +447,10 @@ Public Class frmIncluirFXCC
 
                                                 If tipoUnidad <> "DXF" And tipoUnidad <> "ASC" Then
                                                     Dim FicheroImg = dirName(FicheroCU1) & "\" & fichero
-                                                    Dim imagen As XmlNode = unidad.SelectSingleNode("limg")
+                                                    Dim imagen As XmlNode = unidad("limg")
 
                                                     For Each x As XmlNode In imagen.ChildNodes
-                                                        If x.SelectSingleNode("nom").Value = fichero Then yaesta = True
+                                                        If x("nom").InnerText = fichero Then yaesta = True
                                                     Next
                                                     If Not yaesta Then
                                                         If creaNodo(UCase(modCadenas.Right(fichero, 3)), FicheroImg, imagen, xmlDoc) Then
@@ -516,7 +518,7 @@ Public Class frmIncluirFXCC
                 Nodo.AppendChild(Elementfxcc)
             Case Else
 
-                Dim root As XmlElement = CType(xmlDoc.SelectSingleNode("finentrada"), XmlElement)
+                Dim root As XmlElement = CType(xmlDoc("finentrada"), XmlElement)
                 Dim atributoEncontrado As Boolean = False
 
                 Dim i As Long
@@ -539,9 +541,9 @@ Public Class frmIncluirFXCC
                 Dim ElementDXFsize As XmlElement = CType(xmlDoc.CreateNode(XmlNodeType.Element, "frmt", "http://www.catastro.meh.es/"), XmlElement)
                 Dim ElementDXFfecha As XmlElement = CType(xmlDoc.CreateNode(XmlNodeType.Element, "tdo", "http://www.catastro.meh.es/"), XmlElement)
                 Dim ElementDatoFoto As XmlElement = CType(xmlDoc.CreateNode(XmlNodeType.Element, "foto", "http://www.catastro.meh.es/"), XmlElement)
-                ElementDXFname.Value = FileName(Fichero)
+                ElementDXFname.InnerText = FileName(Fichero)
                 ElementDXFcc.AppendChild(ElementDXFname)
-                ElementDXFsize.Value = tipoFichero
+                ElementDXFsize.InnerText = tipoFichero
                 ElementDXFcc.AppendChild(ElementDXFsize)
                 ' En tipoDocumento deben venir lo Siguientes posibles valores:
                 ' Value="Imagen de fachada"
@@ -561,9 +563,9 @@ Public Class frmIncluirFXCC
                     Case Else
                         tipoDocumento = "Otros documentos"
                 End Select
-                ElementDXFfecha.Value = tipoDocumento
+                ElementDXFfecha.InnerText = tipoDocumento
                 ElementDXFcc.AppendChild(ElementDXFfecha)
-                ElementDatoFoto.Value = ReadData(Fichero, "bin")
+                ElementDatoFoto.InnerText = Convert.ToBase64String(ReadData(Fichero, "bin"))
                 ElementDXFcc.AppendChild(ElementDatoFoto)
                 Nodo.AppendChild(ElementDXFcc)
 

@@ -452,7 +452,7 @@ Partial Public Class frmVALCU1
             esquemas = New Xml.Schema.XmlSchemaSet()
             ' "finentrada.xsd" is a relative path, so it is resolved against the current working
             ' directory.
-            esquemas.Add("http://www.catastro.meh.es/ws/esquemas/", "finentrada.xsd")
+            esquemas.Add("http://www.catastro.meh.es/", "finentrada.xsd")
             docXML.Schemas = esquemas
             ventEsquema = New System.Xml.Schema.ValidationEventHandler(AddressOf ValidationEventHandler)
             ' Schema errors raise an XmlException from the handler, which ends up in the
@@ -504,16 +504,17 @@ Partial Public Class frmVALCU1
                                 'De momento para el directorio de salida se asume que solo habrá 1 FXCC (PCAT1-1) y otro (PCAT1-F)
                                 For p = 0 To 1
                                     nodoFXCC = fincaXML.ChildNodes(p)
-                                    archivoResultado = New StreamWriter(dirFinca, False, System.Text.Encoding.GetEncoding(1252))
+                                    archivoResultado = New StreamWriter(dirFinca & refFinca & "." & UCase(nodoFXCC.Name), False, System.Text.Encoding.GetEncoding(1252))
                                     fxccTexto = nodoFXCC.ChildNodes(0).Value
-                                    lineaEscribir = modCadenas.GetFirstWord(fxccTexto, Chr(10), True)
+                                    lineaEscribir = modCadenas.GetFirstWord(fxccTexto, Chr(10), False)
                                     ' The loop depends on GetFirstWord shortening fxccTexto each
                                     ' time it splits off a line at Chr(10).
                                     While fxccTexto <> ""
 
                                         archivoResultado.WriteLine(lineaEscribir)
-                                        lineaEscribir = modCadenas.GetFirstWord(fxccTexto, Chr(10), True)
+                                        lineaEscribir = modCadenas.GetFirstWord(fxccTexto, Chr(10), False)
                                     End While
+                                    archivoResultado.WriteLine(lineaEscribir)
                                     archivoResultado.Close()
                                     archivoResultado.Dispose()
                                 Next
@@ -526,12 +527,11 @@ Partial Public Class frmVALCU1
                             'Se incluye la descarga de imágenes.
                             If UCase(fincaXML.Name) = "LIMG" Then
                                 For Each fotoepb In fincaXML.ChildNodes
-                                    nodoNombre = fotoepb.SelectSingleNode("nom")
-                                    nodoFoto = fotoepb.SelectSingleNode("foto")
-                                    nodoLiDatFoto = docXML.CreateElement("pp")
-                                    toByte = Encoding.Unicode.GetBytes(nodoLiDatFoto.Value)
-                                    If Not RutaDentroDe(dirFinca, nodoNombre.Value) Then Continue For
-                                    fileStream = New FileStream(dirFinca & nodoNombre.Value, FileMode.OpenOrCreate, FileAccess.Write)
+                                    nodoNombre = fotoepb("nom")
+                                    nodoFoto = fotoepb("foto")
+                                    toByte = Convert.FromBase64String(nodoFoto.InnerText)
+                                    If Not RutaDentroDe(dirFinca, nodoNombre.InnerText) Then Continue For
+                                    fileStream = New FileStream(dirFinca & nodoNombre.InnerText, FileMode.OpenOrCreate, FileAccess.Write)
                                     fileStream.Write(toByte, 0, toByte.Length)
                                     fileStream.Close()
                                     fileStream.Dispose()

@@ -32,9 +32,9 @@ Partial Public Class validarFINN
             ' TRATAMIENTO DEL XML LARGO: comprobación del esquema.
             Dim doc As XmlDocument = New XmlDocument()
             Dim setxml As New XmlReaderSettings()
-            ' The schema is fetched when it is added here, so a failed fetch throws and ends in
-            ' the fatal line of the Catch.
-            setxml.Schemas.Add("http://www.catastro.meh.es/", "http://www.catastro.meh.es/ws/esquemas/finentrada.xsd")
+            ' The schema is read from the setting EsquemaFIN (Sigca, Settings), by default the
+            ' finentrada.xsd shipped beside the program; a failed read ends in the Catch's line.
+            setxml.Schemas.Add("http://www.catastro.meh.es/", General.GetSetting("Sigca", "Settings", "EsquemaFIN", IO.Path.Combine(Application.StartupPath, "finentrada.xsd")))
             setxml.ValidationType = ValidationType.Schema
             AddHandler setxml.ValidationEventHandler, AddressOf ValidationEventHandler
 

@@ -305,7 +305,7 @@ Error_Renamed:
                 esUnaFecha = General.isDate(lcFecha)
             End If
             If esUnaFecha = True Then
-                d = CDate(lcFecha)
+                d = Date.ParseExact(lcFecha, "dd/MM/yyyy", New Globalization.CultureInfo("es-ES"))
                 If d > Date.Now Then
                     esUnaFecha = False
                 End If

@@ -168,9 +168,7 @@ Partial Public Class validarFINN
             ' empty report and a summary with zero errors.
             Select Case mvarTipo
                 Case "FIN06"
-                    ' validaRestoErrores() is evaluated as an argument, so it runs before
-                    ' leeFicheroFINN06 is entered.
-                    If Not leeFicheroFINN06(FullFile, validaRestoErrores()) Then
+                    If Not leeFicheroFINN06(FullFile, ValidarRestoErrores) Then
                     End If
                 Case "FIN98"
                     If Not leeFicheroFINN(FullFile) Then

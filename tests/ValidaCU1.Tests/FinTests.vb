@@ -1,0 +1,227 @@
+Imports System.Reflection
+Imports System.Text
+Imports System.Windows.Forms
+Imports System.Xml
+
+''' <summary>
+''' The FIN jobs as a user runs them. From frmVALCU1: "Validar FIN" ticked, the file chosen, Validar
+''' pressed (cmdValidar_Click: validarFINN.validaFINN, leeFicheroFINN or leeFicheroFINN06, then
+''' validaRestoErrores and generarInforme); with "Validar FXCC" and "FXCC dentro del FIN" ticked too,
+''' descargarFXCCDentroFIN first. From frmIncluirFXCC: the FIN and the FXCC folder chosen, Aceptar
+''' pressed (iniciarProceso).
+''' Datos/FIN: FIN98.txt (header 01, finca 11 of parcel 9872023VH5797S with its 12 and 15, trailer
+''' 90), FIN98_SinExpediente.txt (the same with blank expediente positions 540-552 of the finca),
+''' FIN06.xml (two uden: parcels 4521801YJ2742S and 4521802YJ2742S), FXCC/4521801YJ2742S (ASC, DXF
+''' and JPG of the first) and FIN06_FXCC.xml (FIN06.xml with that FXCC and image inside).
+''' </summary>
+Public Class FinTests
+    Implements IDisposable
+
+    Private Shared ReadOnly Datos As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Datos", "FIN")
+    Private Shared ReadOnly Ansi As Encoding = Encoding.GetEncoding(1252)
+    Private Const Catastro As String = "http://www.catastro.meh.es/"
+    Private Shared ReadOnly SinErrores As String = String.Join(ChrW(10), {"Errores LEVES:  0", "Errores GRAVES: 0", "Errores FATALES: 0"})
+
+    ''' <summary>
+    ''' Closes every modal window (MessageBox, dialog) opened while it lives, keeping its texts in
+    ''' Vistos, so that no test waits for a click.
+    ''' </summary>
+    Private Class Guarda
+        Implements IDisposable
+        Public ReadOnly Vistos As New List(Of String)
+        Private ReadOnly t As New System.Threading.Timer(AddressOf Mira, Nothing, 300, 300)
+        Private Sub Mira(o As Object)
+            Try
+                For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+                    If f.Modal OrElse f.GetType().Name.Contains("MessageBox") Then
+                        Dim txt = f.Text
+                        For Each c In f.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic).Where(Function(c1) c1.FieldType Is GetType(String))
+                            txt &= " | " & CStr(c.GetValue(f))
+                        Next
+                        SyncLock Vistos
+                            Vistos.Add(txt)
+                        End SyncLock
+                        f.BeginInvoke(New Action(AddressOf f.Close))
+                    End If
+                Next
+            Catch
+            End Try
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
+            t.Dispose()
+        End Sub
+    End Class
+
+    Private Shared Function Ctl(Of T As Control)(f As Form, nombre As String) As T
+        Return DirectCast(f.Controls.Find(nombre, True).Single(), T)
+    End Function
+
+    Private ReadOnly Carpetas As New List(Of String)
+
+    Private Function NuevaCarpeta() As String
+        Dim d = Path.Combine(Path.GetTempPath(), "fin" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Directory.CreateDirectory(d)
+        Carpetas.Add(d)
+        Return d
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each d In Carpetas
+            Directory.Delete(d, True)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Text of the result window (FrmVentanaMensajes, lines ended by LF) if it opened, "" otherwise;
+    ''' closes it.
+    ''' </summary>
+    Private Shared Function Ventana() As String
+        Dim texto = ""
+        For Each v In Application.OpenForms.OfType(Of FrmVentanaMensajes).ToList()
+            If v.Visible Then texto = Ctl(Of Label)(v, "LblMensajes").Text.Replace(ChrW(13), "")
+            v.Dispose()
+        Next
+        Return texto
+    End Function
+
+    ''' <summary>
+    ''' Presses Validar on frmVALCU1 with "Validar FIN" ticked and the given FIN; with fxcc,
+    ''' "Validar FXCC" and "FXCC dentro del FIN" too. Gives the texts of the windows it showed.
+    ''' </summary>
+    Private Function Valida(fin As String, trabajo As String, Optional fxcc As Boolean = False) As List(Of String)
+        Dim antes = G_DirectorioTemporal
+        G_DirectorioTemporal = NuevaCarpeta()
+        Using g As New Guarda, f As New frmVALCU1
+            Try
+                f.Show()
+                Ctl(Of CheckBox)(f, "chkValidarFXCU1").Checked = fxcc
+                Ctl(Of CheckBox)(f, "chkValidaFINN").Checked = True
+                If fxcc Then Ctl(Of RadioButton)(f, "optFXCCEnFIN").Checked = True
+                Ctl(Of TextBox)(f, "txtFicheroFINN").Text = fin
+                Ctl(Of TextBox)(f, "txtDirTrabajo").Text = trabajo
+                Ctl(Of TextBox)(f, "txtTolerancia").Text = "10"
+                Ctl(Of Button)(f, "cmdValidar").PerformClick()
+                Application.DoEvents()
+                Return g.Vistos.ToList()
+            Finally
+                G_DirectorioTemporal = antes
+            End Try
+        End Using
+    End Function
+
+    ''' <summary>The text of a report page, without its HTML.</summary>
+    Private Shared Function Pagina(fichero As String) As String
+        Return RegularExpressions.Regex.Replace(File.ReadAllText(fichero, Ansi).Replace("&nbsp;", " "), "<[^>]+>", " ")
+    End Function
+
+    <Fact>
+    Public Sub Fin98()
+        Dim trabajo = NuevaCarpeta()
+        Assert.Empty(Valida(Path.Combine(Datos, "FIN98.txt"), trabajo))
+        Assert.Equal(SinErrores, Ventana())
+        Assert.True(File.Exists(Path.Combine(trabajo, "ValFinn.log")))
+        Dim informe = Pagina(Path.Combine(trabajo, "ValidaFIN", "VistaParcelas.htm"))
+        Assert.Matches("2024000012345-9872023VH5797S\s+Ver datos del fichero\s+Informacion\s+Validación OK\s+Fin del Informe", informe)
+
+        trabajo = NuevaCarpeta()
+        Assert.Empty(Valida(Path.Combine(Datos, "FIN98_SinExpediente.txt"), trabajo))
+        Assert.Contains("Errores GRAVES: 4", Ventana())
+        informe = Pagina(Path.Combine(trabajo, "ValidaFIN", "VistaParcelas.htm"))
+        Assert.Contains("El expediente de la finca 9872023 VH5797S viene vacio", informe)
+        Assert.Contains("La superficie del solar es diferente a la suma de superficie de los regs. de suelo. Valor = 0", informe)
+        Assert.Contains("No se ha encontrado ningún registro de cargo para esta finca", informe)
+        Assert.DoesNotContain("Validación OK", informe)
+    End Sub
+
+    <Fact>
+    Public Sub Fin2006()
+        Dim trabajo = NuevaCarpeta()
+        Assert.Empty(Valida(Path.Combine(Datos, "FIN06.xml"), trabajo))
+        Assert.Equal(SinErrores, Ventana())
+        Dim informe = Pagina(Path.Combine(trabajo, "ValidaFIN", "VistaParcelas.htm"))
+        ' validaRestoErrores ran over what was read: each finca is marked valid.
+        Assert.Matches("12345-4521801YJ2742S\s+Ver datos del fichero\s+Informacion\s+Validación OK", informe)
+        Assert.Matches("12346-4521802YJ2742S\s+Ver datos del fichero\s+Informacion\s+Validación OK", informe)
+        Assert.Matches("Información EXP: 12346\s+Ver datos del fichero\s+Informacion\s+Tipo Expediente\s+: ALTU", informe)
+    End Sub
+
+    <Fact>
+    Public Sub FxccDentroDeFin2006()
+        Dim trabajo = NuevaCarpeta()
+        Dim vistos = Valida(Path.Combine(Datos, "FIN06_FXCC.xml"), trabajo, True)
+        Ventana()
+        Assert.DoesNotContain(vistos, Function(v) v.Contains("descargarFXCCDentroFIN") OrElse v.Contains("No se han encontrado ficheros FXCC"))
+        Dim origen = Path.Combine(Datos, "FXCC", "4521801YJ2742S", "4521801YJ2742S.")
+        Dim extraido = Path.Combine(trabajo, "FXCCs", "4521801YJ2742S", "4521801YJ2742S.")
+        Assert.Equal(File.ReadAllLines(origen & "ASC"), File.ReadAllLines(extraido & "ASC", Ansi))
+        Assert.Equal(File.ReadAllLines(origen & "DXF"), File.ReadAllLines(extraido & "DXF", Ansi))
+        Assert.Equal(File.ReadAllBytes(origen & "JPG"), File.ReadAllBytes(extraido & "JPG"))
+        ' The folder they were written to is then validated as a folder of FXCC.
+        Dim log = File.ReadAllText(Path.Combine(trabajo, "valcu1.log"), Ansi)
+        Assert.Contains("Comenzamos a procesar los ficheros 4521801YJ2742S.DXF y 4521801YJ2742S.ASC", log)
+    End Sub
+
+    ''' <summary>
+    ''' The program's main form (the default instance that Sub Main runs), whose work folder
+    ''' frmIncluirFXCC reads.
+    ''' </summary>
+    Private Shared Function Principal() As frmVALCU1
+        Dim formas = GetType(frmVALCU1).Assembly.GetType("ValidaCU1.My.MyProject").GetProperty("Forms", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+        Return DirectCast(formas.GetType().GetProperty("frmVALCU1").GetValue(formas), frmVALCU1)
+    End Function
+
+    ''' <summary>
+    ''' Presses Aceptar on frmIncluirFXCC with the FIN and the FXCC folder given, the main form's
+    ''' work folder set to trabajo. Gives the text of the result window.
+    ''' </summary>
+    Private Shared Function Genera(fin As String, carpetaFxcc As String, trabajo As String) As String
+        Dim principal = FinTests.Principal()
+        Try
+            principal.Show()
+            Ctl(Of TextBox)(principal, "txtDirTrabajo").Text = trabajo
+            Using g As New Guarda, f As New frmIncluirFXCC
+                f.Show()
+                Ctl(Of TextBox)(f, "txtFicheroFINN").Text = fin
+                Ctl(Of TextBox)(f, "txtDirFXCC").Text = carpetaFxcc
+                Ctl(Of Button)(f, "cmdValidar").PerformClick()
+                Application.DoEvents()
+                Return Ventana()
+            End Using
+        Finally
+            principal.Dispose()
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub GeneraFin2006ConFxcc()
+        Dim trabajo = NuevaCarpeta()
+        Assert.Equal(SinErrores, Genera(Path.Combine(Datos, "FIN06.xml"), Path.Combine(Datos, "FXCC"), trabajo))
+        Dim informe = Pagina(Path.Combine(trabajo, "GenerarFIN", "VistaParcelas.htm"))
+        Assert.Matches("12345 - 4521801YJ2742S\s+Ver datos del fichero\s+Informacion\s+Encontrada asociación entre el FXCC y el FIN\s+Informacion\s+Insertados ficheros ASC y DXF\s+Informacion\s+Insertada lista de imágenes 'LIMG'\s+Informacion\s+Insertado fichero 4521801YJ2742S.JPG\s+Fin del Informe", informe)
+
+        ' The result is a FIN 2006 that the schema takes, with the FXCC inside the first uden only.
+        Dim ajustes As New XmlReaderSettings With {.ValidationType = ValidationType.Schema}
+        ajustes.Schemas.Add(Catastro, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "finentrada.xsd"))
+        Dim doc As New XmlDocument
+        Using lector = XmlReader.Create(Path.Combine(trabajo, "resultadoFIN06.xml"), ajustes)
+            doc.Load(lector)
+        End Using
+        Dim ns As New XmlNamespaceManager(doc.NameTable)
+        ns.AddNamespace("c", Catastro)
+        Assert.Equal(1, doc.SelectNodes("//c:fxcc", ns).Count)
+        Dim elem = doc.SelectSingleNode("//c:uden[c:exp/c:rexpec='12345']/c:lelem/c:elemv", ns)
+        Dim origen = Path.Combine(Datos, "FXCC", "4521801YJ2742S", "4521801YJ2742S.")
+        Assert.Equal(File.ReadAllLines(origen & "ASC"), elem.SelectSingleNode("c:fxcc/c:asc", ns).InnerText.TrimEnd(ChrW(10)).Split(ChrW(10)))
+        Assert.Equal(File.ReadAllLines(origen & "DXF"), elem.SelectSingleNode("c:fxcc/c:dxf", ns).InnerText.TrimEnd(ChrW(10)).Split(ChrW(10)))
+        Assert.Equal("4521801YJ2742S.JPG", elem.SelectSingleNode("c:limg/c:img/c:nom", ns).InnerText)
+        Assert.Equal(File.ReadAllBytes(origen & "JPG"), Convert.FromBase64String(elem.SelectSingleNode("c:limg/c:img/c:foto", ns).InnerText))
+    End Sub
+
+    <Fact>
+    Public Sub GeneraFin2006SinFinValidoCuentaElError()
+        Dim trabajo = NuevaCarpeta()
+        Assert.Contains("Errores GRAVES: 1", Genera("", Path.Combine(Datos, "FXCC"), trabajo))
+        Assert.Matches("Errores\s+Ver datos del fichero\s+Grave\s+No se ha indicado un fichero FIN", Pagina(Path.Combine(trabajo, "GenerarFIN", "VistaParcelas.htm")))
+        Assert.Contains("Errores GRAVES: 1", Genera(Path.Combine(Datos, "NoExiste.xml"), Path.Combine(Datos, "FXCC"), NuevaCarpeta()))
+    End Sub
+End Class
