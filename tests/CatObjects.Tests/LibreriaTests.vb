@@ -20,11 +20,13 @@ Public Class LibreriaTests
     End Function
 
     <Fact>
-    Public Sub IntersectOverlayThroughTramificador()
+    Public Sub IntersectAndDifferenceThroughTramificador()
         Dim inter As Polygon = GeometryTests.Cuadrado(0, 0, 100).Intersect(GeometryTests.Cuadrado(50, 50, 100))
         Assert.Equal(2500, Math.Abs(inter.Area), 3)
         Assert.Equal(50, inter.Extent.Left, 3)
         Assert.Equal(100, inter.Extent.Top, 3)
+        Dim resto As Polygon = GeometryTests.Cuadrado(0, 0, 100).Difference(GeometryTests.Cuadrado(50, 50, 100))
+        Assert.Equal(7500, Math.Abs(resto.Area), 3)
     End Sub
 
     <Fact>
