@@ -440,7 +440,6 @@ Partial Public Class frmVALCU1
         Dim fotoepb As Xml.XmlElement
         Dim nodoNombre As Xml.XmlElement
         Dim nodoFoto As Xml.XmlElement
-        Dim nodoLiDatFoto As Xml.XmlNode
         Dim toByte() As Byte
         Dim fileStream As Stream
 

@@ -211,6 +211,14 @@ Public Module modFXCC
     End Function
 
     ''' <summary>
+    ''' The download service's address: the setting DireccionSede (Sigca, Settings), the Sede's by
+    ''' default.
+    ''' </summary>
+    Public Function DireccionSede() As String
+        Return General.GetSetting("Sigca", "Settings", "DireccionSede", "https://www.sedecatastro.gob.es/Cartografia/")
+    End Function
+
+    ''' <summary>
     ''' Downloads a parcel's package from the Sede: the FXCC with floors when conPlantas,
     ''' otherwise the generated FXCU1. When the download is missing or empty it returns Nothing,
     ''' not False, and sets motivoError. An exception returns False without a message. The
@@ -221,12 +229,11 @@ Public Module modFXCC
         Try
             Dim bytes As Byte()
 
-            ' The service's address is the setting DireccionSede (Sigca, Settings); the Sede's by default.
             If conPlantas Then
-                bytes = DownloadDataBytes(General.GetSetting("Sigca", "Settings", "DireccionSede", "https://www.sedecatastro.gob.es/Cartografia/") & "FXCC/DescargaFXCC.aspx?refcat=" & refCat & "&clave=CLAVE_SEDE_PLACEHOLDER", "GET")
+                bytes = DownloadDataBytes(DireccionSede() & "FXCC/DescargaFXCC.aspx?refcat=" & refCat & "&clave=CLAVE_SEDE_PLACEHOLDER", "GET")
 
             Else
-                bytes = DownloadDataBytes(General.GetSetting("Sigca", "Settings", "DireccionSede", "https://www.sedecatastro.gob.es/Cartografia/") & "GeneraFXCU1.aspx?refcat=" & refCat & "&clave=CLAVE_SEDE_PLACEHOLDER", "GET")
+                bytes = DownloadDataBytes(DireccionSede() & "GeneraFXCU1.aspx?refcat=" & refCat & "&clave=CLAVE_SEDE_PLACEHOLDER", "GET")
             End If
 
 

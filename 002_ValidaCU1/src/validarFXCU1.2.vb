@@ -319,8 +319,7 @@ Partial Public Class validarFXCU1
                         End If
                     Next
                 Else
-                    ' The service's address is the setting DireccionSede (Sigca, Settings); the Sede's by default.
-                    datos = DownloadDataBytes(General.GetSetting("Sigca", "Settings", "DireccionSede", "https://www.sedecatastro.gob.es/Cartografia/") & "FXCC/DescargaFXCC.aspx?refcat=" & refCat & "&clave=CLAVE_SERVICIO_PLACEHOLDER", "GET")
+                    datos = DownloadDataBytes(modFXCC.DireccionSede() & "FXCC/DescargaFXCC.aspx?refcat=" & refCat & "&clave=CLAVE_SERVICIO_PLACEHOLDER", "GET")
                     If datos Is Nothing Then
                         GenLog(sw, ListaDeErrores.ER_DescargaFXCCSede, " No se ha podido descargar el FXCC de la SEDE, bien porque no hay conexión, o bien porque no existe en la SEDE", elemento)
                         Exit Function
