@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
@@ -25,45 +24,23 @@ Public Class CruceTests
     ''' of its host: Spanish dates (the FIN reader turns its dates with CDate) and its temporary
     ''' folder (G_DirectorioTemporal), a new one, given back with the rest at the end.
     ''' </summary>
-    Private Class Guarda
-        Implements IDisposable
-        Public ReadOnly Vistos As New List(Of String)
+    Private Class GuardaCruce
+        Inherits Guarda
         Public ReadOnly Temp As String = Path.Combine(Path.GetTempPath(), "cruce" & Guid.NewGuid().ToString("N").Substring(0, 8))
-        Private ReadOnly t As New System.Threading.Timer(AddressOf Mira, Nothing, 300, 300)
         Private ReadOnly cultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         Private ReadOnly tempAntes As String = G_DirectorioTemporal
         Public Sub New()
+            MyBase.New(DialogResult.No)
             Directory.CreateDirectory(Temp)
             G_DirectorioTemporal = Temp
             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
         End Sub
-        Private Sub Mira(o As Object)
-            Try
-                For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                    If f.Modal OrElse f.GetType().Name.Contains("MessageBox") Then
-                        Dim txt = f.Text
-                        For Each c In f.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic).Where(Function(c1) c1.FieldType Is GetType(String))
-                            txt &= " | " & CStr(c.GetValue(f))
-                        Next
-                        SyncLock Vistos
-                            Vistos.Add(txt)
-                        End SyncLock
-                        f.BeginInvoke(New Action(Sub() f.DialogResult = DialogResult.No))
-                    End If
-                Next
-            Catch
-            End Try
-        End Sub
-        Public Sub Dispose() Implements IDisposable.Dispose
-            t.Dispose()
+        Public Overrides Sub Dispose()
+            MyBase.Dispose()
             Threading.Thread.CurrentThread.CurrentCulture = cultura
             G_DirectorioTemporal = tempAntes
         End Sub
     End Class
-
-    Private Shared Function Ctl(Of T As Control)(f As Form, nombre As String) As T
-        Return DirectCast(f.Controls.Find(nombre, True).Single(), T)
-    End Function
 
     Private Shared Function Texto(ruta As String) As String
         Return Regex.Replace(File.ReadAllText(ruta, Ansi), "(<[^>]*>|&nbsp;|\s)+", " ")
@@ -90,7 +67,7 @@ Public Class CruceTests
     ''' </summary>
     <Fact>
     Public Sub CruceFinFxccEscribeCruceYResumen()
-        Using g As New Guarda, f As New frmVALCU1
+        Using g As New GuardaCruce, f As New frmVALCU1
             Dim trabajo = g.Temp
             f.Show()
             Cruza(f, "Coinciden", trabajo)
@@ -137,7 +114,7 @@ Public Class CruceTests
     ''' </summary>
     <Fact>
     Public Sub VerInformeFiltraElLogPorNivel()
-        Using g As New Guarda
+        Using g As New GuardaCruce
             Dim f = VerInforme(Path.Combine(Datos, "valcu1.log"))
             Try
                 Assert.Equal({"Leve en 9872023VH5797S", "Grave en 9872024VH5797S", "Fatal en 9872024VH5797S"}, Lineas(f))
@@ -153,7 +130,7 @@ Public Class CruceTests
     ''' <summary>Imprimir writes listado.pdf in the temporary folder with the lines shown, one a line.</summary>
     <Fact>
     Public Sub ImprimirEscribeLasLineasMostradasEnElPdf()
-        Using g As New Guarda
+        Using g As New GuardaCruce
             Dim f = VerInforme(Path.Combine(Datos, "valcu1.log"))
             Try
                 Ctl(Of CheckBox)(f, "chkNivelErrorFatal").Checked = False

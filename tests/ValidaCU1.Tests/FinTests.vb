@@ -15,61 +15,12 @@ Imports System.Xml
 ''' and JPG of the first) and FIN06_FXCC.xml (FIN06.xml with that FXCC and image inside).
 ''' </summary>
 Public Class FinTests
-    Implements IDisposable
+    Inherits ConCarpetas
 
     Private Shared ReadOnly Datos As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Datos", "FIN")
     Private Shared ReadOnly Ansi As Encoding = Encoding.GetEncoding(1252)
     Private Const Catastro As String = "http://www.catastro.meh.es/"
     Private Shared ReadOnly SinErrores As String = String.Join(ChrW(10), {"Errores LEVES:  0", "Errores GRAVES: 0", "Errores FATALES: 0"})
-
-    ''' <summary>
-    ''' Closes every modal window (MessageBox, dialog) opened while it lives, keeping its texts in
-    ''' Vistos, so that no test waits for a click.
-    ''' </summary>
-    Private Class Guarda
-        Implements IDisposable
-        Public ReadOnly Vistos As New List(Of String)
-        Private ReadOnly t As New System.Threading.Timer(AddressOf Mira, Nothing, 300, 300)
-        Private Sub Mira(o As Object)
-            Try
-                For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                    If f.Modal OrElse f.GetType().Name.Contains("MessageBox") Then
-                        Dim txt = f.Text
-                        For Each c In f.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic).Where(Function(c1) c1.FieldType Is GetType(String))
-                            txt &= " | " & CStr(c.GetValue(f))
-                        Next
-                        SyncLock Vistos
-                            Vistos.Add(txt)
-                        End SyncLock
-                        f.BeginInvoke(New Action(AddressOf f.Close))
-                    End If
-                Next
-            Catch
-            End Try
-        End Sub
-        Public Sub Dispose() Implements IDisposable.Dispose
-            t.Dispose()
-        End Sub
-    End Class
-
-    Private Shared Function Ctl(Of T As Control)(f As Form, nombre As String) As T
-        Return DirectCast(f.Controls.Find(nombre, True).Single(), T)
-    End Function
-
-    Private ReadOnly Carpetas As New List(Of String)
-
-    Private Function NuevaCarpeta() As String
-        Dim d = Path.Combine(Path.GetTempPath(), "fin" & Guid.NewGuid().ToString("N").Substring(0, 8))
-        Directory.CreateDirectory(d)
-        Carpetas.Add(d)
-        Return d
-    End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each d In Carpetas
-            Directory.Delete(d, True)
-        Next
-    End Sub
 
     ''' <summary>
     ''' Text of the result window (FrmVentanaMensajes, lines ended by LF) if it opened, "" otherwise;

@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports System.Text
 Imports System.Windows.Forms
 
@@ -10,43 +9,10 @@ Imports System.Windows.Forms
 ''' ASC line 23 not a number, built surface not lines 24 + 25, PG-LP outline left open).
 ''' </summary>
 Public Class FxccTests
-    Implements IDisposable
+    Inherits ConCarpetas
 
     Private Shared ReadOnly Datos As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Datos", "FXCC")
     Private Shared ReadOnly Ansi As Encoding = Encoding.GetEncoding(1252)
-
-    ''' <summary>
-    ''' Closes every modal window (MessageBox, dialog) opened under Xvfb while it lives, keeping
-    ''' its texts in Vistos, so that no test waits for a click.
-    ''' </summary>
-    Private Class Guarda
-        Implements IDisposable
-        Public ReadOnly Vistos As New List(Of String)
-        Private ReadOnly t As System.Threading.Timer
-        Public Sub New()
-            t = New System.Threading.Timer(AddressOf Mira, Nothing, 300, 300)
-        End Sub
-        Private Sub Mira(o As Object)
-            Try
-                For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                    If f.Modal OrElse f.GetType().Name.Contains("MessageBox") Then
-                        Dim txt = f.Text
-                        For Each c In f.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic).Where(Function(c1) c1.FieldType Is GetType(String))
-                            txt &= " | " & CStr(c.GetValue(f))
-                        Next
-                        SyncLock Vistos
-                            Vistos.Add(txt)
-                        End SyncLock
-                        f.BeginInvoke(New Action(AddressOf f.Close))
-                    End If
-                Next
-            Catch
-            End Try
-        End Sub
-        Public Sub Dispose() Implements IDisposable.Dispose
-            t.Dispose()
-        End Sub
-    End Class
 
     ''' <summary>
     ''' What a run from the form left: the form enabled again, the texts of the windows it showed,
@@ -58,25 +24,6 @@ Public Class FxccTests
         Public Dialogos As List(Of String)
         Public Temp As String
     End Class
-
-    Private Shared Function Ctl(Of T As Control)(f As Form, nombre As String) As T
-        Return DirectCast(f.Controls.Find(nombre, True).Single(), T)
-    End Function
-
-    Private ReadOnly Carpetas As New List(Of String)
-
-    Private Function NuevaCarpeta() As String
-        Dim d = Path.Combine(Path.GetTempPath(), "fxcc" & Guid.NewGuid().ToString("N").Substring(0, 8))
-        Directory.CreateDirectory(d)
-        Carpetas.Add(d)
-        Return d
-    End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each d In Carpetas
-            Directory.Delete(d, True)
-        Next
-    End Sub
 
     Private Function Valida(origen As String, zip As Boolean, trabajo As String, Optional opciones As Action(Of Form) = Nothing) As Resultado
         Dim r As New Resultado With {.Temp = NuevaCarpeta()}
