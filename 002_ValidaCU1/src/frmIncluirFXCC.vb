@@ -7,7 +7,7 @@ Imports System.IO
 Public Class frmIncluirFXCC
 
     Private Sub cmdCancelar_Click(sender As Object, e As EventArgs) Handles cmdCancelar.Click
-        Me.Dispose()
+        Me.Close()
     End Sub
 
     Private Sub cmdExaminarFINN_Click(sender As Object, e As EventArgs) Handles cmdExaminarFINN.Click
@@ -77,10 +77,10 @@ Public Class frmIncluirFXCC
 
             Me.Cursor = Cursors.Default
             Me.Enabled = True
-            ' Both this form and the progress form are disposed before the result window is shown.
+            ' The progress form is disposed and this one closed before the result window is shown.
             ' FrmVentanaMensajes is a separate form, so Show still works.
             frmPaciencia.Dispose()
-            Me.Dispose()
+            Me.Close()
 
             FrmVentanaMensajes.Show()
 

@@ -234,12 +234,12 @@ Partial Public Class validarFINN
         Dim clave As String = Trim(rows(0).Item("EXPCATASTRAL")) & "-" & rows(0).Item("PCATASTRAL1") & rows(0).Item("PCATASTRAL2")
 
         For Each error_ As Object In errores
-            ' Each entry ends in ":" plus a three-digit code, so the last 4 characters are cut off
-            ' and the last 3 are parsed as the number. For example, "...Valor: X:021" gives the
-            ' message "...Valor: X" and error 21. Any new errores.Add must keep this ending, or
-            ' the split breaks and the error handler takes over.
-            Dim mensaje As String = Trim(Left(error_, Len(error_) - 4))
-            Dim numerror As Integer = CLng(Right(error_, 3))
+            ' Each entry ends in ":" plus the name of a ListaDeErrores member, so the text is cut at
+            ' the last ":" and the name after it gives the number. For example, "...Valor:
+            ' X:ER_021" gives the message "...Valor: X" and error ER_021 (25). Any new errores.Add
+            ' must keep this ending, or the split breaks and the error handler takes over.
+            Dim mensaje As String = Trim(Left(error_, InStrRev(error_, ":") - 1))
+            Dim numerror As Integer = [Enum].Parse(GetType(ListaDeErrores), Mid(error_, InStrRev(error_, ":") + 1))
             erroreshtml.insertaLinea(numerror, mensaje, clave)
         Next
         errores = Nothing

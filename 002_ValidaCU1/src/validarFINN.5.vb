@@ -198,11 +198,11 @@ Partial Public Class validarFINN
 
         'bueno con esto sacamos los errores que tuviera
         For Each incidencia As Object In colErrores
-            ' Each queued message ends in ":" plus a three-digit code. Len-4 drops those four
-            ' characters and Right(...,3) reads the code, so "...Valor: X:039" reports "...Valor:
-            ' X" under error 39.
-            Dim cadenaDatos As String = Trim(Left(incidencia, Len(incidencia) - 4))
-            Dim nError As Integer = CLng(Right(incidencia, 3))
+            ' Each queued message ends in ":" plus the name of a ListaDeErrores member. The text
+            ' is cut at the last ":" and the name read as that member, so "...Valor: X:ER_039"
+            ' reports "...Valor: X" under ER_039 (43).
+            Dim cadenaDatos As String = Trim(Left(incidencia, InStrRev(incidencia, ":") - 1))
+            Dim nError As Integer = [Enum].Parse(GetType(ListaDeErrores), Mid(incidencia, InStrRev(incidencia, ":") + 1))
             erroreshtml.insertaLinea(nError, cadenaDatos, b)
         Next
         colErrores = Nothing

@@ -428,12 +428,11 @@ Partial Public Class validarFINN
         For Each datosRare In col
             Dim sobra As String
             Dim cod As Integer
-            ' Each col entry has the form "message:NNN", so the last four characters, the colon
-            ' and the three-digit code, are cut off to leave the message. For example "... Valor:
-            ' 12A:005" gives message "... Valor: 12A" and code 5.
-            sobra = modCadenas.Trim(modCadenas.Left(datosRare, modCadenas.Len(datosRare) - 4))
-            ' Three digits always fit in the Integer, so this conversion cannot overflow.
-            cod = CLng(modCadenas.Right(datosRare, 3))
+            ' Each col entry has the form "message:ER_xxx", so the text is cut at the last colon to
+            ' leave the message, and the ListaDeErrores member named after it gives the code. For
+            ' example "... Valor: 12A:ER_Sintaxis" gives message "... Valor: 12A" and code 1.
+            sobra = modCadenas.Trim(modCadenas.Left(datosRare, InStrRev(datosRare, ":") - 1))
+            cod = [Enum].Parse(GetType(ListaDeErrores), modCadenas.Mid(datosRare, InStrRev(datosRare, ":") + 1))
             erroreshtml.insertaLinea(cod, sobra, nombreFichero)
         Next
         col = Nothing

@@ -498,7 +498,7 @@ Partial Public Class validarFXCU1
         erroreshtml.setElemListaErrores(54, listaErrores(54).Descripcion, listaErrores(54).Nivel)
 
         listaErrores(55).Nivel = LEVEL_ERROR.LEVEL_AVISO
-        listaErrores(55).Descripcion = "La diferencia de superficie del ASC y el DXF supera la tolerancia"
+        listaErrores(55).Descripcion = "El FXCC trae fotos sin cabecera EXIF o sin datos GPS"
         erroreshtml.setElemListaErrores(55, listaErrores(55).Descripcion, listaErrores(55).Nivel)
     End Function
 

@@ -9,8 +9,9 @@ Imports System.Xml
 ''' validaRestoErrores and generarInforme); with "Validar FXCC" and "FXCC dentro del FIN" ticked too,
 ''' descargarFXCCDentroFIN first. From frmIncluirFXCC: the FIN and the FXCC folder chosen, Aceptar
 ''' pressed (iniciarProceso).
-''' Datos/FIN: FIN98.txt (header 01, finca 11 of parcel 9872023VH5797S with its 12 and 15, trailer
-''' 90), FIN98_SinExpediente.txt (the same with blank expediente positions 540-552 of the finca),
+''' Datos/FIN: FIN98.txt (header 01, finca 11 of parcel 9872023VH5797S with its 12, of fachada type
+''' "ZZ", and 15, of personalidad "X", trailer 90), FIN98_SinExpediente.txt (the same with fachada
+''' "FA", personalidad "F" and blank expediente positions 540-552 of the finca),
 ''' FIN06.xml (two uden: parcels 4521801YJ2742S and 4521802YJ2742S), FXCC/4521801YJ2742S (ASC, DXF
 ''' and JPG of the first) and FIN06_FXCC.xml (FIN06.xml with that FXCC and image inside).
 ''' </summary>
@@ -69,10 +70,12 @@ Public Class FinTests
     Public Sub Fin98()
         Dim trabajo = NuevaCarpeta()
         Assert.Empty(Valida(Path.Combine(Datos, "FIN98.txt"), trabajo))
-        Assert.Equal(SinErrores, Ventana())
+        Assert.Equal(String.Join(ChrW(10), {"Errores LEVES:  2", "Errores GRAVES: 1", "Errores FATALES: 0"}), Ventana())
         Assert.True(File.Exists(Path.Combine(trabajo, "ValFinn.log")))
         Dim informe = Pagina(Path.Combine(trabajo, "ValidaFIN", "VistaParcelas.htm"))
-        Assert.Matches("2024000012345-9872023VH5797S\s+Ver datos del fichero\s+Informacion\s+Validación OK\s+Fin del Informe", informe)
+        ' The faulty fields of the 12 and the 15 come out with their own messages and levels.
+        Assert.Matches("2024000012345-9872023VH5797S\s+Ver datos del fichero\s+Leve\s+Reg. de suelo: El campo: 'Tipo de fachada' contiene un valor distinto de los permitidos\s+Leve\s+Reg. Cargos: El campo: 'Personalidad \(F/J/E\)' contiene un valor no válido. Valor: X\s+Grave\s+No hay al menos un elemento de suelo de fachada \(FA\) para esta finca\s+Fin del Informe", informe)
+        Assert.DoesNotContain("FATAL", informe)
 
         trabajo = NuevaCarpeta()
         Assert.Empty(Valida(Path.Combine(Datos, "FIN98_SinExpediente.txt"), trabajo))
@@ -122,20 +125,23 @@ Public Class FinTests
     End Function
 
     ''' <summary>
-    ''' Presses Aceptar on frmIncluirFXCC with the FIN and the FXCC folder given, the main form's
-    ''' work folder set to trabajo. Gives the text of the result window.
+    ''' Presses Aceptar on frmIncluirFXCC, shown modal over the main form as its menu shows it, with
+    ''' the FIN and the FXCC folder given, the main form's work folder set to trabajo. Gives the text
+    ''' of the result window.
     ''' </summary>
     Private Shared Function Genera(fin As String, carpetaFxcc As String, trabajo As String) As String
         Dim principal = FinTests.Principal()
         Try
             principal.Show()
             Ctl(Of TextBox)(principal, "txtDirTrabajo").Text = trabajo
-            Using g As New Guarda, f As New frmIncluirFXCC
-                f.Show()
+            Using f As New frmIncluirFXCC, g As New Guarda
                 Ctl(Of TextBox)(f, "txtFicheroFINN").Text = fin
                 Ctl(Of TextBox)(f, "txtDirFXCC").Text = carpetaFxcc
-                Ctl(Of Button)(f, "cmdValidar").PerformClick()
+                AddHandler f.Shown, Sub() f.BeginInvoke(New Action(AddressOf Ctl(Of Button)(f, "cmdValidar").PerformClick))
+                f.ShowDialog(principal)
                 Application.DoEvents()
+                ' Once the dialog has ended, the main form takes input again.
+                Assert.True(principal.Enabled)
                 Return Ventana()
             End Using
         Finally
