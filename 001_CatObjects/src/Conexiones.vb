@@ -964,7 +964,7 @@ rellenar1:
                     End If
             End Select
         Next
-        ' NMEA writes the checksum in upper case; modCadenas.Hex would give lower case.
-        Return Microsoft.VisualBasic.Conversion.Hex(myChecksum)
+        ' NMEA writes the checksum as two hex digits in upper case; modCadenas.Hex would give lower case.
+        Return Microsoft.VisualBasic.Conversion.Hex(myChecksum).PadLeft(2, "0"c)
     End Function
 End Module

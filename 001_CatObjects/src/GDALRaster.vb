@@ -41,7 +41,7 @@ Friend Class GDALRaster
             ShowDebug("tmpGDAL.SetConfigOption(GDAL_GEOREF_SOURCES, INTERNAL, WORLDFILE)")
             ' Must be set before Open, because GDAL reads the georeference sources when it opens
             ' the dataset.
-            OSGeo.GDAL.Gdal.SetConfigOption("GDAL_GEOREF_SOURCES", "INTERNAL, WORLDFILE")
+            OSGeo.GDAL.Gdal.SetConfigOption("GDAL_GEOREF_SOURCES", "INTERNAL,WORLDFILE")
             If UCase(Right(FileOrigen, 3)) = "ECW" Then
                 ShowDebug("Leer Proyeccion ECW")
                 ' Tiene que hacerse asi, porque llamar a SRS da errores de memoria

@@ -344,9 +344,12 @@ Public Module General
 
     Public Function CreateObject(ByVal ProgId As String, Optional ByVal ServerName As String = "") As Object
         Try
-            ' ServerName is ignored. An unknown ProgID makes the type Nothing, and the call
-            ' returns Nothing.
-            Return Activator.CreateInstance(System.Type.GetTypeFromProgID(ProgId))
+            ' There is no COM: a class of the program whose ProgId attribute or full name fits is
+            ' made. ServerName is ignored. None fitting gives Nothing.
+            Dim tipo = AppDomain.CurrentDomain.GetAssemblies().SelectMany(Function(a) a.GetTypes()).FirstOrDefault(
+                Function(t) UCase(t.FullName) = UCase(ProgId) OrElse
+                    t.GetCustomAttributes(GetType(System.Runtime.InteropServices.ProgIdAttribute), False).Any(Function(p) UCase(p.Value) = UCase(ProgId)))
+            Return If(tipo Is Nothing, Nothing, Activator.CreateInstance(tipo))
         Catch ex As System.Exception
             Return Nothing
         End Try

@@ -200,7 +200,8 @@ Public Class RecSetDXF
     End Sub
 
     Public Overrides Sub MoveFirst()
-
+        mvarNReg = 0
+        MoveNext()
     End Sub
 
 

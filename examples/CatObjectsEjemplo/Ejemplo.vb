@@ -1,8 +1,8 @@
 ''' <summary>
 ''' CatObjects used as a library, without ValidaCU1: geometry and overlays, a shapefile made,
 ''' opened, queried and read, a GML read through GDAL/OGR, an image with its world file, a map
-''' drawn into a PNG, a printed document, triangle transforms and JSON, and a GPS log. Reads the
-''' files in Datos\ beside the program and writes its results to salida\.
+''' with the image drawn into a PNG, a printed document, triangle transforms and JSON, and a GPS
+''' log. Reads the files in Datos\ beside the program and writes its results to salida\.
 ''' </summary>
 Module Ejemplo
 
@@ -10,12 +10,14 @@ Module Ejemplo
     ReadOnly Salida As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "salida")
 
     Sub Main()
+        ' Salida en UTF-8 aunque el sistema no tenga la locale es_ES con la que se arranca
+        Console.OutputEncoding = New Text.UTF8Encoding(False)
         Directory.CreateDirectory(Salida)
         Geometria()
         Dim capa = Shapefile()
         VectorGDAL()
-        Raster()
-        Dibujo(capa)
+        Dim orto = Raster()
+        Dibujo(capa, orto)
         Impresion()
         Transformaciones()
         GPS()
@@ -99,7 +101,7 @@ Module Ejemplo
         Console.WriteLine("extensión {0},{1} - {2},{3}", poligonos.Extent.Left, poligonos.Extent.Bottom, poligonos.Extent.Right, poligonos.Extent.Top)
     End Sub
 
-    Sub Raster()
+    Function Raster() As ImageLayer
         Console.WriteLine("== Imagen con world file")
         Dim imagen = Path.Combine(Salida, "orto.png")
         Using bmp As New Drawing.Bitmap(50, 20)
@@ -108,16 +110,18 @@ Module Ejemplo
             End Using
             bmp.Save(imagen, Drawing.Imaging.ImageFormat.Png)
         End Using
-        ' 5 m por píxel, esquina superior izquierda en 440000,4474200
-        File.WriteAllLines(Path.ChangeExtension(imagen, ".pgw"), {"5", "0", "0", "-5", "440002.5", "4474197.5"})
+        ' 5 m por píxel, esquina superior izquierda en 440000,4474200; la librería busca el world
+        ' file con la extensión en mayúsculas y lee sus números en la cultura actual (española)
+        File.WriteAllLines(Path.ChangeExtension(imagen, ".PGW"), {"5", "0", "0", "-5", "440002.5", "4474197.5"})
         Dim capa = Conexiones.ConectaImageFile(imagen, True)
         Console.WriteLine("{0}: válida {1}, extensión {2},{3} - {4},{5}", capa.Name, capa.Valid,
                           capa.Extent.Left, capa.Extent.Bottom, capa.Extent.Right, capa.Extent.Top)
         Dim h = capa.HelmertJPGW
         Console.WriteLine("píxel → terreno: X = {0}·col + {1}·fila + {2}, Y = {3}·col + {4}·fila + {5}", h.AX, h.BX, h.cx, h.AY, h.BY, h.cy)
-    End Sub
+        Return capa
+    End Function
 
-    Sub Dibujo(capa As MapLayer)
+    Sub Dibujo(capa As MapLayer, orto As ImageLayer)
         Console.WriteLine("== Dibujo")
         Dim usos As New ValueMapRenderer With {.Field = "USO", .SymbolType = SymbolTypeConstants.moFillSymbol, .ValueCount = 2}
         usos.Value(0) = "Residencial" : usos.Symbol(0).Color = General.RGB(230, 120, 90)
@@ -129,12 +133,14 @@ Module Ejemplo
         grupo.Add(rotulos)
         capa.Renderer = grupo
 
-        Dim extension = capa.Extent
-        Using bmp As New Drawing.Bitmap(500, 320)
+        ' Las parcelas y, por encima, la imagen hasta su borde superior
+        Dim extension As New Rectangle With {.Left = capa.Extent.Left, .Bottom = capa.Extent.Bottom, .Right = capa.Extent.Right, .Top = orto.Extent.Top}
+        Using bmp As New Drawing.Bitmap(500, 400)
             Dim prn As New ObjPrinter
             prn.Lienzo = Drawing.Graphics.FromImage(bmp)
             prn.Lienzo.Clear(Drawing.Color.White)
             ' Escala 5000: 10000 / 5000 = 2 unidades de lienzo (píxeles) por metro
+            orto.DibujaImagen(prn, 0, 0, bmp.Width, bmp.Height, extension, 5000)
             capa.DibujaImagen(prn, 0, 0, bmp.Width, bmp.Height, extension, 5000)
             prn.Lienzo.Dispose()
             bmp.Save(Path.Combine(Salida, "mapa.png"), Drawing.Imaging.ImageFormat.Png)

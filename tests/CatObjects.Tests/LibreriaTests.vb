@@ -86,19 +86,49 @@ Public Class LibreriaTests
         Assert.Equal("Manzana 1", textos.SearchExpression("").fields("TEXT").Value)
     End Sub
 
+    ''' <summary>
+    ''' Reads a DXF layer to its end and back through MoveFirst, which was empty for DXF layers.
+    ''' </summary>
+    <Fact>
+    Public Sub DxfLinesReadAgainAfterMoveFirst()
+        Dim areas, lineas, textos, puntos As MapLayer
+        Assert.True(Conexiones.conectaLayersDXF(Path.Combine(Datos, "caminos.dxf"), areas, lineas, textos, puntos, False))
+        Dim rs = lineas.SearchExpression("")
+        Do Until rs.EOF : rs.MoveNext() : Loop
+        rs.MoveFirst()
+        Dim tabla = rs.GetDataTable()
+        Assert.Equal(2, tabla.Rows.Count)
+        Assert.Equal(50, CType(tabla.Rows(1)("SHAPE"), Line).Extent.Top, 6)
+    End Sub
+
+    ''' <summary>
+    ''' A TIF, red on the left and blue on the right, placed and drawn by its world file, which
+    ''' GDAL ignored with a space in GDAL_GEOREF_SOURCES (the extent came in pixels).
+    ''' </summary>
     <Fact>
     Public Sub ImageLayerPlacedByItsWorldFile()
-        Dim imagen = Path.Combine(Carpeta, "orto.png")
-        Using bmp As New Drawing.Bitmap(50, 20)
-            bmp.Save(imagen, Drawing.Imaging.ImageFormat.Png)
+        Dim imagen = Path.Combine(Carpeta, "orto.tif")
+        Using bmp As New Drawing.Bitmap(40, 20)
+            Using g = Drawing.Graphics.FromImage(bmp)
+                g.Clear(Drawing.Color.Red)
+                g.FillRectangle(Drawing.Brushes.Blue, 20, 0, 20, 20)
+            End Using
+            bmp.Save(imagen, Drawing.Imaging.ImageFormat.Tiff)
         End Using
-        File.WriteAllLines(Path.Combine(Carpeta, "orto.pgw"), {"5", "0", "0", "-5", "440002.5", "4474197.5"})
+        File.WriteAllLines(Path.Combine(Carpeta, "orto.TFW"), {"10", "0", "0", "-10", "440005", "4474195"})
         Dim capa = Conexiones.ConectaImageFile(imagen, True)
         Assert.True(capa.Valid)
         Assert.Equal(440000, capa.Extent.Left, 3)
-        Assert.Equal(4474100, capa.Extent.Bottom, 3)
-        Assert.Equal(440250, capa.Extent.Right, 3)
+        Assert.Equal(4474000, capa.Extent.Bottom, 3)
+        Assert.Equal(440400, capa.Extent.Right, 3)
         Assert.Equal(4474200, capa.Extent.Top, 3)
+        Using bmp As New Drawing.Bitmap(200, 100)
+            Dim prn As New ObjPrinter With {.Lienzo = Drawing.Graphics.FromImage(bmp)}
+            capa.DibujaImagen(prn, 0, 0, 200, 100, capa.Extent, 5000)
+            prn.Lienzo.Dispose()
+            Assert.Equal(Drawing.Color.Red.ToArgb(), bmp.GetPixel(50, 50).ToArgb())
+            Assert.Equal(Drawing.Color.Blue.ToArgb(), bmp.GetPixel(150, 50).ToArgb())
+        End Using
     End Sub
 
     ''' <summary>
@@ -191,13 +221,14 @@ Public Class LibreriaTests
 
     ''' <summary>
     ''' Also catches the checksum compared in lower case, which dropped the $GPGSA line ("*3D") and
-    ''' with it the DOP.
+    ''' with it the DOP, and the checksum below 0x10 given with one digit, which dropped the last
+    ''' fix ("*0F").
     ''' </summary>
     <Fact>
     Public Sub GpsLogBecomesALayer()
         Dim capa = Conexiones.ConectaFicheroGPS(Path.Combine(Datos, "ruta.nmea"), 30)
         Dim tabla = capa.SearchExpression("").GetDataTable()
-        Assert.Equal(5, tabla.Rows.Count)
+        Assert.Equal(6, tabla.Rows.Count)
         Assert.Equal(0.9, CDbl(tabla.Rows(0)("DOP")), 6)
         Dim centro = CType(tabla.Rows(0)("SHAPE"), Line).Extent.center
         Assert.Equal(440612.73, centro.X, 1)
