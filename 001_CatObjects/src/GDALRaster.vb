@@ -38,7 +38,7 @@ Friend Class GDALRaster
             tmpGDAL = New OSGeo.GDAL.Gdal()
             ' ** GDAL 1.10 ** no lee correctamente las coordenadas del mundo
             ' ** Si se quita la siguiente linea, no se lee correctamente el fichero ECW
-            ShowDebug("tmpGDAL.SetConfigOption(GDAL_GEOREF_SOURCES, INTERNAL, WORLDFILE)")
+            ShowDebug("tmpGDAL.SetConfigOption(GDAL_GEOREF_SOURCES, INTERNAL,WORLDFILE)")
             ' Must be set before Open, because GDAL reads the georeference sources when it opens
             ' the dataset.
             OSGeo.GDAL.Gdal.SetConfigOption("GDAL_GEOREF_SOURCES", "INTERNAL,WORLDFILE")
