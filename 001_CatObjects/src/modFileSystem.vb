@@ -1363,8 +1363,11 @@ ErrorHandler:
     ''' <summary>
     ''' Process.Start returns Nothing when no new process is started, for example when an existing
     ''' one handles the file, and that also gives False. Missing files raise to the caller.
+    ''' Mono's Process.Start of a document never reaches xdg-open, so on Linux the file (its
+    ''' backslashes as slashes) goes to xdg-open itself, neither waited for nor its exit code read.
     ''' </summary>
     Public Function AbrirConProgramaAsociado(NombreFichero As String) As Boolean
+        If Environment.OSVersion.Platform = PlatformID.Unix Then Return Process.Start(New ProcessStartInfo("xdg-open", """" & Replace(NombreFichero, "\", "/") & """") With {.UseShellExecute = False}) IsNot Nothing
         If Process.Start(NombreFichero) Is Nothing Then
             Return (False)
         Else
@@ -1392,7 +1395,7 @@ ErrorHandler:
         If EstamosEnCitrix() Then
             Process.Start("C:\Program Files (x86)\Citrix\System32\iexplore.exe", Pagina)
         Else
-            Process.Start(Pagina)
+            AbrirConProgramaAsociado(Pagina)
         End If
     End Sub
 

@@ -226,7 +226,7 @@ Partial Public Module Accesorios
                         End If
                     End If
                     If G_GoogleEarthInstalado = 1 Then
-                        Process.Start(sFichKML)
+                        AbrirConProgramaAsociado(sFichKML)
                     Else
                         'Se solicita el nombre del fichero de salida
                         Dim sdf As New SaveFileDialog

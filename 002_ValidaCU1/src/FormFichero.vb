@@ -186,7 +186,7 @@ ERROR1:
             If RichTextBox1.Visible = True Then
                 ' The text goes through richtext.txt in the temp folder, which is overwritten on
                 ' each print.
-                RichTextBox1.SaveFile(GetDirTemp() & "richtext.txt", RichTextBoxStreamType.PlainText)
+                File.WriteAllText(GetDirTemp() & "richtext.txt", RichTextBox1.Text, System.Text.Encoding.GetEncoding(1252))
                 objStreamReader = New StreamReader(GetDirTemp() & "richtext.txt", System.Text.Encoding.GetEncoding(1252))
                 While objStreamReader.EndOfStream <> True
                     FileTexto1 = FileTexto1 & objStreamReader.ReadLine & vbCrLf
@@ -210,7 +210,7 @@ ERROR1:
             If MessageBox.Show("Generación del listado completa. ¿Desea ver el fichero PDF resultante?",
              "SIGCA3", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.Yes Then
                 ' Same path as BaseName above; it opens in the shell's default program for PDF.
-                System.Diagnostics.Process.Start(GetDirTemp() & "listado.pdf")
+                AbrirConProgramaAsociado(GetDirTemp() & "listado.pdf")
             End If
             Exit Sub
         Catch ex As System.Exception

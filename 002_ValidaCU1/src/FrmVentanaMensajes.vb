@@ -82,7 +82,7 @@ Public Class FrmVentanaMensajes
                 Dim p As New System.Diagnostics.Process()
                 ' With a file path, the shell opens it in the program associated with its
                 ' extension.
-                Process.Start(Me.G_Ficherolog)
+                AbrirConProgramaAsociado(Me.G_Ficherolog)
             End If
         Catch ex As Exception
             MessageBox.Show("Error abriendo el fichero " & G_Ficherolog, "No se puede mostrar el documento", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -94,9 +94,9 @@ Public Class FrmVentanaMensajes
         ' Lanza en el navegador el informe en formato HTML
         Try
             Dim RutaONavegador As String = Me.rutaInformeHTML
-            ' A path or URL opens in the default browser. A missing file throws and ShowError
-            ' reports it.
-            Process.Start(RutaONavegador)
+            ' A path or URL opens in the default browser (through xdg-open under Mono, where a missing
+            ' file is xdg-open's own failure). Elsewhere a missing file throws and ShowError reports it.
+            AbrirConProgramaAsociado(RutaONavegador)
 
         Catch ex As Exception
             ShowError("cmdInformesHTML_Click", ex, False)

@@ -389,8 +389,8 @@ Partial Public Class frmVALCU1
                 strCabeceraHTML = fichHTMLApertura(tipo1, tipo2, tipo3, nombreInformeFXCU, nombreInformeFINN, nombreCruce, validacionFINN.mvarTipo, i, numFincas, numRefCat)
                 strArchivoResultado.WriteLine(strCabeceraHTML)
                 strArchivoResultado.Close()
-                ' Opens the summary in the program associated with .htm files.
-                Process.Start(pathValida)
+                ' Opens the summary in the program associated with .htm files (xdg-open under Mono).
+                AbrirConProgramaAsociado(pathValida)
             End If
 
 

@@ -643,20 +643,20 @@ Public Class gestorErrores
 
     End Function
     ''' <summary>
-    ''' The names are lower case while the files are written as VistaParcelas.htm and so on. They
-    ''' match only on a case-insensitive file system. Values outside the enum return Nothing.
+    ''' The names as the files are written (VistaParcelas.htm and so on). Values outside the enum
+    ''' return Nothing.
     ''' </summary>
     Public Function getNombreFichPrincipal() As String
 
         Select Case mvarnombreFichPrincipal
             Case TIPOS_INFORMES.giVISTA_PARCELA
-                getNombreFichPrincipal = "vistaparcelas.htm"
+                getNombreFichPrincipal = "VistaParcelas.htm"
             Case TIPOS_INFORMES.giVISTA_RESUMEN
-                getNombreFichPrincipal = "vistaresumen.htm"
+                getNombreFichPrincipal = "VistaResumen.htm"
             Case TIPOS_INFORMES.giVISTA_DETALLES
-                getNombreFichPrincipal = "vistadetalles.htm"
+                getNombreFichPrincipal = "VistaDetalles.htm"
             Case TIPOS_INFORMES.giVISTA_ERRORESTIPO
-                getNombreFichPrincipal = "vistaerrorestipo.htm"
+                getNombreFichPrincipal = "VistaErroresTipo.htm"
         End Select
 
     End Function
@@ -697,7 +697,7 @@ Public Class gestorErrores
                   "<font face='Verdana' size='2'><a name='" & QuitaCaracteresRaros(FileName(ficheroActual)) & "'><b>" & FileName(ficheroActual) & "</b></a></font></td>" & _
                   "<td width='20%' align='left' bgcolor='DEEBF5'><font color='FFFFFF' face='Verdana' size='2'>&nbsp;</td>" & _
                   "<td width='50%' align='left' bgcolor='DEEBF5'><font color='FFFFFF' face='Verdana' size='2'>" & _
-                  "<a href='html\" & QuitaCaracteresRaros(FileName(ficheroActual)) & ".htm'>Ver datos del fichero</a></font></td>" & _
+                  "<a href='HTML\" & QuitaCaracteresRaros(FileName(ficheroActual)) & ".htm'>Ver datos del fichero</a></font></td>" & _
                   "</tr>"
     End Sub
 

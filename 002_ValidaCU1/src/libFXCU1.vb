@@ -1801,7 +1801,7 @@ error_Renamed:
         'COPIAR TODAS LAS IMAGENES AL TEMP
         Dim Fotos As New CatObjects.Strings
         Dim FileFoto As String
-        FileFoto = modFileSystem.Dir(Directorio & "*.jpg", General.FileAttribute.Normal)
+        FileFoto = modFileSystem.Dir(Directorio & "*.JPG", General.FileAttribute.Normal)
         Do While (FileFoto <> "")
             ' The photos are copied next to the output file because the overlays refer to them by
             ' bare file name.

@@ -368,8 +368,8 @@ L3L3:
 
         dirCOMPLETO = dirName(rutaCompleta) & "\"
         If AseguraConexionRed(dirCOMPLETO) Then
-            ' FOTO is TRUE when the file's folder holds at least one .jpg.
-            If Directory.Exists(dirCOMPLETO) AndAlso Directory.GetFiles(dirCOMPLETO, "*.jpg").Length > 0 Then
+            ' FOTO is TRUE when the file's folder holds at least one .JPG.
+            If Directory.Exists(dirCOMPLETO) AndAlso Directory.GetFiles(dirCOMPLETO, "*.JPG").Length > 0 Then
                 Cad = "TRUE"
             Else
                 Cad = "FALSE"

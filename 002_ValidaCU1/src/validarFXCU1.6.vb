@@ -354,7 +354,7 @@ Partial Public Class validarFXCU1
             sw.WriteLine("0")
 
             Dim fechadxf As String
-            fechadxf = File.GetLastAccessTime(DirectorioInicio + "\" + fileDXF + ".dxf")
+            fechadxf = File.GetLastAccessTime(DirectorioInicio + "\" + fileDXF + ".DXF")
 
             ' This assumes the current culture's date starts with "dd/MM/". For example,
             ' "15/03/2021" becomes "15/03/21".

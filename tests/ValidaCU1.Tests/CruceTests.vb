@@ -127,11 +127,18 @@ Public Class CruceTests
         End Using
     End Sub
 
-    ''' <summary>Imprimir writes listado.pdf in the temporary folder with the lines shown, one a line.</summary>
+    ''' <summary>
+    ''' Imprimir writes listado.pdf in the temporary folder with the lines shown, one a line, whole
+    ''' and with their accents (the log given, with an accented line and a long one added).
+    ''' </summary>
     <Fact>
     Public Sub ImprimirEscribeLasLineasMostradasEnElPdf()
         Using g As New GuardaCruce
-            Dim f = VerInforme(Path.Combine(Datos, "valcu1.log"))
+            Dim acentos = "Leve en 9872023VH5797S: superposición con la OFICINA TÉCNICA"
+            Dim larga = "Grave en 9872024VH5797S: " & String.Join(", ", Enumerable.Repeat("la línea perimetral no está cerrada", 5))
+            Dim log = Path.Combine(g.Temp, "valcu1.log")
+            File.WriteAllLines(log, File.ReadAllLines(Path.Combine(Datos, "valcu1.log"), Ansi).Concat({"2" & acentos, "3" & larga}), Ansi)
+            Dim f = VerInforme(log)
             Try
                 Ctl(Of CheckBox)(f, "chkNivelErrorFatal").Checked = False
                 Ctl(Of Button)(f, "cmdImprimir").PerformClick()
@@ -143,7 +150,7 @@ Public Class CruceTests
             Dim contenido = Ansi.GetString(pdf.GetPageContent(1))
             pdf.Close()
             Dim escritas = Regex.Matches(contenido, "\((.*)\)\s*Tj").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToArray()
-            Assert.Equal({"Leve en 9872023VH5797S", "Grave en 9872024VH5797S"}, escritas)
+            Assert.Equal({"Leve en 9872023VH5797S", "Grave en 9872024VH5797S", acentos, larga}, escritas)
         End Using
     End Sub
 End Class

@@ -25,7 +25,7 @@ Public Class FxccTests
         Public Temp As String
     End Class
 
-    Private Function Valida(origen As String, zip As Boolean, trabajo As String, Optional opciones As Action(Of Form) = Nothing) As Resultado
+    Private Function Valida(origen As String, zip As Boolean, trabajo As String, Optional opciones As Action(Of Form) = Nothing, Optional ventana As Action(Of Form) = Nothing) As Resultado
         Dim r As New Resultado With {.Temp = NuevaCarpeta()}
         Dim antes = G_DirectorioTemporal
         G_DirectorioTemporal = r.Temp
@@ -41,6 +41,7 @@ Public Class FxccTests
                 If opciones IsNot Nothing Then opciones(f)
                 Ctl(Of Button)(f, "cmdValidar").PerformClick()
                 Application.DoEvents()
+                If ventana IsNot Nothing Then ventana(Application.OpenForms.OfType(Of FrmVentanaMensajes).Single())
                 r.Habilitado = f.Enabled
                 r.Dialogos = g.Vistos.ToList()
                 r.Ventana = Application.OpenForms.OfType(Of FrmVentanaMensajes).Any(Function(v) v.Visible)
@@ -62,8 +63,24 @@ Public Class FxccTests
     <Fact>
     Public Sub CarpetaDeFXCC()
         Dim trabajo = NuevaCarpeta()
-        Dim r = Valida(Path.Combine(Datos, "Carpeta"), False, trabajo)
+        ' "Informe Validación" of the result window is pressed with a stand-in xdg-open first on
+        ' PATH, which writes down the file it is handed.
+        Dim bin = NuevaCarpeta(), abierto = Path.Combine(bin, "abierto")
+        File.WriteAllText(Path.Combine(bin, "xdg-open"), "#!/bin/sh" & ControlChars.Lf & "echo ""$1"" > " & abierto & ".t && mv " & abierto & ".t " & abierto & ControlChars.Lf)
+        Process.Start("chmod", "+x " & Path.Combine(bin, "xdg-open")).WaitForExit()
+        Dim camino = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", bin & ":" & camino)
+        Dim r As Resultado
+        Try
+            r = Valida(Path.Combine(Datos, "Carpeta"), False, trabajo, ventana:=Sub(v) Ctl(Of Button)(v, "cmdInformesHTML").PerformClick())
+        Finally
+            Environment.SetEnvironmentVariable("PATH", camino)
+        End Try
         Assert.Empty(r.Dialogos)
+        Assert.True(Threading.SpinWait.SpinUntil(Function() File.Exists(abierto), 10000), "xdg-open")
+        Dim pagina = File.ReadAllText(abierto).Trim()
+        Assert.EndsWith("/VistaParcelas.htm", pagina)
+        Assert.True(File.Exists(pagina), pagina)
         Assert.True(r.Habilitado)
         Assert.True(r.Ventana, "FrmVentanaMensajes")
 
@@ -87,6 +104,8 @@ Public Class FxccTests
         For Each f In {"VistaResumen.htm", "VistaErroresTipo.htm", "HTML/9872023VH5797S.htm", "HTML/9872024VH5797S.htm"}
             Assert.True(File.Exists(Path.Combine(informe, f)), f)
         Next
+        ' The detail page of a parcel whose folder holds its .JPG.
+        Assert.Matches("FOTO:(<[^>]*>)+TRUE<", File.ReadAllText(Path.Combine(informe, "HTML", "9872023VH5797S.htm"), Ansi))
     End Sub
 
     <Fact>
