@@ -188,17 +188,24 @@ Partial Public Module ConsultaAlfa
     End Function
 
 
+    ''' <summary>
+    ''' The ODBC connection string of the tables of TablasSigeca.mdb (TablasSigeca.sql): the setting
+    ''' TablasSigeca (Sigca, Settings), by default the PostgreSQL database tablassigeca on this machine.
+    ''' </summary>
+    Public Function ConexionTablasSigeca() As String
+        Return General.GetSetting("Sigca", "Settings", "TablasSigeca", "Driver={PostgreSQL Unicode};Server=localhost;Port=5432;Database=tablassigeca;Uid=sigca;Pwd=sigca")
+    End Function
+
     Public Function aseguraRsUsos() As Boolean
 		Try
 
 			' Loaded once. While G_rsUsos is set, later calls return True without reloading.
 			If G_rsUsos Is Nothing Then
-				' With no package or a "PAQUETE SEDE" package, categories come from
-				' TablasSigeca.db (SQLite, through ODBC) in the executable's folder. Otherwise
+				' With no package or a "PAQUETE SEDE" package, categories come from the tables
+				' of TablasSigeca (PostgreSQL, through ODBC: ConexionTablasSigeca). Otherwise
 				' they come from the central DESTINO table.
 				If G_Paquete Is Nothing OrElse G_Paquete.TipoObjeto.ToUpper() = "PAQUETE SEDE" Then
-					Dim sCnString As String = "Driver=SQLite3;NoCreat=1;Database=" & _
-					IO.Path.Combine(IO.Path.GetDirectoryName(System.Windows.Forms.Application.ExecutablePath), "TablasSigeca.db")
+					Dim sCnString As String = ConexionTablasSigeca()
 					Dim cn As Object = New System.Data.Odbc.OdbcConnection(sCnString)
 					cn.ConnectionString = sCnString
 					cn.Open()

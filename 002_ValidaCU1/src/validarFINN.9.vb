@@ -36,8 +36,8 @@ Partial Public Class validarFINN
 
             Dim oleconnectionstring As String
 
-            ' The tables' database (SQLite, through ODBC) is expected next to the executable.
-            oleconnectionstring = "Driver=SQLite3;NoCreat=1;Database=" & IO.Path.Combine(IO.Path.GetDirectoryName(Application.ExecutablePath), "TablasSigeca.db")
+            ' The tables' database (PostgreSQL, through ODBC), as the setting TablasSigeca says.
+            oleconnectionstring = ConexionTablasSigeca()
 
             objCmd = New Odbc.OdbcConnection(oleconnectionstring)
 

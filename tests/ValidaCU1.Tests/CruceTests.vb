@@ -80,6 +80,8 @@ Public Class CruceTests
 
             Cruza(f, "Difieren", trabajo)
             Assert.Contains(g.Vistos, Function(v) v.Contains("Ya existe una validación anterior"))
+            ' No other box, but the one of Process.Start on the summary ("Access denied" under Mono).
+            Assert.All(g.Vistos.Where(Function(v) Not v.Contains("Access denied")), Sub(v) Assert.Contains("Ya existe una validación anterior", v))
             Dim copia = Directory.GetDirectories(trabajo, "valFXCCyFIN *").Single()
             Assert.Equal("Cruce 0 0 0 0", FilaCruce(copia))
             Assert.Contains("9872023VH5797S", Texto(Path.Combine(copia, "CRUCE", "VistaParcelas.htm")))

@@ -11,7 +11,8 @@ Imports System.Xml
 ''' pressed (iniciarProceso).
 ''' Datos/FIN: FIN98.txt (header 01, finca 11 of parcel 9872023VH5797S with its 12 and 15, trailer
 ''' 90), FIN98_SinExpediente.txt (the same with blank expediente positions 540-552 of the finca),
-''' FIN06.xml (two uden: parcels 4521801YJ2742S and 4521802YJ2742S), FXCC/4521801YJ2742S (ASC, DXF
+''' FIN06.xml (two uden: parcels 4521801YJ2742S and 4521802YJ2742S, each with a dwelling of
+''' tipología 01121, residential, and 02111, industrial), FXCC/4521801YJ2742S (ASC, DXF
 ''' and JPG of the first) and FIN06_FXCC.xml (FIN06.xml with that FXCC and image inside).
 ''' </summary>
 Public Class FinTests
@@ -88,12 +89,16 @@ Public Class FinTests
     Public Sub Fin2006()
         Dim trabajo = NuevaCarpeta()
         Assert.Empty(Valida(Path.Combine(Datos, "FIN06.xml"), trabajo))
-        Assert.Equal(SinErrores, Ventana())
+        Assert.Equal(SinErrores.Replace("LEVES:  0", "LEVES:  1"), Ventana())
         Dim informe = Pagina(Path.Combine(trabajo, "ValidaFIN", "VistaParcelas.htm"))
         ' validaRestoErrores ran over what was read: each finca is marked valid.
         Assert.Matches("12345-4521801YJ2742S\s+Ver datos del fichero\s+Informacion\s+Validación OK", informe)
         Assert.Matches("12346-4521802YJ2742S\s+Ver datos del fichero\s+Informacion\s+Validación OK", informe)
         Assert.Matches("Información EXP: 12346\s+Ver datos del fichero\s+Informacion\s+Tipo Expediente\s+: ALTU", informe)
+        ' Each construction's use, destination and tipología are looked up in TablasSigeca: the
+        ' industrial tipología of the second finca's dwelling is not admitted.
+        Assert.Single(RegularExpressions.Regex.Matches(informe, "no está admitida"))
+        Assert.Matches("4521802YJ2742S\s+Ver datos del fichero\s+Leve\s+La combinación de Tipología \(02111\), Uso \(V\) y Destino \(V\) no está admitida", informe)
     End Sub
 
     <Fact>
