@@ -144,12 +144,12 @@ Partial Public Class validarFINN
                         'Nada.Control OK
 
                     Case 1
-                        ' Both outcomes are reported as warnings only, keyed by the two parcel
-                        ' parts.
-                        erroreshtml.insertaLinea(LEVEL_ERROR.LEVEL_AVISO, "La combinación de Tipología (" & Tipologia & "), Uso (" & Uso & ") y Destino (" & destino & ") es correcta, pero el tipo de valor (" & Valor & ") no es válido. CONTRUCCION con NUMERO DE ORDEN: " & construccion(y)("NUMORDEN") & ", ESCALERA: " & construccion(y)("ESCALERA") & ", PLANTA: " & construccion(y)("PLANTA") & ", PUERTA: " & construccion(y)("PUERTA"), fila("PCATASTRAL1") & fila("PCATASTRAL2"))
+                        ' Both outcomes are reported as warnings only, under the finca's key
+                        ' (expediente-parcel).
+                        erroreshtml.insertaLinea(LEVEL_ERROR.LEVEL_AVISO, "La combinación de Tipología (" & Tipologia & "), Uso (" & Uso & ") y Destino (" & destino & ") es correcta, pero el tipo de valor (" & Valor & ") no es válido. CONTRUCCION con NUMERO DE ORDEN: " & construccion(y)("NUMORDEN") & ", ESCALERA: " & construccion(y)("ESCALERA") & ", PLANTA: " & construccion(y)("PLANTA") & ", PUERTA: " & construccion(y)("PUERTA"), clave1)
 
                     Case 2
-                        erroreshtml.insertaLinea(LEVEL_ERROR.LEVEL_AVISO, "La combinación de Tipología (" & Tipologia & "), Uso (" & Uso & ") y Destino (" & destino & ") no está admitida. CONTRUCCION con NUMERO DE ORDEN: " & construccion(y)("NUMORDEN") & ", ESCALERA: " & construccion(y)("ESCALERA") & ", PLANTA: " & construccion(y)("PLANTA") & ", PUERTA: " & construccion(y)("PUERTA"), fila("PCATASTRAL1") & fila("PCATASTRAL2"))
+                        erroreshtml.insertaLinea(LEVEL_ERROR.LEVEL_AVISO, "La combinación de Tipología (" & Tipologia & "), Uso (" & Uso & ") y Destino (" & destino & ") no está admitida. CONTRUCCION con NUMERO DE ORDEN: " & construccion(y)("NUMORDEN") & ", ESCALERA: " & construccion(y)("ESCALERA") & ", PLANTA: " & construccion(y)("PLANTA") & ", PUERTA: " & construccion(y)("PUERTA"), clave1)
 
                 End Select
             Next y

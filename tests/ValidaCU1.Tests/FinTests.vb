@@ -94,14 +94,13 @@ Public Class FinTests
         Assert.Empty(Valida(Path.Combine(Datos, "FIN06.xml"), trabajo))
         Assert.Equal(SinErrores.Replace("LEVES:  0", "LEVES:  1"), Ventana())
         Dim informe = Pagina(Path.Combine(trabajo, "ValidaFIN", "VistaParcelas.htm"))
-        ' validaRestoErrores ran over what was read: each finca is marked valid.
+        ' validaRestoErrores ran over what was read: the first finca is marked valid.
         Assert.Matches("12345-4521801YJ2742S\s+Ver datos del fichero\s+Informacion\s+Validación OK", informe)
-        Assert.Matches("12346-4521802YJ2742S\s+Ver datos del fichero\s+Informacion\s+Validación OK", informe)
         Assert.Matches("Información EXP: 12346\s+Ver datos del fichero\s+Informacion\s+Tipo Expediente\s+: ALTU", informe)
         ' Each construction's use, destination and tipología are looked up in TablasSigeca: the
-        ' industrial tipología of the second finca's dwelling is not admitted.
+        ' industrial tipología of the second finca's dwelling is not admitted, under that finca.
         Assert.Single(RegularExpressions.Regex.Matches(informe, "no está admitida"))
-        Assert.Matches("4521802YJ2742S\s+Ver datos del fichero\s+Leve\s+La combinación de Tipología \(02111\), Uso \(V\) y Destino \(V\) no está admitida", informe)
+        Assert.Matches("12346-4521802YJ2742S\s+Ver datos del fichero\s+Leve\s+La combinación de Tipología \(02111\), Uso \(V\) y Destino \(V\) no está admitida", informe)
     End Sub
 
     <Fact>
