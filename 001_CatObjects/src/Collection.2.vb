@@ -25,7 +25,7 @@ Public Class Collection(Of T)
             Dim obj As Object = mCol.Item(vntIndexKey - 1)
             Dim Entry As KeyValuePair(Of String, Integer)
 
-            mCol.Remove(obj)
+            mCol.RemoveAt(vntIndexKey - 1)
             ' Exit For is required because the dictionary cannot be enumerated after Remove;
             ' positions above the removed one are shifted through a copy.
             For Each Entry In keys
@@ -136,6 +136,15 @@ Public Class Collection(Of T)
                         index = keys(UCase(Before))
                     End If
                     mCol.Insert(index, objeto)
+                    Dim auxkeys As New Dictionary(Of String, Integer)
+                    For Each Entry As KeyValuePair(Of String, Integer) In keys
+                        If Entry.Value >= index Then
+                            auxkeys.Add(Entry.Key, Entry.Value)
+                        End If
+                    Next
+                    For Each Entry As KeyValuePair(Of String, Integer) In auxkeys
+                        keys(Entry.Key) = Entry.Value + 1
+                    Next
                 Catch ex As System.Collections.Generic.KeyNotFoundException
                     mCol.Add(objeto)
                 End Try
