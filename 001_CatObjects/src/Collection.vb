@@ -26,7 +26,7 @@ Public Class Collection
             Dim obj As Object = mCol.Item(vntIndexKey - 1)
             Dim Entry As KeyValuePair(Of String, Integer)
 
-            mCol.Remove(obj)
+            mCol.RemoveAt(vntIndexKey - 1)
             ' Exit For is required because the dictionary cannot be enumerated after Remove;
             ' positions are shifted through a copy for the same reason.
             For Each Entry In keys
@@ -143,6 +143,15 @@ Public Class Collection
                         index = keys(UCase(Before))
                     End If
                     mCol.Insert(index, objeto)
+                    Dim auxkeys As New Dictionary(Of String, Integer)
+                    For Each Entry As KeyValuePair(Of String, Integer) In keys
+                        If Entry.Value >= index Then
+                            auxkeys.Add(Entry.Key, Entry.Value)
+                        End If
+                    Next
+                    For Each Entry As KeyValuePair(Of String, Integer) In auxkeys
+                        keys(Entry.Key) = Entry.Value + 1
+                    Next
                 Catch ex As System.Collections.Generic.KeyNotFoundException
                     mCol.Add(objeto)
                 End Try
