@@ -219,7 +219,7 @@ Public Class ComandoOracle
 				' The match is case-sensitive, but both the name and the query were uppercased
 				' above, so case in the caller's text does not matter. Values are inserted as
 				' given, not uppercased.
-				p1 = InStr(strConsulta, ":" & parName, General.CompareMethod.Binary)
+				p1 = BuscaMarcador(strConsulta, ":" & parName)
 				p2 = Len(parName)
 				' Splices the value over the colon and name. Example: ":ID" at position 27
 				' with value 5; the text resumes at 27 + 2 + 1 = 30, just past "ID". Only the
@@ -230,7 +230,11 @@ Public Class ComandoOracle
 			' The filter is everything after the first "WHERE" plus one space. The filter must
 			' follow DataTable.Select expression syntax, not Oracle SQL.
 			p1 = InStr(strConsulta, "WHERE", General.CompareMethod.Binary)
-			strCondicion = SubStr(strConsulta, p1 + Len("WHERE "), Len(strConsulta))
+			If p1 > 0 Then
+				strCondicion = SubStr(strConsulta, p1 + Len("WHERE "), Len(strConsulta))
+			Else
+				strCondicion = ""
+			End If
 
 			' Clone copies only the schema. The matching rows are imported into it, so the
 			' source table is left unchanged.
@@ -244,6 +248,17 @@ Public Class ComandoOracle
 		Catch ex As Exception
 			Return Nothing
 		End Try
+	End Function
+
+	Private Function BuscaMarcador(ByVal texto As String, ByVal marca As String) As Integer
+		Dim p As Integer = InStr(texto, marca, General.CompareMethod.Binary)
+		Dim sig As String
+		Do While p > 0
+			sig = Mid(texto, p + Len(marca), 1)
+			If sig = "" OrElse Not (Char.IsLetterOrDigit(sig, 0) OrElse sig = "_" OrElse sig = "$" OrElse sig = "#") Then Return p
+			p = InStr(p + 1, texto, marca, General.CompareMethod.Binary)
+		Loop
+		Return 0
 	End Function
 
 	Private Function ExecuteNonQueryVerORA10(ByVal MostrarMensajes As Boolean) As Boolean
