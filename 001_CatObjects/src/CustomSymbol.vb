@@ -20,9 +20,9 @@ Public MustInherit Class CustomSymbol
 
     Protected Function Length(ln As LineSegment) As Double
         Try
-            ' The products use Integer arithmetic. Coordinate differences above 46340
-            ' overflow; the error is then reported and 0 is returned.
-            Return Math.Sqrt((ln.X1 - ln.X2) * (ln.X1 - ln.X2) + (ln.Y1 - ln.Y2) * (ln.Y1 - ln.Y2))
+            ' The differences and products use Double arithmetic, so large coordinate
+            ' differences do not overflow; any other error is reported and 0 is returned.
+            Return Math.Sqrt((CDbl(ln.X1) - ln.X2) * (CDbl(ln.X1) - ln.X2) + (CDbl(ln.Y1) - ln.Y2) * (CDbl(ln.Y1) - ln.Y2))
         Catch ex As Exception
             ShowError("Ferrocarril.Length", Nothing, False)
         End Try
