@@ -381,9 +381,10 @@ Public Class DataConnection
                     mvarFDbf.CerrarFichero()
                 Case ConectionType.catSDE
                     mvarConexion.Close()
-                    ' Frees the SDE handle after the Oracle connection is closed. The handle
-                    ' value stays nonzero afterwards.
+                    ' Frees the SDE handle after the Oracle connection is closed, then clears
+                    ' the handle value.
                     SE_connection_free(mvarRem_conexion)
+                    mvarRem_conexion = 0
             End Select
         Catch ex As Exception
             ShowError("Disconnect", ex, True)
@@ -428,7 +429,7 @@ Public Class DataConnection
                     Dim cmd As ComandoOracle = New ComandoOracle(strs, cnOracle)
                     cmd.Parameters.Add(cmd.createParameter("DELEGACION", OracleDbType.Decimal, ParameterDirection.Input, 10, Delegacion), "", "")
                     cmd.Parameters.Add(cmd.createParameter("PERFIL", OracleDbType.Varchar2, ParameterDirection.Input, 30, AutPerfil), "", "")
-                    cmd.executeCommand()
+                    If cmd.executeCommand() Is Nothing Then Throw New Exception("PKG_gestion_VPD.F_Cambia_Contexto")
                     cmd.Dispose()
                     'ESTO NO IRIA AQUI, SOLO SI ENGANCHAMOS CON LOS ACTUALIZADOS
                     Try
@@ -451,9 +452,10 @@ Public Class DataConnection
                 End If
 
             Catch ex As Exception
-                ' Failures in the context step are dropped, and the connection is still
-                ' returned.
-                ex = Nothing
+                ' A failure in the context step closes the connection and returns Nothing.
+                ShowError("ConectaOracle", ex, False)
+                cnOracle.Dispose()
+                Return Nothing
             End Try
 
             'code for showing admin message to user when connecting
@@ -503,7 +505,7 @@ Public Class DataConnection
                 End If
             End Try
 
-            ' Reached even when the context, logging or message steps failed.
+            ' Reached even when the logging or message steps failed.
             Return cnOracle
 
         Catch ex As Exception
@@ -677,8 +679,8 @@ Public Class DataConnection
                     Else
                         mvarGeoDataSets = New GeoDatasets
                     End If
-                    ' Extents come back through to_char as text. miny and maxy go through
-                    ' MiVal, while minx and maxx use VB's implicit conversion.
+                    ' Extents come back through to_char as text, and all four go through
+                    ' MiVal.
                     rsLayers = Execute("SELECT OWNER, LAYER_ID, TABLE_NAME, SPATIAL_COLUMN, EFLAGS, gsize1, xyunits, falsex, falsey, to_char(minx) as minx, to_char(miny) as miny, to_char(maxx) as maxx, to_char(maxy) as maxy  FROM sde.LAYERS l, sde.SPATIAL_REFERENCES r WHERE(l.srid = r.srid) " & strWhere)
                     Do While rsLayers.Read
                         Dim strLayer As String = ""
@@ -711,8 +713,8 @@ Public Class DataConnection
                         rect = New Rectangle
                         rect.Bottom = MiVal(rsLayers("miny"))
                         rect.Top = MiVal(rsLayers("maxy"))
-                        rect.Left = rsLayers("minx")
-                        rect.Right = rsLayers("maxx")
+                        rect.Left = MiVal(rsLayers("minx"))
+                        rect.Right = MiVal(rsLayers("maxx"))
                         DataSet.Extent = rect
                         DataSet.Connection = Me
                         DataSet.TipoConexion = mvarTipoConexion
@@ -792,6 +794,7 @@ Public Class DataConnection
                     If mvarGeoDataSets.Count = 0 Then Call rellenaSDO(Name, rsLayers)
             End Select
         Catch ex As Exception
+            If Not rsLayers Is Nothing Then rsLayers.Dispose()
             ShowError("RellenaGeoDataSets", ex, True)
         End Try
     End Sub
@@ -906,20 +909,14 @@ Public Class DataConnection
             dtCampos = Res.GetSchemaTable
             Res.dispose()
             Dim TbDesc As New TableDesc
-            'si la tabla empieza por SDO tenemos que restarle uno
-            'de momento asume que solo puede existir una
-            If UCase(Left(NombreTabla, 3)) = "SDO" Then
-                ' NombreTabla arrives as OWNER.TABLE, so this prefix test looks at the owner
-                ' part. The count leaves out the geometry column, or also NINTERNO for the SDC
-                ' case. Example: five columns including geometry give a FieldCount of 4. The
-                ' count is fixed before the loop, so it must equal the number of columns the
-                ' loop keeps.
-                TbDesc.FieldCount = dtCampos.Rows.Count - 1
-            ElseIf UCase(Left(NombreTabla, 3)) = "SDC" Then
-                TbDesc.FieldCount = dtCampos.Rows.Count - 2
-            Else
-                TbDesc.FieldCount = dtCampos.Rows.Count - 1
-            End If
+            'el recuento excluye la columna geometry y NINTERNO, igual que el bucle
+            Dim nCampos As Integer = 0
+            For Each fila As DataRow In dtCampos.Rows
+                If (UCase(fila("datatype").ToString) <> "CATOBJECTS.SDOGEOMETRY" And UCase(fila("columnname").ToString) <> "NINTERNO") Then nCampos = nCampos + 1
+            Next
+            ' The count is fixed before the loop, so it must equal the number of columns the
+            ' loop keeps.
+            TbDesc.FieldCount = nCampos
 
             Dim i As Integer = 0
 
@@ -1017,8 +1014,8 @@ Public Class DataConnection
                     res = SE_stream_create(rem_conexion, rem_stream)
                     If res = 0 Then
                         ' The profile is embedded as a literal with its quotes doubled,
-                        ' because this stream call takes no bound parameters. Failures of this
-                        ' context call are ignored.
+                        ' because this stream call takes no bound parameters. A failure of
+                        ' this context call frees the SDE handle.
                         res = SE_stream_prepare_sql(rem_stream, "SELECT PKG_gestion_VPD.F_Cambia_Contexto (" & Delegacion & ",'" & Replace(AutPerfil, "'", "''") & "') AS RESUL FROM DUAL")
                         If res = 0 Then
                             res = SE_stream_execute(rem_stream)
@@ -1026,9 +1023,14 @@ Public Class DataConnection
                         SE_stream_free(rem_stream)
                     End If
                 Catch ex As Exception
-                    ex = Nothing
+                    res = -1
 
                 End Try
+                If res <> 0 Then
+                    ShowError("Conexion.Conectar.F_Cambia_Contexto", Nothing, False)
+                    SE_connection_free(mvarRem_conexion)
+                    mvarRem_conexion = 0
+                End If
 
             End If
 
@@ -1117,8 +1119,8 @@ Public Class DataConnection
     End Sub
 
     Public Function OpenSchema() As DataTable
-        Dim con As OracleConnection
-        con.GetSchema()
+        Dim con As OracleConnection = mvarConexion
+        Return con.GetSchema()
     End Function
 
     ''' <summary>
