@@ -39,10 +39,11 @@ Module DrawLib
 
         ' With no drawing, the function exits and returns False. The drawing is cloned so that
         ' the flip and transparency below leave the caller's bitmap unchanged.
+        Dim imm1 As Bitmap = Nothing
+        Dim ia As ImageAttributes = Nothing
         Try
             If BMPDibujo Is Nothing Then Exit Function
 
-            Dim imm1 As Bitmap
             imm1 = BMPDibujo.Clone()
 
             ' Bitmaps without an alpha channel get white as their transparent colour, so their
@@ -56,7 +57,7 @@ Module DrawLib
             ' proportions.
             imm1.RotateFlip(Rotation)
 
-            Dim ia As New ImageAttributes()
+            ia = New ImageAttributes()
             Dim rc As New System.Drawing.Rectangle(x, y, Width, Height)
 
             ' Only alpha is scaled, by valorTransparencia / 255, which is floating division in
@@ -74,8 +75,12 @@ Module DrawLib
             gra.DrawImage(imm1, rc, 0, 0, imm1.Width, imm1.Height, GraphicsUnit.Pixel, ia)
             imm1.Dispose()
             imm1 = Nothing
+            Return True
         Catch ex As Exception
             ShowDebug("realizarMezclado: Error " & ex.Message)
+        Finally
+            If ia IsNot Nothing Then ia.Dispose()
+            If imm1 IsNot Nothing Then imm1.Dispose()
         End Try
     End Function
 
@@ -274,14 +279,14 @@ Module DrawLib
             Dim bitmapHeight As Integer = emf.PhysicalDimension.Height / 10 / 254 * 200 * Resolucion
 
             ' Check if the width times the height is greater than 50 megapixels
-            If (bitmapWidth * bitmapHeight) > 50000000 Then
+            If (CLng(bitmapWidth) * bitmapHeight) > 50000000 Then
 
                 ' Lower dimensions so the size is within 50 megapixels
                 Dim multiplicationFactor As Double = Math.Sqrt(50000000 / bitmapWidth / bitmapHeight)
                 ' The factor keeps the aspect ratio. For example, 10000 by 10000 gives a
                 ' factor of about 0.7071 and a size of 7071 by 7071, just under 50 million
-                ' pixels. The area check multiplies Integers, so areas above about 2.1 billion
-                ' pixels overflow and Nothing is returned.
+                ' pixels. The area check multiplies as Long, so large areas are scaled down
+                ' rather than overflowing.
                 bitmapWidth = Round(bitmapWidth * multiplicationFactor)
                 bitmapHeight = Round(bitmapHeight * multiplicationFactor)
 
