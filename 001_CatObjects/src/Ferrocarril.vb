@@ -22,7 +22,9 @@ Public Class Ferrocarril
             ' In_lCount is the index in points where the current part starts. The partCounts
             ' values must not add up to more than points.Length.
             For iPart = 0 To numParts - 1
-                Call hdc.DrawLines(g_hPen, points)
+                Dim partPts As System.Drawing.Point() = New System.Drawing.Point(partCounts(iPart) - 1) {}
+                Array.Copy(points, In_lCount, partPts, 0, partCounts(iPart))
+                Call hdc.DrawLines(g_hPen, partPts)
                 DrawTies(hdc, points, In_lCount, partCounts(iPart))
                 In_lCount = In_lCount + partCounts(iPart)
             Next
@@ -44,7 +46,9 @@ Public Class Ferrocarril
             Dim In_lCount As Integer = 0
 
             For iPart = 0 To numParts - 1
-                Call prn.DrawLines(g_hPen, points)
+                Dim partPts As System.Drawing.Point() = New System.Drawing.Point(partCounts(iPart) - 1) {}
+                Array.Copy(points, In_lCount, partPts, 0, partCounts(iPart))
+                Call prn.DrawLines(g_hPen, partPts)
                 DrawTies(prn, points, In_lCount, partCounts(iPart))
                 In_lCount = In_lCount + partCounts(iPart)
             Next iPart
