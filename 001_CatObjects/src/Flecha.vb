@@ -162,7 +162,7 @@ Public Class Flecha
             firstPoint = 0
             'Draw multipart
             For iIndex = 0 To numParts - 1
-                hdc.DrawLines(g_hPen, points)
+                hdc.DrawLines(g_hPen, ParteDe(points, firstPoint, partCounts(iIndex)))
                 'draw the ties and the pen is selected
                 DrawTies(hdc, points, firstPoint, partCounts(iIndex))
                 ' Start index of the next part in the flat points array. For example, partCounts
@@ -184,7 +184,7 @@ Public Class Flecha
             firstPoint = 0
             'Draw multipart
             For iIndex = 0 To numParts - 1
-                prn.DrawLines(g_hPen, points)
+                prn.DrawLines(g_hPen, ParteDe(points, firstPoint, partCounts(iIndex)))
                 'draw the ties and the pen is selected
                 DrawTies(prn, points, firstPoint, partCounts(iIndex))
                 firstPoint = firstPoint + partCounts(iIndex)
@@ -322,8 +322,18 @@ Public Class Flecha
         nuevo_Flecha.tieLength = g_tieLength
         nuevo_Flecha.TerminadorInicio = Me.TerminadorInicio
         nuevo_Flecha.TerminadorFinal = Me.TerminadorFinal
+        nuevo_Flecha.AnguloFlecha = Me.AnguloFlecha
 
         Return nuevo_Flecha
+    End Function
+
+    ''' <summary>
+    ''' Devuelve los vertices de una sola parte del Vector.
+    ''' </summary>
+    Private Function ParteDe(ByVal points() As System.Drawing.Point, ByVal inicio As Integer, ByVal cuenta As Integer) As System.Drawing.Point()
+        Dim parte(cuenta - 1) As System.Drawing.Point
+        Array.Copy(points, inicio, parte, 0, cuenta)
+        Return parte
     End Function
 
 #End Region
