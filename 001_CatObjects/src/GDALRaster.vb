@@ -343,12 +343,19 @@ Friend Class GDALRaster
 
             ' Reads the source window xOff,yOff,width,height resampled to imageWidth x
             ' imageHeight. Pixels are interleaved: nvalsperpixel bytes per pixel, piStride bytes
-            ' per row, 1 byte between bands.
-            Dim errCode As CPLErr = tmpDsGDAL.ReadRaster(xOff, yOff, width, height, dataPointer, imageWidth, imageHeight, dt, cantColores, pBandMap, nvalsperpixel, piStride, 1)
+            ' per row, one sample of type dt between bands.
+            Dim errCode As CPLErr = tmpDsGDAL.ReadRaster(xOff, yOff, width, height, dataPointer, imageWidth, imageHeight, dt, cantColores, pBandMap, nvalsperpixel, piStride, OSGeo.GDAL.Gdal.GetDataTypeSize(dt) \ 8)
             Console.Write(CInt(errCode))
+            If errCode <> CPLErr.CE_None Then huboError = True
+        Catch
+            If resultado IsNot Nothing AndAlso bmd IsNot Nothing Then resultado.UnlockBits(bmd)
+            bmd = Nothing
+            If resultado IsNot Nothing Then resultado.Dispose()
+            resultado = Nothing
+            Throw
         Finally
             ' Bits must be unlocked before the bitmap is handed back, even when ReadRaster throws.
-            resultado.UnlockBits(bmd)
+            If resultado IsNot Nothing AndAlso bmd IsNot Nothing Then resultado.UnlockBits(bmd)
         End Try
         SaveBitmapDirect = resultado
     End Function
