@@ -192,9 +192,9 @@ Public Module General
             ' CurrentUser.
             Dim rutaRelativa As String = subKey.Substring("HKEY_CURRENT_USER\".Length)
 
-            ' Nothing is deleted, and False is returned, unless this lookup returns a non-empty
-            ' value. With no Key given, the lookup reads the default value of the section.
-            If My.Computer.Registry.GetValue(subKey, Key, "") <> "" Then
+            ' With no Key given, the section is deleted when it exists; with a Key, when that
+            ' value is not empty. Otherwise nothing is deleted, and False is returned.
+            If String.IsNullOrEmpty(Key) AndAlso My.Computer.Registry.GetValue(subKey, Key, "") IsNot Nothing OrElse My.Computer.Registry.GetValue(subKey, Key, "") <> "" Then
                 If String.IsNullOrEmpty(Key) Then
                     cuKey.DeleteSubKeyTree(rutaRelativa)
                     Return True
@@ -349,8 +349,9 @@ Public Module General
             Dim tipo = AppDomain.CurrentDomain.GetAssemblies().SelectMany(Function(a) a.GetTypes()).FirstOrDefault(
                 Function(t) UCase(t.FullName) = UCase(ProgId) OrElse
                     t.GetCustomAttributes(GetType(System.Runtime.InteropServices.ProgIdAttribute), False).Any(Function(p) UCase(p.Value) = UCase(ProgId)))
-            Return If(tipo Is Nothing, Nothing, Activator.CreateInstance(tipo))
+            Return Activator.CreateInstance(tipo)
         Catch ex As System.Exception
+            ShowError("CreateObject", ex, True)
             Return Nothing
         End Try
     End Function
@@ -378,7 +379,9 @@ Public Module General
             frmInput.lblInfo.Text = prompt & vbCrLf & vbCrLf & vbCrLf & vbCrLf
             frmInput.txtRespuesta.SelectAll()
             frmInput.ShowDialog()
-            Return frmInput.respuestaInput
+            Dim respuesta As String = frmInput.respuestaInput
+            frmInput.Dispose()
+            Return respuesta
         Catch ex As Exception
             frmInput.Dispose()
             Return ""
@@ -398,12 +401,12 @@ Public Module General
 
     Public Function PunteroAObjeto(ByVal Objeto As Object) As IntPtr
         Dim handle As IntPtr
-        Dim id As Integer
+        Dim id As Long
 
         Dim gc As System.Runtime.InteropServices.GCHandle
         ' A pinned handle requires a blittable object. Any other object makes Alloc throw.
         gc = System.Runtime.InteropServices.GCHandle.Alloc(Objeto, Runtime.InteropServices.GCHandleType.Pinned)
-        id = gc.AddrOfPinnedObject().ToInt32()
+        id = gc.AddrOfPinnedObject().ToInt64()
         handle = New IntPtr(id)
 
         Return handle
@@ -454,7 +457,7 @@ Public Module General
                         Case 0
                             strSO = "Windows 95"
                         Case 10
-                            If .Version.Revision.ToString() = "2222A" Then
+                            If .Version.Build = 2222 Then
                                 strSO = "Windows 98 Second Edition"
                             Else
                                 strSO = "Windows 98"
