@@ -171,9 +171,10 @@ Public Class GeoDataSet
             'buscamos los nombres de los campos
 
             'quitamos el campo interno y el sdo_geometry
-            If UCase(Left(NombreTabla, 3)) = "SDO" Then
+            Dim soloTabla As String = Mid(NombreTabla, InStrRev(NombreTabla, ".") + 1)
+            If UCase(Left(soloTabla, 3)) = "SDO" Then
                 salida.FieldCount = Tablas.Rows.Count - 1
-            ElseIf UCase(Left(NombreTabla, 3)) = "SDC" Then
+            ElseIf UCase(Left(soloTabla, 3)) = "SDC" Then
                 salida.FieldCount = Tablas.Rows.Count - 2
             Else
                 salida.FieldCount = Tablas.Rows.Count - 1
