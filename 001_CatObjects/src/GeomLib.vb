@@ -175,7 +175,7 @@ SiguienteIp:
                 For ValuesTotalP = 0 To shape.Parts.Count - 1
                     P = shape.Parts.Item(ValuesTotalP)
                     For ip1 = 0 To P.Count - 1
-                        If ValuesTotalP <> ExcludePart Or ip2 <> ExcludePoint Then
+                        If ValuesTotalP <> ExcludePart Or ip1 <> ExcludePoint Then
                             p1 = P.Item(ip1)
                             If p1.DistanceTo(PuntoCercano) < 0.000001 Then
                                 P.Set(ip1, Point)
@@ -645,11 +645,10 @@ Next1:
 
                 ' The other rings become a line so that corners touching a hole can be excluded
                 ' below.
-                For i = 1 To Pol.Parts.Count - 1
+                For i = 0 To Pol.Parts.Count - 1
                     If i <> partMenor Then
-                        Part = Pol.Parts.Item(i)
-                        ' The ring object is closed in place, so the change is seen through Pol
-                        ' itself.
+                        ' A copy of the ring is closed, so Pol itself is left as it was.
+                        Part = New Points(Pol.Parts.Item(i))
                         Part.Add(Part.Item(0), "")
                         LineaInicial.Parts.Add(Part, "")
                     End If
@@ -1745,8 +1744,8 @@ Seguir:
                 Do While p < Ultimo
                     p = p + 1
                     ' Near-equality is a per-axis box of half-width Tolerancia, not a circle.
-                    If Math.Abs(Parte.Item(p).X - Parte.Item(a).X) > Tolerancia Or _
-                       Math.Abs(Parte.Item(p).Y - Parte.Item(a).Y) > Tolerancia Then
+                    If Math.Abs(Parte.Item(p - 1).X - Parte.Item(a).X) > Tolerancia Or _
+                       Math.Abs(Parte.Item(p - 1).Y - Parte.Item(a).Y) > Tolerancia Then
                         Separado = True
                         Exit Do
                     End If
@@ -2055,7 +2054,7 @@ L0:
             For i = 0 To ValuesTotal
 
                 PE = Part.Item(i)
-                If i = ValuesTotal - 1 Then
+                If i = ValuesTotal Then
                     Cant = i + 1
                     PS = Part.Item(Cant)
                     u = Point.DistanceTo(PS)
@@ -2308,7 +2307,7 @@ SiguienteIp:
                 For ValuesTotalP = 0 To shape.Parts.Count - 1
                     P = shape.Parts.Item(ValuesTotalP)
                     For ip1 = 0 To P.Count - 1
-                        If ValuesTotalP <> ExcludePart Or ip2 <> ExcludePoint Then
+                        If ValuesTotalP <> ExcludePart Or ip1 <> ExcludePoint Then
                             p1 = P.Item(ip1)
                             If p1.DistanceTo(PuntoCercano) < 0.000001 Then
                                 P.Set(ip1, Point)
