@@ -70,7 +70,7 @@ Partial Public Module GeomShapeLib
                                 PolInt.SetPoligono(Pol)
                                 .PolIntersec(I) = PolInt
                             End If
-                            If ShapeOverlapOptimizado(PolInt, ShapeBusqueda, Shape, Tolerancia) Then
+                            If ShapeOverlapOptimizado(PolInt, Pol, Shape, Tolerancia) Then
                                 ShapeOverlapOptimizado = True
                                 Exit Function
                             End If
@@ -100,19 +100,21 @@ Partial Public Module GeomShapeLib
                     Y(0) = Shape.y
                 Case TiposObjetos.miRectangulo
                     NumPartes = 1
-                    NumPuntos = 1
+                    NumPuntos = 5
                     ReDim Partes(0)
                     Partes(0) = 0
-                    ReDim X(3)
-                    ReDim Y(3)
-                    X(0) = Shape.top
-                    Y(0) = Shape.left
-                    X(1) = Shape.top
-                    Y(1) = Shape.right
-                    X(2) = Shape.bottom
-                    Y(2) = Shape.right
+                    ReDim X(4)
+                    ReDim Y(4)
+                    X(0) = Shape.left
+                    Y(0) = Shape.top
+                    X(1) = Shape.right
+                    Y(1) = Shape.top
+                    X(2) = Shape.right
+                    Y(2) = Shape.bottom
                     X(3) = Shape.left
                     Y(3) = Shape.bottom
+                    X(4) = Shape.left
+                    Y(4) = Shape.top
                 Case TiposObjetos.miMultipunto
                     ' Each point of the multipoint is tested alone through the same one-element
                     ' arrays. The loop stops at the first point that overlaps.
@@ -235,7 +237,7 @@ Partial Public Module GeomShapeLib
                     Dim Punto As Point
                     For Each Pol In CType(ShapeBusqueda, Multipolygon).Polygons ' esto es un polygon
                         SalirEncontrado = True
-                        For Each Pto In ShapeBusqueda.parts
+                        For Each Pto In Pol.Parts
                             For Each Punto In Pto
                                 Select Case PuntoEnPoligono(NumPartes, NumPuntos, Partes, X, Y, Punto.X, Punto.Y, Tolerancia)
                                     Case 1
