@@ -65,16 +65,22 @@ Partial Public Module GeomShapeLib
                     Case ShapeTypeConstants.moShapeTypePolygon
                         Return Shape2.IsPointIn(Shape1)
                     Case Else
-                        ' The comparison is strict, so with Tolerancia 0 this never returns True,
-                        ' even for touching shapes.
+                        ' The comparison is strict, so with Tolerancia 0 only a zero distance
+                        ' counts as touching.
+                        If Tolerancia = 0 Then Return Shape1.DistanceTo(Shape2) = 0
                         Return Shape1.DistanceTo(Shape2) < Tolerancia
                 End Select
             Case ShapeTypeConstants.moShapeTypeMultipoint
                 Select Case Shape2.ShapeType
                     Case ShapeTypeConstants.moShapeTypePolygon
-                        ' Only the first point of a multipoint is tested.
-                        Return Shape2.IsPointIn(Shape1.Item(0))
+                        ' Any point of the multipoint inside the polygon counts as overlap.
+                        Dim i As Integer
+                        For i = 0 To Shape1.Count - 1
+                            If Shape2.IsPointIn(Shape1.Item(i)) Then Return True
+                        Next
+                        Return False
                     Case Else
+                        If Tolerancia = 0 Then Return Shape1.Item(0).DistanceTo(Shape2) = 0
                         Return Shape1.Item(0).DistanceTo(Shape2) < Tolerancia
                 End Select
             Case Else
@@ -86,7 +92,7 @@ Partial Public Module GeomShapeLib
         End Select
         If Shape2.ShapeType = ShapeTypeConstants.moShapeTypeMultipoint And _
            Shape1.ShapeType = ShapeTypeConstants.moShapeTypePolygon Then
-            Return Shape1.IsPointIn(Shape2.Item(0))
+            Return ShapeOverlap(Shape2, Shape1, Tolerancia)
         End If
         '
         If Shape2ContieneTotalmenteShape1 Then
