@@ -158,8 +158,8 @@ Partial Public Module GeomShapeLib
             lError = nSalida.EjecutaTramificacion
             If lError <> Tramificador.RetornosTramificador.trOK Then
                 System.Windows.Forms.MessageBox.Show("ERROR de programa al tramificar. No se puede arreglar polígono")
-                ' This failure returns the empty collection just created, not Nothing.
-                Exit Function
+                ' This failure returns Nothing, not the empty collection just created.
+                Return Nothing
             End If
             lError = nSalida.ConstruyePoligonos(1)
             If lError <> Tramificador.RetornosTramificador.trOK Then
@@ -431,13 +431,15 @@ ErrHandler:
                 nParte.Add(nPunto)
                 nPunto = Nothing
             Next
-            ' The first point is always appended again, so a part that was already closed ends
-            ' with its closing point twice.
-            nPunto = New Point
-            nPunto.X = Parte.Item(0).X
-            nPunto.Y = Parte.Item(0).Y
-            nParte.Add(nPunto)
-            nPunto = Nothing
+            ' The first point is appended again only when the part is not already closed, so a
+            ' closed part keeps a single closing point.
+            If Parte.Item(0).X <> Parte.Item(Parte.Count - 1).X Or Parte.Item(0).Y <> Parte.Item(Parte.Count - 1).Y Then
+                nPunto = New Point
+                nPunto.X = Parte.Item(0).X
+                nPunto.Y = Parte.Item(0).Y
+                nParte.Add(nPunto)
+                nPunto = Nothing
+            End If
 
             PoliCopy.Parts.Add(nParte)
             nParte = Nothing
