@@ -59,7 +59,7 @@ Public Class GroupRenderer
         Dim NuevaColleccion() As Object
         Dim i As Integer
 
-        If index > mColRenderer.Length Then
+        If mColRenderer Is Nothing OrElse index >= mColRenderer.Length Then
             Exit Sub
         End If
 
@@ -68,7 +68,7 @@ Public Class GroupRenderer
         ReDim NuevaColleccion(mColRenderer.Length - 2)
 
         For i = 0 To NuevaColleccion.Length - 1
-            If i < (index - 1) Then
+            If i < index Then
                 NuevaColleccion(i) = mColRenderer(i)
             Else
                 NuevaColleccion(i) = mColRenderer(i + 1)
