@@ -322,17 +322,17 @@ Public Class ImageLayer
     End Property
     ''' <summary>
     ''' Puts the bytes in GDAL's in-memory file system and opens them through File with GDAL forced.
-    ''' The name is built from the current time only to the second, so two calls in the same second
-    ''' with the same extension use the same path.
+    ''' The name is built from a new GUID, so each call uses its own path.
     ''' </summary>
     Function FileGdalBytes(ByVal FileBytes As Byte(), ByVal Extension As String) As Boolean
         Try
             CatObjects.GDAL.GdalConfiguration.ConfigureGdal()
-            Dim nombreUnico As String = Day(Date.Now) & Month(Date.Now) & Year(Date.Now) & Hour(Date.Now) & Minute(Date.Now) & Second(Date.Now)
+            Dim nombreUnico As String = Guid.NewGuid().ToString("N")
             mvarFicheroGDALTemporal = "/vsimem/imagen" & nombreUnico & "." & Extension
             OSGeo.GDAL.Gdal.FileFromMemBuffer(mvarFicheroGDALTemporal, FileBytes)
             forzarGDAL = True
             File = mvarFicheroGDALTemporal
+            FileGdalBytes = mvarValid
         Catch ex As Exception
             mvarValid = False
             mvarStrError = ex.Message
@@ -384,8 +384,11 @@ Public Class ImageLayer
                 mvarBitmapOrigBMP = Drawing.Bitmap.FromFile(value)
             Else
                 Dim fs As New FileStream(value, FileMode.Open, FileAccess.Read)
-                mvarBitmapOrigBMP = Drawing.Bitmap.FromStream(fs)
+                Dim ms As New MemoryStream()
+                fs.CopyTo(ms)
                 fs.Dispose()
+                ms.Position = 0
+                mvarBitmapOrigBMP = Drawing.Bitmap.FromStream(ms)
             End If
             Return True
         Catch ex As Exception
@@ -600,9 +603,12 @@ Public Class ImageLayer
                                 imagen = Drawing.Bitmap.FromFile(ficheros(0))
                             Else
                                 Dim varStream As New FileStream(ficheros(0), FileMode.Open)
-                                imagen = Drawing.Image.FromStream(varStream)
+                                Dim varMemoria As New MemoryStream()
+                                varStream.CopyTo(varMemoria)
                                 varStream.Close()
                                 varStream.Dispose()
+                                varMemoria.Position = 0
+                                imagen = Drawing.Image.FromStream(varMemoria)
                             End If
                         End If
                     End If
@@ -677,19 +683,19 @@ Public Class ImageLayer
                 cadena = ""
                 sr = New StreamReader(NombreJPGW)
                 cadena = sr.ReadLine.Trim
-                ' Points become commas, so the implicit conversion reads "0.5" as 0,5 under a
-                ' culture that uses a comma for decimals.
-                HAX = cadena.Replace(".", ",")
+                ' Commas become points and the value is parsed with the invariant culture, so
+                ' "0.5" and "0,5" both read as one half whatever the Windows locale.
+                HAX = Double.Parse(cadena.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)
                 cadena = sr.ReadLine.Trim
-                HBX = cadena.Replace(".", ",")
+                HBX = Double.Parse(cadena.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)
                 cadena = sr.ReadLine.Trim
-                HAY = cadena.Replace(".", ",")
+                HAY = Double.Parse(cadena.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)
                 cadena = sr.ReadLine.Trim
-                HBY = cadena.Replace(".", ",")
+                HBY = Double.Parse(cadena.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)
                 cadena = sr.ReadLine.Trim
-                HCX = cadena.Replace(".", ",")
+                HCX = Double.Parse(cadena.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)
                 cadena = sr.ReadLine.Trim
-                HCY = cadena.Replace(".", ",")
+                HCY = Double.Parse(cadena.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)
                 If mvarHuso = "" Or mvarHuso Is Nothing Then
                     huso = sr.ReadLine
                     If huso <> "" Then
@@ -713,6 +719,7 @@ Public Class ImageLayer
                 sr.Dispose()
             End If
         Catch ex As Exception
+            If sr IsNot Nothing Then sr.Dispose()
             ShowError("getDatosFileW", ex, True)
         End Try
     End Sub
@@ -1097,7 +1104,7 @@ Public Class ImageLayer
                                         Case -2, 4258, 4326
                                             lintHuso = 4326
                                         Case -1, 4230
-                                            lintHuso = 4320
+                                            lintHuso = 4230
                                         Case 27, 32627
                                             lintHuso = 32627
                                         Case 28, 32628
@@ -1180,7 +1187,7 @@ Public Class ImageLayer
                                     Dim i As Integer
                                     For i = 0 To lcolPaleta.Length - 1
                                         transparente = lcolPaleta(i)
-                                        If colorPaleta.A = 0 Then 'TRICKY asegurarnos que el fondo never es transparente
+                                        If transparente.A = 0 Then 'TRICKY asegurarnos que el fondo never es transparente
                                             transparente = Color.White
                                         End If
                                     Next
@@ -1348,6 +1355,7 @@ Public Class ImageLayer
                         ' pure scale and offset is already handled by the extent arithmetic.
                         If Not mvar_Helmert.BX = 0 Or Not (mvar_Helmert.AY = 0) Then
                             Dim bitmapMovido As Bitmap = MueveBitmap(mvarBitmap, nuevaExtension, mvar_Helmert, OrigbmpAncho, OrigbmpAlto, OrigExtension)
+                            mvarBitmap.Dispose()
                             mvarBitmap = bitmapMovido.Clone
                             bitmapMovido.Dispose()
                         End If
@@ -1513,7 +1521,7 @@ Public Class ImageLayer
             mNewBitmap.Palette = lBitmap.Palette
             ' Calculamos que color de los blancos es más cercano en su canal azul
             Dim dif As Integer = 2500
-            For i As Byte = 0 To UBound(lBitmap.Palette.Entries, 0) - 1
+            For i As Integer = 0 To UBound(lBitmap.Palette.Entries, 0)
                 Dim col As System.Drawing.Color = lBitmap.Palette.Entries(i)
                 Dim Newdif As Integer = (255 - col.R) + (255 - col.G) + (255 - col.B)
                 If Newdif < dif Then
@@ -1880,6 +1888,7 @@ Public Class ImageLayer
                     Dim sinRotacion As Boolean
                     Dim tmpBmp As Drawing.Bitmap = mvarGDAL.SaveBitmapDirect(0, 0, mvarGDAL.Width, mvarGDAL.Height, mvarGDAL.Width, mvarGDAL.Height, sinRotacion)
                     tmpBmp.Save(Fichero, Drawing.Imaging.ImageFormat.Jpeg)
+                    tmpBmp.Dispose()
                 End If
             End If
             Return True
