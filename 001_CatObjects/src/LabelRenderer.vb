@@ -139,22 +139,36 @@ Public Class LabelRenderer
 
 
     ''' <summary>
-    ''' Growing keeps the existing entries and puts mvarSymbol only in slot index, leaving any
-    ''' skipped slots Nothing. Starting from one slot, Symbol(3) fills slot 3 and leaves slots 1 and
-    ''' 2 empty. A negative index throws.
+    ''' Growing keeps the existing entries, and any empty slot gets its own copy of mvarSymbol
+    ''' when it is read. Starting from one slot, Symbol(3) fills slot 3, and slots 1 and 2 are
+    ''' filled when they are read. A negative index throws.
     ''' </summary>
     Default Public ReadOnly Property Symbol(ByVal index As Integer) As TextSymbol
         Get
 
             If mvarColsymbol.Length <= index Then
                 ReDim Preserve mvarColsymbol(index)
-                mvarColsymbol(index) = mvarSymbol
+            End If
+            If mvarColsymbol(index) Is Nothing Then
+                mvarColsymbol(index) = CopyOfDefaultSymbol()
             End If
 
             Symbol = mvarColsymbol(index)
 
         End Get
     End Property
+
+    Private Function CopyOfDefaultSymbol() As TextSymbol
+        Dim s As New TextSymbol
+        s.Fitted = mvarSymbol.Fitted
+        s.Color = mvarSymbol.Color
+        s.Font = mvarSymbol.Font
+        s.Rotation = mvarSymbol.Rotation
+        s.Height = mvarSymbol.Height
+        s.HorizontalAlignment = mvarSymbol.HorizontalAlignment
+        s.Verticalalignment = mvarSymbol.Verticalalignment
+        Return s
+    End Function
 
 
     Public Property SymbolCount() As Integer
@@ -172,7 +186,7 @@ Public Class LabelRenderer
             ReDim mvarColsymbol(mvarSymbolCount)
             For i = 0 To mvarSymbolCount - 1
                 ' A fresh symbol is built on each pass, so after the loop mvarSymbol is the last
-                ' one built. It then becomes the fill value for slots that Symbol adds later.
+                ' one built. It then supplies the values copied into slots that Symbol fills later.
                 mvarSymbol = New TextSymbol
                 mvarSymbol.Fitted = True
                 mvarSymbol.Color = 40129554
