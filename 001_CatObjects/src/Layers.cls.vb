@@ -52,6 +52,7 @@ Public Class Layers
                     ' duplicate key throws, is only logged, and the layer is not added.
                     mColLayers.Add(layer, layer.name)
                 End If
+                Add = True
             Catch ex As Exception
                 ShowDebug("Layers.Add Error: " + ex.Message)
             End Try
@@ -122,7 +123,7 @@ Public Class Layers
             End If
 
             ' Comprobar que los índices son válidos.
-            If (fromIndex <= mColLayers.Count) Or _
+            If (fromIndex <= mColLayers.Count) And _
                 (toIndex <= mColLayers.Count) Then
                 colTemp = New Collection()
                 obj = mColLayers(fromIndex)
