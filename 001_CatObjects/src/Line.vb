@@ -124,6 +124,8 @@ Public Class Line
                             If min = 0 Then Exit For
                         End If
                     Next
+                Case Else
+                    Return -1
             End Select
             Return min
         Catch
