@@ -8,6 +8,8 @@ Public Class ObjPrinter
     Private ColEMF As Collection 'p/ Almacenar la coleccion de metafiles
     Public Y0 As Double 'p/ almacenar las coordenadas del punto origen de dibujo de las lineas
     Public X0 As Double
+    Private PenX As Double 'posición actual de la pluma para MoveTo y LineTo
+    Private PenY As Double
     Public FEscalax As Double 'p/ guardar la escala para los puntos dentro del Print Page
     Public FEscalay As Double
     Public TamX As Double 'Tamaño en pixels de la hoja
@@ -175,8 +177,10 @@ Public Class ObjPrinter
             If XEMF > XPage Or YEMF > YPage Then
                 ' Choosing Cancel returns without printing.
                 If MessageBox.Show("La página no cabe en la impresora seleccionada." & vbCrLf & vbCrLf & "¿Desea sacar una versión reducida?", "Página demasiado grande", MessageBoxButtons.OKCancel, MessageBoxIcon.Warning) = Windows.Forms.DialogResult.Cancel Then
+                    WorkEMF.Dispose()
                     Exit Sub
                 End If
+                AjustarImpresion = True
             End If
             ' Orientation follows the shape of the metafile, not the paper defaults.
             If WorkEMF.Width > WorkEMF.Height Then
@@ -214,6 +218,7 @@ Public Class ObjPrinter
     Private Sub CierraEMF()
         Try
             ' Errors here are only written to the console.
+            mvarLienzo.Dispose()
             WorkEMF.Save(WorkField, ImageFormat.Png)
             WorkEMF.Dispose()
         Catch ex As Exception
@@ -522,7 +527,7 @@ Public Class ObjPrinter
     Public Overridable Sub SetPen(ByVal Color As Integer, ByVal Estilo As Integer, ByVal Grosor As Single)
         Static ultColor As Integer 'Recordar la última llamada a setPen
         Static ultEstilo As Integer
-        Static ultGrosor As Integer
+        Static ultGrosor As Single
         Try
             If Color = ultColor And Estilo = ultEstilo And Grosor = ultGrosor Then Exit Sub
             ultColor = Color
@@ -559,7 +564,7 @@ Public Class ObjPrinter
         Try
             ' The cache is updated before the brush is built, so if building fails, an identical
             ' later call exits early and the previous brush stays.
-            If Color = ultColor And Estilo = ultEstilo Then Exit Sub
+            If Not ultColor Is Nothing AndAlso Color = ultColor And Estilo = ultEstilo Then Exit Sub
             ultColor = Color
             ultEstilo = Estilo
             Dim col As System.Drawing.Color
@@ -759,8 +764,8 @@ Public Class ObjPrinter
 
     Public Overridable Sub MoveTo(ByVal X As Integer, ByVal Y As Integer)
         Try
-            X0 = X
-            Y0 = Y
+            PenX = X
+            PenY = Y
         Catch ex As Exception
             ShowError("objPrinterNET.MoveTo", ex)
         End Try
@@ -768,9 +773,9 @@ Public Class ObjPrinter
     Public Overridable Sub LineTo(ByVal X As Integer, ByVal Y As Integer)
         Try
             ' Starts from the position left by MoveTo or by the previous LineTo.
-            mvarLienzo.DrawLine(hPen, CSng(X0), CSng(Y0), X, Y)
-            X0 = X
-            Y0 = Y
+            mvarLienzo.DrawLine(hPen, CSng(PenX), CSng(PenY), X, Y)
+            PenX = X
+            PenY = Y
         Catch ex As Exception
             ShowError("objPrinterNET.LineTo", ex)
         End Try
@@ -780,11 +785,11 @@ Public Class ObjPrinter
         Try
             ' Width and height come from the corner difference, so X2 and Y2 are expected to be
             ' the larger corner.
-            mvarLienzo.DrawRectangle(hPen, X1, Y1, X2 - X1, Y2 - Y1)
             'Para que se dibuje antes el cuadrado de fondo
             If Not hBrush Is Brushes.Transparent Then
                 mvarLienzo.FillRectangle(hBrush, X1, Y1, X2 - X1, Y2 - Y1)
             End If
+            mvarLienzo.DrawRectangle(hPen, X1, Y1, X2 - X1, Y2 - Y1)
         Catch ex As Exception
             ShowError("objPrinterNET.DrawRectangle", ex)
         End Try
@@ -1169,7 +1174,7 @@ Public Class ObjPrinter
 
     Public Overridable Sub ComienzoDibujoMapaWMS(ByVal iXmin As Integer, ByVal iYmin As Integer, ByVal iXmax As Integer, ByVal iYmax As Integer, ByVal xMin As Double, ByVal xMax As Double, ByVal yMin As Double, ByVal yMax As Double)
         Try
-            hRect = New System.Drawing.Rectangle(iXmin, iYmin, iXmax, iYmax)
+            hRect = New System.Drawing.Rectangle(iXmin, iYmin, iXmax - iXmin, iYmax - iYmin)
             mvarLienzo.IntersectClip(hRect)
             ' Unlike ComienzoDibujoMapa, the two axes get independent scales, so a request box
             ' whose aspect differs from the pixel box is stretched.
@@ -1478,6 +1483,7 @@ Public Class ObjPrinter
                 Dim p As Point
                 If TipoDeObjeto = ShapeTypeConstants.moShapeTypeMultipoint Then
                     p = shape.Item(0)
+                    NumPartes = 1
                 Else
                     p = shape
                 End If
@@ -1673,7 +1679,7 @@ Public Class ObjPrinter
 
     ''' <summary>
     ''' Built only from MoveTo and LineTo, so it strokes with hPen and the current brush never fills
-    ''' it. The pen position and X0/Y0 end at the last vertex.
+    ''' it. The pen position ends at the last vertex.
     ''' </summary>
     Private Sub Polygon(ByVal lpPoint() As Drawing.Point, ByVal nCount As Integer, Optional ByVal PosicionInicial As Integer = 0)
         Dim c As String
