@@ -58,6 +58,7 @@ Public Class Parts
 	Public WriteOnly Property setRecalcular() As Integer
 		Set(ByVal Value As Integer)
 			recalcular = True
+			mvarExtent = Nothing
 		End Set
 	End Property
 	Public ReadOnly Property NumPartes() As Integer
@@ -167,6 +168,10 @@ Public Class Parts
        Public Sub Remove(ByVal index As Integer)
            Try
                Dim puntos As CatObjects.Points
+               If mCol Is Nothing Then
+                   mCol = New Collection(Of CatObjects.Points)
+                   creaColPoints()
+               End If
                puntos = mCol.Item((index) + 1)
                puntos.PadreAddress = Nothing
                mCol.Remove((index) + 1)
