@@ -119,7 +119,10 @@ Dim objnewmember As CatObjects.Point
     ''' </summary>
     Default Public ReadOnly Property Item(ByVal vntIndexKey As Object) As CatObjects.Point
         Get
-            Return mCol.Item(IIf(IsNumeric(vntIndexKey), CInt(vntIndexKey), vntIndexKey) + 1)
+            If IsNumeric(vntIndexKey) Then
+                Return mCol.Item(CInt(vntIndexKey) + 1)
+            End If
+            Return mCol.Item(vntIndexKey)
         End Get
     End Property
 
