@@ -111,11 +111,11 @@ Public Class PolIntersec
                 Else
                     nPF = Partes(i + 1) - 1
                 End If
-                For ip = nPI To nPF
+                For ip = nPI To nPF - 1
                     ArraySegmentos(nSegmento).Medida = X(ip)
                     ArraySegmentos(nSegmento).Y1 = Y(ip)
-                    ' The last point of a part joins back to the part's first point, so each part
-                    ' is closed.
+                    ' The loop stops before the last point of a part; polygon parts are closed
+                    ' after the loop.
                     If ip = nPF Then
                         ArraySegmentos(nSegmento).X2 = X(nPI)
                         ArraySegmentos(nSegmento).Y2 = Y(nPI)
@@ -143,10 +143,18 @@ Public Class PolIntersec
                 Next
                 If ShapeType = declaresSDE.TiposObjetos.miPoligono Then
                     '--- los tres siguientes puntos son los finales por los que se cierra el pol
-                    ArraySegmentos(nSegmento).Medida = X(nPF)
-                    ArraySegmentos(nSegmento).Y1 = Y(nPF)
-                    ArraySegmentos(nSegmento).X2 = X(nPI)
-                    ArraySegmentos(nSegmento).Y2 = Y(nPI)
+                    ' The left end goes first, as in the loop above.
+                    If X(nPI) < X(nPF) Then
+                        ArraySegmentos(nSegmento).Medida = X(nPI)
+                        ArraySegmentos(nSegmento).Y1 = Y(nPI)
+                        ArraySegmentos(nSegmento).X2 = X(nPF)
+                        ArraySegmentos(nSegmento).Y2 = Y(nPF)
+                    Else
+                        ArraySegmentos(nSegmento).Medida = X(nPF)
+                        ArraySegmentos(nSegmento).Y1 = Y(nPF)
+                        ArraySegmentos(nSegmento).X2 = X(nPI)
+                        ArraySegmentos(nSegmento).Y2 = Y(nPI)
+                    End If
                     If (ArraySegmentos(nSegmento).Medida <> ArraySegmentos(nSegmento).X2) Or (ArraySegmentos(nSegmento).Y1 <> ArraySegmentos(nSegmento).Y2) Then
                         nSegmento += 1
                     End If
@@ -267,7 +275,7 @@ Public Class PolIntersec
                     ' With Medida < X2 this is (X2 - X1) times P's height above the segment at XP.
                     ' For (0,0)-(4,2) and P(2,3): 3*4 - 2*2 = 8 > 0, so the segment is below.
                     calculo = (YP - Y1) * (X2 - X1) - (XP - X1) * (Y2 - Y1)
-                    prec = 0
+                    prec = Tolerancia * System.Math.Max(System.Math.Abs(X2 - X1), System.Math.Abs(Y2 - Y1))
                     If calculo > prec Then
                         PtoEnPoli = Not PtoEnPoli
                     ElseIf calculo < -prec Then
@@ -422,7 +430,7 @@ Public Class PolIntersec
             ' Splits the segment at its crossings, then tests the midpoint of each piece.
             Dim cColCortes As Collection = Me.CortesConSegmento(X1Segmento, Y1Segmento, X2Segmento, Y2Segmento, ToleranciaEntrada)
             If cColCortes.Count = 0 Then
-                Return False
+                Return PtoDentro((X1Segmento + X2Segmento) / 2, (Y1Segmento + Y2Segmento) / 2, ToleranciaEntrada)
             End If
             Dim maxIndex As Int32
             Dim total As Int32 = 10
@@ -522,7 +530,7 @@ Public Class PolIntersec
                     calculo = (YP - Y1) * (X2 - X1) - (XP - X1) * (Y2 - Y1)
                     ' calculo scales with the segment's extent, so the band is scaled the same
                     ' way. With Tolerancia 0.00001 and X2 - X1 = 4, prec = 0.00004.
-                    dist = System.Math.Abs(System.Math.Max(X2 - X1, Y2 - Y1))
+                    dist = System.Math.Max(System.Math.Abs(X2 - X1), System.Math.Abs(Y2 - Y1))
                     prec = Tolerancia * dist
                     If calculo > prec Then
                         PtoDentro = Not PtoDentro
@@ -572,9 +580,9 @@ Public Class PolIntersec
                 nEndPoint += 1
             End If
 
-            ' The cursor may sit just before a run of endpoints at XP. This check only runs when a
-            ' following endpoint exists.
-            If nEndPoint < maxEndPoint - 1 AndAlso (ArrayEndPoints(nEndPoint).Medida = XP Or ArrayEndPoints(nEndPoint + 1).Medida = XP) Then
+            ' The cursor may sit just before a run of endpoints at XP. The following endpoint is
+            ' only looked at when it exists.
+            If ArrayEndPoints(nEndPoint).Medida = XP OrElse (nEndPoint < maxEndPoint - 1 AndAlso ArrayEndPoints(nEndPoint + 1).Medida = XP) Then
                 Dim ii As Int32
                 If ArrayEndPoints(nEndPoint).Medida = XP Then
                     ii = nEndPoint
