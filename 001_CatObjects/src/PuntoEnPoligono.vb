@@ -280,11 +280,11 @@ Siguiente:
             iSegmento = Sectores(ix).PrimerSegmento
 
             While iSegmento <> 0
-                If Math.Abs(Segmentos(iSegmento).X1 - XP) <= fTolerancia And Math.Abs(Segmentos(iSegmento).Y1 - YP) <= fTolerancia Then
+                If Math.Abs(Segmentos(iSegmento).X1 - XP) <= fTolerancia And Math.Abs(Segmentos(iSegmento).Y1 - YP) <= fTolerancia AndAlso (Segmentos(iSegmento).X1 - XP) * (Segmentos(iSegmento).X1 - XP) + (Segmentos(iSegmento).Y1 - YP) * (Segmentos(iSegmento).Y1 - YP) <= fTolerancia * fTolerancia Then
                     PtoEnPoli = True
                     Exit Function
                 End If
-                If Math.Abs(Segmentos(iSegmento).X2 - XP) <= fTolerancia And Math.Abs(Segmentos(iSegmento).Y2 - YP) <= fTolerancia Then
+                If Math.Abs(Segmentos(iSegmento).X2 - XP) <= fTolerancia And Math.Abs(Segmentos(iSegmento).Y2 - YP) <= fTolerancia AndAlso (Segmentos(iSegmento).X2 - XP) * (Segmentos(iSegmento).X2 - XP) + (Segmentos(iSegmento).Y2 - YP) * (Segmentos(iSegmento).Y2 - YP) <= fTolerancia * fTolerancia Then
                     PtoEnPoli = True
                     Exit Function
                 End If
@@ -302,11 +302,11 @@ Siguiente:
             iSegmento = Sectores(ix).PrimerSegmento
 
             While iSegmento <> 0
-                If Math.Abs(Segmentos(iSegmento).X1 - XP) < fTolerancia And Math.Abs(Segmentos(iSegmento).Y1 - YP) < fTolerancia Then
+                If Math.Abs(Segmentos(iSegmento).X1 - XP) < fTolerancia And Math.Abs(Segmentos(iSegmento).Y1 - YP) < fTolerancia AndAlso (Segmentos(iSegmento).X1 - XP) * (Segmentos(iSegmento).X1 - XP) + (Segmentos(iSegmento).Y1 - YP) * (Segmentos(iSegmento).Y1 - YP) <= fTolerancia * fTolerancia Then
                     PtoEnPoli = True
                     Exit Function
                 End If
-                If Math.Abs(Segmentos(iSegmento).X2 - XP) < fTolerancia And Math.Abs(Segmentos(iSegmento).Y2 - YP) < fTolerancia Then
+                If Math.Abs(Segmentos(iSegmento).X2 - XP) < fTolerancia And Math.Abs(Segmentos(iSegmento).Y2 - YP) < fTolerancia AndAlso (Segmentos(iSegmento).X2 - XP) * (Segmentos(iSegmento).X2 - XP) + (Segmentos(iSegmento).Y2 - YP) * (Segmentos(iSegmento).Y2 - YP) <= fTolerancia * fTolerancia Then
                     PtoEnPoli = True
                     Exit Function
                 End If
