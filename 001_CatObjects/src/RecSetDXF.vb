@@ -81,9 +81,8 @@ Public Class RecSetDXF
     Public Overrides ReadOnly Property Count() As Integer
         Get
             If mvarWhere = "" Then
-                ' Integer Nothing is 0, so an empty table is counted again on each call instead of
-                ' from the cache.
-                If mvarCount = Nothing Then mvarCount = mvarDt.Rows.Count
+                ' The rows are counted on each call, so a later search is counted afresh.
+                mvarCount = mvarDt.Rows.Count
                 Count = mvarCount
             Else
                 ' With a where clause, -1 is returned instead of a row count.
@@ -147,7 +146,6 @@ Public Class RecSetDXF
                     ' mvarNReg already equals Rows.Count and the loop body never runs.
                     If n1 = mvarDt.Rows.Count Then FalsoEOF = True
                     If Not FalsoEOF Then
-                        mvarEOF = False
                         'registro en formato geoobjeto
                         mvarFields.Item(mvarFields.Count).Value = mvarDt.Rows(mvarNReg)("SHAPE")
                         ' Every field is filled by column name from the current row, so each field
@@ -159,6 +157,7 @@ Public Class RecSetDXF
                                 Field.Value = mvarDt.Rows(mvarNReg)(Field.Name)
                             End If
                         Next
+                        mvarEOF = False
                         ' Moving past the returned row means the next call starts on the following
                         ' one.
                         mvarNReg = mvarNReg + 1 'se incrementa al devolver el registro
@@ -168,11 +167,11 @@ Public Class RecSetDXF
                 Case TiposCAD.CADText
                     If mvarNReg = mvarDt.Rows.Count Then FalsoEOF = True
                     If Not FalsoEOF Then
-                        mvarEOF = False
                         For Each Field In mvarFields
 
                             Field.Value = mvarDt.Rows(mvarNReg)(Field.Name)
                         Next
+                        mvarEOF = False
 
                         mvarNReg = mvarNReg + 1 'se incrementa al devolver el registro
                     End If
@@ -256,6 +255,7 @@ Public Class RecSetDXF
             Else
                 Extent = CType(shapeBusqueda, Object).Extent 'Rectangle que rodea al polígono
             End If
+            mvarExtentBusqueda = Extent
             Dim TablaName = mvarGeoDataset.TablaName
             TablaName = GetFirstWord(TablaName, "]", True)
             ' Only the four CAD layer names change mvarTipoLayer. Any other name leaves the
@@ -334,7 +334,7 @@ Public Class RecSetDXF
                 Case "[CADPoint"
                     mvarTipoLayer = TiposCAD.CADPoint
                 Case "[CADText"
-                    mvarTipoLayer = TiposCAD.CADPoint
+                    mvarTipoLayer = TiposCAD.CADText
                 ' Unrecognised table names are read as line layers, so with no search shape their
                 ' rows are returned unfiltered.
                 Case Else
@@ -399,8 +399,8 @@ Public Class RecSetDXF
             ShapeCumpleCondicion = False
             Select Case mvarMetodoBusqueda
                 Case SearchMethodConstants.moExtentOverlap
-                    ' Extent overlap accepts every row here; no further geometric test is made.
-                    ShapeCumpleCondicion = True
+                    ' Extent overlap accepts a row when its extent overlaps the search extent.
+                    ShapeCumpleCondicion = GeomShapeLib.ShapeBoxOverlap(mvarExtentBusqueda, ShapeActual, 0)
                 Case SearchMethodConstants.moAreaIntersect
                     ' The minimum intersection area is 0.
                     ShapeCumpleCondicion = GeomShapeLib.ShapeOverlapOptimizado(mvarPolInterSec, mvarShapeBusqueda, ShapeActual, mvarAreaMinimaInt)
