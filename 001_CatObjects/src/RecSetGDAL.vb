@@ -100,12 +100,10 @@ Public Class RecSetGDAL
 
     Public Overrides ReadOnly Property Count() As Integer
         Get
-            ' -1 means unknown when a where clause is set. Otherwise the row count is cached, and
-            ' it is recomputed on each call while it stays 0.
+            ' -1 means unknown when a where clause is set. Otherwise the row count is read from
+            ' the table on each call.
             If mvarWhere = "" Then
-                If mvarCount = 0 Then
-                    mvarCount = mvarDt.Rows.Count
-                End If
+                mvarCount = mvarDt.Rows.Count
                 Return mvarCount
             Else
                 Return -1
@@ -295,6 +293,7 @@ Public Class RecSetGDAL
             SearchExpression = True
 
         Catch ex As Exception
+            ShowError("SearchExpression", ex, True)
             SearchExpression = False
         End Try
     End Function
@@ -303,6 +302,7 @@ Public Class RecSetGDAL
         Dim column As DataColumn
         Dim field As FieldMemory
 
+        mvarFields = New Fields
         For Each column In dt.Columns
             field = New FieldMemory
             field.Name = column.ColumnName
