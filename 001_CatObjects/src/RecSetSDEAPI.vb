@@ -24,7 +24,7 @@ Public Class RecSetSDEAPI
     Private rem_fields As Collection
     Private rem_Puntos() As declaresSDE.SE_POINT
     ''' <summary>
-    ''' This is the 1-based column of the shape in the table description.
+    ''' This is the 1-based position of the shape among the columns kept by lee_estructura.
     ''' </summary>
     Private rem_ColumaShape As Integer
     Private NumElementosGuardados As Integer   'Guarda el numero de shapes insertados
@@ -150,6 +150,17 @@ Public Class RecSetSDEAPI
             ' The table name is upper-cased so that the prefix test in
             ' establece_condicion_espacial and the server lookups see one spelling.
             rem_tabla = UCase(Tabla)
+            If rem_shape <> 0 Then
+                declaresSDE.SE_shape_free(rem_shape)
+                rem_shape = 0
+            End If
+            If rem_stream <> 0 Then
+                If mvarAlgoTocado Then
+                    declaresSDE.SE_stream_flush_buffered_writes(rem_stream)
+                End If
+                declaresSDE.SE_stream_free(rem_stream)
+                rem_stream = 0
+            End If
             Error_Renamed = crea_shape(rem_conexion, rem_tabla, rem_shape)
             If Error_Renamed Then
                 If Error_Renamed = SE_NET_FAILURE Then
@@ -412,7 +423,7 @@ salir:
                 'hay que cargar el shape
 
                 Error_Renamed = establece_condicion_espacial()
-                Error_Renamed = declaresSDE.SE_stream_execute(rem_stream)
+                If Error_Renamed = 0 Then Error_Renamed = declaresSDE.SE_stream_execute(rem_stream)
                 If Error_Renamed Then
                     If Error_Renamed = SE_NET_FAILURE Then
                         If rem_conexion > 0 Then
@@ -539,6 +550,7 @@ salir:
             Else
                 'calculamos el resto de flags que nos sobran
                 Eof_Renamed = False
+                mvarEOF = False
                 CodigoError = 0
 
                 If rem_shape <> 0 Then
@@ -635,7 +647,7 @@ salir:
 
                 rem_fields.Add(Campo, Campo.Name)
 
-                Campo.BindOutputColumn(rem_stream, i)
+                If Error_Renamed = 0 Then Error_Renamed = Campo.BindOutputColumn(rem_stream, i)
                 If Error_Renamed Then
                     If Error_Renamed = SE_NET_FAILURE Then
                         If rem_conexion > 0 Then
@@ -685,6 +697,7 @@ salir:
             ' first move reaches EOF and releases the handles.
             If TipoQry = "RowID" Then
                 Eof_Renamed = True
+                mvarEOF = True
                 Dispose()
                 Exit Sub
 
@@ -852,8 +865,8 @@ salir:
                     End If
 
                     If (campo.FieldType = 8) Then
-                        ' j is zero-based, so the first column gives position 1.
-                        rem_ColumaShape = j + 1
+                        ' The shape was just added, so its place in Campos is its stream position.
+                        rem_ColumaShape = Campos.Count
                     End If
                 Next
 
@@ -1044,6 +1057,7 @@ salir:
             Error_Renamed = declaresSDE.SE_queryinfo_create(qi_id)
             If Error_Renamed <> 0 Then
                 CodigoError = Error_Renamed
+                ejecuta_qry_remoto_ordenado = Error_Renamed
                 Exit Function
             End If
             Dim ptr(2) As IntPtr
@@ -1052,6 +1066,7 @@ salir:
 
             If Error_Renamed <> 0 Then
                 CodigoError = Error_Renamed
+                ejecuta_qry_remoto_ordenado = Error_Renamed
                 Exit Function
             End If
             'ahora cargo los campos a seleccionar
@@ -1087,6 +1102,7 @@ salir:
             Error_Renamed = declaresSDE.SE_queryinfo_set_columns(qi_id, count_col, aux_fields(0))
             If Error_Renamed <> 0 Then
                 CodigoError = Error_Renamed
+                ejecuta_qry_remoto_ordenado = Error_Renamed
                 Exit Function
             End If
 
@@ -1097,6 +1113,7 @@ salir:
                 Error_Renamed = declaresSDE.SE_queryinfo_set_where_clause(qi_id, condicion_where)
                 If Error_Renamed <> 0 Then
                     CodigoError = Error_Renamed
+                    ejecuta_qry_remoto_ordenado = Error_Renamed
                     Exit Function
                 End If
             End If
@@ -1112,6 +1129,7 @@ salir:
                 Error_Renamed = declaresSDE.SE_queryinfo_set_by_clause(qi_id, "ORDER BY " & ordenado & " " & UCase(orden))
                 If Error_Renamed <> 0 Then
                     CodigoError = Error_Renamed
+                    ejecuta_qry_remoto_ordenado = Error_Renamed
                     Exit Function
                 End If
             End If
@@ -1119,6 +1137,7 @@ salir:
             Error_Renamed = declaresSDE.SE_stream_query_with_info(rem_stream, qi_id)
             If Error_Renamed <> 0 Then
                 CodigoError = Error_Renamed
+                ejecuta_qry_remoto_ordenado = Error_Renamed
                 Exit Function
             End If
 
@@ -1151,7 +1170,7 @@ salir:
                 'hay que cargar el shape
                 Error_Renamed = establece_condicion_espacial()
 
-                Error_Renamed = declaresSDE.SE_stream_execute(rem_stream)
+                If Error_Renamed = 0 Then Error_Renamed = declaresSDE.SE_stream_execute(rem_stream)
 
                 If Error_Renamed Then
                     If Error_Renamed = SE_NET_FAILURE Then
@@ -1477,6 +1496,7 @@ salir:
                 ShowError("SearchExpression en " & Tabla, Nothing, False)
                 Exit Function
             End If
+            SearchExpression = True
         Catch ex As Exception
             ShowError("Conexion.SearchExpression", Nothing, False)
         End Try
@@ -1584,6 +1604,7 @@ salir:
                 Eof_Renamed = True
                 Exit Function
             End If
+            SearchShape = True
 
         Catch ex As Exception
             ShowError("ConsultasSDE.SearchShape", Nothing, False)
@@ -1632,6 +1653,9 @@ salir:
                 ' rem_shape from it, and the type-8 column is then written from rem_shape.
                 ShapeAux = mvarFields.Item("SHAPE").Value
                 ErrNum = setShape(ShapeAux)
+                If ErrNum Then
+                    Throw New Exception("No se ha podido generar el shape para el UPDATE")
+                End If
                 ' The loop stops at Count - 1 because lee_estructura always appends FEATUREID
                 ' last, and that column is not written. With four table columns plus FEATUREID
                 ' (five entries), positions 1 to 4 are set, which matches the four names
@@ -1816,14 +1840,13 @@ salir:
                 InicioEscritura = ErrNum
                 GoTo salir
             End If
+            InicioEscritura = 0
+
+salir:
             'liberar la memoria usada para buffer
             For n = 0 To count_col - 1
                 System.Runtime.InteropServices.Marshal.FreeHGlobal(aux_fields(n))
             Next
-
-            InicioEscritura = 0
-
-salir:
             Exit Function
 
 
@@ -1931,16 +1954,13 @@ salir:
                 InicioActualizacion = ErrNum
                 GoTo salir
             End If
+            InicioActualizacion = 0
 
+salir:
             'liberar la memoria usada para buffer
             For n = 0 To count_col - 1
                 System.Runtime.InteropServices.Marshal.FreeHGlobal(aux_fields(n))
             Next
-
-            InicioActualizacion = 0
-
-
-salir:
             Exit Function
 
         Catch ex As Exception
