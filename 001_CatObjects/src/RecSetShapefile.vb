@@ -281,6 +281,7 @@ Public Class RecSetShapefile
                                 ' has been read in.
                                 Me.mvarFiltroDataRow = RellenaTablaAuxiliar()
                                 Me.mvarNRegFiltroDataRow = 0
+                                If Me.mvarFiltroDataRow Is Nothing Then Me.mvarEOF = True : Exit Sub
                                 If Me.mvarFiltroDataRow.Length > 0 Then Exit Do
                             Loop
 
@@ -376,6 +377,10 @@ Public Class RecSetShapefile
                         Me.mvarNRegMetidos = 0
                         Me.mvarFiltroDataRow = RellenaTablaAuxiliarIndiceEspacial()
                         Me.mvarNRegFiltroDataRow = 0
+                        If Me.mvarFiltroDataRow Is Nothing Then
+                            Me.mvarEOF = True
+                            Exit Sub
+                        End If
                     Else
                         Me.mvarNRegFiltroDataRow = Me.mvarNRegFiltroDataRow + 1
                     End If
@@ -386,6 +391,10 @@ Public Class RecSetShapefile
                         Do While Me.mvarNRegMetidos < mvarConnShape.nRecords
                             Me.mvarFiltroDataRow = RellenaTablaAuxiliarIndiceEspacial()
                             Me.mvarNRegFiltroDataRow = 0
+                            If Me.mvarFiltroDataRow Is Nothing Then
+                                Me.mvarEOF = True
+                                Exit Sub
+                            End If
                             If Me.mvarFiltroDataRow.Length > 0 Then Exit Do
                         Loop
 
@@ -414,9 +423,8 @@ Public Class RecSetShapefile
 
     ''' <summary>
     ''' Walks the spatial index cursor and keeps candidates that pass the spatial test and are
-    ''' not deleted. It copies their dBASE values into rows. Unlike RellenaTablaAuxiliar, the
-    ''' where clause goes to Select whole, with no ORDER BY split, and F values are copied
-    ''' without MiVal.
+    ''' not deleted. It copies their dBASE values into rows. Like RellenaTablaAuxiliar, an
+    ''' ORDER BY part is split off for Select, and F values are copied through MiVal.
     ''' </summary>
     Private Function RellenaTablaAuxiliarIndiceEspacial() As System.Data.DataRow()
 
@@ -451,15 +459,20 @@ Public Class RecSetShapefile
                         dr.Item("FeatureID") = FeatureID
                         Dim mvardBASE As dBASEField
                         For Each mvardBASE In mvarConnDBF.Fields
-                            dr.Item(mvardBASE.FieldName) = mvardBASE.Value
+                            If mvardBASE.FieldType = "F" Then
+                                dr.Item(mvardBASE.FieldName) = MiVal(mvardBASE.Value)
+                            Else
+                                dr.Item(mvardBASE.FieldName) = mvardBASE.Value
+                            End If
                         Next
                         Me.mvarTablaAux.Rows.Add(dr)
                     End If
                 End If
 
-                ' Counts every candidate taken from the index, matched or not.
+                ' Counts every candidate taken from the index, matched or not. With an ORDER BY
+                ' every candidate goes in one block, so the whole result is sorted at once.
                 nr += 1
-                If nr > nBloque Then
+                If nr > nBloque And InStr(UCase(mvarWhere), "ORDER BY", General.CompareMethod.Binary) = 0 Then
                     'Buscamos el siguiente
                     Exit Do
                 End If
@@ -470,7 +483,12 @@ Public Class RecSetShapefile
             Me.mvarNRegMetidos += nBloque
 
             'En el dataRow tenemos que buscar las que completen la clausula Where
-            RellenaTablaAuxiliarIndiceEspacial = mvarTablaAux.Select(mvarWhere)
+            Dim i As Integer = InStr(UCase(mvarWhere), "ORDER BY", General.CompareMethod.Binary)
+            If i = 0 Then
+                RellenaTablaAuxiliarIndiceEspacial = mvarTablaAux.Select(mvarWhere)
+            Else
+                RellenaTablaAuxiliarIndiceEspacial = mvarTablaAux.Select(Left(mvarWhere, i - 1), SubStr(mvarWhere, i + 9, mvarWhere.Length))
+            End If
 
         Catch ex As Exception
             ShowError("RecsetShapefile.RellenaTablaAuxiliarIndiceEspacial", ex, False)
@@ -902,7 +920,8 @@ Public Class RecSetShapefile
 
     ''' <summary>
     ''' Reads dBASE records mvarNRegMetidos + 1 to mvarNRegMetidos + nBloque, capped at the
-    ''' shape count, and leaves out deleted ones.
+    ''' shape count, or every remaining record when there is an ORDER BY, and leaves out
+    ''' deleted ones.
     ''' </summary>
     Private Function RellenaTablaAuxiliar() As System.Data.DataRow()
         'Copiamos del DBF al DataRow
@@ -915,7 +934,9 @@ Public Class RecSetShapefile
 
             mvarTablaAux.Rows.Clear()
 
-            For NumeroRegistroDBF = mvarNRegMetidos + 1 To mvarNRegMetidos + nBloque
+            Dim nHasta As Integer = mvarNRegMetidos + nBloque
+            If InStr(UCase(mvarWhere), "ORDER BY", General.CompareMethod.Binary) > 0 Then nHasta = mvarConnShape.nRecords
+            For NumeroRegistroDBF = mvarNRegMetidos + 1 To nHasta
                 If NumeroRegistroDBF > mvarConnShape.nRecords Then Exit For
                 dr = mvarTablaAux.NewRow
 
@@ -937,10 +958,10 @@ Public Class RecSetShapefile
                 End If
             Next
 
-            ' The counter always advances by a whole block, even when fewer records were left.
+            ' The counter advances by at least a whole block, even when fewer records were left.
             ' With 250 records, the reads cover 1..100, 101..200 and 201..250, and
             ' mvarNRegMetidos ends at 300, which stops the block loop in MoveNext.
-            mvarNRegMetidos = mvarNRegMetidos + nBloque
+            mvarNRegMetidos = Math.Max(nHasta, mvarNRegMetidos + nBloque)
             'Buscamos en el dataRow las que completen la clausula Where
             i = InStr(UCase(mvarWhere), "ORDER BY", General.CompareMethod.Binary)
             If i = 0 Then
