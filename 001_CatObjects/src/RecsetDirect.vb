@@ -371,7 +371,7 @@ Public Class RecSetDirect
                 mvarComandoBorrar.Connection = mvarConexion.Connection
                 mvarComandoBorrar.CommandType = CommandType.Text
                 mvarComandoBorrar.Parameters.Add("NINTERNO", OracleDbType.Varchar2, ParameterDirection.Input)
-                mvarComandoBorrar.CommandText = "DELETE FROM SDC." & mvarGeoDataset.TablaName & " Where NINTERNO = :NINTERNO"
+                mvarComandoBorrar.CommandText = "DELETE FROM " & mvarGeoDataset.Owner & "." & mvarGeoDataset.TablaName & " Where NINTERNO = :NINTERNO"
             End If
             mvarComandoBorrar.Parameters.item("NINTERNO").Value = mvarFields.Item("FEATUREID").Value
             If Not mvarConexion.objTransaction Is Nothing Then
@@ -407,7 +407,7 @@ Public Class RecSetDirect
                 Dim cadena1 As String = ""
                 For I = 0 To Me.TableDesc.FieldCount - 1
                     Dim mvarNombre As String = mvarTableDesc.FieldName(I)
-                    If mvarNombre <> "VPD" And mvarNombre <> "FEATUREID" And mvarNombre <> "SHAPE" And mvarNombre <> "" Then
+                    If mvarNombre <> "VPD" And mvarNombre <> "FEATUREID" And mvarNombre <> "SHAPE" And mvarNombre <> "NINTERNO" And mvarNombre <> "" Then
                         cadena1 = cadena1 & mvarNombre & "=:" & mvarNombre & ","
                         Select Case mvarTableDesc.FieldType(I)
                             Case FieldTypeConstants.moDate
@@ -586,7 +586,11 @@ Public Class RecSetDirect
                                 If TypeOf miCampo.Value Is Date Then
                                     mvarValor = miCampo.Value
                                 Else
-                                    mvarValor = CDate("#" & miCampo.Value & "#")
+                                    If nvl(miCampo.Value, "") <> "" Then
+                                        mvarValor = CDate("#" & miCampo.Value & "#")
+                                    Else
+                                        mvarValor = DBNull.Value
+                                    End If
                                 End If
                             Case FieldTypeConstants.moString
                                 Dim mvarString As String
@@ -751,6 +755,10 @@ Public Class RecSetDirect
                 mvarCmd.Parameters("P_MaxX").Value = mvarRect.Right
                 mvarCmd.Parameters("P_MaxY").Value = mvarRect.Top
             End If
+            If Not mvarRsReader Is Nothing Then
+                If Not mvarRsReader.IsClosed Then mvarRsReader.Close()
+                mvarRsReader.Dispose()
+            End If
             mvarRsReader = mvarCmd.ExecuteReader()
 
             If Not mvarRsReader.HasRows Then
@@ -775,6 +783,11 @@ Public Class RecSetDirect
             Else
                 SearchShape(mvarShapeBusqueda, mvarMetodoBusqueda, mvarWhere, mvarFilterTables, mvarGeoDataset)
             End If
+        End If
+        If mvarFields.Count = miFields.Count Then
+            For I As Integer = 1 To miFields.Count
+                miFields(I).Value = mvarFields(I).Value
+            Next
         End If
         mvarFields = miFields
     End Sub
@@ -1053,6 +1066,7 @@ Public Class RecSetDirect
             mvarFields.Add(mvarField)
             Return -1
         Catch ex As Exception
+            mvarEOF = True
             ShowError("Recordset.ejecutaQryAlfa. " & ex.Message & "(Tabla:" & tablaName & "- OtraCondicion:" & clausulaWhere & ")", Nothing, False)
         End Try
     End Function
@@ -1598,9 +1612,12 @@ Public Class RecSetDirect
                 Case Else
                     MessageBox.Show("Entity tipo " & Entity & " no programada")
             End Select
-        Catch
+        Catch ex As Exception
             NumPuntos = 0
             NumPartes = 0
+            TipoShape = TiposObjetos.BASURA
+            mvarShape = Nothing
+            Throw New Exception("RecsetDirect.decodificaShapeSDO: " & ex.Message)
         End Try
     End Sub
 
@@ -1691,11 +1708,11 @@ Public Class RecSetDirect
             Catch ex As Exception
                 reader = Nothing
                 command.Dispose()
-                Return reader
+                Throw
 
             End Try
         Catch ex As Exception
-            Return Nothing
+            Throw New Exception("RecsetDirect.ejecutaReader: " & ex.Message)
         End Try
     End Function
 
@@ -1749,11 +1766,11 @@ Public Class RecSetDirect
             Catch ex As Exception
                 reader = Nothing
                 command.Dispose()
-                Return reader
+                Throw
 
             End Try
         Catch ex As Exception
-            Return Nothing
+            Throw New Exception("RecsetDirect.ejecutaReaderOptimizado: " & ex.Message)
         End Try
     End Function
 End Class
