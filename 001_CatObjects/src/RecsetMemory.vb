@@ -64,7 +64,12 @@ Friend Class RecsetMemory
                 ' The cursor must point at the row being saved. Otherwise the wrong entry would be
                 ' unlinked.
                 If Not Me.mvarPuntoMovil.Row = mvarNReg Then
-                    ShowError("ERROR: puntero inválido RecsetMemory")
+                    Dim encontrado As MemoryLayer.IPuntoLista = BuscarPunto(Me.mvarPuntoMovil)
+                    If encontrado Is Nothing Then
+                        ShowError("ERROR: puntero inválido RecsetMemory")
+                        Exit Sub
+                    End If
+                    Me.mvarPuntoMovil = encontrado
                 End If
 
                 'Desvincular el punto móvil de la lista
@@ -80,6 +85,12 @@ Friend Class RecsetMemory
                     siguiente.Anterior = anterior
                 End If
                 pl = Me.mvarPuntoMovil
+                ' Reinsertion starts from a neighbour, since the unlinked entry is no longer in the list.
+                If Not anterior Is Nothing Then
+                    Me.mvarPuntoMovil = anterior
+                ElseIf Not siguiente Is Nothing Then
+                    Me.mvarPuntoMovil = siguiente
+                End If
 
             End If
 
@@ -115,6 +126,8 @@ Friend Class RecsetMemory
                 rectLista.Row = mvarNReg
             End If
 
+            ' An entry alone in the list has no neighbour to go beside, so it stays as it is.
+            If mvarPuntoMovil Is pl Then Exit Sub
             'Insertar el punto donde estaba
             If pl.Xmin < mvarPuntoMovil.Xmin Then
                 While Not mvarPuntoMovil.Anterior Is Nothing
@@ -157,6 +170,23 @@ Friend Class RecsetMemory
             End If
         End If
     End Sub
+
+    ''' <summary>
+    ''' Finds the list entry of the current row, walking back and then forward from the given entry.
+    ''' </summary>
+    Private Function BuscarPunto(desde As MemoryLayer.IPuntoLista) As MemoryLayer.IPuntoLista
+        Dim p As MemoryLayer.IPuntoLista = desde
+        While Not p Is Nothing
+            If p.Row = mvarNReg Then Return p
+            p = p.Anterior
+        End While
+        p = desde
+        While Not p Is Nothing
+            If p.Row = mvarNReg Then Return p
+            p = p.Siguiente
+        End While
+        Return Nothing
+    End Function
     Public Overrides ReadOnly Property EOF As Boolean
         Get
             Return mvarEOF
@@ -251,7 +281,8 @@ Friend Class RecsetMemory
                 End While
             End If
         Catch ex As Exception
-            ShowError("RecSetDXF.MoveNext")
+            mvarEOF = True
+            ShowError("RecsetMemory.MoveNext", ex)
         End Try
 
 
