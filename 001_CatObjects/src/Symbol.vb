@@ -186,6 +186,6 @@ Public Class Symbol
         ' Outline is written as 1 or 0, and reading treats only 1 as True.
         GetAEPString = GetAEPString & IIf(mvarOutline, "1", "0") & "^"
         GetAEPString = GetAEPString & mvarCharacterIndex & "^"
-        GetAEPString = GetAEPString & mvarRotation
+        GetAEPString = GetAEPString & Str(mvarRotation)
     End Function
 End Class
