@@ -147,6 +147,7 @@ Public Class TerminoMunicipal
             ' Apply scale to graphic elements
             tieLen = g_tieLength * g_Size
             spacingLen = g_tieSpacing * g_Size
+            If spacingLen <= 0 Then Exit Sub
 
             Dim i As Integer
             For i = Inicio + 1 To Inicio + lCount - 1
