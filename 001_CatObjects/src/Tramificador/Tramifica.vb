@@ -232,7 +232,7 @@ Namespace Tramificador
             mvarTolRedondeo = TolRedondeo
             mvarXOffset = XOffset
             mvarYOffset = YOffset
-            mvarPrimeraLineaRigida = CInt(PrimeraLineaRigida)
+            mvarPrimeraLineaRigida = If(PrimeraLineaRigida, 1, 0)
             ' Llamada para la creación del objeto
             mvarObjeto = mvarCreaObjeto(mvarPrecision, _
                                          mvarTolPuntos, _
