@@ -175,8 +175,12 @@ Public Class SdoGeometry
             ' These casts work only because SdoElemInfoArrayFactory and
             ' SdoOrdinateArrayFactory create Integer() and Double() arrays. The attribute at
             ' position 2 is materialised through SdoPointFactory.
-            _elementInfo = DirectCast(OracleUdt.GetValue(con, pUdt, 3), Integer())
-            _ordinates = DirectCast(OracleUdt.GetValue(con, pUdt, 4), [Double]())
+            If Not OracleUdt.IsDBNull(con, pUdt, 3) Then
+                _elementInfo = DirectCast(OracleUdt.GetValue(con, pUdt, 3), Integer())
+            End If
+            If Not OracleUdt.IsDBNull(con, pUdt, 4) Then
+                _ordinates = DirectCast(OracleUdt.GetValue(con, pUdt, 4), [Double]())
+            End If
         Catch ex As Exception
             ShowError("SdoGeometry.ToCustomObject")
         End Try
@@ -235,7 +239,7 @@ Public Class SdoGeometry
                 strElementInfo += "," & _elementInfo(i)
             Next
             strElementInfo = "ElementInfo(" + strElementInfo + ")"
-            strOrdinates = _ordinates(0).ToString()
+            strOrdinates = _ordinates(0).ToString().Replace(",", ".")
             For i As Integer = 1 To _ordinates.Length - 1
                 strOrdinates = strOrdinates + "," + _ordinates(i).ToString.Replace(",", ".")
             Next
@@ -281,7 +285,8 @@ Public Class SdoGeometry
             If _point Is Nothing Then
                 Return String.Format("SDO_GEOMETRY({0},{1},{2},{3},{4})", _gtype, "NULL", "NULL", strElementInfo, strOrdinates)
             Else
-                Return String.Format("SDO_GEOMETRY({0},{1},{2},{3},{4})", _gtype, _srid, _point, strElementInfo, strOrdinates)
+                Dim strPoint As String = "SDO_POINT_TYPE(" + CStr(_point.X).Replace(",", ".") + "," + CStr(_point.Y).Replace(",", ".") + "," + CStr(_point.Z).Replace(",", ".") + ")"
+                Return String.Format("SDO_GEOMETRY({0},{1},{2},{3},{4})", _gtype, If(String.IsNullOrEmpty(_srid), "NULL", _srid), strPoint, strElementInfo, strOrdinates)
             End If
 
         Catch ex As Exception
@@ -340,13 +345,18 @@ Public Class SdoGeometry
                     _elementInfo(1) = 1
                     _elementInfo(2) = 1
 
-                ' Lines and multipoints share the same encoding: gtype 2002 and etype 2 with
-                ' straight segments.
-                Case ShapeTypeConstants.moShapeTypeLine, ShapeTypeConstants.moShapeTypeMultipoint
+                ' Lines use gtype 2002 and etype 2 with straight segments.
+                Case ShapeTypeConstants.moShapeTypeLine
                     _gtype = 2002
                     _elementInfo(0) = 1
                     _elementInfo(1) = 2
                     _elementInfo(2) = 1
+
+                Case ShapeTypeConstants.moShapeTypeMultipoint
+                    _gtype = 2005
+                    _elementInfo(0) = 1
+                    _elementInfo(1) = 1
+                    _elementInfo(2) = NumPuntos
 
                 Case ShapeTypeConstants.moShapeTypePolygon
                     _gtype = 2003
@@ -432,6 +442,18 @@ Public Class SdoGeometry
                     _ordinates((j * 2) + 1) = pY
 
                 Next
+            ElseIf tipoShape = ShapeTypeConstants.moShapeTypeMultipoint Then
+                ReDim _ordinates(NumPuntos * 2 - 1)
+                For j = 0 To NumPuntos - 1
+                    _ordinates(j * 2) = X(j)
+                    _ordinates((j * 2) + 1) = Y(j)
+                Next
+            ElseIf tipoShape = ShapeTypeConstants.moShapeTypeRectangle Then
+                ReDim _ordinates(3)
+                _ordinates(0) = X.Take(NumPuntos).Min()
+                _ordinates(1) = Y.Take(NumPuntos).Min()
+                _ordinates(2) = X.Take(NumPuntos).Max()
+                _ordinates(3) = Y.Take(NumPuntos).Max()
             End If
         Catch ex As Exception
             ' On failure the error is reported and the object is left partly filled.
