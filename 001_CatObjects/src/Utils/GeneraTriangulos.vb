@@ -231,30 +231,33 @@ Namespace Utils
                 Fichero.AbrirFicheroEscritura()
                 Fichero_DBase_Triangulos.NombreFichero = NombreFichero & ".DBF"
                 Fichero_DBase_Triangulos.AbrirFicheroEscritura()
-                ' Triangulos 
-                For Each fila As System.Data.DataRow In Datatable.Rows
-                    With fila
-                        With Fichero_DBase_Triangulos.Fields
-                            ' Lower-case names still find the upper-case columns built by
-                            ' DatatableTriangulos, because DataRow lookup by name falls back to a
-                            ' case-insensitive match.
-                            .Item("HAX").value = fila.Item("hax")
-                            .Item("HBX").value = fila.Item("hbx")
-                            .Item("HCX").value = fila.Item("hcx")
-                            .Item("HAY").value = fila.Item("hay")
-                            .Item("HBY").value = fila.Item("hby")
-                            .Item("HCY").value = fila.Item("hcy")
-                            .Item("RATIO").value = fila.Item("ratio")
-                            .Item("TAG").value = fila.Item("tag")
+                Try
+                    ' Triangulos 
+                    For Each fila As System.Data.DataRow In Datatable.Rows
+                        With fila
+                            With Fichero_DBase_Triangulos.Fields
+                                ' Lower-case names still find the upper-case columns built by
+                                ' DatatableTriangulos, because DataRow lookup by name falls back to a
+                                ' case-insensitive match.
+                                .Item("HAX").value = fila.Item("hax")
+                                .Item("HBX").value = fila.Item("hbx")
+                                .Item("HCX").value = fila.Item("hcx")
+                                .Item("HAY").value = fila.Item("hay")
+                                .Item("HBY").value = fila.Item("hby")
+                                .Item("HCY").value = fila.Item("hcy")
+                                .Item("RATIO").value = fila.Item("ratio")
+                                .Item("TAG").value = fila.Item("tag")
+                            End With
+                            ' One shape and then one record per row, so record n of the .SHP and
+                            ' record n of the .DBF describe the same triangle.
+                            Fichero.WriteShape(fila.Item("Shape"))
+                            Fichero_DBase_Triangulos.WriteRecord()       ' Escribir Registro
                         End With
-                        ' One shape and then one record per row, so record n of the .SHP and
-                        ' record n of the .DBF describe the same triangle.
-                        Fichero.WriteShape(fila.Item("Shape"))
-                        Fichero_DBase_Triangulos.WriteRecord()       ' Escribir Registro
-                    End With
-                Next
-                Fichero.CerrarFichero()
-                Fichero_DBase_Triangulos.CerrarFichero()
+                    Next
+                Finally
+                    Fichero.CerrarFichero()
+                    Fichero_DBase_Triangulos.CerrarFichero()
+                End Try
 
             Catch ex As Exception
                 ShowError("SalvaShapefile", ex, False)
