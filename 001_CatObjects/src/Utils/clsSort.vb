@@ -61,7 +61,6 @@ Public Class clsSort
                        ByVal NuevoObjeto As Object, _
                        ByVal Medida As Object)
 
-    ReDim Preserve ListaObjetos(Indice - 1)
     If Indice < 1 Then Exit Sub
     If Indice > mvarMaxItems Then
       ' Capacity grows with headroom, so adding index 50 beyond it sets the capacity to 70.
