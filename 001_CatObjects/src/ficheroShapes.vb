@@ -63,6 +63,7 @@ Public Class ficheroShapes
             Static key As New Object()
 
             SyncLock key
+                RegLeido = 0
                 If (ifOpen And Not ifOpenWrite) Then
                     ifOpen = False
                     ' si es lectura
@@ -133,6 +134,7 @@ Public Class ficheroShapes
             WriteHeader(writerS, mOffset, mVersion, mShapeType, mBox)
             WriteHeader(writerI, 50 + 4 * nRecords, mVersion, mShapeType, mBox)
             nRecordsInicial = nRecords
+            MoveToBottom()
         End If
     End Function
 
@@ -153,8 +155,8 @@ Public Class ficheroShapes
             Dim IdShape As Integer
 
 
-            If Not ReadHeader(readerS, FileLength, Version, ShapeType, mBox) Then Return False
-            If Not ReadHeader(readerI, FileLength, Version, ShapeType, mBox) Then Return False
+            If Not ReadHeader(readerS, FileLength, Version, ShapeType, mBox) Then LiberarFicheros() : Return False
+            If Not ReadHeader(readerI, FileLength, Version, ShapeType, mBox) Then LiberarFicheros() : Return False
 
             nRecords = CInt((FileLength - 50) / 4)
             mShapeType = ShapeType
@@ -260,6 +262,7 @@ Public Class ficheroShapes
             MessageBox.Show("ERROR: abriendo fichero " & NombreFicheroShapes)
             AbrirFicheroLectura = False
             ifOpen = False
+            LiberarFicheros()
         End Try
     End Function
 
@@ -277,6 +280,7 @@ Public Class ficheroShapes
             readerS = New BinaryReader(streamS)
             readerI = New BinaryReader(streamI)
             nRecordsInicial = 0
+            nRecords = 0
             AbrirFicheroEscritura = True
             ifOpenWrite = True
         Catch ex As Exception
@@ -300,12 +304,13 @@ Public Class ficheroShapes
             writerS = New BinaryWriter(streamS)
             writerI = New BinaryWriter(streamI)
 
-            If Not ReadHeader(readerS, mOffset, mVersion, mShapeType, mBox) Then Return False
-            If Not ReadHeader(readerI, IndexLength, mVersion, mShapeType, mBox) Then Return False
+            If Not ReadHeader(readerS, mOffset, mVersion, mShapeType, mBox) Then LiberarFicheros() : Return False
+            If Not ReadHeader(readerI, IndexLength, mVersion, mShapeType, mBox) Then LiberarFicheros() : Return False
             nRecords = CInt((IndexLength - 50) / 4)
             nRecordsInicial = nRecords
 
             If Not Me.MoveToBottom Then
+                LiberarFicheros()
                 AbrirFicheroAppend = False
                 ifOpenWrite = False
                 Return False
@@ -318,11 +323,27 @@ Public Class ficheroShapes
         Catch ex As Exception
             AbrirFicheroAppend = False
             ifOpenWrite = False
+            LiberarFicheros()
             Throw New Exception("ERROR: abriendo fichero append: " & NombreFicheroShapes)
         End Try
 
     End Function
 
+
+    Private Sub LiberarFicheros()
+        If readerS IsNot Nothing Then readerS.Close()
+        If readerI IsNot Nothing Then readerI.Close()
+        If streamS IsNot Nothing Then streamS.Close()
+        If streamI IsNot Nothing Then streamI.Close()
+        If readerSBN IsNot Nothing Then readerSBN.Close()
+        If readerSBX IsNot Nothing Then readerSBX.Close()
+        If streamSBN IsNot Nothing Then streamSBN.Close()
+        If streamSBX IsNot Nothing Then streamSBX.Close()
+        readerSBN = Nothing
+        readerSBX = Nothing
+        streamS = Nothing
+        streamI = Nothing
+    End Sub
 
     Public Sub New()
         NombreFicheroShapes = ""
@@ -540,6 +561,7 @@ SalirMove:
 
 
     Friend Function MoveToFirst()
+        RegLeido = 0
         If UsarIndiceEspacial Then
             PosMatExtent = 2
             PosDentroRegistro = 0
@@ -572,7 +594,7 @@ SalirMove:
                 ifOpen = True
                 modoEscrituraLectura = True
             End If
-            If RegLeido = Registro Then
+            If RegLeido = Registro AndAlso Extension Is Nothing Then
                 Return ShapeCache
             End If
             streamI.Position = 2 * (46 + 4 * Registro) - 1
@@ -814,7 +836,7 @@ SalirMove:
 
         If Id <> Registro Then
             MessageBox.Show("Error: shapefile extraño: no coincide número de registro")
-            Exit Function
+            Return False
         End If
         Length = ReadLong(readerS, True)
 
@@ -857,7 +879,7 @@ SalirMove:
                 Exit Function
             Case Else
                 MessageBox.Show("Error: tipo shape=" & Dato)
-                Return True
+                Return False
         End Select
 
         Dim ExtentShape As MI_Rectangle
@@ -921,7 +943,7 @@ error1:
             Dato = ReadLong(readerS)
 
             Select Case Dato
-                Case 1 ' Es un punto
+                Case 1, 11, 21 ' Es un punto
                     Tipo = 21
                     numParts = 0
                     numPoints = 1
@@ -929,6 +951,7 @@ error1:
                     ReDim PointsY(0 To 1)
                     PointsX(0) = ReadDouble(readerS)
                     PointsY(0) = ReadDouble(readerS)
+                    readerS.BaseStream.Position = finRegistro
                     Exit Function
                 Case 3, 13, 23, 33
                     Tipo = 22
@@ -1040,6 +1063,7 @@ error1:
             Next
         End If
 
+        If modoEscrituraLectura Then MoveToBottom()
         If nRecords = 0 Then
             mShapeType = Tipo2
             mVersion = 1000
@@ -1195,8 +1219,9 @@ error1:
         Else
             writer.Write(Valor)
         End If
-
+        Exit Sub
 error1:
+        Throw Err.GetException()
     End Sub
 
     Public Property TipoShape As Integer
@@ -1243,7 +1268,7 @@ error1:
             mVersion = value
         End Set
         Get
-            Version2 = mVersion
+            Return mVersion
         End Get
     End Property
 
@@ -1402,7 +1427,7 @@ error1:
             Do While PosMatExtent <= MaxSBN
                 If PosDentroRegistro = 0 Then
                     Do While PosMatExtent <= MaxSBN
-                        If (MatExtent(PosMatExtent).Left <= SearchBox.Right And MatExtent(PosMatExtent).Right >= SearchBox.Left And MatExtent(PosMatExtent).Bottom <= SearchBox.Top And MatExtent(PosMatExtent).Top >= SearchBox.Bottom) Then
+                        If (MatNumRegistros(PosMatExtent) <> 0 And MatExtent(PosMatExtent).Left <= SearchBox.Right And MatExtent(PosMatExtent).Right >= SearchBox.Left And MatExtent(PosMatExtent).Bottom <= SearchBox.Top And MatExtent(PosMatExtent).Top >= SearchBox.Bottom) Then
                             Exit Do
                         End If
                         PosMatExtent = PosMatExtent + 1
@@ -1458,7 +1483,7 @@ error1:
                 If PosDentroRegistro = nRecords Then
                     If ReadPoly(Tipo, NumPartes, NumPuntos, Partes, PointsX, PointsY) = False Then Exit Do
                 Else
-                    ReadPoly(Tipo, NumPartes, NumPuntos, Partes, PointsX, PointsY)
+                    If ReadPoly(Tipo, NumPartes, NumPuntos, Partes, PointsX, PointsY) = False Then Continue Do
                 End If
 
                 Dim Extent As MI_Rectangle
@@ -1508,6 +1533,7 @@ error1:
 
 
     Public Function CreaIndiceEspacial(Optional forzar As Boolean = False) As Boolean
+        Dim offsetShapes As Integer = mOffset
         Try
             If nRecords < 20 Then
                 If NombreFicheroSBN <> "" Then
@@ -1845,6 +1871,7 @@ error1:
                 Console.WriteLine(pos)
                 writerSBN.Close()
                 writerSBX.Close()
+                mOffset = offsetShapes
                 CerrarFichero()
                 AbrirFicheroLectura()
 
@@ -1853,6 +1880,9 @@ error1:
 
         Catch ex As Exception
             ShowError("CreaIndiceEspacial", ex, False)
+            If writerSBN IsNot Nothing Then writerSBN.Close()
+            If writerSBX IsNot Nothing Then writerSBX.Close()
+            mOffset = offsetShapes
             CerrarFichero()
         End Try
     End Function
