@@ -414,8 +414,8 @@ salir:
                         End If
                         ' Each clip overwrites dentro, and the face is added only if dentro is 1
                         ' when this loop ends. A centroid inside any clip (-1) stops the loop and
-                        ' drops the face. A border result (0) that passes the vertex check leaves
-                        ' dentro at 0, so such a face is kept only if a later clip returns 1.
+                        ' drops the face. A border result (0) that passes the vertex check sets
+                        ' dentro back to 1, so only the remaining clips decide.
                         If dentro = 1 Then
                             For Each shClip In ColClip
                                 If TypeOf shClip Is Line Or TypeOf shClip Is Polygon Then
@@ -443,6 +443,7 @@ salir:
                                     Dim pMuyPeq As Double = 4 * tmp.Area / tmp.Perimeter
                                     If pMuyPeq > tol * 1.5 Then
                                         Dim exter = True
+                                        dentro = 1
                                         For Each parte As Points In tmp.Parts
                                             ' This Exit For leaves only the point loop, so the
                                             ' remaining parts are still walked, but exter never
@@ -673,6 +674,7 @@ salir:
                                     Dim pMuyPeq As Double = 4 * tmp.Area / tmp.Perimeter
                                     If pMuyPeq > tol * 1.5 Then
                                         Dim exter = True
+                                        dentro = 1
                                         For Each parte As Points In tmp.Parts
                                             For Each punt As Point In parte
                                                 'Punto fuera del sujeto
