@@ -205,6 +205,7 @@ L0:
             Dim hPen As Pen
             ' crBorde is an OLE colour value, the same integer the API pen takes.
             hPen = New Pen(ColorTranslator.FromOle(crBorde), crWidth)
+            Using hPen
             If iPointCount = 1 Then
                 ' A one-vertex part is drawn as a circle of diameter cWidth centred on it.
                 gr.DrawEllipse(hPen, CSng(points(ptStartPoint).X - (cWidth / 2)), CSng(points(ptStartPoint).Y - (cWidth / 2)), cWidth, cWidth)
@@ -224,6 +225,7 @@ L0:
                     gr.DrawLine(hPen, ax0, ay0, ax1, ay1)
                 Next
             End If
+            End Using
         Catch ex As Exception
             DrawLine = -2998
         End Try
