@@ -471,7 +471,7 @@ Public Module modCatObjects
             Dim cutting As Points = GetCortes(NumPartes1, NumPuntos1, Partes1, X1, Y1, NumPartes2, NumPuntos2, Partes2, X2, Y2, tolerancia, tolerancia)
             ' Any crossing point means the shapes touch, so the distance is 0 and the segment
             ' search is skipped.
-            If cutting.Count > 0 Then
+            If cutting IsNot Nothing AndAlso cutting.Count > 0 Then
                 DistanceTo = 0
                 Exit Function
             End If
@@ -942,8 +942,8 @@ Public Module modCatObjects
 
             LongMayor = LongMayor / 10000000000
             Dim Texto0 As String = LongMayor.ToString("0.00000000000000000000")
-            Dim PuntoEnPos As String = InStr(Texto0, ",", General.CompareMethod.Binary)
-            For I = PuntoEnPos To Texto0.Length
+            Dim PuntoEnPos As String = InStr(Texto0, System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, General.CompareMethod.Binary)
+            For I = PuntoEnPos To Texto0.Length - 1
                 If New String(Texto0.ToCharArray(I, 1)) <> "0" Then
                     Texto0 = Left(Texto0, I + 1)
                     Exit For
