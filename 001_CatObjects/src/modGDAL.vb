@@ -8,6 +8,7 @@ Public Module modGDAL
   ''' read fails; the ByRef tables may then hold partial data.
   ''' </summary>
   Public Function conectaFicheroGDAL(ByVal pathFile As String, ByRef dtPoligonos As DataTable, ByRef dtLineas As DataTable, ByRef dtPuntos As DataTable, ByRef dtTextos As DataTable, ByRef extension As Rectangle, ByRef Proyeccion As String, Optional soloExtension As Boolean = False, Optional conTimeOut As Boolean = False, Optional ByVal xsd As String = "", Optional ByRef Motivo As String = "") As Boolean
+    Dim ogrDataSource As OSGeo.OGR.DataSource = Nothing
     Try
       dtPoligonos = New DataTable()
       dtLineas = New DataTable()
@@ -22,7 +23,7 @@ Public Module modGDAL
       ' The upper-cased file extension is used as the OGR driver name. An extension that names no
       ' driver leaves ogrDriver Nothing, Open throws and the function returns False.
       Dim ogrDriver As OSGeo.OGR.Driver = OSGeo.OGR.Ogr.GetDriverByName(extensionFichero)
-      Dim ogrDataSource As OSGeo.OGR.DataSource = ogrDriver.Open(pathFile, 0)
+      ogrDataSource = ogrDriver.Open(pathFile, 0)
       If ogrDataSource Is Nothing Then Throw New Exception("No se pudo abrir un driver GDAL a " & pathFile)
 
       'Recorremos todas las layers(tables) del fichero
@@ -75,7 +76,7 @@ Public Module modGDAL
         End If
 
         'Recorremos todos los "Features"(features que obtiene datos)
-        If Not ReportLayer(thisLayer, dtPoligonos, dtLineas, dtPuntos, dtTextos, extension, soloExtension, conTimeOut) Then Return False
+        If Not ReportLayer(thisLayer, dtPoligonos, dtLineas, dtPuntos, dtTextos, extension, soloExtension, conTimeOut) Then ogrDataSource.Dispose() : Return False
       Next
 
       ' The GML is read again from its path to scan for srsName.
@@ -87,6 +88,7 @@ Public Module modGDAL
       Return True
 
     Catch ex As Exception
+      If ogrDataSource IsNot Nothing Then ogrDataSource.Dispose()
       ShowError("conectaFicheroGDAL", ex, True)
       Return False
     End Try
@@ -291,9 +293,10 @@ Public Module modGDAL
       Next
 
       ogrDataSource.Dispose()
+      OSGeo.GDAL.Gdal.Unlink(ficheroLocal)
 
       '¿Tenemos proyección del GML en XML?
-      If Extension = "GML" And Proyeccion = "" Then
+      If UCase(Extension) = "GML" And Proyeccion = "" Then
         Dim motivo As String = ""
         Dim streamDesdeFicheroGML As New MemoryStream(FicheroGML)
         Proyeccion = getProyeccionGML(streamDesdeFicheroGML, motivo)
