@@ -362,8 +362,8 @@ Module modKML
                         'tambien extesion del mapa
                         If punto.X < extension.Left Then extension.Left = punto.X - 1.0 / 1000
                         If punto.X > extension.Right Then extension.Right = punto.X + 1.0 / 1000
-                        If punto.Y < extension.Bottom Then extension.Bottom = punto.Y + 1.0 / 1000
-                        If punto.Y > extension.Top Then extension.Top = punto.Y - 1.0 / 1000
+                        If punto.Y < extension.Bottom Then extension.Bottom = punto.Y - 1.0 / 1000
+                        If punto.Y > extension.Top Then extension.Top = punto.Y + 1.0 / 1000
                         Contador = Contador + 1
                         Dim linea As New Line()
                         mvarKMLText.Rows.Add()
@@ -469,7 +469,7 @@ Module modKML
                                 row("IconStylescale") = NodoEstilo.InnerText
                             Case "Icon"
                                 row("Iconstyleiconhref") = NodoEstilo.InnerText
-                            Case "hotspot"
+                            Case "hotSpot"
                                 row("IconstylehotSpot") = NodoEstilo.OuterXml.Replace("hotSpot ", "")
 
                         End Select
@@ -561,7 +561,7 @@ Module modKML
                 Next
                 row("TipoShape") = TipoShape
             ElseIf TipoShape = "LineString" Then
-                row("Coordenadas") = modCadenas.Trim(NodeList(pos).ChildNodes(1).InnerText) ' te devolvera un valor inicial tipo retorno de carro
+                row("Coordenadas") = modCadenas.Trim(NodeList(pos)("coordinates").InnerText) ' te devolvera un valor inicial tipo retorno de carro
             ElseIf TipoShape = "Point" Then
                 row("Coordenadas") = modCadenas.Trim(NodeList(pos).ChildNodes(0).InnerText).Replace(" ", "") ' te devolvera un valor inicial tipo retorno de carro
             End If
@@ -589,7 +589,7 @@ Module modKML
                 ListaCoordenadas = modCadenas.Trim(ListaCoordenadas.Replace(Convert.ToChar(13) & Convert.ToChar(10), " "))
             End If
             Dim ArrayCoor() As String
-            ArrayCoor = ListaCoordenadas.Split(" ")
+            ArrayCoor = ListaCoordenadas.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
             Dim arraypoint() As String
             Dim i As Integer
             Dim listPoints As Points
@@ -606,10 +606,14 @@ Module modKML
             End If
             For i = indInicio To indoFinal Step indSalto
                 arraypoint = ArrayCoor(i).Split(",")
-                If arraypoint.Length = 3 Then
+                If arraypoint.Length = 2 Or arraypoint.Length = 3 Then
                     punto.X = modCadenas.Val(arraypoint(0))
                     punto.Y = modCadenas.Val(arraypoint(1))
-                    punto.Z = modCadenas.Val(arraypoint(2))
+                    If arraypoint.Length = 3 Then
+                        punto.Z = modCadenas.Val(arraypoint(2))
+                    Else
+                        punto.Z = 0
+                    End If
                     point1 = punto
 
 
