@@ -127,8 +127,12 @@ Public Module modRutinasOracle
                     For Each mparam In Parametros
                         iParam += 1
                         ' Parameters(0) is RETORNO, so the i-th value goes to Parameters(i). A
-                        ' reused command keeps the types, sizes and directions from the call that
-                        ' built it, so later calls must pass the same number and kinds of values.
+                        ' reused command keeps the types and directions from the call that built
+                        ' it, so later calls must pass the same number and kinds of values. Sizes
+                        ' only grow.
+                        If Not TypeOf mparam Is Array And Not TypeOf mparam Is DBNull And Not TypeOf mparam Is SdoGeometry Then
+                            If Len(mparam) > mCommand.Parameters(iParam).Size Then mCommand.Parameters(iParam).Size = Len(mparam)
+                        End If
                         mCommand.Parameters(iParam).Value = mparam
                     Next
                 End If
@@ -630,7 +634,7 @@ Public Module modRutinasOracle
                     mCommand.Parameters.Add("DTCURSOR", OracleDbType.RefCursor).Direction = ParameterDirection.Output
                     mCommand.CommandText = NombreProcedimiento
                     mCommand.Prepare()
-                    G_Paquete.AddTablaProcedimientosOracle = mCommand
+                    If Not G_Paquete Is Nothing Then G_Paquete.AddTablaProcedimientosOracle = mCommand
 
                 Else
                     Dim iParam As Integer
@@ -638,6 +642,9 @@ Public Module modRutinasOracle
                     ' Actualizamos el valor de los parámetros
                     For Each mparam In Parametros
                         If iParam < nParametrosInput Then
+                            If Not TypeOf mparam Is Array And Not TypeOf mparam Is DBNull Then
+                                If Len(CStr(mparam)) > mCommand.Parameters(iParam).Size Then mCommand.Parameters(iParam).Size = Len(CStr(mparam))
+                            End If
                             mCommand.Parameters(iParam).Value = mparam
                         Else
                             ' Slots after the inputs are reset to "" on reuse, so earlier outputs
@@ -757,9 +764,10 @@ Public Module modRutinasOracle
             odataAdapter.UpdateCommand = ocommandBuider.GetUpdateCommand()
             getDataAdapterUpdatable = odataAdapter
         Catch ex As Exception
-            ' Every error, including a connection that is not Oracle, returns Nothing with no
-            ' message.
+            ' Every error, including a connection that is not Oracle, is reported and returns
+            ' Nothing.
             getDataAdapterUpdatable = Nothing
+            ShowError("getDataAdapterUpdatable", ex, False)
         End Try
     End Function
 
@@ -792,15 +800,14 @@ Public Module modRutinasOracle
                 ' cached one.
                 mTable = ejecutaQuery("Select sysdate from dual", mConn)
                 If mTable Is Nothing Then
-                    FechaActual = Date.Now
+                    Return Date.Now
                 Else
                     FechaActual = CDate(mTable.Rows(0)("SYSDATE"))
                 End If
                 ' The offset is measured after the query returns, so it includes the round-trip
                 ' time. Example: server 10:00:05, local 10:00:00, offset +5000 ms; a later local
-                ' 11:00:00 returns 11:00:05. When the query gives Nothing, the offset becomes
-                ' about zero and this connection is still cached, so later calls return local
-                ' time.
+                ' 11:00:00 returns 11:00:05. When the query gives Nothing, local time is returned
+                ' and neither the offset nor the connection is cached.
                 mDifFechaActual = FechaActual.Subtract(Date.Now).TotalMilliseconds
                 mcConn = mConn
                 Return FechaActual
@@ -1014,6 +1021,9 @@ Err_:
                             mDirect = ParameterDirection.Input
                         End If
                         If (TypeOf (mparam) Is Array) Then
+                        ElseIf TypeOf (mparam) Is DBNull Then
+                            mcadena = ""
+                            lTamanyo = 0
                         Else
                             mcadena = CStr(mparam)
                             lTamanyo = Len(mcadena)
@@ -1063,15 +1073,15 @@ Err_:
                     iParam = 0
                     ' Actualizamos el valor de los parámetros
                     For Each mparam In Parametros
-                        If iParam < nParametrosInput Then
-                            If Not TypeOf mparam Is Array Then
+                        If iParam < nParametrosInput + nInOutput Then
+                            If Not TypeOf mparam Is Array And Not TypeOf mparam Is DBNull Then
                                 If Len(mparam) > mCommand.Parameters(iParam).Size Then
                                     mCommand.Parameters(iParam).Size = Len(mparam)
                                 End If
                             End If
                         Else
-                            ' Every slot after the inputs is reset before execution by the kind of
-                            ' value passed. Strings become "", the listed numeric types become 0,
+                            ' Every slot after the inputs and in-outs is reset before execution by
+                            ' the kind of value passed. Strings become "", the listed numeric types become 0,
                             ' and anything else becomes Nothing.
                             If TypeOf (mparam) Is String Then
                                 mparam = ""
