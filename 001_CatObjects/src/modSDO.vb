@@ -35,11 +35,16 @@ Private Function getSDO_GEOMETRY(ByVal tipoShape As ShapeTypeConstants, ByVal Nu
         getSDO_GEOMETRY._elementInfo(0) = 1
         getSDO_GEOMETRY._elementInfo(1) = 1
         getSDO_GEOMETRY._elementInfo(2) = 1
-      Case ShapeTypeConstants.moShapeTypeLine, ShapeTypeConstants.moShapeTypeMultipoint
+      Case ShapeTypeConstants.moShapeTypeLine
         getSDO_GEOMETRY._gtype = 2002
         getSDO_GEOMETRY._elementInfo(0) = 1
         getSDO_GEOMETRY._elementInfo(1) = 2
         getSDO_GEOMETRY._elementInfo(2) = 1
+      Case ShapeTypeConstants.moShapeTypeMultipoint
+        getSDO_GEOMETRY._gtype = 2005
+        getSDO_GEOMETRY._elementInfo(0) = 1
+        getSDO_GEOMETRY._elementInfo(1) = 1
+        getSDO_GEOMETRY._elementInfo(2) = getSDO_GEOMETRY._ordinates.Length \ 2
       Case ShapeTypeConstants.moShapeTypePolygon
         getSDO_GEOMETRY._gtype = 2003
         getSDO_GEOMETRY._elementInfo(0) = 1
@@ -94,9 +99,10 @@ Private Function getSDO_GEOMETRY(ByVal tipoShape As ShapeTypeConstants, ByVal Nu
         Next i
 
       Next
-    ElseIf tipoShape = ShapeTypeConstants.moShapeTypeLine Then
+    ElseIf tipoShape = ShapeTypeConstants.moShapeTypeLine OrElse tipoShape = ShapeTypeConstants.moShapeTypeMultipoint _
+        OrElse tipoShape = ShapeTypeConstants.moShapeTypeRectangle Then
 
-      ' Only the first part of a line is copied, which matches the ordinate size chosen above.
+      ' Only the first part of the shape is copied, which matches the ordinate size chosen above.
       j = 0
       Dim Firts As Integer
       Dim last As Integer
@@ -206,6 +212,8 @@ Public Function LeePuntosSDO(ByVal SDO As SdoGeometry, ByRef Numpuntos As Intege
           End If
         Next j
     End Select
+
+    LeePuntosSDO = True
 
   Catch ex As Exception
     Throw New Exception("RecSetDirect.LeePuntosSDO. " & ex.Message)
