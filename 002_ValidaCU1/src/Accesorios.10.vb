@@ -199,6 +199,7 @@ Partial Public Module Accesorios
 	End Function
 	Function ejecutaQueryPaciencia(queryBusqueda As String, ByRef Conexion As Object, ByRef frmPac As frmPaciencia) As DataTable
 		Dim VersionDriver As String, Contador As Integer
+		Dim MiComando As Object, dataReader As Object
 		Try
 			Dim dt As DataTable, dcFila As DataColumn, drCampos As DataRow
 			Dim drFila As DataRow, pos As Integer
@@ -214,7 +215,6 @@ Partial Public Module Accesorios
 			VersionDriver = Left(VersionDriver, 4)
 			Select Case VersionDriver
 				Case "2.10", "10.2", "4.10"
-					Dim MiComando As Object, dataReader As Object
 					' The command is created from the connection's own assembly, so it matches
 					' whichever driver version is loaded. Late binding through Object avoids a
 					' compile-time tie to one version.
@@ -259,7 +259,11 @@ Partial Public Module Accesorios
 
 		Catch ex As Exception
 			' Any failure returns Nothing, so callers must check for it.
+			ShowDebug("ejecutaQueryPaciencia. Error: " & ex.Message)
 			ejecutaQueryPaciencia = Nothing
+		Finally
+			If dataReader IsNot Nothing Then dataReader.Close()
+			If MiComando IsNot Nothing Then MiComando.Dispose()
 		End Try
 	End Function
 
