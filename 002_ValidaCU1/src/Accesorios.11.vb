@@ -90,7 +90,7 @@ Partial Public Module Accesorios
                         End If
                     End If
                 End If
-                If Formulario.Name.ToLower = "frmCatalogoConst" Then ConjuntoConsultas.Add("Exportar a Excel")
+                If Formulario.Name.ToLower = "frmcatalogoconst" Then ConjuntoConsultas.Add("Exportar a Excel")
 
             End If
             ' The centroid is projected after the choice and before it is examined. Even
@@ -155,7 +155,7 @@ Partial Public Module Accesorios
                     Dim sFichKML As String = GetDirTemp() & "\tmpBuscarKML.kml"
                     ' The same temporary file is overwritten on every call.
                     Dim str As New StreamWriter(sFichKML)
-                    str.WriteLine("<?xml version=""1"" encoding=""UTF-8""?>")
+                    str.WriteLine("<?xml version=""1.0"" encoding=""UTF-8""?>")
                     str.WriteLine("<kml xmlns=""http://earth.google.com/kml/2.1"">")
                     str.WriteLine("<Folder>")
                     str.WriteLine("<Placemark>")
@@ -190,8 +190,8 @@ Partial Public Module Accesorios
                         str.WriteLine("<coordinates>")
                         Dim vert As Points
                         vert = ObjetoParcelario.shape.Parts.Item(iRing)
-                        ' Vertices are written in reverse order, and then vert(0) is appended
-                        ' again to close the ring. A ring with no vertices throws at vert(0), and
+                        ' Vertices are written in reverse order, and then the last vertex is appended
+                        ' again to close the ring. A ring with no vertices throws there, and
                         ' the exception ends in ShowError.
                         For k As Integer = vert.Count - 1 To 0 Step -1
                             Dim sCoord2 As Point = vert(k)
@@ -202,7 +202,7 @@ Partial Public Module Accesorios
                             str.WriteLine(Replace(sCoord2.X, ",", ".", 0, 0, 0) & "," & Replace(sCoord2.Y, ",", ".", 0, 0, 0) & "," & Replace(altura, ",", ".", 0, 0, 0))
                         Next
                         'Cerramos el polígono abierto
-                        Dim sCoord1 As Point = vert(0)
+                        Dim sCoord1 As Point = vert(vert.Count - 1)
                         'Lo convierte a Geograficas en el Elipsoide actual
                         pTemp2 = ProjActual.Geograficas(sCoord1, ProjActual.Elipsoide)
                         'Lo convierte al sistema de las consultas
