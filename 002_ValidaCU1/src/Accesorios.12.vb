@@ -190,6 +190,7 @@ Partial Public Module Accesorios
             If hayEstado = True Then
                 For r = 0 To dtFinal.Rows.Count - 1
                     estado = dtFinal.Rows(r).Item("_ESTADO")
+                    If IsDBNull(estado) Then estado = ""
 
                     If estado = "A" Then
                         For c = 0 To dg.ColumnCount - 1
