@@ -253,7 +253,7 @@ Partial Public Module Accesorios
                         dTColores.Columns.Add("CODIGO")
                         dTColores.Columns.Add("COLOR")
                         dTColores.Rows.Add("PSCA", RGB(147, 115, 79))
-                        dTColores.Rows.Add("PSCU", RGB(100, 80, 4))
+                        dTColores.Rows.Add("PSCU", RGB(100, 80, 49))
                         dTColores.Rows.Add("PSCN", RGB(255, 255, 200))
                         dTColores.Rows.Add("PSRV", RGB(228, 109, 10))
                         dTColores.Rows.Add("PSSU", RGB(255, 255, 40))
@@ -284,7 +284,7 @@ Partial Public Module Accesorios
                         MatrizColores(10) = RGB(96, 73, 123) 'PVCG
                         MatrizColores(11) = RGB(165, 165, 165) 'PESP
                         MatrizColores(12) = RGB(217, 151, 149) 'NO
-                        MatrizColores(13) = RGB(205, 151, 149) 'CCGU
+                        MatrizColores(13) = RGB(128, 64, 64) 'CCGU
                     Case "DETECAR"
                         '2.0R2 Creo una matriz de colores
                         dTColores = New DataTable()
