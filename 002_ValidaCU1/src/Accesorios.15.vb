@@ -50,7 +50,7 @@ Partial Public Module Accesorios
                 End If
 
                 relgr.NombreTablaFondo = Layer.Name
-                ColRel.Add(relgr, "", "")
+                ColRel.Add(relgr)
                 'siguiente
                 RelGraf.MoveNext()
             End While
@@ -102,7 +102,7 @@ Partial Public Module Accesorios
         ' For "a,b" the first call returns "a" and leaves n at 3. The next call returns "b" and
         ' leaves n at 4, past the length.
         strtok = Mid(cadena_Renamed, n_Renamed, Nstrn_Renamed - n_Renamed)
-        n_Renamed = Nstrn_Renamed + 1
+        n_Renamed = Nstrn_Renamed + Math.Max(Len(Separador), 1)
         Exit Function
 ERR_ROUTINE:
         strtok = DBNull.Value
