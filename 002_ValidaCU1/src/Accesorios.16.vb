@@ -21,6 +21,7 @@ Partial Public Module Accesorios
 
         '15/07/2021
         Dim ColMinusculasError As New Collection
+        Dim ColFormasOrig As New Collection
 
         If ColConstru.Count = 0 Then
             EliminaRecintosMinusculos = New Collection
@@ -43,6 +44,9 @@ Partial Public Module Accesorios
 
         Dim i As Integer
         Dim bOk1, bOK2 As Boolean
+        For Each c As Object In ColConstru
+            ColFormasOrig.Add(c.shape)
+        Next
         For Each c As Object In ColConstru
             bOk1 = False
             bOK2 = True
@@ -385,9 +389,8 @@ Partial Public Module Accesorios
                     If ColUnir.Count > 1 Then
                         With objAnterior
                             For i1 As Integer = ColUnir.Count To 1 Step -1
-                                ' Here the piece is chosen by the small enclosure's centroid, not
-                                ' the neighbour's.
-                                bOk1 = ColUnir.Item(i1).IsPointIn(c.Centroide)
+                                ' The neighbour keeps the piece holding its own original centroid.
+                                bOk1 = ColUnir.Item(i1).IsPointIn(GetCentroide(.shape))
                                 If bOk1 Then
                                     .shape = ColUnir.Item(i1)
                                     ColUnir.Remove(i1)
@@ -439,6 +442,9 @@ Partial Public Module Accesorios
 ' Any failure returns the input collection, so callers always get a collection back.
 Salida:
         ShowError("Error intentando eliminar recintos minúsculos")
+        For k As Integer = 1 To ColFormasOrig.Count
+            ColConstru.Item(k).shape = ColFormasOrig.Item(k)
+        Next
         EliminaRecintosMinusculos = ColConstru
     End Function
 
