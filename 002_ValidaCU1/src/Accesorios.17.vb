@@ -24,11 +24,11 @@ Partial Public Module Accesorios
     ''' </summary>
     Public Function SalvarComoShapeFile(NombreTabla As String, Recset As CatObjects.RecordSet, NombreFichero As String, Optional conFeautureID As Boolean = False,
                                         Optional lTipoShape As Integer = 0) As Boolean
+        Dim FicheroSHP As New ficheroShapes
+        Dim FicheroDBASE As New FicheroDBASE
         Try
             Dim NombreSinExtensionFichero As String = NoExten(NombreFichero)
 
-            Dim FicheroSHP As New ficheroShapes
-            Dim FicheroDBASE As New FicheroDBASE
             Dim ColCampos As Collection = FicheroDBASE.Fields
 
             Dim CampoCat As Field
@@ -130,7 +130,11 @@ Partial Public Module Accesorios
             ' FEATUREID of 0 stops it as well.
             NumPlano = 0
             While Not Recset.EOF
-                If frmPaciencia.G_Cancelar Then Exit Function
+                If frmPaciencia.G_Cancelar Then
+                    FicheroSHP.CerrarFichero()
+                    FicheroDBASE.CerrarFichero()
+                    Exit Function
+                End If
                 ' Reset on every record so that a shape from the previous record is never written
                 ' again.
                 Dim VarshapeAttach As Object, NumeroPlano As Integer
@@ -152,6 +156,8 @@ Partial Public Module Accesorios
                                     NumeroPlano = CampoCat.Value
                                     If NumPlano = NumeroPlano Then
                                         'salgo del while no debe pasar
+                                        FicheroSHP.CerrarFichero()
+                                        FicheroDBASE.CerrarFichero()
                                         Exit Function
                                     End If
                                     CampoAttac.Value = NumeroPlano
@@ -179,6 +185,8 @@ Partial Public Module Accesorios
             End If
             Return True
         Catch ex As Exception
+            FicheroSHP.CerrarFichero()
+            FicheroDBASE.CerrarFichero()
             Return False
         End Try
     End Function
@@ -203,8 +211,8 @@ Partial Public Module Accesorios
             SalvarComoShapeFile = False
             Exit Function
         End If
-        ' From here on, On Error Resume Next stays in force. A failing statement is skipped and
-        ' the function still reaches True.
+        ' While the old files are deleted, On Error Resume Next is in force and a failing
+        ' delete is skipped.
         On Error Resume Next
         If File.Exists(NombreSinExtensionFichero & ".DBF") Then _
             My.Computer.FileSystem.DeleteFile(NombreSinExtensionFichero & ".DBF")
@@ -216,6 +224,7 @@ Partial Public Module Accesorios
             My.Computer.FileSystem.DeleteFile(NombreSinExtensionFichero & ".SHP")
         If File.Exists(NombreSinExtensionFichero & ".SHX") Then _
           My.Computer.FileSystem.DeleteFile(NombreSinExtensionFichero & ".SHX")
+        On Error GoTo fallo
 
         FicheroSHP.NombreFicheroShapes = NombreSinExtensionFichero & ".SHP"
         FicheroSHP.NombreFicheroIndex = NombreSinExtensionFichero & ".SHX"
@@ -228,22 +237,22 @@ Partial Public Module Accesorios
         ' An empty table still produces SHP, SHX and DBF files with no records.
         If Recset.Rows.Count > 0 Then
             For i As Integer = 0 To Recset.Rows.Count - 1
-                If frmPaciencia.G_Cancelar Then Exit Function
+                If frmPaciencia.G_Cancelar Then GoTo fallo
                 Dim VarshapeAttach As Object, NumeroPlano As Integer
                 For Each CampoCat In Recset.Columns
                     If UCase(CampoCat.ColumnName) <> "SHAPE" Then
                         If UCase(CampoCat.ColumnName) <> "FEATUREID" Then
                             Dim CampoAttac = ColCampos.Item(CampoCat.ColumnName)
-                            CampoAttac.Value = Recset.Rows(i).Item(CampoCat.ColumnName)
+                            If CampoAttac IsNot Nothing Then CampoAttac.Value = Recset.Rows(i).Item(CampoCat.ColumnName)
                         Else
                             If conFeautureID Then
                                 Dim CampoAttac = ColCampos.Item("NINTERNO")
                                 NumeroPlano = CInt(Recset.Rows(i).Item(CampoCat.ColumnName))
                                 If NumPlano = NumeroPlano Then
                                     'salgo del while no debe pasar
-                                    Exit Function
+                                    GoTo fallo
                                 End If
-                                CampoAttac.Value = NumeroPlano
+                                If CampoAttac IsNot Nothing Then CampoAttac.Value = NumeroPlano
                                 NumPlano = NumeroPlano
                             End If
                         End If
@@ -264,6 +273,10 @@ Partial Public Module Accesorios
         SalvarComoShapeFile = True
         Exit Function
 fallo:
+        On Error GoTo -1
+        On Error Resume Next
+        FicheroSHP.CerrarFichero()
+        FicheroDBASE.CerrarFichero()
         SalvarComoShapeFile = False
     End Function
 
