@@ -234,7 +234,7 @@ Partial Public Module Accesorios
                                 ' Añadido extent Para poder exportar poligonos ogc
                             Case "EXTENT"
                                 valores(j) = nRecSet.fields("SHAPE").Value.Extent
-                                GetDataTable.Rows(nFila)("EXTENT") = nRecSet.fields("SHAPE").Value
+                                GetDataTable.Rows(nFila)("EXTENT") = nRecSet.fields("SHAPE").Value.Extent
                             Case "PCAT1"
                                 valores(j) = nRecSet.fields("PCAT1").Value
                                 GetDataTable.Rows(nFila)("PCAT1") = nRecSet.fields("PCAT1").Value
@@ -297,6 +297,19 @@ Partial Public Module Accesorios
                             Case "SHAPE"
                                 valores(j) = nRecSet.fields("SHAPE").Value
                                 GetDataTable.Rows(nFila)("SHAPE") = nRecSet.fields("SHAPE").Value
+                            Case "EXTENT"
+                                valores(j) = nRecSet.fields("SHAPE").Value.Extent
+                                GetDataTable.Rows(nFila)("EXTENT") = nRecSet.fields("SHAPE").Value.Extent
+                            Case "TEMATICO"
+                                If myRenderer Is Nothing Then
+                                    If Not IsDBNull(nRecSet.fields(miColumn.Caption).Value) Then
+                                        valores(j) = nRecSet.fields(miColumn.Caption).Value
+                                        GetDataTable.Rows(nFila)(miColumn.Caption) = nRecSet.fields(miColumn.Caption).Value
+                                    End If
+                                Else
+                                    valores(j) = myRenderer.ValorAsString(nRecSet)
+                                    GetDataTable.Rows(nFila)(miColumn.Caption) = myRenderer.ValorAsString(nRecSet)
+                                End If
                             Case Else
                                 If Not IsDBNull(nRecSet.fields(miColumn.Caption).Value) Then
                                     valores(j) = nRecSet.fields(miColumn.Caption).Value
