@@ -154,7 +154,7 @@ Partial Public Module Accesorios
                     End If
                 End If
             End If
-            ' Here LocalFile is used as given, empty by default, and is never changed.
+            ' DescargaFicheroIE sets LocalFile to the downloaded file, whatever it held before.
             If DescargaFicheroIE(DameUrlDescargaCSV() & tmpFileName, LocalFile, False) Then
                 Dim fl As New System.IO.FileStream(LocalFile, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
                 Dim Datos() As Byte
@@ -186,7 +186,7 @@ Partial Public Module Accesorios
 
                 Dim DocBytes() As Byte = localGetBytesDocumento(CSV, 0, "")
 
-                Using DocSteam As New IO.FileStream(ruta & ".PDF", IO.FileMode.OpenOrCreate, IO.FileAccess.Write)
+                Using DocSteam As New IO.FileStream(ruta & ".PDF", IO.FileMode.Create, IO.FileAccess.Write)
                     DocSteam.Write(DocBytes, 0, DocBytes.Length)
                     DocSteam.Close()
                     DocSteam.Dispose()
@@ -213,17 +213,17 @@ Partial Public Module Accesorios
                 cy = MiVal(afDr("HCY"))
                 Dim JPGWfile As String
                 JPGWfile = ruta & ".JPGW"
-                Dim worldFile As New IO.StreamWriter(JPGWfile)
+                Using worldFile As New IO.StreamWriter(JPGWfile)
                 ' Commas become points so a decimal-comma locale still writes numbers with a
                 ' point.
-                worldFile.WriteLine(Replace(String.Format(ax, "0.00000000"), ",", ".", 0, 0, 0))
-                worldFile.WriteLine(Replace(String.Format(bx, "0.00000000"), ",", ".", 0, 0, 0))
-                worldFile.WriteLine(Replace(String.Format(ay, "0.00000000"), ",", ".", 0, 0, 0))
-                worldFile.WriteLine(Replace(String.Format(by, "0.00000000"), ",", ".", 0, 0, 0))
+                worldFile.WriteLine(Replace(ax.ToString("0.00000000"), ",", ".", 1, -1, CompareMethod.Binary))
+                worldFile.WriteLine(Replace(bx.ToString("0.00000000"), ",", ".", 1, -1, CompareMethod.Binary))
+                worldFile.WriteLine(Replace(ay.ToString("0.00000000"), ",", ".", 1, -1, CompareMethod.Binary))
+                worldFile.WriteLine(Replace(by.ToString("0.00000000"), ",", ".", 1, -1, CompareMethod.Binary))
                 ' The origin lines add ax+bx to cx and ay+by to cy. For example, cx 300000, ax 0.5
                 ' and bx 0 give 300000.5.
-                worldFile.WriteLine(Replace(String.Format(cx + ax + bx, "0.000"), ",", ".", 0, 0, 0))
-                worldFile.WriteLine(Replace(String.Format(cy + ay + by, "0.000"), ",", ".", 0, 0, 0))
+                worldFile.WriteLine(Replace((cx + ax + bx).ToString("0.000"), ",", ".", 1, -1, CompareMethod.Binary))
+                worldFile.WriteLine(Replace((cy + ay + by).ToString("0.000"), ",", ".", 1, -1, CompareMethod.Binary))
 
                 Dim Proy As Proyeccion
                 Proy = DameObjetoProyeccion(CInt(afDr("huso")), True)
@@ -234,6 +234,7 @@ Partial Public Module Accesorios
                 worldFile.WriteLine(Proy.Elipsoide)
 
                 worldFile.Close()
+                End Using
             End If
             afDt.Dispose()
             Return True
@@ -331,10 +332,10 @@ Partial Public Module Accesorios
                 Dim nrows As Integer
                 ' Min and max start from the group's first row, so no sentinel value is needed.
                 For index As Integer = 0 To UBound(ColCamposMin, 0)
-                    MinValues(index) = drv(ColCamposMin(index))
+                    MinValues(index) = nvl(drv(ColCamposMin(index)), 0)
                 Next index
                 For index As Integer = 0 To UBound(ColcamposMax, 0)
-                    MaxValues(index) = drv(ColcamposMax(index))
+                    MaxValues(index) = nvl(drv(ColcamposMax(index)), 0)
                 Next index
                 For index As Integer = 0 To UBound(ColcamposSum, 0)
                     Sumatorios(index) = 0
@@ -361,12 +362,12 @@ Partial Public Module Accesorios
                     Next
                     Dim index2 As Integer
                     For index2 = 0 To ColCamposMin.Length - 1
-                        If drv(ColCamposMin(index2)) < MinValues(index2) Then
+                        If nvl(drv(ColCamposMin(index2)), 0) < MinValues(index2) Then
                             MinValues(index2) = nvl(drv(ColCamposMin(index2)), 0)
                         End If
                     Next index2
                     For index2 = 0 To ColcamposMax.Length - 1
-                        If drv(ColcamposMax(index2)) > MaxValues(index2) Then
+                        If nvl(drv(ColcamposMax(index2)), 0) > MaxValues(index2) Then
                             MaxValues(index2) = nvl(drv(ColcamposMax(index2)), 0)
                         End If
                     Next index2
