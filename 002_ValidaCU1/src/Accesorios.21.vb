@@ -327,8 +327,8 @@ Partial Public Module Accesorios
                         If campo.FieldName.Length > 9 Then
                             campo.FieldName = Left(campo.FieldName, 9)
                             Dim encontrado As Boolean = False
-                            For cont As Integer = 1 To campos.Count - 1
-                                If campo.FieldName = campos.Item(cont).fieldname Then
+                            For Each existente As Object In campos
+                                If campo.FieldName = existente.fieldname Then
                                     encontrado = True
                                     Exit For
                                 End If
@@ -342,8 +342,8 @@ Partial Public Module Accesorios
                                     ' longer than 9 characters are checked for clashes.
                                     campo.FieldName = Left(campo.FieldName, 8) & Trim(contName)
                                     encontrado = False
-                                    For cont As Integer = 1 To campos.Count - 1
-                                        If campo.FieldName = campos.Item(cont).fieldname Then
+                                    For Each existente As Object In campos
+                                        If campo.FieldName = existente.fieldname Then
                                             encontrado = True
                                             Exit For
                                         End If
