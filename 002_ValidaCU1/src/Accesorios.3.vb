@@ -140,7 +140,7 @@ Partial Public Module Accesorios
                     'Clonamos la tabla original 
                     Dim oItem As DataColumn
                     For Each oItem In OrigenDt.Columns
-                        oSeleccionados.Columns.Add(oItem.Caption, Type.GetType(oItem.DataType.FullName))
+                        oSeleccionados.Columns.Add(oItem.Caption, oItem.DataType)
                         If oItem.DataType.FullName = "System.String" Then
                             oSeleccionados.Columns(oItem.Caption).MaxLength = oItem.MaxLength
                         End If
