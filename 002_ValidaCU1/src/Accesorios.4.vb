@@ -97,8 +97,8 @@ Partial Public Module Accesorios
                     ' ECW extents are taken without the 1000000 threshold.
                     oExtent = oRaster.Extent
                     If oRaster.Proyeccion IsNot Nothing Then huso = oRaster.Proyeccion.identif
+                    huso = oRaster.Huso
                 End If
-                huso = oRaster.Huso
             ElseIf ext = "AEP" Then
                 oExtent = Nothing
                 Dim oConfigFile As New ConfigFile
