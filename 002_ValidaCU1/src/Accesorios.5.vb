@@ -52,9 +52,8 @@ Partial Public Module Accesorios
                 End If
             End If
 
-            ' Unlike the form dispatch below, this name is not trimmed. A padded name still
-            ' reaches its form but does not switch the map.
-            Select Case UCase(NombreTabla)
+            ' As in the form dispatch below, this name is trimmed before it is matched.
+            Select Case UCase(Trim(NombreTabla))
                 Case "MAPA", "MASA", "PARCELA", "SUBPARCE", "CONSTRU", "BLOQUEO", "ELEMLIN", "EJES", "ERRLIN", "ALTILIN", "LIMITES", "ELEMTEX", "ALTITEX", "ELEMPUN", "ALTIPUN"
                     If Not G_Paquete Is Nothing Then
                         If G_Paquete.EdicionEnCurso Then
@@ -144,10 +143,10 @@ Partial Public Module Accesorios
                     Case "FINCA", "FINCAH", "SIM_FINCA", "PON_FINCA", "FINCA (DATOS CONSOLIDADOS)", "CERTIF_FINCA", "AUXCAT_FINCA"
 
                         Dim strSit As String = ""
-                        ' This match is case-sensitive on the untrimmed name. A name such as
-                        ' "FINCA (DATOS CONSOLIDADOS)", or a lower-case name, reaches this branch
-                        ' but leaves Situacion empty.
-                        Select Case NombreTabla
+                        ' This match is on the trimmed, upper-cased name. A name such as
+                        ' "FINCA (DATOS CONSOLIDADOS)" reaches this branch but leaves Situacion
+                        ' empty.
+                        Select Case UCase(Trim(NombreTabla))
                             Case "FINCA"
                                 strSit = "ACTUAL"
                             Case "FINCAH"
@@ -171,7 +170,7 @@ Partial Public Module Accesorios
                         Dim strSit As String = ""
                         ' CARGO and SIM_CARGO are not listed, so they always get an empty
                         ' Situacion.
-                        Select Case NombreTabla
+                        Select Case UCase(Trim(NombreTabla))
                             Case "INMUEBLE"
                                 strSit = "ACTUAL"
                             Case "SIM_INMUEBLE"
