@@ -75,6 +75,9 @@ Partial Public Module Accesorios
 
                                 If campo.FieldType = "C" Then
                                     campo.Fieldlen = rs.Rows(fila)("data_length")
+                                    ' DATE and TIMESTAMP hold 7 or 11 bytes, but go out as text such
+                                    ' as "12/31/2024 11:59:59 PM", which takes up to 22.
+                                    If UCase(rs.Rows(fila)("data_type")) = "DATE" Or Left(UCase(rs.Rows(fila)("data_type")), 9) = "TIMESTAMP" Then campo.Fieldlen = 22
                                     campo.FieldDec = 0
                                 Else
                                     ' A NUMBER with no declared precision or scale gets 0 for
