@@ -20,6 +20,8 @@ Partial Public Module Accesorios
     ''' </summary>
     Public Function generaShapeFileFromDT(rutaShape As String, ByRef dtDatos As DataTable, ByRef dtErroneos As DataTable, HusoDestino As Integer,
                                           GenerarShapePuntos As Boolean) As Boolean
+        Dim shpAbierto As ficheroShapes = Nothing
+        Dim dbfAbierto As FicheroDBASE = Nothing
         Try
             Dim campoPcat1 As String
             Dim CampoPcat2 As String
@@ -50,7 +52,7 @@ Partial Public Module Accesorios
 
                         If UCase(dT.Columns(i).ColumnName) <> "XKM" Or campoXkm = "" Then
                             campoXkm = UCase(dT.Columns(i).ColumnName)
-                            If MiVal(campoXkm) = 0 Then
+                            If dT.Rows.Count > 0 AndAlso MiVal(CStr(nvl(dT.Rows(0)(i), ""))) = 0 Then
                                 existeXkm = False
                             End If
                         End If
@@ -59,7 +61,7 @@ Partial Public Module Accesorios
 
                         If UCase(dT.Columns(i).ColumnName) <> "YKM" Or campoYkm = "" Then
                             campoYkm = UCase(dT.Columns(i).ColumnName)
-                            If MiVal(campoYkm) = 0 Then
+                            If dT.Rows.Count > 0 AndAlso MiVal(CStr(nvl(dT.Rows(0)(i), ""))) = 0 Then
                                 existeYkm = False
                             End If
                         End If
@@ -150,11 +152,10 @@ Partial Public Module Accesorios
                 If existeMuni Then
                     For i = 0 To dT.Rows.Count - 1
                         If existeDeleg Then
-                            Deleg = CStr(dT.Rows(i)(CampoDeleg))
-                        Else
-                            Deleg = CStr(G_Paquete.Delegacion)
+                            Deleg = dT.Rows(i)(CampoDeleg).ToString()
                         End If
-                        MUN = CStr(dT.Rows(i)(campoMun))
+                        If Deleg = "" Then Deleg = CStr(G_Paquete.Delegacion)
+                        MUN = dT.Rows(i)(campoMun).ToString()
                         ' Rows whose municipality value is 0 or not numeric are left out of the
                         ' counters.
                         If Val(MUN) > 0 Or Not existeMuni Then
@@ -374,8 +375,10 @@ Partial Public Module Accesorios
             shp.NombreFicheroIndex = nombreShape & ".SHX"
             shp.TipoShape = 23
             shp.AbrirFicheroEscritura()
+            shpAbierto = shp
             dbf.NombreFichero = nombreShape & ".DBF"
             dbf.AbrirFicheroEscritura()
+            dbfAbierto = dbf
 
             ' Sorting groups rows of the same municipality together, so the buffered municipality
             ' and its projections are reused across consecutive rows. It also orders references
@@ -401,7 +404,7 @@ Partial Public Module Accesorios
 
             ' The bar maximum and the row label are zero-based, so the last row shows Count - 1 of
             ' Count - 1.
-            frmPaciencia.ProgressBar1.Maximum = dT.Rows.Count - 1
+            frmPaciencia.ProgressBar1.Maximum = Math.Max(0, dT.Rows.Count - 1)
 
             For i = 0 To dT.Rows.Count - 1
 
@@ -427,13 +430,13 @@ Partial Public Module Accesorios
 
                     Deleg = ""
                     If existeDeleg Then
-                        Deleg = CStr(dT.Rows(i)(CampoDeleg))
+                        Deleg = dT.Rows(i)(CampoDeleg).ToString()
                     End If
                     If Deleg = "" Then
                         Deleg = G_Paquete.Delegacion
                     End If
                     MUN = ""
-                    If existeMuni Then MUN = CStr(dT.Rows(i)(campoMun))
+                    If existeMuni Then MUN = dT.Rows(i)(campoMun).ToString()
                     ' Only rows with a 14-character reference and, when the column exists, a
                     ' positive municipality code are processed. Any other row is skipped silently
                     ' and does not reach dtErroneos either.
@@ -736,6 +739,8 @@ Partial Public Module Accesorios
                     If frmPaciencia.G_Cancelar Then
 
                         frmPaciencia.Hide()
+                        shpAbierto = Nothing
+                        dbfAbierto = Nothing
                         shp.CerrarFichero()
                         dbf.CerrarFichero()
 
@@ -754,6 +759,8 @@ Partial Public Module Accesorios
             Next
 
 
+            shpAbierto = Nothing
+            dbfAbierto = Nothing
             shp.CerrarFichero()
             dbf.CerrarFichero()
 
@@ -768,6 +775,9 @@ Partial Public Module Accesorios
             Return True
         Catch ex As Exception
             ShowError("generaShapeFileFromDT", ex, False)
+        Finally
+            If shpAbierto IsNot Nothing Then shpAbierto.CerrarFichero()
+            If dbfAbierto IsNot Nothing Then dbfAbierto.CerrarFichero()
         End Try
 
     End Function
