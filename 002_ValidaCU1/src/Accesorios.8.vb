@@ -193,7 +193,7 @@ Partial Public Module Accesorios
             ProyeccionActual = Nothing
 
             ' Value runs from 0 to Count - 1, so Maximum is set to the last index.
-            frmPaciencia.ProgressBar1.Maximum = oTabla.Rows.Count - 1
+            frmPaciencia.ProgressBar1.Maximum = Math.Max(0, oTabla.Rows.Count - 1)
             For i = 0 To oTabla.Rows.Count - 1
                 frmPaciencia.ProgressBar1.Value = i
                 frmPaciencia.lblArriba.Text = "Municipio " & i & " de " & oTabla.Rows.Count - 1 & " municipios"
@@ -203,14 +203,14 @@ Partial Public Module Accesorios
 
                 TextoDelegacionBase = ""
                 If ExisteDelegacio Then
-                    TextoDelegacionBase = oTabla.Rows(i)(CampoDelegacio)
+                    TextoDelegacionBase = oTabla.Rows(i)(CampoDelegacio).ToString()
 
                 End If
                 ' A blank delegation cell falls back to the package's delegation.
                 If TextoDelegacionBase = "" Then TextoDelegacionBase = G_Paquete.Delegacion
                 TextoDelegacion = ""
                 If ExisteMunicipio = True Then
-                    TextoDelegacion = oTabla.Rows(i)(CampoMunicipio)
+                    TextoDelegacion = oTabla.Rows(i)(CampoMunicipio).ToString()
                 End If
 
                 ' The source map is chosen by the row's own province. ProyeccionActual stays
@@ -252,6 +252,7 @@ Partial Public Module Accesorios
                     LayersDeMunicipios(HusoPredeterminado) = ConectaShapefile(PathMapas & "\" & Key & ".SHP", True)
                     If LayersDeMunicipios(HusoPredeterminado) Is Nothing Then
                         MessageBox.Show("Error conectando shapefile " & PathMapas & "\" & Key & ".SHP")
+                        CierraExportacionMunicipio(oShape, oDBF, LayersDeMunicipios)
                         ' The function returns False here, and rows not yet processed are not
                         ' added to dtErroneos.
                         Exit Function
@@ -280,6 +281,11 @@ Partial Public Module Accesorios
                             If UCase(oTabla.Columns(D1).ColumnName) = "SHAPE" Then
                                 Continue For
                             End If
+                            Select Case UCase(oTabla.Columns(D1).DataType.Name)
+                                Case "DOUBLE", "SINGLE", "DECIMAL", "INT32", "INT16", "INT64", "STRING", "DATETIME"
+                                Case Else
+                                    Continue For
+                            End Select
                             CType(oCamposDBF(oTabla.Columns(D1).ColumnName), dBASEField).Value = oTabla.Rows(i)(D1)
                         Next
 
@@ -289,13 +295,13 @@ Partial Public Module Accesorios
                             ' counts as different.
                             If ProyeccionActual IsNot ProyeccionNueva Then
                                 'COnversion de Coordenadas
+                                ' The outline and the COORX/COORY point both pass through
+                                ' geographic coordinates in the source zone and then into the
+                                ' target zone's cartesian system. The source ellipsoid is
+                                ' passed to both steps.
+                                oPoligono = ProyeccionActual.ShapeGeograficas(oPoligono, ProyeccionActual.Elipsoide)
+                                oPoligono = ProyeccionNueva.ShapeCartesianas(oPoligono, ProyeccionActual.Elipsoide)
                                 If oCamposDBF("COORX") IsNot Nothing Then
-                                    ' The outline and the COORX/COORY point both pass through
-                                    ' geographic coordinates in the source zone and then into the
-                                    ' target zone's cartesian system. The source ellipsoid is
-                                    ' passed to both steps.
-                                    oPoligono = ProyeccionActual.ShapeGeograficas(oPoligono, ProyeccionActual.Elipsoide)
-                                    oPoligono = ProyeccionNueva.ShapeCartesianas(oPoligono, ProyeccionActual.Elipsoide)
 
                                     Dim P1 As CatObjects.Point = Nothing
 
@@ -345,10 +351,31 @@ Partial Public Module Accesorios
             ' False.
             generaShapeFileFromDTmunicipio = True
         Catch ex As Exception
+            CierraExportacionMunicipio(oShape, oDBF, LayersDeMunicipios)
             ShowError("generaShapeFileFromDTmunicipio", ex, False)
         End Try
 
     End Function
+
+    Private Sub CierraExportacionMunicipio(ByVal oShape As ficheroShapes, ByVal oDBF As CatObjects.FicheroDBASE, ByVal LayersDeMunicipios() As MapLayer)
+        Try
+            If oShape IsNot Nothing Then oShape.CerrarFichero()
+        Catch
+        End Try
+        Try
+            If oDBF IsNot Nothing Then oDBF.CerrarFichero()
+        Catch
+        End Try
+        If LayersDeMunicipios IsNot Nothing Then
+            For Each oLayer As MapLayer In LayersDeMunicipios
+                Try
+                    If oLayer IsNot Nothing Then oLayer.Dispose()
+                Catch
+                End Try
+            Next
+        End If
+        frmPaciencia.Dispose()
+    End Sub
 
     Public Function GeneraHTMLFromDT(ByVal Titulo As String, ByVal NombreFichero As String, ByVal dTable As DataTable, Optional ByVal huso As Integer = 0) As Boolean
         Dim HayCoordenadasRC As Boolean
@@ -460,6 +487,8 @@ Partial Public Module Accesorios
                         SW.WriteLine("<td NOWRAP><a href=""" & WebUtility.HtmlEncode(Enlace) & """ target=_blank>" & WebUtility.HtmlEncode(RC) & "</a></td>")
                     ElseIf SpotX And SpotY Then
                         SW.WriteLine("<td NOWRAP><a href=http://www.catastro.meh.es/esp/cartografia/vistasdecalle.html?X=" & Trim(MiStr(CDbl(oFila("COORX")))) & "&Y=" & Trim(MiStr(CDbl(oFila("COORY")))) & " target=_blank>Vinculo</a></td>")
+                    Else
+                        SW.WriteLine("<td NOWRAP></td>")
                     End If
                 End If
                 For Each MiColumna In dTable.Columns
@@ -497,6 +526,8 @@ Partial Public Module Accesorios
             FS.Dispose()
             GeneraHTMLFromDT = True
         Catch ex As Exception
+            If SW IsNot Nothing Then SW.Dispose()
+            If FS IsNot Nothing Then FS.Dispose()
             ShowError("GeneraHTMLFromDT", ex, False)
         End Try
     End Function
