@@ -54,15 +54,15 @@ Partial Public Module Accesorios
 
             Dim f As Integer
 
-            ' Every non-SHAPE column of the table must have a dBASE field with the same name in
-            ' the collection.
+            ' A non-SHAPE column with no dBASE field of its name (an Object or unsupported type)
+            ' is skipped.
             For f = 0 To rsClipBoard.Columns.Count - 1
 
                 If modCadenas.UCase(rsClipBoard.Columns(f).ColumnName) = "SHAPE" Then Continue For
 
                 Dim CampoDbf As dBASEField = Cols(rsClipBoard.Columns(f).ColumnName)
 
-                CampoDbf.Value = rsClipBoard.Rows(N).Item(f)
+                If CampoDbf IsNot Nothing Then CampoDbf.Value = rsClipBoard.Rows(N).Item(f)
 
             Next
 
@@ -76,7 +76,7 @@ Partial Public Module Accesorios
 
                 Cols("COORX").value = Pu.X
                 Cols("COORY").value = Pu.Y
-                Cols("HUSO").value = ProyeParcela.Identif
+                If ProyeParcela IsNot Nothing Then Cols("HUSO").value = ProyeParcela.Identif
 
             Else
                 Pu = Nothing
@@ -133,7 +133,7 @@ Partial Public Module Accesorios
 
                 Dim CampoDbf As dBASEField = Cols(rsClipBoard.Columns(f).ColumnName)
 
-                CampoDbf.Value = rsClipBoard.Rows(N).Item(f)
+                If CampoDbf IsNot Nothing Then CampoDbf.Value = rsClipBoard.Rows(N).Item(f)
 
             Next
 
@@ -353,7 +353,7 @@ Partial Public Module Accesorios
                         ' A separator inside a value becomes "#", so every line keeps the same
                         ' number of columns.
                         If Not IsNull(.Item(k)) AndAlso InStr(.Item(k), separador, General.CompareMethod.Binary) > 0 Then
-                            strFila = strFila & Replace(.Item(k), separador, "#", 0, 0, 0) & separador
+                            strFila = strFila & Replace(.Item(k), separador, "#", 1, -1, 0) & separador
                         Else
                             strFila = strFila & .Item(k) & separador
                         End If
@@ -383,7 +383,7 @@ Partial Public Module Accesorios
         Try
 
             If UCase(Right(ruta, 3)) <> "XML" Then
-                ruta = ruta & "X"
+                ruta = System.IO.Path.ChangeExtension(ruta, "xml")
                 MessageBox.Show("Solo se pueden generar XML", "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
 
@@ -509,6 +509,9 @@ Partial Public Module Accesorios
                     Dim xml2 As String
                     Dim Color2 As String
                     Color2 = (Hex(vRow3.Cells(col3.Name).Style.BackColor.R).PadLeft(2, "0") & Hex(vRow3.Cells(col3.Name).Style.BackColor.G).PadLeft(2, "0") & Hex(vRow3.Cells(col3.Name).Style.BackColor.B).PadLeft(2, "0"))
+                    If vRow3.Cells(col3.Name).Style.BackColor.Name = "0" Then
+                        Color2 = (Hex(dtGridView.DefaultCellStyle.BackColor.R).PadLeft(2, "0") & Hex(dtGridView.DefaultCellStyle.BackColor.G).PadLeft(2, "0") & Hex(dtGridView.DefaultCellStyle.BackColor.B).PadLeft(2, "0")).ToUpper
+                    End If
                     If Cols.Item(Color2) <> "" Then
                         nstyle = " ss:" & "StyleID=""" & Cols.Item(Color2) & """"
                     End If
@@ -550,6 +553,7 @@ Partial Public Module Accesorios
 
                             ' Angle brackets are removed so that a value cannot open or close an
                             ' XML tag.
+                            valor4 = valor4.Replace("&", "&amp;")
                             valor4 = valor4.Replace("<", "")
                             valor4 = valor4.Replace(">", "")
 
