@@ -230,7 +230,7 @@ Partial Public Module Accesorios
             nDel = CodigoDelegacion.ToString.PadLeft(2, "0"c)
             nMun = CodigoMunicipio.ToString.PadLeft(3, "0"c)
             For Each Col As DataColumn In Tabla.Columns
-                Dim Dir As String = DAct(Col.ColumnName)
+                Dim Dir As String = DAct(Col.ColumnName).ToString()
                 ' Each column has its own handler, so a missing or unreadable root only leaves
                 ' that one path unset.
                 Try
@@ -343,7 +343,7 @@ lError:
                     Exit Function
                 End If
             Next
-            For i = 1 To colWin.Count
+            For i = 1 To ColNombresWindows.Count
                 If UCase(Trim(NombreVentana)) = Mid(UCase(Trim(ColNombresWindows(i))), 1, Len(NombreVentana)) Then
                     GetVentanaWindows = ColVentanasWindows(i)
                     Exit Function
@@ -421,7 +421,7 @@ lError:
                 eExt.Bottom = Shape.Y - 0.01
                 eExt.Top = Shape.Y + 0.01
             End If
-            Dim Left, Right, Bottom, Top As Integer
+            Dim Left, Right, Bottom, Top As Double
             ' Rounding outward to whole units keeps rows on the edge. An extent of 10.3..12.6
             ' becomes 10..13.
             If Not conDecimales Then
@@ -439,7 +439,7 @@ lError:
             ' This is an overlap test between each row's XMIN/XMAX/YMIN/YMAX box and the shape's
             ' extent. It is not a point-in-polygon test, so rows outside a polygon but inside its
             ' extent are returned too.
-            Dim Qry2 As String = "XMIN<=" & Right & " AND XMAX >= " & Left & " AND YMIN <= " & Top & " AND YMAX >= " & Bottom
+            Dim Qry2 As String = "XMIN<=" & Right.ToString(Globalization.CultureInfo.InvariantCulture) & " AND XMAX >= " & Left.ToString(Globalization.CultureInfo.InvariantCulture) & " AND YMIN <= " & Top.ToString(Globalization.CultureInfo.InvariantCulture) & " AND YMAX >= " & Bottom.ToString(Globalization.CultureInfo.InvariantCulture)
 
             ' The extra condition is parenthesised so an OR inside it cannot bypass the box test.
             If Trim(Qry) <> "" Then Qry2 &= " AND (" & Qry & ")"
