@@ -88,18 +88,21 @@ Partial Public Module Accesorios
                     RegistroDestino.Item("XMAX") = Math.Ceiling(CampoShape.x)
                     RegistroDestino.Item("YMAX") = Math.Ceiling(CampoShape.y)
                 Else
+                    miPolygon = Nothing
                     If TypeOf CampoShape Is Line Then
                         ' Lines are converted to polygons only to read their Extent.
                         miPolygon = LineAsPoli(CampoShape)
                     ElseIf TypeOf CampoShape Is Polygon Then
                         miPolygon = CampoShape
                     End If
-                    miRectangulo = miPolygon.Extent
-                    RegistroDestino.Item("XMIN") = Math.Floor(miRectangulo.Left)
-                    ' Bottom is the smaller Y and Top the larger here, so YMIN comes from Bottom.
-                    RegistroDestino.Item("YMIN") = Math.Floor(miRectangulo.Bottom)
-                    RegistroDestino.Item("XMAX") = Math.Ceiling(miRectangulo.Right)
-                    RegistroDestino.Item("YMAX") = Math.Ceiling(miRectangulo.Top)
+                    If Not miPolygon Is Nothing Then
+                        miRectangulo = miPolygon.Extent
+                        RegistroDestino.Item("XMIN") = Math.Floor(miRectangulo.Left)
+                        ' Bottom is the smaller Y and Top the larger here, so YMIN comes from Bottom.
+                        RegistroDestino.Item("YMIN") = Math.Floor(miRectangulo.Bottom)
+                        RegistroDestino.Item("XMAX") = Math.Ceiling(miRectangulo.Right)
+                        RegistroDestino.Item("YMAX") = Math.Ceiling(miRectangulo.Top)
+                    End If
                 End If
             Next
 
