@@ -59,7 +59,7 @@ Partial Public Module Accesorios
                             dtNewRow = dtInverrtidoDoble.NewRow
                             dtNewRow("Campo") = dc.Caption
                             'Valor
-                            If DBNull.Value.Equals(dc.Caption) Then
+                            If DBNull.Value.Equals(inDataRow(dc.Caption)) Then
                                 dtNewRow("Valor") = "- Nulo -"
                             Else
                                 If TypeOf dc.Caption Is String Then
@@ -69,7 +69,7 @@ Partial Public Module Accesorios
                                 End If
                             End If
                             'Valor_origen
-                            If DBNull.Value.Equals(dtRowOrigen.Columns(1)) Then
+                            If DBNull.Value.Equals(dr(dtRowOrigen.Columns(1))) Then
                                 dtNewRow("VALOR_ORIGEN") = "- Nulo -"
                             Else
                                 ' The compared value is always read from column index 1, so
@@ -160,7 +160,7 @@ ErrorHandler:
 
         Dim firma_bmp As Byte() = CType(dt.Rows(0).Item(0), Byte())
 
-        Dim fs As New FileStream(rutaDP, FileMode.OpenOrCreate, FileAccess.Write)
+        Dim fs As New FileStream(rutaDP, FileMode.Create, FileAccess.Write)
         fs.Write(firma_bmp, 0, firma_bmp.Length)
         fs.Close()
         dt = Nothing
@@ -177,7 +177,7 @@ Error_Renamed:
         ' requested per call because each byte arrives as two hex characters.
         RetBuffer = Space(32000)
 
-        Dim FSStream As New FileStream(rutaDP, FileMode.OpenOrCreate, FileAccess.Write)
+        Dim FSStream As New FileStream(rutaDP, FileMode.Create, FileAccess.Write)
 
         ' index starts at 1 so the loop runs at least once and the first block is read from offset
         ' 1. The procedure returns in index the step to the next block, and 0 ends the loop. For
@@ -191,6 +191,7 @@ Error_Renamed:
             If EjecutaProcedimientoOracleNet(G_Paquete.ODBCAlfaConnector, "SIGCA2.OBTENER_FIRMA", 3, 2, ObtenerFirma, Codigo, LleidoBlock, 32000 \ 2, index, RetBuffer) = False Then
 
                 MessageBox.Show("No es posible conectarse al PROC OBTENER_FIRMA", "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                FSStream.Close()
                 Exit Function
             End If
             index = ObtenerFirma(0)
@@ -212,6 +213,7 @@ Error_Renamed:
 
 
 Error2:
+        If FSStream IsNot Nothing Then FSStream.Close()
         Exit Function
     End Function
 
@@ -295,6 +297,7 @@ Error2:
             Application.DoEvents()
             'estado del registro
             If frmPaciencia.G_Cancelar Then
+                CerrarSinError(F2, Fdbase)
                 Exit Function
             End If
 
@@ -353,8 +356,15 @@ Error2:
         Return True
 
 lError:
+        CerrarSinError(F2, Fdbase)
         Return False
     End Function
+
+    Private Sub CerrarSinError(ByVal F2 As ficheroShapes, ByVal Fdbase As FicheroDBASE)
+        On Error Resume Next
+        F2.CerrarFichero()
+        Fdbase.CerrarFichero()
+    End Sub
 
 
     ''' <summary>
@@ -365,10 +375,10 @@ lError:
     Public Function SalvarDtComoShapefile(ByVal NombreTabla As String, ByVal dt As DataTable,
     ByVal NombreFichero As String, Optional conFeautureID As Boolean = False, Optional lTipoShape As Integer = 0, Optional nMapa As Integer = 0) As Boolean
 
+        Dim F2 As ficheroShapes = Nothing
+        Dim Fdbase As FicheroDBASE = Nothing
         Try
 
-            Dim F2 As ficheroShapes
-            Dim Fdbase As FicheroDBASE
             Dim Cols As CatObjects.Collection
             Dim dc As DataColumn
             Dim dr As DataRow
@@ -471,6 +481,7 @@ lError:
             For Each dr In dt.Rows
                 'estado del registro
                 If frmPaciencia.G_Cancelar Then
+                    CerrarSinError(F2, Fdbase)
                     Exit Function
                 End If
                 ' Reset for each row so that a row without SHAPE, or one filtered out by nMapa,
@@ -527,6 +538,7 @@ lError:
 
             SalvarDtComoShapefile = True
         Catch ex As Exception
+            CerrarSinError(F2, Fdbase)
             SalvarDtComoShapefile = False
         End Try
     End Function
@@ -538,10 +550,10 @@ lError:
     ''' conFeautureID is set, NINTERNO is copied.
     ''' </summary>
     Public Function SalvarComoShapeFileCartoOficial(ByVal NombreTabla As String, ByVal Recset As CatObjects.RecordSet, ByVal NombreFichero As String, Optional ByVal conFeautureID As Boolean = False, Optional ByVal lTipoShape As Integer = 0, Optional ByVal SinCamposExpedientes As Boolean = False) As Boolean
+        Dim F2 As ficheroShapes = Nothing
+        Dim Fdbase As FicheroDBASE = Nothing
         Try
 
-            Dim F2 As ficheroShapes
-            Dim Fdbase As FicheroDBASE
             Dim Cols As CatObjects.Collection
 
             Dim dbFld As dBASEField
@@ -602,6 +614,7 @@ lError:
                 Application.DoEvents()
                 'estado del registro
                 If frmPaciencia.G_Cancelar Then
+                    CerrarSinError(F2, Fdbase)
                     Exit Function
                 End If
 
@@ -638,6 +651,7 @@ lError:
                                     If NinternoAnterior = NInterno Then
                                         ' A NINTERNO equal to the previous record's ends the
                                         ' export with False.
+                                        CerrarSinError(F2, Fdbase)
                                         Exit Function
                                     Else
                                         value.Value = NInterno
@@ -684,6 +698,7 @@ lError:
 
             ' The error is shown and the function returns False.
             ShowError("LocalSalvarComoShapeFile", Err, False)
+            CerrarSinError(F2, Fdbase)
             Exit Function
         End Try
 
