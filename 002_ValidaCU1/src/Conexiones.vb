@@ -762,7 +762,9 @@ L1:
         Dim VDOP As Double = 0
         Dim PDOP As Double = 0
 
-        Dim f As New StreamReader(NombreFichero)
+        Dim f As StreamReader = Nothing
+        On Error GoTo salida2
+        f = New StreamReader(NombreFichero)
         ' Any error while reading jumps to salida, so the records written so far are still closed
         ' and opened as a layer.
         On Error GoTo salida
@@ -806,11 +808,15 @@ L1:
 
                     ElseIf CabTrama = "$GPGSA" Then
                         ValorTrans = GetFirstWord(FrameTrans, ",", True)  'Modo fijo
-                        Sats = CInt(Val(GetFirstWord(FrameTrans, ",", True))) ' Modo tracking
-                        ' Skips the twelve satellite ID fields of the GSA sentence.
+                        Aux = GetFirstWord(FrameTrans, ",", True) ' Modo tracking
+                        Sats = 0
+                        ' Counts the non-empty fields among the twelve satellite IDs of the GSA sentence.
                         For XT As Integer = 1 To 12
                             Aux = GetFirstWord(FrameTrans, ",", True)
+                            If Trim(Aux) <> "" Then Sats = Sats + 1
                         Next
+                        ' GSA gives PDOP, HDOP, VDOP: as in CatObjects' copy, the filter and the ring
+                        ' use PDOP (held in HDOP) and the DOP field gets HDOP (held in VDOP).
                         HDOP = Val(GetFirstWord(FrameTrans, ",", True))
                         VDOP = Val(GetFirstWord(FrameTrans, ",", True))
                         PDOP = Val(GetFirstWord(FrameTrans, ",", True))
@@ -912,7 +918,7 @@ salida:
         ConectaFicheroGPS.Renderer = Breaks
         Exit Function
 salida2:
-        f.Close()
+        If f IsNot Nothing Then f.Close()
         FichShapes.CerrarFichero()
         FichDBase.CerrarFichero()
 
