@@ -325,7 +325,7 @@ ControlError:
 
             If FechaBusqueda <> "" Then
                 Dim Fecha_ As String = FechaBusqueda
-                If Fecha_.Length = 7 Then Fecha_ = "0" & Fecha_ ' SI LA MES SOLO TIENE UN CARACTER.
+                If Fecha_.Length = 7 Then Fecha_ = Fecha_.Substring(0, 4) & "0" & Fecha_.Substring(4) ' SI LA MES SOLO TIENE UN CARACTER.
                 ' The string is read by position: characters 0-3 are the year, 4-5 the month and
                 ' 6-7 the day.
                 Dim año As Integer = Fecha_.Substring(4, 2)
