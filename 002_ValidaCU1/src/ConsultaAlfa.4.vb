@@ -54,10 +54,12 @@ Partial Public Module ConsultaAlfa
                              "where a.DELEGACION = " & Delegacion & " and a.MUNICIPIO = " & Municipio & _
                              " and a.PCATASTRAL1 = '" & pCatastral1 & "' and a.PCATASTRAL2 = '" & pCatastral2 & "'"
 
-                ' This branch always adds the CARGO condition, including the default of -1.
+                ' This branch adds the CARGO condition only when a cargo is given.
                 _Query = "select /*SIGCA3 */ " & _
-                         _Query & _
-                         " and a.CARGO = " & cargo
+                         _Query
+                If cargo >= 0 Then
+                    _Query = _Query & " and a.CARGO = " & cargo
+                End If
             Else
                 _Query = " b.cif, b.apenom, a.derecho, a.pct_derecho, a.nif_conyuge, a.nif_cb, b.fonetico, b.clper, b.delegacion, b.provincia," & _
                           "b.municipio,b.entidad,b.poblacion,b.via,b.sigla,b.den_via,b.numero,b.numero_dup,b.bloque,b.escalera,b.planta,b.puerta,b.km,b.resto_dir,b.dp,b.apartado_correos,b.pais,b.ocif,b.numero2,b.numero2_dup,b.ind_ant,b.ape_pos,b.nom_pos,a.tipo_movto,a.motivo_movto,a.estado,a.modificacion,a.usuario,a.desde,b.cod_agencia,a.ejercicio_exp,a.numero_exp,a.control_exp,to_char(b.fec_fallecido) fec_fallecido " & _
@@ -70,10 +72,10 @@ Partial Public Module ConsultaAlfa
 
                 If FechaBusqueda <> "" Then
                     Dim MiFechaBusqueda As String = FechaBusqueda
-                    ' A 7-character value gets a leading zero so that the fixed offsets below
-                    ' still cover 8 characters.
+                    ' A 7-character value has a one-digit month, which gets a leading zero so
+                    ' that the fixed offsets below still cover 8 characters.
                     If MiFechaBusqueda.Length = 7 Then
-                        MiFechaBusqueda = "0" & MiFechaBusqueda
+                        MiFechaBusqueda = MiFechaBusqueda.Substring(0, 4) & "0" & MiFechaBusqueda.Substring(4)
                     End If
                     Dim dd As Integer
                     Dim MM As Integer
@@ -219,7 +221,7 @@ Partial Public Module ConsultaAlfa
         If FechaBusqueda <> "" And Prefijo <> "AUXCAT_" Then
             Dim MiFechaBusqueda As String = FechaBusqueda
             If MiFechaBusqueda.Length = 7 Then
-                MiFechaBusqueda = "0" & MiFechaBusqueda
+                MiFechaBusqueda = MiFechaBusqueda.Substring(0, 4) & "0" & MiFechaBusqueda.Substring(4)
             End If
             Dim dd As Integer
             Dim MM As Integer
@@ -279,7 +281,7 @@ salir:
         If FechaBusqueda <> "" Then
             Dim MiFechaBusqueda As String = FechaBusqueda
             If MiFechaBusqueda.Length = 7 Then
-                MiFechaBusqueda = "0" & MiFechaBusqueda
+                MiFechaBusqueda = MiFechaBusqueda.Substring(0, 4) & "0" & MiFechaBusqueda.Substring(4)
             End If
             Dim dd As Integer
             Dim MM As Integer
@@ -316,7 +318,7 @@ salir:
                 filtroTemporal
             Else
                 _QueryBase = "select b.sigla & ' ' & b.denominacion & ', ' & a.numero & ' ' & a.numero_dup as DIRECCION, "
-                Return _QueryBase & " a.* from " & G_Paquete.PrefijoODBCAlfaConnector & "via b LEFT JOIN " & G_Paquete.PrefijoODBCAlfaConnector & NombreTablaInmueble & " a ON (b.DELEGACION = a.DELEGACION) AND (b.MUNICIPIO = a.MUNICIPIO) AND (b.VIA = a.VIA)  " & _
+                Return _QueryBase & " a.* from " & G_Paquete.PrefijoODBCAlfaConnector & NombreTablaInmueble & " a LEFT JOIN " & G_Paquete.PrefijoODBCAlfaConnector & "via b ON (b.DELEGACION = a.DELEGACION) AND (b.MUNICIPIO = a.MUNICIPIO) AND (b.VIA = a.VIA)  " & _
                 "where " & _
                 "a.DELEGACION = " & Delegacion & " and a.MUNICIPIO = " & Municipio & _
                 " and a.PCATASTRAL1 = '" & pCatastral1 & "'" & _
