@@ -11,6 +11,7 @@ Partial Public Module ConsultaAlfa
     Private g01_CMUN As Integer
     Private g01_CVIA As Integer
     Private g01_nombre As String
+    Private g01_conBajas As Boolean
     Private g02_CDLG As Integer
     Private g02_CMUN As Integer
     Private g02_CENT As String
@@ -109,7 +110,7 @@ Partial Public Module ConsultaAlfa
             End If
             If Host = "?" Then Host = ""
             ' Mira si la vía es la última consultada
-            If CodigoDelegacion = g01_CDLG And CodigoMunicipio = g01_CMUN And CodigoVia = g01_CVIA Then
+            If CodigoDelegacion = g01_CDLG And CodigoMunicipio = g01_CMUN And CodigoVia = g01_CVIA And conBajas = g01_conBajas Then
                 ' Devuelve su Nombre
                 Return g01_nombre
             End If
@@ -145,6 +146,7 @@ Partial Public Module ConsultaAlfa
             g01_CMUN = CodigoMunicipio
             g01_CVIA = CodigoVia
             g01_nombre = Cad
+            g01_conBajas = conBajas
             Return Cad
         Catch ex As Exception
             Return ""
