@@ -96,17 +96,17 @@ Module FFT_mod3
                     k = j + (i - 1) * nc * MatrizBase
                     xsub1 = vx(k)
                     xsub2 = vx(k + nc)
-                    ' The angle depends only on j and nx, so every group of a pass uses the same
+                    ' The angle depends only on j and nc, so every group of a pass uses the same
                     ' twiddles.
-                    ThX = -2 * Pi * (j - 1) / nx
+                    ThX = -2 * Pi * (j - 1) / (nc * MatrizBase)
                     Wn.real = Math.Cos(ThX)
                     Wn.imaginario = Math.Sin(ThX)
-                    Mult2 = MulComplejo(Wn, xsub2)
-                    ' xsub1 holds the old vx(k), because the difference below still needs it after
-                    ' vx(k) is overwritten.
-                    xsub3 = SumComplejo(xsub1, Mult2)
+                    Mult2 = MulComplejo(Wn, RestaComplejo(xsub1, xsub2))
+                    ' The sum goes to vx(k) and the difference, turned by the twiddle, to
+                    ' vx(k + nc).
+                    xsub3 = SumComplejo(xsub1, xsub2)
                     vx(k) = xsub3
-                    xsub3 = RestaComplejo(xsub1, Mult2)
+                    xsub3 = Mult2
                     vx(k + nc) = xsub3
                 Next j
             Next i
@@ -133,8 +133,8 @@ Module FFT_mod3
         Next i
     End Sub
     ''' <summary>
-    ''' Runs the forward routine in place, then divides each entry by nvalores and negates its
-    ''' imaginary part. The same power-of-two rule applies.
+    ''' Negates each imaginary part, runs the forward routine in place, then divides each entry by
+    ''' nvalores and negates its imaginary part. The same power-of-two rule applies.
     ''' </summary>
     Public Sub CalculaFFT_INV(vf() As COMPLEJO, nvalores As Integer)
         ' Subroutine FFT_INV realiza la transformacion rapida de fourier
@@ -149,6 +149,9 @@ Module FFT_mod3
         'realiza la transformada directa ha sido sustituida
         'por innecesaria y también habría que llamar a otra
         'subrutina que ordenase los elementos del vector vf (). 
+        For i = 1 To nvalores
+            vf(i).imaginario = -1 * vf(i).imaginario
+        Next
         Calcula_FFT_DIR(vf, nvalores)
         For i = 1 To nvalores
             vf(i).real = vf(i).real / nvalores
