@@ -86,8 +86,8 @@ Partial Public Class FormFichero
                         ' line is dropped.
                         lineaTemp = Mid(linea, NivelLinea + 1, 1)
                         If lineaTemp = "1" Then ' escribe linea
-                            ' Drops the level digit before showing the line.
-                            cadena = Mid(cadena, 2)
+                            ' Drops the level digit, when the line has one, before showing the line.
+                            If cadena <> "" AndAlso Char.IsDigit(cadena(0)) Then cadena = Mid(cadena, 2)
                             sb.Append(cadena + System.Environment.NewLine)
                         End If
                     Else
