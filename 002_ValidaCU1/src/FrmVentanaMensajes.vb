@@ -131,9 +131,8 @@ Public Class FrmVentanaMensajes
             Me.LblMensajes.Text = "TRABAJANDO..."
             Me.cmdVerInforme.Visible = False
             Me.cmdInformesHTML.Visible = False
-            ' mvarWorker is Shared, so a second window starting a job replaces the worker that the
-            ' first one's handlers read. It must be set before RunWorkerAsync, because DoWork
-            ' reads it.
+            ' mvarWorker belongs to this window. It must be set before RunWorkerAsync, because
+            ' DoWork reads it.
             mvarWorker = Worker
             ' If the worker is already busy, this throws and ShowError reports it.
             Me.BackgroundWorker1.RunWorkerAsync(1)
@@ -157,8 +156,8 @@ Public Class FrmVentanaMensajes
             ' Ejecuta el proceso
             mvarWorker.BackGroundWorker = Worker
             ' EjecutaProceso runs on the worker thread and its value becomes e.Result. If an
-            ' exception is caught below, e.Result stays unset and CInt turns it into 0 in the
-            ' completed handler.
+            ' exception is caught below, e.Result is set to 1 so the completed handler reports
+            ' errors.
             e.Result = mvarWorker.EjecutaProceso
             ' This is reached only when the process returns normally. The iWorker keeps its
             ' BackgroundWorker reference only for the length of the run.
@@ -168,6 +167,7 @@ Public Class FrmVentanaMensajes
             Worker.ReportProgress(100, "Fin proceso: " & DateTime.Now.ToShortDateString)
 
         Catch ex As Exception
+            e.Result = 1
             ShowError("BackgroundWorker1_DoWork", ex, False)
         End Try
 
@@ -257,7 +257,7 @@ Public Class FrmVentanaMensajes
     ''' Se puede ejecutar el requerido ya que implementa el tipo específico
     ''' </summary>
     ''' <remarks></remarks>
-    Private Shared mvarWorker As iWorker
+    Private mvarWorker As iWorker
 
     Private Sub FrmVentanaMensajes_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Try
