@@ -167,8 +167,8 @@ Public Class GSBRead
         End Try
     End Function
     ''' <summary>
-    ''' Reads one subgrid header. On a read error it reports through ShowError and returns a
-    ''' structure whose fields are still zero or Nothing.
+    ''' Reads one subgrid header. On a read error it reports through ShowError and rethrows, so
+    ''' loading stops.
     ''' </summary>
     Private Function Leeggrid(br As IO.BinaryReader) As sub_grid
         Try
@@ -198,6 +198,7 @@ Public Class GSBRead
             Leeggrid.padding = br.ReadInt32
         Catch ex As Exception
             ShowError("Leeggrid", ex, True)
+            Throw
         End Try
     End Function
     ''' <summary>
@@ -211,6 +212,7 @@ Public Class GSBRead
             Leenodo.plon = br.ReadSingle
         Catch ex As Exception
             ShowError("Leenodo", ex, True)
+            Throw
         End Try
     End Function
 
@@ -254,10 +256,10 @@ Public Class GSBRead
             ' increment. These must match the counts in New exactly, or node indexes shift.
             NumeroColumnasGrid(i) = 1 + Math.Round((ggrid(i).W_LONG - ggrid(i).E_LONG) / ggrid(i).LONG_INC)
             ' estos son los números de fila y columnas que contienen la posición dentro del grid
-            latSECs(i) = 1 + Fix((lat - ggrid(i).S_LAT) / ggrid(i).LAT_INC)
+            latSECs(i) = 1 + Math.Floor((lat - ggrid(i).S_LAT) / ggrid(i).LAT_INC)
             ' 1-based row and column of the cell's lower corner. With S_LAT 144000, LAT_INC 300
-            ' and lat 145850, Fix(6.17) = 6, so the row is 7.
-            lonSECs(i) = 1 + Fix((lon - ggrid(i).E_LONG) / ggrid(i).LONG_INC)
+            ' and lat 145850, Floor(6.17) = 6, so the row is 7.
+            lonSECs(i) = 1 + Math.Floor((lon - ggrid(i).E_LONG) / ggrid(i).LONG_INC)
             ' Estoy calculando en que celda está.
             If latSECs(i) > 0 And lonSECs(i) > 0 And latSECs(i) < NumeroFilasGrid(i) And lonSECs(i) < NumeroColumnasGrid(i) Then
                 ' la condición de que lonSecs <NumeroColumnas -2 es para evitar que si está en la última columna del puzzle
@@ -319,6 +321,9 @@ Public Class GSBRead
             a5 = PuntosTr(1).ilon + PuntosTr(4).ilon - PuntosTr(2).ilon - PuntosTr(3).ilon
             Dim deltalon As Double = a2 + a3 * lonparte + a4 * latparte + a5 * lonparte * latparte
             lonf = lon + deltalon
+        Else
+            ' Outside every subgrid: (0, 0) tells the callers there is no grid value.
+            lonf = 0 : latf = 0
         End If
         ' Undo the sign flip, then convert arc seconds back to degrees.
         lonf = -lonf
@@ -358,6 +363,7 @@ Salir:
         ' FileShare.ReadWrite lets other processes open the file for reading or writing while it
         ' is open here.
         Dim stream As New IO.FileStream(NombreFichero, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
+        Try
         mvarFilename = NombreFichero
         br = New IO.BinaryReader(stream)
 
@@ -401,13 +407,15 @@ Salir:
                 MatPuntos(PosMat(i) + j - 1) = Leenodo(br)
             Next
         Next
-        ' A read error inside Leenodo is reported but does not stop the loop, and Valido is still
-        ' set True below.
+        ' A read error inside Leenodo is reported and rethrown, so Valido stays False.
         br.Close()
         stream.Close()
         stream.Dispose()
 
         mvarValido = True
+        Finally
+            stream.Dispose()
+        End Try
     End Sub
 
 End Class
