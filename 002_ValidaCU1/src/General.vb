@@ -157,7 +157,7 @@ Public Module General
             Dim registryPath As String = "HKEY_CURRENT_USER\Software\VB and VBA Program Settings" & If(AppName IsNot Nothing AndAlso AppName.Length > 0, "\" & AppName, "") & If(Section IsNot Nothing AndAlso Section.Length > 0, "\" & Section, "")
             Dim subKeyPath As String = registryPath.Substring("HKEY_CURRENT_USER\".Length)
 
-            If My.Computer.Registry.GetValue(registryPath, Key, "") <> "" Then
+            If (Key Is Nothing OrElse Key.Length = 0) AndAlso My.Computer.Registry.GetValue(registryPath, Key, "") IsNot Nothing OrElse My.Computer.Registry.GetValue(registryPath, Key, "") <> "" Then
                 ' With no Key, the whole Section subtree is removed. With a Key, only that value
                 ' is removed.
                 If Key Is Nothing OrElse Key.Length = 0 Then
@@ -279,6 +279,7 @@ Public Module General
         Try
             Return Activator.CreateInstance(Type.GetTypeFromProgID(ProgId))
         Catch ex As Exception
+            ShowError("CreateObject", ex, True)
             Return Nothing
         End Try
     End Function
@@ -308,8 +309,9 @@ Public Module General
             End With
         Catch ex As Exception
             ' On failure the caller gets an empty string, the same value as an empty answer.
-            objInput.Dispose()
             Return ""
+        Finally
+            objInput.Dispose()
         End Try
 
     End Function
@@ -333,7 +335,7 @@ Public Module General
         Dim ptr_obj As IntPtr = handle.AddrOfPinnedObject
 
         ' Get the pointer as an int.
-        Dim ptr_int As Int32 = ptr_obj.ToInt32
+        Dim ptr_int As Int64 = ptr_obj.ToInt64
 
         Return New IntPtr(ptr_int)
     End Function
@@ -380,7 +382,7 @@ Public Module General
                         Case 0
                             Return "Windows 95"
                         Case 10
-                            If .Version.Revision.ToString() = "2222A" Then
+                            If .Version.Build = 2222 Then
                                 Return "Windows 98 Second Edition"
                             Else
                                 Return "Windows 98"
