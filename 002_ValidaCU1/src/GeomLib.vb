@@ -173,7 +173,7 @@ Public Module GeomLib
                 For II = 0 To shape.Parts.Count - 1
                     Points = shape.Parts.Item(II)
                     For JJ = 0 To Points.Count - 1
-                        If (II <> ExcludePart) Or (QQ <> ExcludePoint) Then
+                        If (II <> ExcludePart) Or (JJ <> ExcludePoint) Then
                             Point1 = Points.Item(JJ)
                             If Point1.DistanceTo(PointTemp) < 0.000001 Then
                                 Points.Set(JJ, Point)
@@ -618,9 +618,12 @@ Public Module GeomLib
                 Li = New CatObjects.Line
 
                 ' CREA LA LINEA CON LAS PARTES EXCEPTO LA GRANDE 
-                For II = 1 To Pol.Parts.Count - 1
+                For II = 0 To Pol.Parts.Count - 1
                     If II <> Ind1 Then
-                        Part2 = Pol.Parts(II)
+                        Part2 = New CatObjects.Points
+                        For Each P1 In Pol.Parts(II)
+                            Part2.Add(P1)
+                        Next P1
                         Part2.Add(Part2(0))
                         Li.Parts.Add(Part2)
                     End If
@@ -1726,7 +1729,7 @@ p_salir:
                 Break1 = False
                 Do While JJ < Ultimo
                     JJ = JJ + 1
-                    If Math.Abs(Parte.Item(JJ).X - Parte.Item(II).X) > Tolerancia Or Math.Abs(Parte.Item(JJ).Y - Parte.Item(II).Y) > Tolerancia Then
+                    If Math.Abs(Parte.Item(JJ - 1).X - Parte.Item(II).X) > Tolerancia Or Math.Abs(Parte.Item(JJ - 1).Y - Parte.Item(II).Y) > Tolerancia Then
                         Break1 = True
                         Exit Do
                     End If
@@ -1998,7 +2001,7 @@ p_salir:
         For Each Part1 In shape.Parts
             For I = 0 To Part1.Count - 2
                 Part2 = Part1.Item(I)
-                If I = Part1.Count - 2 - 1 Then
+                If I = Part1.Count - 2 Then
                     J = I + 1
                     Part3 = Part1.Item(J)
                     Dist2 = Point.DistanceTo(Part3)
@@ -2096,7 +2099,7 @@ p_salir:
         DistPoint = TolLines
         InsertPart = 0
         InsertLine = 0
-        II = 0
+        II = -1
 
         ' Recorre todas las partes
         For Each Points In shape.Parts
@@ -2199,7 +2202,7 @@ p_salir:
                 For II = 0 To shape.Parts.Count - 1
                     Points = shape.Parts.Item(II)
                     For JJ = 0 To Points.Count - 1
-                        If (II <> ExcludePart) Or (QQ <> ExcludePoint) Then
+                        If (II <> ExcludePart) Or (JJ <> ExcludePoint) Then
                             Point1 = Points.Item(JJ)
                             If Point1.DistanceTo(PointTemp) < 0.000001 Then
                                 Points.Set(JJ, Point)
