@@ -32,7 +32,7 @@ Partial Public Module GeomShapeLib
                             .Bottom = Shape.Y
                         End With
                     Case ShapeTypeConstants.moShapetypeMultiPoint
-                        ExtentBusca = CType(Shape, Rectangle)
+                        ExtentBusca = Shape.extent
                     Case ShapeTypeConstants.moShapetypeMultiPolygon
                         ExtentBusca = Shape.extent
                     Case Else
@@ -60,7 +60,7 @@ Partial Public Module GeomShapeLib
                             _pint.SetPoligono(_Poli)
                             coletmp.PolIntersec(index) = _pint
                         End If
-                        If ShapeOverlapOptimizado(_pint, ShapeBusqueda, Shape, Tolerancia) Then
+                        If ShapeOverlapOptimizado(_pint, _Poli, Shape, Tolerancia) Then
                             ShapeOverlapOptimizado = True
                             Exit Function
                         End If
@@ -91,23 +91,25 @@ Partial Public Module GeomShapeLib
                     _Y(0) = Shape.y
                 Case TiposObjetos.miRectangulo
                     _NumPartes = 1
-                    _NumPuntos = 1
+                    _NumPuntos = 5
                     ReDim _Partes(0)
                     _Partes(0) = 0
-                    ReDim _X(3)
-                    ReDim _Y(3)
+                    ReDim _X(4)
+                    ReDim _Y(4)
 
-                    _X(0) = Shape.top
-                    _Y(0) = Shape.left
+                    _X(0) = Shape.left
+                    _Y(0) = Shape.top
 
-                    _X(1) = Shape.top
-                    _Y(1) = Shape.right
+                    _X(1) = Shape.right
+                    _Y(1) = Shape.top
 
-                    _X(2) = Shape.bottom
-                    _Y(2) = Shape.right
+                    _X(2) = Shape.right
+                    _Y(2) = Shape.bottom
 
                     _X(3) = Shape.left
                     _Y(3) = Shape.bottom
+                    _X(4) = Shape.left
+                    _Y(4) = Shape.top
                 Case TiposObjetos.miMultipunto
                     _NumPartes = 1
                     _NumPuntos = 1
@@ -217,7 +219,7 @@ Partial Public Module GeomShapeLib
                 If ShapeBusqueda.shapetype = ShapeTypeConstants.moShapetypeMultiPolygon Then
                     For Each _Poli As CatObjects.Polygon In CType(ShapeBusqueda, CatObjects.Multipolygon).Polygons
                         Dim _DentroP As Boolean = True
-                        For Each _Points In ShapeBusqueda.parts
+                        For Each _Points In _Poli.Parts
                             For Each _Pto In _Points
                                 _PtoEnPoli = PuntoEnPoligono(NumPartes, NumPuntos, Partes, X, Y, _Pto.X, _Pto.Y, Tolerancia)
                                 ' A 1 marks the search shape as not wholly inside, a -1 reports
