@@ -56,18 +56,24 @@ Partial Public Module GeomShapeLib
         '1 punto, 2 punto
         If Shape1.ShapeType = ShapeTypeConstants.ShapePoint Then
             If Shape2.ShapeType = ShapeTypeConstants.ShapePolygon Then Return Shape2.IsPointIn(Shape1)
-            Return (Shape1.DistanceTo(Shape2) < Tolerancia)
+            If Tolerancia <> 0 Then Return (Shape1.DistanceTo(Shape2) < Tolerancia)
 
         ElseIf Shape1.ShapeType = ShapeTypeConstants.ShapeMultiPoint Then
-            ' Only the first point of a multipoint is tested.
-            If Shape2.ShapeType = ShapeTypeConstants.ShapePolygon Then Return Shape2.IsPointIn(Shape1.Item(0))
+            ' Any point of the multipoint inside the polygon counts as overlap.
+            If Shape2.ShapeType = ShapeTypeConstants.ShapePolygon Then
+                For Each _Pto As CatObjects.Point In Shape1
+                    If Shape2.IsPointIn(_Pto) Then Return True
+                Next
+                Return False
+            End If
+            If Tolerancia = 0 Then Return (Shape1.Item(0).DistanceTo(Shape2) = 0)
             Return (Shape1.Item(0).DistanceTo(Shape2) < Tolerancia)
 
         ElseIf Shape2.ShapeType = ShapeTypeConstants.ShapePoint And (Shape1.ShapeType = ShapeTypeConstants.ShapePolygon Or Shape1.shapetype = ShapeTypeConstants.ShapeExtent) Then
             Return Shape1.IsPointIn(Shape2)
 
         ElseIf Shape2.ShapeType = ShapeTypeConstants.ShapeMultiPoint And Shape1.ShapeType = ShapeTypeConstants.ShapePolygon Then
-            Return Shape1.IsPointIn(Shape2.Item(0))
+            Return ShapeOverlap(Shape2, Shape1, Tolerancia)
 
         ElseIf Shape2ContieneTotalmenteShape1 Then
             Dim R1 As CatObjects.Rectangle, R2 As CatObjects.Rectangle
