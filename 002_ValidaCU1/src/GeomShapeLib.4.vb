@@ -171,7 +171,10 @@ Partial Public Module GeomShapeLib
         If Line Is Nothing Then Return Nothing
         lPoli = New Polygon
         For cont = 0 To Line.Parts.Count - 1
-            lParte = Line.Parts(cont)
+            lParte = New Points()
+            For Each lPunto As Point In Line.Parts(cont)
+                lParte.Add(lPunto)
+            Next
             Punto1 = lParte(0)
             Punto2 = lParte(lParte.Count - 1)
             ' Coordinates are compared exactly, so any difference adds the first point again, even
