@@ -21,15 +21,20 @@ Partial Public Module GeomShapeLib
             For Each part In parte.Parts
                 ' The ring is closed here so that its closing vertex is an end point, which the
                 ' simplifier always keeps.
+                Dim anillo As Points = part
                 If part.Item(part.Count - 1).DistanceTo(part.Item(0)) > 0.000001 Then
-                    part.Add(part.Item(0))
+                    anillo = New Points()
+                    For v As Integer = 0 To part.Count - 1
+                        anillo.Add(part.Item(v))
+                    Next
+                    anillo.Add(part.Item(0))
                 End If
 
-                o_parte = FiltroRapido(part, tolerancia)
+                o_parte = FiltroRapido(anillo, tolerancia)
                 ' Nothing comes back on an error or for fewer than two vertices, and the ring is
                 ' then kept as it was.
                 If o_parte Is Nothing Then
-                    o_parte = part
+                    o_parte = anillo
                 End If
 
                 ' Rings left with fewer than 3 vertices are dropped, so the polygon may come back
