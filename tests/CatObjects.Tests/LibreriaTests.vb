@@ -234,4 +234,20 @@ Public Class LibreriaTests
         Assert.Equal(440612.73, centro.X, 1)
         Assert.Equal(4474240.02, centro.Y, 1)
     End Sub
+
+    ''' <summary>
+    ''' Collection and Collection(Of T): removing by index while an equal item stands earlier, then
+    ''' adding before keyed items, leaves each key on its own item.
+    ''' </summary>
+    <Fact>
+    Public Sub CollectionKeysStayWithTheirItems()
+        Dim c As New CatObjects.Collection, g As New CatObjects.Collection(Of String)
+        For Each k In {"A", "B", "C"}
+            c.Add(If(k = "B", "y", "x"), k) : g.Add(If(k = "B", "y", "x"), k)
+        Next
+        c.Remove(3) : g.Remove(3)
+        c.Add("z", , "1") : g.Add("z", , "1")
+        Assert.Equal("xy", c("A") & c("B"))
+        Assert.Equal("xy", g("A") & g("B"))
+    End Sub
 End Class
