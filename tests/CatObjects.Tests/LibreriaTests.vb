@@ -132,6 +132,28 @@ Public Class LibreriaTests
     End Sub
 
     ''' <summary>
+    ''' World-file values with decimal points, which the conversion through the culture read as
+    ''' thousands (0.5 became 5) where the culture uses a point for decimals, so the image was
+    ''' drawn far from its place.
+    ''' </summary>
+    <Fact>
+    Public Sub WorldFileDecimalsPlaceTheImage()
+        Dim imagen = Path.Combine(Carpeta, "orto.tif")
+        Using bmp As New Drawing.Bitmap(40, 20)
+            Drawing.Graphics.FromImage(bmp).Clear(Drawing.Color.Red)
+            bmp.Save(imagen, Drawing.Imaging.ImageFormat.Tiff)
+        End Using
+        File.WriteAllLines(Path.Combine(Carpeta, "orto.TFW"), {"0.5", "0", "0", "-0.5", "440000.25", "4474009.75"})
+        Dim capa = Conexiones.ConectaImageFile(imagen, True)
+        Using bmp As New Drawing.Bitmap(200, 100)
+            Dim prn As New ObjPrinter With {.Lienzo = Drawing.Graphics.FromImage(bmp)}
+            capa.DibujaImagen(prn, 0, 0, 200, 100, capa.Extent, 500)
+            prn.Lienzo.Dispose()
+            Assert.Equal(Drawing.Color.Red.ToArgb(), bmp.GetPixel(100, 50).ToArgb())
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' Also catches the labels that were never drawn under Mono (Font.FromLogFont).
     ''' </summary>
     <Fact>
