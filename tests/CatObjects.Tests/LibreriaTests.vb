@@ -190,6 +190,23 @@ Public Class LibreriaTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A north arrow drawn inside the map, whose pen moves overwrote the map origin, so the shapes
+    ''' drawn after it fell off the page.
+    ''' </summary>
+    <Fact>
+    Public Sub NorthArrowLeavesTheMapOriginAlone()
+        Using bmp As New Drawing.Bitmap(200, 200)
+            Dim prn As New ObjPrinter With {.Lienzo = Drawing.Graphics.FromImage(bmp)}
+            prn.Lienzo.Clear(Drawing.Color.White)
+            prn.ComienzoDibujoMapa(0, 0, 200, 200, 0, 100, 5000)
+            prn.Dibuja_Norte(180, 30)
+            prn.DrawShape(GeometryTests.Cuadrado(10, 10, 30), New Symbol)
+            prn.Lienzo.Dispose()
+            Assert.NotEqual(Drawing.Color.White.ToArgb(), bmp.GetPixel(50, 150).ToArgb())
+        End Using
+    End Sub
+
     Friend Class VistaPrevia
         Inherits Windows.Forms.Form
         Public objPrinter As ObjPrinter, FEscala As Double, Ancho_Minimo As Integer
