@@ -32,4 +32,28 @@ Public Class GeometryTests
         Assert.Equal(p.Area, DirectCast(copia, Polygon).Area, 6)
         Assert.Equal(p.Extent.Left, copia.Extent.Left, 6)
     End Sub
+
+    ''' <summary>
+    ''' With the default zero tolerance a point lying on a line touches it, and a multipoint
+    ''' touches a polygon that holds any of its points, not only the first.
+    ''' </summary>
+    <Fact>
+    Public Sub ShapeOverlapAtZeroTolerance()
+        Dim linea As New Line(1, 2, {0}, {0.0, 10}, {0.0, 0})
+        Assert.True(CBool(GeomShapeLib.ShapeOverlap(New Point With {.X = 5, .Y = 0}, linea)))
+        Dim puntos As New Points
+        puntos.Add(New Point With {.X = 50, .Y = 50})
+        puntos.Add(New Point With {.X = 5, .Y = 5})
+        Assert.True(CBool(GeomShapeLib.ShapeOverlap(puntos, Cuadrado(0, 0, 10))))
+    End Sub
+
+    ''' <summary>
+    ''' A multipolygon as the search shape is tested polygon by polygon (it recursed without end).
+    ''' </summary>
+    <Fact>
+    Public Sub ShapeOverlapOptimizadoWithAMultipolygon()
+        Dim busqueda As New Multipolygon
+        busqueda.Polygons.Add(Cuadrado(0, 0, 10))
+        Assert.True(GeomShapeLib.ShapeOverlapOptimizado(Nothing, busqueda, Cuadrado(5, 5, 10), 0))
+    End Sub
 End Class
