@@ -11,7 +11,7 @@ Friend Class Tramifica
     Private mvarTolRedondeo As Double
     Private mvarXOffset As Double
     Private mvarYOffset As Double
-    Private mvarPrimeraLineaRigida As Integer '0=False,-1=True
+    Private mvarPrimeraLineaRigida As Integer '0=False,1=True
     Private Declare Function mvarCreaObjeto Lib "tramificador" Alias "CreaObjeto" (ByVal Precision As Double, ByVal TolPuntos As Double, ByVal TolLineas As Double, ByVal TolRedondeo As Double, ByVal XOffset As Double, ByVal YOffset As Double, ByVal PrimeraLineaRigida As Integer) As IntPtr
     Private Declare Function BorraObjetoTramificador Lib "tramificador" Alias "BorraObjeto" (ByVal objeto As IntPtr) As Integer
     ''' <summary>
@@ -196,8 +196,7 @@ Friend Class Tramifica
         mvarTolRedondeo = TolRedondeo
         mvarXOffset = XOffset
         mvarYOffset = YOffset
-        ' In VB, CInt(True) is -1 and CInt(False) is 0, which matches the field's note.
-        mvarPrimeraLineaRigida = CInt(PrimeraLineaRigida)
+        mvarPrimeraLineaRigida = If(PrimeraLineaRigida, 1, 0)
         ' The fields are set before this call because the call passes the fields, not the
         ' arguments.
         mvarObjeto = mvarCreaObjeto(mvarPrecision, mvarTolPuntos, mvarTolLineas, mvarTolRedondeo, mvarXOffset, mvarYOffset, mvarPrimeraLineaRigida)
