@@ -83,9 +83,6 @@ Public Class clsSort
     '/// <param name="Medida">Valor por el que se va a ordenar</param>
     Public Sub AddObjeto(ByVal Indice As Integer, ByVal NuevoObjeto As Object, ByVal Medida As Object)
         '[u11.07.2006]
-        'redimensionamos el array
-
-        ReDim Preserve ListaObjetos(Indice - 1)
         If Indice < 1 Then
             Exit Sub
         Else
