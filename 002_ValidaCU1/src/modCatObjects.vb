@@ -422,8 +422,8 @@ Module modCatObjects
 
     ''' <summary>
     ''' Minimum distance between two shapes, capped at MaxDist * 1.001 when nothing is closer. It is
-    ''' 0 when GetCortes finds any point. On failure, including GetCortes returning Nothing, the
-    ''' error is reported and 0 is returned, the same as touching.
+    ''' 0 when GetCortes finds any point. On failure the error is reported and 0 is returned, the
+    ''' same as touching.
     ''' </summary>
     Friend Function DistanceTo(ByVal MaxDist As Double, ByVal Espoligono1 As Boolean, ByVal NumPartes1 As Integer, ByVal NumPuntos1 As Integer, ByVal Partes1() As Integer, ByVal X1() As Double, ByVal Y1() As Double, ByVal Espoligono2 As Boolean, ByVal NumPartes2 As Integer, ByVal NumPuntos2 As Integer, ByVal Partes2() As Integer, ByVal X2() As Double, ByVal Y2() As Double) As Double
         Try
@@ -432,7 +432,7 @@ Module modCatObjects
             Tolerancia = getToleranciaGenerica(NumPartes1, NumPuntos1, Partes1, X1, Y1, NumPartes2, NumPuntos2, Partes2, X2, Y2)
             Dim Puntos As CatObjects.Points
             Puntos = GetCortes(NumPartes1, NumPuntos1, Partes1, X1, Y1, NumPartes2, NumPuntos2, Partes2, X2, Y2, Tolerancia, Tolerancia)
-            If Puntos.Count > 0 Then
+            If Puntos IsNot Nothing AndAlso Puntos.Count > 0 Then
                 DistanceTo = 0
                 Exit Function
             End If
@@ -882,14 +882,14 @@ Module modCatObjects
 
             Dim txt As String = Tolerancia.ToString("0.00000000000000000000")
 
-            ' Both the search for "," and the conversion of txt back to Double depend on the
-            ' current culture using a comma as decimal separator.
-            Dim Punto As String = modcadenas.InStr(txt, ",", General.CompareMethod.Binary)
+            ' The search for the separator and the conversion of txt back to Double both follow
+            ' the current culture.
+            Dim Punto As String = modcadenas.InStr(txt, System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, General.CompareMethod.Binary)
 
             ' InStr gives a 1-based position, but ToCharArray takes a 0-based index, so the scan
-            ' starts at the first decimal digit. If every decimal is zero, the loop reaches the
-            ' index equal to the length, ToCharArray throws, and the function returns -1.
-            For Puntos = Punto To txt.Length
+            ' starts at the first decimal digit. If every decimal is zero, txt is kept whole and
+            ' gives 0.
+            For Puntos = Punto To txt.Length - 1
                 If New String(txt.ToCharArray(Puntos, 1)) <> "0" Then
                     txt = modcadenas.Left(txt, Puntos + 1)
                     Exit For
