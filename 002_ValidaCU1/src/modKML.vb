@@ -522,7 +522,7 @@ Module modKML
                                 dr("IconStylescale") = item.InnerText
                             Case "Icon"
                                 dr("Iconstyleiconhref") = item.InnerText
-                            Case "hotspot"
+                            Case "hotSpot"
                                 dr("IconstylehotSpot") = item.OuterXml.Replace("hotSpot ", "")
                         End Select
                     Next
@@ -616,7 +616,7 @@ Module modKML
                     Next
                     dr("TipoShape") = tipoForma
                 Case "LineString"
-                    dr("Coordenadas") = Trim(NodeList(IndiceForma).ChildNodes(1).InnerText)
+                    dr("Coordenadas") = Trim(NodeList(IndiceForma)("coordinates").InnerText)
                 Case "Point"
                     dr("Coordenadas") = Trim(NodeList(IndiceForma).ChildNodes(0).InnerText).Replace(" ", "")
             End Select
@@ -651,7 +651,7 @@ Module modKML
                 ListaCoordenadas = ListaCoordenadas.Replace(" ", "")
                 ListaCoordenadas = Trim(ListaCoordenadas.Replace(Convert.ToChar(13) & Convert.ToChar(10), " "))
             End If
-            Dim coords = ListaCoordenadas.Split(" ")
+            Dim coords = ListaCoordenadas.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
             Ptos = New CatObjects.Points
             Dim valoresCoords() As String
             Dim itemStop As Integer = coords.Length - 1
@@ -664,10 +664,14 @@ Module modKML
             End If
             For itemCoords = itemStart To itemStop Step itemstep
                 valoresCoords = coords(itemCoords).Split(",")
-                If valoresCoords.Length = 3 Then
+                If valoresCoords.Length = 2 Or valoresCoords.Length = 3 Then
                     Pto.X = Val(valoresCoords(0))
                     Pto.Y = Val(valoresCoords(1))
-                    Pto.Z = Val(valoresCoords(2))
+                    If valoresCoords.Length = 3 Then
+                        Pto.Z = Val(valoresCoords(2))
+                    Else
+                        Pto.Z = 0
+                    End If
                     Pto1 = Pto
                 Else
                     Throw New Exception()
