@@ -56,6 +56,7 @@ Public Class ficheroShapes
 		Static o As New Object
 		Try
 			SyncLock o
+				RegLeido = 0
 				' Read-only close. A session opened for writing or append is closed by the branch
 				' below, which also closes its SBN and SBX writers.
 				If ifOpen And Not ifOpenWrite Then
@@ -111,6 +112,7 @@ Public Class ficheroShapes
 			WriteHeader(writerS, mOffset, mVersion, mShapeType, mBox)
 			WriteHeader(writerI, 50 + (4 * nRecords), mVersion, mShapeType, mBox)
 			nRecordsInicial = nRecords
+			MoveToBottom()
 		End If
 		Return Nothing
 	End Function
@@ -124,8 +126,8 @@ Public Class ficheroShapes
       Dim FileLength As Integer, vVersion As Integer, vShapeType As Integer
       ' Both headers are read into the same variables, so the record count comes from the index
       ' header: (length - 50) / 4, since each entry is 4 words. Example: 90 words give 10 records.
-      If Not ReadHeader(readerS, FileLength, vVersion, vShapeType, mBox) Then Return False
-      If Not ReadHeader(readerI, FileLength, vVersion, vShapeType, mBox) Then Return False
+      If Not ReadHeader(readerS, FileLength, vVersion, vShapeType, mBox) Then LiberarFicheros() : Return False
+      If Not ReadHeader(readerI, FileLength, vVersion, vShapeType, mBox) Then LiberarFicheros() : Return False
       nRecords = (FileLength - 50) / 4
       mShapeType = vShapeType
 
@@ -238,7 +240,7 @@ Public Class ficheroShapes
       Return True
     Catch ex As Exception
       MessageBox.Show("ERROR: abriendo fichero " & NombreFicheroShapes)
-      AbrirFicheroLectura = False : ifOpen = False
+      AbrirFicheroLectura = False : ifOpen = False : LiberarFicheros()
     End Try
 	End Function
 
@@ -255,7 +257,7 @@ Public Class ficheroShapes
 			readerS = New System.IO.BinaryReader(streamS)			' Lo podemos leer por si acaso lo necesitamos
 			readerI = New System.IO.BinaryReader(streamI)
 
-			nRecordsInicial = 0
+			nRecordsInicial = 0 : nRecords = 0
 			AbrirFicheroEscritura = True : ifOpenWrite = True
 		Catch ex As Exception
 			AbrirFicheroEscritura = False : ifOpen = False
@@ -277,21 +279,34 @@ Public Class ficheroShapes
 
       ' mOffset takes the shape file length in words, which is the end of the data. A file just
       ' created here is empty, so ReadHeader fails and the open returns False.
-      If Not ReadHeader(readerS, mOffset, mVersion, mShapeType, mBox) Then Return False
-      If Not ReadHeader(readerI, FileLength, mVersion, mShapeType, mBox) Then Return False
+      If Not ReadHeader(readerS, mOffset, mVersion, mShapeType, mBox) Then LiberarFicheros() : Return False
+      If Not ReadHeader(readerI, FileLength, mVersion, mShapeType, mBox) Then LiberarFicheros() : Return False
 
       nRecords = (FileLength - 50) / 4
       nRecordsInicial = nRecords
       ' MoveToBottom leaves both streams past their last record and entry.
-      If Not MoveToBottom() Then AbrirFicheroAppend = False : ifOpenWrite = False : Return False
+      If Not MoveToBottom() Then LiberarFicheros() : AbrirFicheroAppend = False : ifOpenWrite = False : Return False
       AbrirFicheroAppend = True : ifOpenWrite = True
       Return True
     Catch ex As Exception
       AbrirFicheroAppend = False
       ifOpenWrite = False
+      LiberarFicheros()
       Throw New Exception("ERROR: abriendo fichero append: " & NombreFicheroShapes)
     End Try
   End Function
+
+	Private Sub LiberarFicheros()
+		If readerS IsNot Nothing Then readerS.Close()
+		If readerI IsNot Nothing Then readerI.Close()
+		If streamS IsNot Nothing Then streamS.Close()
+		If streamI IsNot Nothing Then streamI.Close()
+		If readerSBN IsNot Nothing Then readerSBN.Close() : readerSBN = Nothing
+		If readerSBX IsNot Nothing Then readerSBX.Close() : readerSBX = Nothing
+		If streamSBN IsNot Nothing Then streamSBN.Close()
+		If streamSBX IsNot Nothing Then streamSBX.Close()
+		streamS = Nothing : streamI = Nothing
+	End Sub
 
 	Public Sub New()
 		NombreFicheroShapes = "" : NombreFicheroIndex = ""
@@ -488,6 +503,7 @@ L0:
 	End Function
 
 	Friend Function MoveToFirst()
+		RegLeido = 0
 		If UsarIndiceEspacial Then
 			PosMatExtent = 2 : PosDentroRegistro = 0
 		Else
@@ -509,9 +525,9 @@ L0:
       Dim NumPartes2() As Integer
 
       If ifOpenWrite Then ifOpen = True : modoEscrituraLectura = True
-      ' A repeat request for the last record returns the cached object without reading the file or
-      ' testing Extension.
-      If RegLeido = Registro Then Return ShapeCache		' Si lo tenemos leido no hace nada
+      ' A repeat request for the last record, with no Extension, returns the cached object without
+      ' reading the file.
+      If RegLeido = Registro AndAlso Extension Is Nothing Then Return ShapeCache		' Si lo tenemos leido no hace nada
 			' Index entries are 8 bytes after a 100-byte header, so the entry for record n starts
 			' at byte 2*(46+4n). The stream is placed one byte earlier and that byte is read,
 			' which leaves the reader on the entry. Example: record 1 gives byte 99, then 100.
@@ -756,7 +772,7 @@ A:
         Exit Function
       Case Else
         MessageBox.Show("Error: tipo shape=" & CStr(ShapeType))
-        Exit Function
+        Return False
     End Select
     Dim box As MI_Rectangle = ReadBox(readerS)
     If xMin <> 0 Then
@@ -804,10 +820,11 @@ L0:
       Dim iLongRegs2 As Int64 = readerS.BaseStream.Position + 2 * LongReg2
       ShapeType = ReadLong(readerS, False)					'// Tipo de geometría del registro
       Select Case ShapeType
-        Case 1
+        Case 1, 11, 21
           Tipo = shapePoint : numParts = 0 : numPoints = 1
           ReDim PointsX(1) : ReDim PointsY(1)
           PointsX(0) = ReadDouble(readerS) : PointsY(0) = ReadDouble(readerS)
+          readerS.BaseStream.Position = iLongRegs2
           Exit Function
         Case 3, 13, 23, 33
           Tipo = shapeLine
@@ -899,6 +916,7 @@ L0:
       Next
     End If
 
+    If modoEscrituraLectura Then MoveToBottom()
     ' The first record sets mBox to its own extent; later records only widen it.
     If nRecords = 0 Then				'// Escribir la cabecera
       mShapeType = ShapeType2
@@ -1002,7 +1020,7 @@ L0:
 	''' <summary>
 	''' Big-endian values are split into bytes with LongReg(3) holding the lowest byte, and written
 	''' highest first. Rewind seeks to byte 0 before writing; this is how the header writers
-	''' overwrite an existing header. Errors are dropped silently.
+	''' overwrite an existing header. Errors reach the caller.
 	''' </summary>
 	Private Sub WriteLong(ByRef writer As BinaryWriter, ByRef Valor As Integer, Optional ByRef BigEndian As Boolean = False, Optional ByRef Rewind As Boolean = False)
     On Error GoTo L0
@@ -1029,7 +1047,7 @@ L0:
 		writer.Write(Valor)
     Exit Sub
 L0:
-
+    Throw Err.GetException()
   End Sub
 
 #End Region
@@ -1265,7 +1283,7 @@ L0:
 				' load its block.
 				If PosDentroRegistro = 0 Then
 					While PosMatExtent <= MaxSBN
-						If CUInt(MatExtent(PosMatExtent).Left) <= CUInt(SearchBox.Right) And CUInt(MatExtent(PosMatExtent).Right) >= CUInt(SearchBox.Left) And CUInt(MatExtent(PosMatExtent).Bottom) <= CUInt(SearchBox.Top) And CUInt(MatExtent(PosMatExtent).Top) >= CUInt(SearchBox.Bottom) Then
+						If MatNumRegistros(PosMatExtent) <> 0 And CUInt(MatExtent(PosMatExtent).Left) <= CUInt(SearchBox.Right) And CUInt(MatExtent(PosMatExtent).Right) >= CUInt(SearchBox.Left) And CUInt(MatExtent(PosMatExtent).Bottom) <= CUInt(SearchBox.Top) And CUInt(MatExtent(PosMatExtent).Top) >= CUInt(SearchBox.Bottom) Then
 							Exit While
 						End If
 						PosMatExtent = PosMatExtent + 1
@@ -1322,7 +1340,7 @@ L0:
 						Exit Do
 					End If
 				Else
-					ReadPoly(TipoShape, NumPartes, NumPuntos, Partes, PointsX, PointsY)
+					If Not ReadPoly(TipoShape, NumPartes, NumPuntos, Partes, PointsX, PointsY) Then Continue Do
 				End If
 
 				' The test uses the extent of the points read, not the box stored in the record.
@@ -1371,6 +1389,7 @@ L1:
 	''' new index loads.
 	''' </summary>
 	Public Function CreaIndiceEspacial(Optional ByVal forzar As Boolean = False) As Boolean
+		Dim offsetShapes As Integer = mOffset
 		Try
 			' With fewer than 20 records, any SBN and SBX are deleted and the file is reopened
 			' without an index.
@@ -1602,10 +1621,13 @@ FinIndice2:
       WriteHeaderSBN(writerSBN, mOffset, nRecords, mBox) : WriteHeaderSBN(writerSBX, 50 + (4 * RegistrosAsignados(regUltimoRegistroSBN)), nRecords, mBox)
       Console.WriteLine(NumRegistrosReales)
       ' Closing and reopening for reading loads the new index into MatExtent.
-      writerSBN.Close() : writerSBX.Close() : CerrarFichero() : AbrirFicheroLectura()
+      writerSBN.Close() : writerSBX.Close() : mOffset = offsetShapes : CerrarFichero() : AbrirFicheroLectura()
       Return True
     Catch ex As Exception
       ShowError("CreaIndiceEspacial", ex, False)
+      If writerSBN IsNot Nothing Then writerSBN.Close()
+      If writerSBX IsNot Nothing Then writerSBX.Close()
+      mOffset = offsetShapes
       CerrarFichero()
     End Try
     Return False
