@@ -56,4 +56,18 @@ Public Class GeometryTests
         busqueda.Polygons.Add(Cuadrado(0, 0, 10))
         Assert.True(GeomShapeLib.ShapeOverlapOptimizado(Nothing, busqueda, Cuadrado(5, 5, 10), 0))
     End Sub
+
+    ''' <summary>
+    ''' A ring whose first point is not repeated at its end had its closing edge counted twice, so
+    ''' an inside point tested outside; an open polyline got an edge joining its ends.
+    ''' </summary>
+    <Fact>
+    Public Sub PolIntersecClosesRingsOnceAndLeavesLinesOpen()
+        Dim anillo As New PolIntersec
+        anillo.SetPoligono(declaresSDE.TiposObjetos.miPoligono, 1, 4, {0}, {0.0, 0, 10, 10}, {0.0, 10, 10, 0})
+        Assert.True(anillo.PtoEnPoli(5, 5, 0))
+        Dim linea As New PolIntersec
+        linea.SetPoligono(declaresSDE.TiposObjetos.miLinea, 1, 3, {0}, {0.0, 0, 10}, {0.0, 10, 10})
+        Assert.False(linea.HayCortesConSegmento(2, 5, 8, 5, 0))
+    End Sub
 End Class
