@@ -87,6 +87,19 @@ Public Class LibreriaTests
     End Sub
 
     ''' <summary>
+    ''' A line whose LineString holds only its coordinates, as longitude,latitude with no altitude
+    ''' and two spaces between tuples: the placemark was dropped and the load aborted.
+    ''' </summary>
+    <Fact>
+    Public Sub KmlLineWithoutAltitude()
+        Dim kml = Path.Combine(Carpeta, "camino.kml")
+        File.WriteAllText(kml, "<kml><Document><Placemark><name>Camino</name><LineString><coordinates>-3.5,40.1  -3.4,40.2</coordinates></LineString></Placemark></Document></kml>")
+        Dim areas, lineas, textos, puntos As MapLayer
+        Assert.True(Conexiones.conectaLayersKML(kml, areas, lineas, textos, puntos))
+        Assert.Equal(40.2, CType(lineas.SearchExpression("").fields("SHAPE").Value, Line).Extent.Top, 6)
+    End Sub
+
+    ''' <summary>
     ''' Reads a DXF layer to its end and back through MoveFirst, which was empty for DXF layers.
     ''' </summary>
     <Fact>
