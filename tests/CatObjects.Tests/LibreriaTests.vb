@@ -115,6 +115,20 @@ Public Class LibreriaTests
     End Sub
 
     ''' <summary>
+    ''' A search by extent on a DXF layer returns only the lines whose extent meets the box; it
+    ''' returned every line.
+    ''' </summary>
+    <Fact>
+    Public Sub DxfLinesFoundByTheirExtent()
+        Dim areas, lineas, textos, puntos As MapLayer
+        Assert.True(Conexiones.conectaLayersDXF(Path.Combine(Datos, "caminos.dxf"), areas, lineas, textos, puntos, False))
+        Dim caja As New Rectangle With {.Left = 10, .Right = 20, .Bottom = -1, .Top = 1}
+        Dim tabla = lineas.SearchShape(caja, SearchMethodConstants.moExtentOverlap, "").GetDataTable()
+        Assert.Equal(1, tabla.Rows.Count)
+        Assert.Equal(0, CType(tabla.Rows(0)("SHAPE"), Line).Extent.Top, 6)
+    End Sub
+
+    ''' <summary>
     ''' A TIF, red on the left and blue on the right, placed and drawn by its world file, which
     ''' GDAL ignored with a space in GDAL_GEOREF_SOURCES (the extent came in pixels).
     ''' </summary>
@@ -218,6 +232,26 @@ Public Class LibreriaTests
             prn.Lienzo.Dispose()
             Assert.NotEqual(Drawing.Color.White.ToArgb(), bmp.GetPixel(50, 150).ToArgb())
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' A point of a layer in memory that Update moves to the left is found at its new place; it
+    ''' went back to its old place in the layer's list, ordered by X, and was missed there.
+    ''' </summary>
+    <Fact>
+    Public Sub MemoryLayerFindsAPointWhereUpdateMovedIt()
+        Dim dt As New DataTable
+        dt.Columns.Add("N", GetType(Integer))
+        dt.Columns.Add("SHAPE", GetType(Object))
+        For n = 0 To 2 : dt.Rows.Add(n, P(10 * n, 0)) : Next
+        Dim capa As New MemoryLayer("puntos", dt, Nothing)
+        Dim rs = capa.SearchShape(P(10, 0), SearchMethodConstants.moExtentOverlap, "")
+        rs.Edit()
+        rs.fields("SHAPE").Value = P(-5, 0)
+        rs.Update()
+        Dim hallado = capa.SearchShape(P(-5, 0), SearchMethodConstants.moExtentOverlap, "")
+        Assert.False(hallado.EOF)
+        Assert.Equal(1, hallado.fields("N").Value)
     End Sub
 
     Friend Class VistaPrevia
