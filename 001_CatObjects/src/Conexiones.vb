@@ -762,7 +762,8 @@ hayerror:
         dop = 0
         vdop = 0
 
-        Dim file As StreamReader
+        Dim file As StreamReader = Nothing
+        On Error GoTo rellenar1
         file = New StreamReader(NombreFichero)
         ' Any error while reading jumps to rellenar2, including a non-numeric speed or course in
         ' the implicit conversions below. The log is then closed, and the fixes read so far are
@@ -808,11 +809,13 @@ hayerror:
                         campoCodigo = modCadenas.GetFirstWord(linea, ",", True)
                     Case "$GPGSA"
                         estado = modCadenas.GetFirstWord(linea, ",", True)    ' Estado
-                        numsat = Val(modCadenas.GetFirstWord(linea, ",", True))    ' numsat
-                        ' Skips the twelve satellite-ID slots so the next three reads land on
-                        ' PDOP, HDOP and VDOP.
+                        campoCodigo = modCadenas.GetFirstWord(linea, ",", True)    ' tipo de fix (1 a 3)
+                        numsat = 0
+                        ' Counts the filled ones of the twelve satellite-ID slots, so the next three
+                        ' reads land on PDOP, HDOP and VDOP.
                         For N = 1 To 12
                             campoCodigo = modCadenas.GetFirstWord(linea, ",", True)      ' codigo del satelite
+                            If Trim(campoCodigo) <> "" Then numsat = numsat + 1
                         Next
                         pdop = modCadenas.Val(modCadenas.GetFirstWord(linea, ",", True))    ' PDOP
                         dop = modCadenas.Val(modCadenas.GetFirstWord(linea, ",", True))    ' HDOP
@@ -924,9 +927,10 @@ rellenar2:
         shrpS.Symbol(1).Size = 0
         newLayer.Renderer = shrpS
         Exit Function
-' Reached on errors after the log is read. The files are closed and the function returns Nothing.
+' Reached when the log can't be opened or on errors after it is read. The files are closed and
+' the function returns Nothing.
 rellenar1:
-        file.Close()
+        If file IsNot Nothing Then file.Close()
         shpXY.CerrarFichero()
         dBfXY.CerrarFichero()
 
