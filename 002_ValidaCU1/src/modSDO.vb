@@ -54,11 +54,16 @@ Module modSDO
                     oGeometry._elementInfo(0) = 1
                     oGeometry._elementInfo(1) = 1
                     oGeometry._elementInfo(2) = 1
-                Case ShapeTypeConstants.shpPolyline, ShapeTypeConstants.shpMultiPoint
+                Case ShapeTypeConstants.shpPolyline
                     oGeometry._gtype = 2002
                     oGeometry._elementInfo(0) = 1
                     oGeometry._elementInfo(1) = 2
                     oGeometry._elementInfo(2) = 1
+                Case ShapeTypeConstants.shpMultiPoint
+                    oGeometry._gtype = 2005
+                    oGeometry._elementInfo(0) = 1
+                    oGeometry._elementInfo(1) = 1
+                    oGeometry._elementInfo(2) = oGeometry._ordinates.Length \ 2
                 Case ShapeTypeConstants.shpPolygon
                     oGeometry._gtype = 2003
                     oGeometry._elementInfo(0) = 1
@@ -106,8 +111,9 @@ Module modSDO
                         indice = indice + 1
                     Next Vertice
                 Next Parte
-            ElseIf tipoShape = ShapeTypeConstants.shpPolyline Then
-                ' Only the first part of a polyline is written, and each vertex index is used
+            ElseIf tipoShape = ShapeTypeConstants.shpPolyline OrElse tipoShape = ShapeTypeConstants.shpMultiPoint _
+                OrElse tipoShape = ShapeTypeConstants.shpNullShape Then
+                ' Only the first part of the shape is written, and each vertex index is used
                 ' directly as its ordinate slot.
                 Parte = 0
                 iniVertice = Partes(Parte)
@@ -231,6 +237,8 @@ Module modSDO
                 Next i
 
             End If
+
+            LeePuntosSDO = True
 
         Catch ex As Exception
             ' Errors are rethrown with the function name added, unlike getSDO_GEOMETRY, which
