@@ -45,7 +45,7 @@ Module modRutinasOracle
 			' raising an error.
 			If TypeOf ConexionODBC Is OracleConnection Then
 
-				cmd = G_Paquete.BuscaTablaProcedimientosOracle(NombreProcedimiento, ConexionODBC.ConnectionString)
+				If Not G_Paquete Is Nothing Then cmd = G_Paquete.BuscaTablaProcedimientosOracle(NombreProcedimiento, ConexionODBC.ConnectionString)
 				If cmd Is Nothing Then
 					cmd = New OracleCommand
 					cmd.Connection = ConexionODBC
@@ -90,7 +90,7 @@ Module modRutinasOracle
 					cmd.Prepare()
 					' The prepared command is cached by procedure name and connection string.
 					' Later calls reuse it and only rebind values.
-					G_Paquete.AddTablaProcedimientosOracle = cmd
+					If Not G_Paquete Is Nothing Then G_Paquete.AddTablaProcedimientosOracle = cmd
 				Else
 
 					Dim i As Integer = 0
@@ -99,6 +99,9 @@ Module modRutinasOracle
 					' Parametros.
 					For Each x In Parametros
 						If i < nParametrosInput Then
+							If Not TypeOf x Is Array And Not TypeOf x Is DBNull Then
+								If Len(CStr(x)) > cmd.Parameters.Item(i).Size Then cmd.Parameters.Item(i).Size = Len(CStr(x))
+							End If
 							cmd.Parameters.Item(i).Value = x
 						Else
 							cmd.Parameters.Item(i).Value = ""
@@ -192,12 +195,12 @@ Module modRutinasOracle
 			getDataAdapterUpdatable = New OracleDataAdapter(query, myConn)
 			Dim builder As OracleCommandBuilder = New OracleCommandBuilder()
 			builder.DataAdapter = getDataAdapterUpdatable
-			' Only the UpdateCommand is generated. A failure returns Nothing without showing an
-			' error.
+			' Only the UpdateCommand is generated. A failure is reported and returns Nothing.
 			getDataAdapterUpdatable.UpdateCommand = builder.GetUpdateCommand
 
 		Catch ex As Exception
 			getDataAdapterUpdatable = Nothing
+			ShowError("getDataAdapterUpdatable", ex, False)
 		End Try
 
 	End Function
@@ -419,6 +422,9 @@ L0:
 
 						If TypeOf x Is Array Then
 
+						ElseIf TypeOf x Is DBNull Then
+							c1 = ""
+							n1 = 0
 						Else
 							c1 = CStr(x)
 							n1 = Len(c1)
@@ -464,8 +470,8 @@ L0:
 				Else
 					i = 0
 					For Each x In Parametros
-						If i < nParametrosInput Then
-							If TypeOf x Is Array Then
+						If i < nParametrosInput + nInOutput Then
+							If TypeOf x Is Array Or TypeOf x Is DBNull Then
 							Else
 								Dim val = Len(CStr(x))
 								If val > cmd.Parameters.Item(i).Size Then
@@ -473,7 +479,7 @@ L0:
 								End If
 							End If
 						Else
-							' On reuse, every position after the inputs is reset according to its
+							' On reuse, every position after the inputs and in-outs is reset according to its
 							' current type: "" for strings, 0 for numbers, and Nothing otherwise.
 							If TypeOf x Is String Then
 								x = ""
