@@ -225,12 +225,11 @@ Partial Public Module GeomShapeLib
             Dim colFinal As New Collection
 
 
-            ' A failure here returns an empty collection, while the other engine failures return
-            ' Nothing.
+            ' A failure here returns Nothing, like the other engine failures.
             RetVal = TramificadorDiferencia.EjecutaTramificacion()
             If RetVal <> 1 Then
                 MessageBox.Show("ERROR de programa al tramificar. No se puede arreglar polígono")
-                Return colFinal
+                Return Nothing
             End If
 
             RetVal = TramificadorDiferencia.ConstruyePoligonos(1)
@@ -603,11 +602,14 @@ Err_Handler:
                 IniVertice = Nothing
             Next
 
-            IniVertice = New Point
-            IniVertice.X = miPart(0).X
-            IniVertice.Y = miPart(0).Y
-            nPart.Add(IniVertice)
-            IniVertice = Nothing
+            ' The first point is added again only where the part is not closed yet.
+            If miPart(0).X <> miPart(miPart.Count - 1).X Or miPart(0).Y <> miPart(miPart.Count - 1).Y Then
+                IniVertice = New Point
+                IniVertice.X = miPart(0).X
+                IniVertice.Y = miPart(0).Y
+                nPart.Add(IniVertice)
+                IniVertice = Nothing
+            End If
 
 
             PoliCopy.Parts.Add(nPart)
