@@ -417,6 +417,7 @@ Partial Public Module GeomShapeLib
                                     If mult > toleranciaMinima * 1.5 Then
                                         'situamos el punto  fuera de la interseccion, esta muy lejos de la linea
                                         Dim bEncontrado As Boolean = True
+                                        Reascpuie = MI_FUERA
                                         For Each Parte As CatObjects.Points In polig.Parts
                                             For Each PuntoINS As CatObjects.Point In Parte
                                                 If PuntoEnPoligono(NumPartesO, NumPuntosO, PartesO, PuntoXO, PuntoYO, PuntoINS.X, PuntoINS.Y, toleranciaMinima) = MI_FUERA Then
@@ -632,6 +633,7 @@ Partial Public Module GeomShapeLib
                                     If mult > toleranciaMinima * 1.5 Then
                                         'situamos el punto  fuera de la interseccion, esta muy lejos de la linea
                                         Dim bEncontrado As Boolean = True
+                                        Reascpuie = MI_FUERA
                                         For Each Parte As CatObjects.Points In polig.Parts
                                             For Each PuntoINS As CatObjects.Point In Parte
                                                 If PuntoEnPoligono(NumPartesO, NumPuntosO, PartesO, PuntoXO, PuntoYO, PuntoINS.X, PuntoINS.Y, toleranciaMinima) = MI_FUERA Then
