@@ -308,7 +308,7 @@ Public Class LibreriaTests
     ''' <summary>
     ''' Also catches the checksum compared in lower case, which dropped the $GPGSA line ("*3D") and
     ''' with it the DOP, and the checksum below 0x10 given with one digit, which dropped the last
-    ''' fix ("*0F").
+    ''' fix ("*0F"), and NSATELI holding the GSA fix type (3) instead of the satellite count.
     ''' </summary>
     <Fact>
     Public Sub GpsLogBecomesALayer()
@@ -316,6 +316,7 @@ Public Class LibreriaTests
         Dim tabla = capa.SearchExpression("").GetDataTable()
         Assert.Equal(6, tabla.Rows.Count)
         Assert.Equal(0.9, CDbl(tabla.Rows(0)("DOP")), 6)
+        Assert.Equal(4, CInt(tabla.Rows(0)("NSATELI")))
         Dim centro = CType(tabla.Rows(0)("SHAPE"), Line).Extent.center
         Assert.Equal(440612.73, centro.X, 1)
         Assert.Equal(4474240.02, centro.Y, 1)
