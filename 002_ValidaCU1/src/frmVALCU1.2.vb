@@ -530,7 +530,7 @@ Partial Public Class frmVALCU1
                                     nodoFoto = fotoepb("foto")
                                     toByte = Convert.FromBase64String(nodoFoto.InnerText)
                                     If Not RutaDentroDe(dirFinca, nodoNombre.InnerText) Then Continue For
-                                    fileStream = New FileStream(dirFinca & nodoNombre.InnerText, FileMode.OpenOrCreate, FileAccess.Write)
+                                    fileStream = New FileStream(dirFinca & nodoNombre.InnerText, FileMode.Create, FileAccess.Write)
                                     fileStream.Write(toByte, 0, toByte.Length)
                                     fileStream.Close()
                                     fileStream.Dispose()
