@@ -307,7 +307,7 @@ Partial Public Class validarFXCU1
                         If unFichero("Extension") = "DXF" Or unFichero("Extension") = "ASC" Then
                             Dim cachos() As Byte
                             cachos = Accesorios.localGetBytesDocumento(unFichero("nombre"), unFichero("ninterno"))
-                            fichCons = New FileStream(dir & unFichero("Nombre") & "." & unFichero("Extension"), FileMode.OpenOrCreate, FileAccess.Write)
+                            fichCons = New FileStream(dir & unFichero("Nombre") & "." & unFichero("Extension"), FileMode.Create, FileAccess.Write)
                             Using fichCons ' No es necesario acabar con FileStream o con formatter: se cierran automáticamente
                                 fichCons.Write(cachos, 0, cachos.Length)
                                 fichCons.Close()
@@ -328,7 +328,7 @@ Partial Public Class validarFXCU1
                     If datos IsNot Nothing Then ' Y DECIR si está bien o no del todo.
                         ' Anything of 89 bytes or fewer is treated as a failed download.
                         If datos.Length <> 0 And datos.Length > 89 Then
-                            fichCons = New FileStream(rutaZip, FileMode.OpenOrCreate, FileAccess.Write)
+                            fichCons = New FileStream(rutaZip, FileMode.Create, FileAccess.Write)
                             fichCons.Write(datos, 0, datos.Length)
                             fichCons.Close()
                             fichCons.Dispose()
