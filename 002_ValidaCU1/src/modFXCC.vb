@@ -243,7 +243,7 @@ Public Module modFXCC
             End If
             Dim rutaBorrar = rutaDestino & "\borrar.zip"
             If Not bytes.Length = 0 Then
-                Dim downloadedFile As New FileStream(rutaBorrar, FileMode.OpenOrCreate, FileAccess.Write)
+                Dim downloadedFile As New FileStream(rutaBorrar, FileMode.Create, FileAccess.Write)
                 downloadedFile.Write(bytes, 0, bytes.Length)
                 downloadedFile.Close()
             Else
@@ -332,7 +332,7 @@ Public Module modFXCC
                             ' folder.
                             prohibidoCaracter = directorio & dtFicheros.Rows(i).Item("nombre") & ".zip"
                             If bArray.Length <> 0 Then
-                                Dim My_FileStream As New FileStream(prohibidoCaracter, FileMode.OpenOrCreate, FileAccess.Write)
+                                Dim My_FileStream As New FileStream(prohibidoCaracter, FileMode.Create, FileAccess.Write)
                                 '  Write the file
                                 My_FileStream.Write(bArray, 0, bArray.Length)
                                 '  Close the stream
@@ -366,7 +366,7 @@ Public Module modFXCC
                             ' Other types are stored uncompressed, so the same bytes are
                             ' written again under their real extension and the .zip copy is
                             ' deleted below.
-                            Dim My_FileStream2 As New FileStream(Left(prohibidoCaracter, Len(prohibidoCaracter) - 3) & dtFicheros.Rows(i).Item("EXTENSION"), FileMode.OpenOrCreate, FileAccess.Write)
+                            Dim My_FileStream2 As New FileStream(Left(prohibidoCaracter, Len(prohibidoCaracter) - 3) & dtFicheros.Rows(i).Item("EXTENSION"), FileMode.Create, FileAccess.Write)
                             '  Write the file
                             My_FileStream2.Write(CType(CAMPOSOBJETO(0), Byte()), 0, CAMPOSOBJETO(0).Length)
                             '  Close the stream
