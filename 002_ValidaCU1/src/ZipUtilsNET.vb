@@ -91,7 +91,7 @@ Public Class ZipUtilsNET
         Try
             For Each archivo As ZipArchiveEntry In mvarZipArchive.Entries
                 If FullName = "" Or archivo.FullName = FullName Then
-                    mvarStream = New System.IO.FileStream(destinationPath, FileMode.OpenOrCreate, FileAccess.Write)
+                    mvarStream = New System.IO.FileStream(destinationPath, FileMode.Create, FileAccess.Write)
                     ' The entry is looked up again by name, so with an empty FullName both lookups
                     ' pick the first entry.
                     Dim mvarItem As System.IO.Stream = UnzipFileStream(FullName)
