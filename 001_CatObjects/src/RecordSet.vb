@@ -103,9 +103,10 @@ Public MustInherit Class RecordSet
                             fila("NINTERNO") = rs.fields("NINTERNO").Value
                         Case "SHAPE"
                             fila("SHAPE") = rs.fields("SHAPE").Value
+                        Case "EXTENT"
+                            fila("EXTENT") = rs.fields("SHAPE").Value.Extent
                         Case Else
-                            ' DBNull values are skipped, so the cell keeps its default DBNull. An
-                            ' EXTENT column is filled here from the field of that name.
+                            ' DBNull values are skipped, so the cell keeps its default DBNull.
                             If Not DBNull.Value.Equals(rs.fields(columna.Caption).Value) Then
                                 fila(columna.Caption) = rs.fields(columna.Caption).Value
                             End If
