@@ -878,10 +878,10 @@ fin:
             Dim nDia As Integer
             Dim nMes As Integer
             Dim nAno As Integer
-            ' Expects yyyymmdd. A 7-digit value gets a leading zero before the year, month and day
-            ' are cut out.
+            ' Expects yyyymmdd. A 7-digit value has a one-digit month, which gets a leading zero
+            ' before the year, month and day are cut out.
             If CadenaFecha.Length = 7 Then
-                CadenaFecha = "0" & CadenaFecha
+                CadenaFecha = CadenaFecha.Substring(0, 4) & "0" & CadenaFecha.Substring(4)
             End If
             nMes = CInt(CadenaFecha.Substring(4, 2))
             nDia = CInt(CadenaFecha.Substring(6, 2))
