@@ -123,6 +123,21 @@ Public Class FxccTests
     End Sub
 
     ''' <summary>
+    ''' The same ZIP validated again after one of its files got shorter: the file an earlier run
+    ''' unzipped there is written over whole, with none of its old tail left.
+    ''' </summary>
+    <Fact>
+    Public Sub ZipValidadoOtraVez()
+        Dim asc As String = Nothing
+        Valida(Path.Combine(Datos, "Entrega.zip"), True, NuevaCarpeta(), Sub(f)
+            asc = Path.Combine(G_DirectorioTemporal, "ValidacionesFXCU1", "Entrega", "obra", "9872023VH5797S", "9872023VH5797S.ASC")
+            Directory.CreateDirectory(Path.GetDirectoryName(asc))
+            File.WriteAllText(asc, New String("#"c, 1000))
+        End Sub)
+        Assert.DoesNotContain("#", File.ReadAllText(asc))
+    End Sub
+
+    ''' <summary>
     ''' Two parcels whose outlines overlap (Datos/FXCC/Superpuesta/9872025VH5797S is the clean one
     ''' moved 10 m east): validaSuperposicion logs ER_Superposicion once for each file.
     ''' </summary>
