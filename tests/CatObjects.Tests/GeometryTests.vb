@@ -32,4 +32,42 @@ Public Class GeometryTests
         Assert.Equal(p.Area, DirectCast(copia, Polygon).Area, 6)
         Assert.Equal(p.Extent.Left, copia.Extent.Left, 6)
     End Sub
+
+    ''' <summary>
+    ''' With the default zero tolerance a point lying on a line touches it, and a multipoint
+    ''' touches a polygon that holds any of its points, not only the first.
+    ''' </summary>
+    <Fact>
+    Public Sub ShapeOverlapAtZeroTolerance()
+        Dim linea As New Line(1, 2, {0}, {0.0, 10}, {0.0, 0})
+        Assert.True(CBool(GeomShapeLib.ShapeOverlap(New Point With {.X = 5, .Y = 0}, linea)))
+        Dim puntos As New Points
+        puntos.Add(New Point With {.X = 50, .Y = 50})
+        puntos.Add(New Point With {.X = 5, .Y = 5})
+        Assert.True(CBool(GeomShapeLib.ShapeOverlap(puntos, Cuadrado(0, 0, 10))))
+    End Sub
+
+    ''' <summary>
+    ''' A multipolygon as the search shape is tested polygon by polygon (it recursed without end).
+    ''' </summary>
+    <Fact>
+    Public Sub ShapeOverlapOptimizadoWithAMultipolygon()
+        Dim busqueda As New Multipolygon
+        busqueda.Polygons.Add(Cuadrado(0, 0, 10))
+        Assert.True(GeomShapeLib.ShapeOverlapOptimizado(Nothing, busqueda, Cuadrado(5, 5, 10), 0))
+    End Sub
+
+    ''' <summary>
+    ''' A ring whose first point is not repeated at its end had its closing edge counted twice, so
+    ''' an inside point tested outside; an open polyline got an edge joining its ends.
+    ''' </summary>
+    <Fact>
+    Public Sub PolIntersecClosesRingsOnceAndLeavesLinesOpen()
+        Dim anillo As New PolIntersec
+        anillo.SetPoligono(declaresSDE.TiposObjetos.miPoligono, 1, 4, {0}, {0.0, 0, 10, 10}, {0.0, 10, 10, 0})
+        Assert.True(anillo.PtoEnPoli(5, 5, 0))
+        Dim linea As New PolIntersec
+        linea.SetPoligono(declaresSDE.TiposObjetos.miLinea, 1, 3, {0}, {0.0, 0, 10}, {0.0, 10, 10})
+        Assert.False(linea.HayCortesConSegmento(2, 5, 8, 5, 0))
+    End Sub
 End Class

@@ -87,6 +87,19 @@ Public Class LibreriaTests
     End Sub
 
     ''' <summary>
+    ''' A line whose LineString holds only its coordinates, as longitude,latitude with no altitude
+    ''' and two spaces between tuples: the placemark was dropped and the load aborted.
+    ''' </summary>
+    <Fact>
+    Public Sub KmlLineWithoutAltitude()
+        Dim kml = Path.Combine(Carpeta, "camino.kml")
+        File.WriteAllText(kml, "<kml><Document><Placemark><name>Camino</name><LineString><coordinates>-3.5,40.1  -3.4,40.2</coordinates></LineString></Placemark></Document></kml>")
+        Dim areas, lineas, textos, puntos As MapLayer
+        Assert.True(Conexiones.conectaLayersKML(kml, areas, lineas, textos, puntos))
+        Assert.Equal(40.2, CType(lineas.SearchExpression("").fields("SHAPE").Value, Line).Extent.Top, 6)
+    End Sub
+
+    ''' <summary>
     ''' Reads a DXF layer to its end and back through MoveFirst, which was empty for DXF layers.
     ''' </summary>
     <Fact>
@@ -99,6 +112,20 @@ Public Class LibreriaTests
         Dim tabla = rs.GetDataTable()
         Assert.Equal(2, tabla.Rows.Count)
         Assert.Equal(50, CType(tabla.Rows(1)("SHAPE"), Line).Extent.Top, 6)
+    End Sub
+
+    ''' <summary>
+    ''' A search by extent on a DXF layer returns only the lines whose extent meets the box; it
+    ''' returned every line.
+    ''' </summary>
+    <Fact>
+    Public Sub DxfLinesFoundByTheirExtent()
+        Dim areas, lineas, textos, puntos As MapLayer
+        Assert.True(Conexiones.conectaLayersDXF(Path.Combine(Datos, "caminos.dxf"), areas, lineas, textos, puntos, False))
+        Dim caja As New Rectangle With {.Left = 10, .Right = 20, .Bottom = -1, .Top = 1}
+        Dim tabla = lineas.SearchShape(caja, SearchMethodConstants.moExtentOverlap, "").GetDataTable()
+        Assert.Equal(1, tabla.Rows.Count)
+        Assert.Equal(0, CType(tabla.Rows(0)("SHAPE"), Line).Extent.Top, 6)
     End Sub
 
     ''' <summary>
@@ -128,6 +155,28 @@ Public Class LibreriaTests
             prn.Lienzo.Dispose()
             Assert.Equal(Drawing.Color.Red.ToArgb(), bmp.GetPixel(50, 50).ToArgb())
             Assert.Equal(Drawing.Color.Blue.ToArgb(), bmp.GetPixel(150, 50).ToArgb())
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' World-file values with decimal points, which the conversion through the culture read as
+    ''' thousands (0.5 became 5) where the culture uses a point for decimals, so the image was
+    ''' drawn far from its place.
+    ''' </summary>
+    <Fact>
+    Public Sub WorldFileDecimalsPlaceTheImage()
+        Dim imagen = Path.Combine(Carpeta, "orto.tif")
+        Using bmp As New Drawing.Bitmap(40, 20)
+            Drawing.Graphics.FromImage(bmp).Clear(Drawing.Color.Red)
+            bmp.Save(imagen, Drawing.Imaging.ImageFormat.Tiff)
+        End Using
+        File.WriteAllLines(Path.Combine(Carpeta, "orto.TFW"), {"0.5", "0", "0", "-0.5", "440000.25", "4474009.75"})
+        Dim capa = Conexiones.ConectaImageFile(imagen, True)
+        Using bmp As New Drawing.Bitmap(200, 100)
+            Dim prn As New ObjPrinter With {.Lienzo = Drawing.Graphics.FromImage(bmp)}
+            capa.DibujaImagen(prn, 0, 0, 200, 100, capa.Extent, 500)
+            prn.Lienzo.Dispose()
+            Assert.Equal(Drawing.Color.Red.ToArgb(), bmp.GetPixel(100, 50).ToArgb())
         End Using
     End Sub
 
@@ -166,6 +215,43 @@ Public Class LibreriaTests
             Next
             Assert.True(letras > 20, "label pixels: " & letras)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' A north arrow drawn inside the map, whose pen moves overwrote the map origin, so the shapes
+    ''' drawn after it fell off the page.
+    ''' </summary>
+    <Fact>
+    Public Sub NorthArrowLeavesTheMapOriginAlone()
+        Using bmp As New Drawing.Bitmap(200, 200)
+            Dim prn As New ObjPrinter With {.Lienzo = Drawing.Graphics.FromImage(bmp)}
+            prn.Lienzo.Clear(Drawing.Color.White)
+            prn.ComienzoDibujoMapa(0, 0, 200, 200, 0, 100, 5000)
+            prn.Dibuja_Norte(180, 30)
+            prn.DrawShape(GeometryTests.Cuadrado(10, 10, 30), New Symbol)
+            prn.Lienzo.Dispose()
+            Assert.NotEqual(Drawing.Color.White.ToArgb(), bmp.GetPixel(50, 150).ToArgb())
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A point of a layer in memory that Update moves to the left is found at its new place; it
+    ''' went back to its old place in the layer's list, ordered by X, and was missed there.
+    ''' </summary>
+    <Fact>
+    Public Sub MemoryLayerFindsAPointWhereUpdateMovedIt()
+        Dim dt As New DataTable
+        dt.Columns.Add("N", GetType(Integer))
+        dt.Columns.Add("SHAPE", GetType(Object))
+        For n = 0 To 2 : dt.Rows.Add(n, P(10 * n, 0)) : Next
+        Dim capa As New MemoryLayer("puntos", dt, Nothing)
+        Dim rs = capa.SearchShape(P(10, 0), SearchMethodConstants.moExtentOverlap, "")
+        rs.Edit()
+        rs.fields("SHAPE").Value = P(-5, 0)
+        rs.Update()
+        Dim hallado = capa.SearchShape(P(-5, 0), SearchMethodConstants.moExtentOverlap, "")
+        Assert.False(hallado.EOF)
+        Assert.Equal(1, hallado.fields("N").Value)
     End Sub
 
     Friend Class VistaPrevia
@@ -222,7 +308,7 @@ Public Class LibreriaTests
     ''' <summary>
     ''' Also catches the checksum compared in lower case, which dropped the $GPGSA line ("*3D") and
     ''' with it the DOP, and the checksum below 0x10 given with one digit, which dropped the last
-    ''' fix ("*0F").
+    ''' fix ("*0F"), and NSATELI holding the GSA fix type (3) instead of the satellite count.
     ''' </summary>
     <Fact>
     Public Sub GpsLogBecomesALayer()
@@ -230,8 +316,25 @@ Public Class LibreriaTests
         Dim tabla = capa.SearchExpression("").GetDataTable()
         Assert.Equal(6, tabla.Rows.Count)
         Assert.Equal(0.9, CDbl(tabla.Rows(0)("DOP")), 6)
+        Assert.Equal(4, CInt(tabla.Rows(0)("NSATELI")))
         Dim centro = CType(tabla.Rows(0)("SHAPE"), Line).Extent.center
         Assert.Equal(440612.73, centro.X, 1)
         Assert.Equal(4474240.02, centro.Y, 1)
+    End Sub
+
+    ''' <summary>
+    ''' Collection and Collection(Of T): removing by index while an equal item stands earlier, then
+    ''' adding before keyed items, leaves each key on its own item.
+    ''' </summary>
+    <Fact>
+    Public Sub CollectionKeysStayWithTheirItems()
+        Dim c As New CatObjects.Collection, g As New CatObjects.Collection(Of String)
+        For Each k In {"A", "B", "C"}
+            c.Add(If(k = "B", "y", "x"), k) : g.Add(If(k = "B", "y", "x"), k)
+        Next
+        c.Remove(3) : g.Remove(3)
+        c.Add("z", , "1") : g.Add("z", , "1")
+        Assert.Equal("xy", c("A") & c("B"))
+        Assert.Equal("xy", g("A") & g("B"))
     End Sub
 End Class
