@@ -131,8 +131,7 @@ Partial Public Module Accesorios
             NumPlano = 0
             While Not Recset.EOF
                 If frmPaciencia.G_Cancelar Then
-                    FicheroSHP.CerrarFichero()
-                    FicheroDBASE.CerrarFichero()
+                    CerrarSinError(FicheroSHP, FicheroDBASE)
                     Exit Function
                 End If
                 ' Reset on every record so that a shape from the previous record is never written
@@ -156,8 +155,7 @@ Partial Public Module Accesorios
                                     NumeroPlano = CampoCat.Value
                                     If NumPlano = NumeroPlano Then
                                         'salgo del while no debe pasar
-                                        FicheroSHP.CerrarFichero()
-                                        FicheroDBASE.CerrarFichero()
+                                        CerrarSinError(FicheroSHP, FicheroDBASE)
                                         Exit Function
                                     End If
                                     CampoAttac.Value = NumeroPlano
@@ -185,8 +183,7 @@ Partial Public Module Accesorios
             End If
             Return True
         Catch ex As Exception
-            FicheroSHP.CerrarFichero()
-            FicheroDBASE.CerrarFichero()
+            CerrarSinError(FicheroSHP, FicheroDBASE)
             Return False
         End Try
     End Function
@@ -273,10 +270,7 @@ Partial Public Module Accesorios
         SalvarComoShapeFile = True
         Exit Function
 fallo:
-        On Error GoTo -1
-        On Error Resume Next
-        FicheroSHP.CerrarFichero()
-        FicheroDBASE.CerrarFichero()
+        CerrarSinError(FicheroSHP, FicheroDBASE)
         SalvarComoShapeFile = False
     End Function
 

@@ -739,8 +739,6 @@ Partial Public Module Accesorios
                     If frmPaciencia.G_Cancelar Then
 
                         frmPaciencia.Hide()
-                        shpAbierto = Nothing
-                        dbfAbierto = Nothing
                         shp.CerrarFichero()
                         dbf.CerrarFichero()
 
@@ -759,8 +757,6 @@ Partial Public Module Accesorios
             Next
 
 
-            shpAbierto = Nothing
-            dbfAbierto = Nothing
             shp.CerrarFichero()
             dbf.CerrarFichero()
 
@@ -776,8 +772,8 @@ Partial Public Module Accesorios
         Catch ex As Exception
             ShowError("generaShapeFileFromDT", ex, False)
         Finally
-            If shpAbierto IsNot Nothing Then shpAbierto.CerrarFichero()
-            If dbfAbierto IsNot Nothing Then dbfAbierto.CerrarFichero()
+            ' Closing files that are already closed does nothing.
+            CerrarSinError(shpAbierto, dbfAbierto)
         End Try
 
     End Function

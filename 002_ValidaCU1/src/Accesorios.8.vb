@@ -358,14 +358,7 @@ Partial Public Module Accesorios
     End Function
 
     Private Sub CierraExportacionMunicipio(ByVal oShape As ficheroShapes, ByVal oDBF As CatObjects.FicheroDBASE, ByVal LayersDeMunicipios() As MapLayer)
-        Try
-            If oShape IsNot Nothing Then oShape.CerrarFichero()
-        Catch
-        End Try
-        Try
-            If oDBF IsNot Nothing Then oDBF.CerrarFichero()
-        Catch
-        End Try
+        CerrarSinError(oShape, oDBF)
         If LayersDeMunicipios IsNot Nothing Then
             For Each oLayer As MapLayer In LayersDeMunicipios
                 Try
