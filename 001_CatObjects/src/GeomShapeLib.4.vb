@@ -87,10 +87,7 @@ Partial Public Module GeomShapeLib
         LineAsPoli = New Polygon
         Dim idparte As Integer, lPart As Points, pto1 As Point, pto2 As Point
         For idparte = 0 To Line.Parts.Count - 1
-            lPart = New Points
-            For Each pto1 In Line.Parts.Item(idparte)
-                lPart.Add(pto1)
-            Next
+            lPart = New Points(Line.Parts.Item(idparte))
             pto1 = lPart.Item(0)
             pto2 = lPart.Item(lPart.Count - 1)
             ' Closing here uses exact coordinate comparison, unlike the 1e-7 distance in

@@ -171,10 +171,7 @@ Partial Public Module GeomShapeLib
         If Line Is Nothing Then Return Nothing
         lPoli = New Polygon
         For cont = 0 To Line.Parts.Count - 1
-            lParte = New Points()
-            For Each lPunto As Point In Line.Parts(cont)
-                lParte.Add(lPunto)
-            Next
+            lParte = New Points(Line.Parts(cont))
             Punto1 = lParte(0)
             Punto2 = lParte(lParte.Count - 1)
             ' Coordinates are compared exactly, so any difference adds the first point again, even

@@ -23,10 +23,7 @@ Partial Public Module GeomShapeLib
                 ' simplifier always keeps.
                 Dim anillo As Points = part
                 If part.Item(part.Count - 1).DistanceTo(part.Item(0)) > 0.000001 Then
-                    anillo = New Points()
-                    For v As Integer = 0 To part.Count - 1
-                        anillo.Add(part.Item(v))
-                    Next
+                    anillo = New Points(part)
                     anillo.Add(part.Item(0))
                 End If
 
