@@ -194,7 +194,8 @@ Public Module General
 
             ' With no Key given, the section is deleted when it exists; with a Key, when that
             ' value is not empty. Otherwise nothing is deleted, and False is returned.
-            If String.IsNullOrEmpty(Key) AndAlso My.Computer.Registry.GetValue(subKey, Key, "") IsNot Nothing OrElse My.Computer.Registry.GetValue(subKey, Key, "") <> "" Then
+            Dim valor As Object = My.Computer.Registry.GetValue(subKey, Key, "")
+            If String.IsNullOrEmpty(Key) AndAlso valor IsNot Nothing OrElse valor <> "" Then
                 If String.IsNullOrEmpty(Key) Then
                     cuKey.DeleteSubKeyTree(rutaRelativa)
                     Return True

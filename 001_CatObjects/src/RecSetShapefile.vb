@@ -436,6 +436,8 @@ Public Class RecSetShapefile
         Try
 
             Me.mvarTablaAux.Rows.Clear()
+            ' Position of an ORDER BY part in the where clause, 0 when there is none.
+            Dim i As Integer = InStr(UCase(mvarWhere), "ORDER BY", General.CompareMethod.Binary)
             nr = 0
             Do
                 dr = Me.mvarTablaAux.NewRow
@@ -472,7 +474,7 @@ Public Class RecSetShapefile
                 ' Counts every candidate taken from the index, matched or not. With an ORDER BY
                 ' every candidate goes in one block, so the whole result is sorted at once.
                 nr += 1
-                If nr > nBloque And InStr(UCase(mvarWhere), "ORDER BY", General.CompareMethod.Binary) = 0 Then
+                If nr > nBloque And i = 0 Then
                     'Buscamos el siguiente
                     Exit Do
                 End If
@@ -483,7 +485,6 @@ Public Class RecSetShapefile
             Me.mvarNRegMetidos += nBloque
 
             'En el dataRow tenemos que buscar las que completen la clausula Where
-            Dim i As Integer = InStr(UCase(mvarWhere), "ORDER BY", General.CompareMethod.Binary)
             If i = 0 Then
                 RellenaTablaAuxiliarIndiceEspacial = mvarTablaAux.Select(mvarWhere)
             Else
@@ -935,7 +936,8 @@ Public Class RecSetShapefile
             mvarTablaAux.Rows.Clear()
 
             Dim nHasta As Integer = mvarNRegMetidos + nBloque
-            If InStr(UCase(mvarWhere), "ORDER BY", General.CompareMethod.Binary) > 0 Then nHasta = mvarConnShape.nRecords
+            i = InStr(UCase(mvarWhere), "ORDER BY", General.CompareMethod.Binary)
+            If i > 0 Then nHasta = mvarConnShape.nRecords
             For NumeroRegistroDBF = mvarNRegMetidos + 1 To nHasta
                 If NumeroRegistroDBF > mvarConnShape.nRecords Then Exit For
                 dr = mvarTablaAux.NewRow
@@ -963,7 +965,6 @@ Public Class RecSetShapefile
             ' mvarNRegMetidos ends at 300, which stops the block loop in MoveNext.
             mvarNRegMetidos = Math.Max(nHasta, mvarNRegMetidos + nBloque)
             'Buscamos en el dataRow las que completen la clausula Where
-            i = InStr(UCase(mvarWhere), "ORDER BY", General.CompareMethod.Binary)
             If i = 0 Then
                 RellenaTablaAuxiliar = mvarTablaAux.Select(mvarWhere)
             Else

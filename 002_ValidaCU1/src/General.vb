@@ -157,7 +157,8 @@ Public Module General
             Dim registryPath As String = "HKEY_CURRENT_USER\Software\VB and VBA Program Settings" & If(AppName IsNot Nothing AndAlso AppName.Length > 0, "\" & AppName, "") & If(Section IsNot Nothing AndAlso Section.Length > 0, "\" & Section, "")
             Dim subKeyPath As String = registryPath.Substring("HKEY_CURRENT_USER\".Length)
 
-            If (Key Is Nothing OrElse Key.Length = 0) AndAlso My.Computer.Registry.GetValue(registryPath, Key, "") IsNot Nothing OrElse My.Computer.Registry.GetValue(registryPath, Key, "") <> "" Then
+            Dim valor As Object = My.Computer.Registry.GetValue(registryPath, Key, "")
+            If (Key Is Nothing OrElse Key.Length = 0) AndAlso valor IsNot Nothing OrElse valor <> "" Then
                 ' With no Key, the whole Section subtree is removed. With a Key, only that value
                 ' is removed.
                 If Key Is Nothing OrElse Key.Length = 0 Then
