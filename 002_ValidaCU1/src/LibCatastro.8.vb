@@ -18,7 +18,7 @@ Partial Public Module LibCatastro
         If Tipo = "U" Then
             ' Urban shape: two letters from fixed sets, four digits from position 3, and a last
             ' letter from A–H, N or S.
-            If InStr(1, "YABCDEFMNPQTUVWX", Left(Hoja, 1), General.CompareMethod.Binary) <> 0 And InStr(1, "YABCDEFGHJKLMNPRST", Mid(Hoja, 2, 1), General.CompareMethod.Binary) <> 0 And EsNumero(Mid(Hoja, 3, 4)) = True And InStr(1, "ABCDEFGHNS", Right(Hoja, 1), General.CompareMethod.Binary) <> 0 Then
+            If Len(Hoja) = 7 And InStr(1, "YABCDEFMNPQTUVWX", Left(Hoja, 1), General.CompareMethod.Binary) <> 0 And InStr(1, "YABCDEFGHJKLMNPRST", Mid(Hoja, 2, 1), General.CompareMethod.Binary) <> 0 And EsNumero(Mid(Hoja, 3, 4)) = True And InStr(1, "ABCDEFGHNS", Right(Hoja, 1), General.CompareMethod.Binary) <> 0 Then
                 ValidaHoja = True
                 Exit Function
             End If
@@ -26,17 +26,17 @@ Partial Public Module LibCatastro
 
             ' "D" shape: "00", the same two letter sets, two digits from position 5, and a last
             ' letter from A–H only.
-            If Left(Hoja, 2) = "00" And InStr(1, "YABCDEFMNPQTUVWX", Mid(Hoja, 3, 1), General.CompareMethod.Binary) <> 0 And InStr(1, "YABCDEFGHJKLMNPRST", Mid(Hoja, 4, 1), General.CompareMethod.Binary) <> 0 And EsNumero(Mid(Hoja, 5, 2)) = True And InStr(1, "ABCDEFGH", Right(Hoja, 1), General.CompareMethod.Binary) <> 0 Then
+            If Len(Hoja) = 7 And Left(Hoja, 2) = "00" And InStr(1, "YABCDEFMNPQTUVWX", Mid(Hoja, 3, 1), General.CompareMethod.Binary) <> 0 And InStr(1, "YABCDEFGHJKLMNPRST", Mid(Hoja, 4, 1), General.CompareMethod.Binary) <> 0 And EsNumero(Mid(Hoja, 5, 2)) = True And InStr(1, "ABCDEFGH", Right(Hoja, 1), General.CompareMethod.Binary) <> 0 Then
                 ValidaHoja = True
                 Exit Function
             End If
         ElseIf Tipo = "UD" Then
 
-            If InStr(1, "YABCDEFMNPQTUVWX", Left(Hoja, 1), General.CompareMethod.Binary) <> 0 And InStr(1, "YABCDEFGHJKLMNPRST", Mid(Hoja, 2, 1), General.CompareMethod.Binary) <> 0 And EsNumero(Mid(Hoja, 3, 4)) = True And InStr(1, "ABCDEFGHNS", Right(Hoja, 1), General.CompareMethod.Binary) <> 0 Then
+            If Len(Hoja) = 7 And InStr(1, "YABCDEFMNPQTUVWX", Left(Hoja, 1), General.CompareMethod.Binary) <> 0 And InStr(1, "YABCDEFGHJKLMNPRST", Mid(Hoja, 2, 1), General.CompareMethod.Binary) <> 0 And EsNumero(Mid(Hoja, 3, 4)) = True And InStr(1, "ABCDEFGHNS", Right(Hoja, 1), General.CompareMethod.Binary) <> 0 Then
                 ValidaHoja = True
                 Exit Function
             End If
-            If Left(Hoja, 2) = "00" And InStr(1, "YABCDEFMNPQTUVWX", Mid(Hoja, 3, 1), General.CompareMethod.Binary) <> 0 And InStr(1, "YABCDEFGHJKLMNPRST", Mid(Hoja, 4, 1), General.CompareMethod.Binary) <> 0 And EsNumero(Mid(Hoja, 5, 2)) = True And InStr(1, "ABCDEFGH", Right(Hoja, 1), General.CompareMethod.Binary) <> 0 Then
+            If Len(Hoja) = 7 And Left(Hoja, 2) = "00" And InStr(1, "YABCDEFMNPQTUVWX", Mid(Hoja, 3, 1), General.CompareMethod.Binary) <> 0 And InStr(1, "YABCDEFGHJKLMNPRST", Mid(Hoja, 4, 1), General.CompareMethod.Binary) <> 0 And EsNumero(Mid(Hoja, 5, 2)) = True And InStr(1, "ABCDEFGH", Right(Hoja, 1), General.CompareMethod.Binary) <> 0 Then
                 ValidaHoja = True
                 Exit Function
             End If
