@@ -178,10 +178,11 @@ Partial Public Module LibCatastro
                 SoloSuelo = True
 
             Else
-                If UnPlanta Is Nothing Then
+                If UnPlanta = "" Then
                     AlturasCU1 = False
                     Sobre = 0
                     Bajo = 0
+                    Exit Function
                 End If
 
                 ' A leading "-" marks the block as below ground; the rest is parsed the same way.
