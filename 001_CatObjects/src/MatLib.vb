@@ -593,6 +593,7 @@ ErrorHandler:
         Else
             MessageBox.Show("Falta: programar que hacer cuando hay menos de 4 puntos")
         End If
+        AjustaFuncionSegundoGrado = (Num_PuntosHomologos >= 4)
 
 
     End Function
@@ -671,6 +672,7 @@ ErrorHandler:
         ' or NaN rather than raising an error.
         a = (suma_Pesos * sumaXY - sumaY * sumaX) / (suma_Pesos * sumaX2 - sumaX * sumaX)
         B = (sumaY - a * sumaX) / suma_Pesos
+        AjustaFuncionLinealConPesos = True
 
     End Function
 
