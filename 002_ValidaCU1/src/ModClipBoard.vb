@@ -11,10 +11,10 @@ Module ModClipBoard
         Dim strCampos As String = ""
         Dim strValores As String = ""
         For i As Integer = 0 To recSetInvertido.Rows.Count - 1
-            ' A tab is added only once the line is non-empty, so empty leading names or values add
-            ' no tab.
-            If strCampos <> "" Then strCampos &= Convert.ToChar(9)
-            If strValores <> "" Then strValores &= Convert.ToChar(9)
+            ' A tab is added before every entry after the first, so empty names or values keep
+            ' their place.
+            If i > 0 Then strCampos &= Convert.ToChar(9)
+            If i > 0 Then strValores &= Convert.ToChar(9)
 
             Dim dRow As DataRow = recSetInvertido.Rows(i)
             strCampos &= dRow("Campo")
@@ -159,7 +159,7 @@ L0:
                 DatosDataTableAsText &= vbTab
 
             Next
-            DatosDataTableAsText.Remove(Len(DatosDataTableAsText) - 1, 1)
+            DatosDataTableAsText = DatosDataTableAsText.Remove(Len(DatosDataTableAsText) - 1, 1)
         Catch ex As Exception
             ShowError("Error en DatosDataTableAsText", ex, False)
         End Try
@@ -227,7 +227,7 @@ L0:
             CamposDataTableAsText &= vbTab
         Next
 
-        CamposDataTableAsText.Remove(Len(CamposDataTableAsText) - 1, 1)
+        CamposDataTableAsText = CamposDataTableAsText.Remove(Len(CamposDataTableAsText) - 1, 1)
     End Function
 
     Function TextTabAsDataTable(texto As String) As DataTable
@@ -404,6 +404,7 @@ L0:
             If CadenaCampos <> "" Then
                 ncampo = 0
                 PF2 = InStr(Posicion, CadenaCampos, Convert.ToChar(13))
+                If PF2 = 0 Then PF2 = Len(CadenaCampos) + 1
                 Pf1 = 1
                 CadF = Mid(CadenaCampos, Pf1, PF2 - Pf1)
 
@@ -453,7 +454,7 @@ L0:
                     If PF2 <> 0 Then
                         CadF = Mid(CadenaCampos, Pf1, PF2 - Pf1)
                     Else
-                        CadF = Mid(CadenaCampos, Pf1, Len(CadenaCampos) - Pf1)
+                        CadF = Mid(CadenaCampos, Pf1, Len(CadenaCampos) - Pf1 + 1)
                     End If
                     If Left(CadF, 1) = Convert.ToChar(10) Then CadF = Right(CadF, Len(CadF) - 1)
                     AddCamposTabla(TextAsDataTable, Convert.ToChar(9) & Convert.ToChar(9) & Convert.ToChar(9) & _
@@ -708,9 +709,11 @@ L0:
             Case " "
 
             Case "."
+                Return True
 
 
             Case "+"
+                Return True
 
 
             Case "-"
@@ -881,6 +884,7 @@ L0:
 
         Return dTable
 L0:
+        If sr IsNot Nothing Then sr.Close()
         Debug.Print("  -> Error al procesar test = " & Fichero)
         Return Nothing
 
