@@ -86,7 +86,7 @@ Partial Public Class Parcelario
 ApunteMis:
         ' Rounding leftovers go to the largest inner subparcel so the sum matches the parent
         ' exactly.
-        If SupParcelario <> 0 Then
+        If SupParcelario <> 0 AndAlso ObjetoMayor IsNot Nothing Then
             ObjetoMayor.Tag = ObjetoMayor.Tag + SupParcelario
         End If
 
