@@ -170,7 +170,7 @@ Partial Public Class Parcelario
                         If Val(entidadexp) > 999 Then
                             Motivo = "La entidad generadora del expediente no es correcta:" & entidadexp
                             ASC.Close()
-
+                            Exit Function
                         End If
                     End If
                 End If
@@ -385,7 +385,7 @@ Partial Public Class Parcelario
                         If Val(entidadexp) > 999 Then
                             Motivo = "La entidad generadora del expediente no es correcta:" & entidadexp
                             ASC.Close()
-
+                            Exit Function
                         End If
                     End If
                 End If
