@@ -192,7 +192,17 @@ Partial Public Class Parcelario
                 ' and then the loop ends.
                 While a = 1
                     ' Rescatamos todos los dangles hasta que ya no hay más
+                    nPartes = UBound(Partes)
+                    nPuntos = UBound(CoorX)
                     a = Tmf.GetDangle(ArrayModif, nPartes, nPuntos, Partes(0), CoorX(0), CoorY(0))
+                    If a = -3000 Then
+                        If nPartes > UBound(Partes) Then ReDim Partes(nPartes + 1)
+                        If nPuntos > UBound(CoorX) Then
+                            ReDim CoorX(nPuntos + 1)
+                            ReDim CoorY(nPuntos + 1)
+                        End If
+                        a = Tmf.GetDangle(ArrayModif, nPartes, nPuntos, Partes(0), CoorX(0), CoorY(0))
+                    End If
                     If a <> 0 Then
                         Dim TramoAceptado As Boolean = False
                         If a = 1 Then
@@ -537,7 +547,9 @@ Partial Public Class Parcelario
                                     If mvarTipoParcela = "U" Or mvarTipoParcela = "D" Then
                                         hijo1.Constru = "?"
                                     Else
+                                        hijo1.Tipo = declaresSDE.TiposObjetos.Subparcela
                                         hijo1.Subparcela = "   0"
+                                        hijo1.Constru = "   0"
                                     End If
                                     PuntoPg = hijo1.Centroide
                                     Dentro = mvarShape.IsPointIn(PuntoPg)
@@ -554,7 +566,9 @@ Partial Public Class Parcelario
                                     If mvarTipoParcela = "U" Or mvarTipoParcela = "D" Then
                                         hijo1.Constru = ref(ConstruccionConCentroideYEnviada)
                                     Else
+                                        If CodigoEsSubparcela(ref(ConstruccionConCentroideYEnviada)) Then hijo1.Tipo = declaresSDE.TiposObjetos.Subparcela
                                         hijo1.Subparcela = ref(ConstruccionConCentroideYEnviada)
+                                        hijo1.Constru = ref(ConstruccionConCentroideYEnviada)
                                     End If
                                     ref(ConstruccionConCentroideYEnviada) = ""
                                 End If
@@ -622,7 +636,17 @@ Partial Public Class Parcelario
                         ' first and last points of each open stretch not accepted.
                         While a = 1
                             ' Rescatamos todos los dangles hasta que ya no hay más
+                            nPartes = UBound(Partes)
+                            nPuntos = UBound(CoorX)
                             a = Tmf.GetDangle(ArrayModif, nPartes, nPuntos, Partes(0), CoorX(0), CoorY(0))
+                            If a = -3000 Then
+                                If nPartes > UBound(Partes) Then ReDim Partes(nPartes + 1)
+                                If nPuntos > UBound(CoorX) Then
+                                    ReDim CoorX(nPuntos + 1)
+                                    ReDim CoorY(nPuntos + 1)
+                                End If
+                                a = Tmf.GetDangle(ArrayModif, nPartes, nPuntos, Partes(0), CoorX(0), CoorY(0))
+                            End If
                             If a <> 0 Then
                                 Dim TramoAceptado As Boolean = False
                                 If a = 1 Then
