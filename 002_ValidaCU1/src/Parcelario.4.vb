@@ -243,7 +243,7 @@ Partial Public Class Parcelario
             End While
 
             If SHPParcela.Area = 0 Then
-                Motivo = "ERROR de programa: aparece el FXCC con superficie cero. Se corrige, pero es un error que hay que investigar!"
+                Motivo = Motivo & "ERROR de programa: aparece el FXCC con superficie cero. Es un error que hay que investigar!"
             End If
 
             SHPParcelaAsLine = GeomShapeLib.PoliAsLine(SHPParcela)
@@ -643,7 +643,7 @@ Partial Public Class Parcelario
                     UnCentroide = New CatObjects.Point ' Almacena el centroides que va buscando
                     UnCentroide.X = VectorX(IndP)
                     UnCentroide.Y = VectorY(IndP)
-                    If SHPParcela.IsPointIn(UnCentroide) Then Motivo = "Hay centroides sin recinto: " & VectorCodigo(IndP)
+                    If SHPParcela.IsPointIn(UnCentroide) Then Motivo = Motivo & " Hay centroides sin recinto: " & VectorCodigo(IndP)
                 End If
             Next IndP
 
@@ -679,13 +679,14 @@ Partial Public Class Parcelario
 
         Catch excep As Exception
             Motivo = "Error de programa en LeeFicheroDXF: " & excep.Message
-            ' The reader is otherwise closed only after the label pass, so it is closed here on
-            ' any exception.
+            ' The reader is closed here on any exception, and also in Finally on every exit.
             If Canv IsNot Nothing Then
                 Canv.Close()
                 Canv.Dispose()
             End If
             ExitCode_Renamed = False
+        Finally
+            If Canv IsNot Nothing Then Canv.Close()
         End Try
 
         Return ExitCode_Renamed
