@@ -49,7 +49,7 @@ Partial Public Class Parcelario
                         Case "VPD"
                             mvarVpd = .Rows(0).Item(Column.ColumnName)
                         Case "DELEGACIO"
-                            Dim varValor As String = .Rows(0).Item(Column.ColumnName)
+                            Dim varValor As String = IIf(Convert.IsDBNull(.Rows(0).Item(Column.ColumnName)), "", .Rows(0).Item(Column.ColumnName))
                             ' An empty string is stored as 0, and anything else must convert to an
                             ' integer.
                             If varValor = "" Then
@@ -59,7 +59,7 @@ Partial Public Class Parcelario
                             End If
                             mvarDelegacion = varValor
                         Case "MUNICIPIO"
-                            Dim varValor As String = .Rows(0).Item(Column.ColumnName)
+                            Dim varValor As String = IIf(Convert.IsDBNull(.Rows(0).Item(Column.ColumnName)), "", .Rows(0).Item(Column.ColumnName))
                             If varValor = "" Then
                                 varValor = 0
                             Else
