@@ -118,10 +118,10 @@ Partial Public Class Parcelario
                             DataRow(DataColumn)), 0, DataRow(DataColumn))
                     Case "PENDIENTE"
                         ' If rather than IIf, because IIf would evaluate Math.Round on a DBNull
-                        ' value and throw. Math.Round rounds halves to even, so 2.5 gives 2 and
-                        ' 3.5 gives 4.
+                        ' value and throw. Math.Round keeps two decimals and rounds halves to
+                        ' even.
                         mvarPendiente = If(System.DBNull.Value.Equals( _
-                            DataRow(DataColumn)), 0, Math.Round(DataRow(DataColumn)))
+                            DataRow(DataColumn)), 0, Math.Round(DataRow(DataColumn), 2))
                     Case "TEMATICO" : Tag = DataRow(DataColumn)
                 End Select
             Next
