@@ -140,6 +140,7 @@ Partial Public Class Parcelario
             DataRow("PCAT1") = Me.pCatastral1
             DataRow("PCAT2") = Me.pCatastral2
         End With
+        ActualizaDataRow = True
     End Function
     ''' <summary>
     ''' Returns the child pieces of a MASA or PARCELA. Any other table shows a message and returns
@@ -154,6 +155,7 @@ Partial Public Class Parcelario
         Dim BuscarMas As Boolean
         Dim Incluir As Boolean
         Dim capaParcelario As Capa
+        Dim Conectado As Boolean
         Try
             Dim SPH As String = ""
 
@@ -179,6 +181,7 @@ Partial Public Class Parcelario
                 End Select
 
                 G_Paquete.AseguraConexion()
+                Conectado = True
                 capaParcelario = G_Paquete.Capas("PARCELARIO")
                 FiltroLayer = "MAPA=" & mvarMapa
                 If Me.mvarVpd <> 0 Then FiltroLayer &= " AND VPD=" & Me.mvarVpd
@@ -284,11 +287,13 @@ Partial Public Class Parcelario
                     End If
                 End If
             End With
+            Conectado = False
             G_Paquete.LiberaConexion()
         Catch ex As Exception
             ' On an exception the error is shown, and the pieces gathered up to that point are
             ' still returned.
             ShowError("Parcelario.BuscarSubparcelas", Nothing, False)
+            If Conectado Then G_Paquete.LiberaConexion()
         End Try
     End Function
     Public Function SetParus(ByVal Parus As Integer)
