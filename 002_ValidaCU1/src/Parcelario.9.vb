@@ -106,6 +106,7 @@ Partial Public Class Parcelario
                         End If
                     End If
                 End If
+                PreP1 = PreP2
             Next
 
             Dim shapeLineaPrincipalPadre As CatObjects.Line
@@ -561,6 +562,9 @@ Partial Public Class Parcelario
 
                     If ParcelaHija IsNot Nothing Then ColI.Add(ParcelaHija, "", "")
 
+                ElseIf resB <> 0 Then
+                    motivo = "Error construyendo polígonos"
+                    Exit Function
                 End If
             Loop
 
@@ -581,7 +585,7 @@ Partial Public Class Parcelario
                         If ArrayPadreHija(i) IsNot Nothing Then
                             pcentro = ArrayPadreHija(i).Centroide
                             If ParcelaHija.shape.IsPointIn(pcentro) Then
-                                dist = shpoli.DistanceTo(pcentro)
+                                dist = ParcelaHija.shape.DistanceTo(pcentro)
                                 If dist < AreaInfimo Then AreaInfimo = dist : j = i
                             End If
                         End If
