@@ -60,7 +60,7 @@ Public Module ProjLib
     End Function
 
     Function FNACOS(ByVal con) As Double
-        FNACOS = Math.Atan(Math.Sqrt(1.0 - con * con) / con)
+        FNACOS = Math.Acos(con)
     End Function
 
     Function FNADJL(ByVal lon) As Double
@@ -126,7 +126,7 @@ Public Module ProjLib
         FNE4 = Math.Sqrt((1.0 + ECCENT) ^ (1.0 + ECCENT) * (1.0 - ECCENT) ^ (1.0 - ECCENT))
     End Function
 
-    Function FNPHI1(ByVal ECCENT As Double, ByVal qs As Double, ByVal ECODE As Integer) As Double
+    Function FNPHI1(ByVal ECCENT As Double, ByVal qs As Double, ByRef ECODE As Integer) As Double
         Const TOL = 0.0000001
         Const TOL1 = 0.0000000001
         Const N_ITER = 15
@@ -285,16 +285,16 @@ Public Module ProjLib
         Dim msg As String = ""
         Try
             SyncLock [shared] ' solo 1 hilo cada vez
-                If gridIgnIcc Is Nothing Then
+                If gridIgnIcc Is Nothing OrElse gridR2009 Is Nothing OrElse gridBalr Is Nothing Then
                     Dim Dirapp = dirName(System.Windows.Forms.Application.ExecutablePath)
                     If ExisteFichero(Dirapp & "\Mapas\IgnIcc2005.gsb") Then
-                        gridIgnIcc = New GSBRead(Dirapp & "\Mapas\IgnIcc2005.gsb")
+                        If gridIgnIcc Is Nothing Then gridIgnIcc = New GSBRead(Dirapp & "\Mapas\IgnIcc2005.gsb")
                     Else
                         msg = msg & vbCrLf & "No existe " & Dirapp & "\Mapas\IgnIcc2005.gsb"
                         Return False
                     End If
                     If ExisteFichero(Dirapp & "\Mapas\R2009V9.gsb") Then
-                        gridR2009 = New GSBRead(Dirapp & "\Mapas\R2009V9.gsb")
+                        If gridR2009 Is Nothing Then gridR2009 = New GSBRead(Dirapp & "\Mapas\R2009V9.gsb")
                     Else
                         msg = msg & vbCrLf & "No existe " & Dirapp & "\Mapas\R2009V9.gsb"
                         Return False
@@ -307,8 +307,8 @@ Public Module ProjLib
                     End If
 
                 Else
-                    ' Once gridIgnIcc exists the files are not checked again, only its Valido
-                    ' flag.
+                    ' Once all three grids exist the files are not checked again, only the
+                    ' Valido flag of gridIgnIcc.
                     If Not gridIgnIcc.Valido Then
                         Return False
                     End If
@@ -370,8 +370,8 @@ Public Module ProjLib
             Dim lonchange As Double, latchange As Double
             If gsbread(Elipsoide, lontorre, lattorre, lonchange, latchange) Then
                 If latchange <> 0 Then
-                    Dim sumalat As Double = lontorre - lonchange
-                    Dim sumalon As Double = lattorre - latchange
+                    Dim sumalat As Double = lattorre - latchange
+                    Dim sumalon As Double = lontorre - lonchange
                     If intentos = 1 Then
                         lontorre = lonRes + sumalon     'copiamos valores validados
                         lattorre = latRes + sumalat
