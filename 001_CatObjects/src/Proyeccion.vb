@@ -836,7 +836,7 @@ ErrorHandler:
                End If
 
                If (Math.Abs(phi) >= HALFPI) Then
-                  pResult.Y = Math.Sign(NS) * Math.Abs(HALFPI)
+                  pResult.Y = Math.Sign(Y) * Math.Abs(HALFPI)
                   pResult.X = LON0
                Else
                   sinphi = Math.Sin(phi)
@@ -1255,11 +1255,15 @@ ErrorHandler:
                   ' This message is shown whether or not conMensaje is set.
                   MessageBox.Show("Proyección epsg:" & Trim(iProye) & " no soportada")
                   Prj = Nothing
+                  PTYP = 0
+                  Return 2002
                End If
             Else
                If conMensaje Then
                   MessageBox.Show("La Proyección seleccionada = " & iProye & " no es válida")
                End If
+               PTYP = 0
+               Return 2002
             End If
       End Select
 
