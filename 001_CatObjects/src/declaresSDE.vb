@@ -43,7 +43,7 @@ Public Module declaresSDE
     Declare Function SE_connection_get_error_string Lib "sde91" ( _
                        ByVal connection As Integer, _
                        ByVal error_code As Integer, _
-                       ByVal error_string As String)
+                       ByVal error_string As String) As Integer
 
 
     ''' <summary>
@@ -419,7 +419,7 @@ Public Module declaresSDE
     Declare Function SE_stream_set_float Lib "sde91" _
                              (ByVal stream As Integer,
                               ByVal column As Short,
-                              ByRef val_float As Double) As Integer
+                              ByRef val_float As Single) As Integer
 
     Declare Function SE_stream_set_integer Lib "sde91" _
                              (ByVal stream As Integer,
