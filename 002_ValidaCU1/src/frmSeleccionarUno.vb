@@ -301,6 +301,8 @@ Public Class frmSeleccionarUno
             Else
                 dgvGrid.DataSource = dt
             End If
+            BloqueaGrid()
+            lblTotal.Text = dgvGrid.Rows.Count
         Catch ex As Exception
             ShowError("Text1.TextChanged", ex, True)
         End Try
@@ -362,7 +364,7 @@ Public Class frmSeleccionarUno
                 Dim Pcts(dtOrig.Rows.Count) As Double
 
                 Dim pctMax As Double = 0
-                For Fecha = 0 To dtOrig.Rows.Count - 1 Step 2
+                For Fecha = 0 To dtOrig.Rows.Count - 1
                     buscado = gh(Fecha)
                     'Calculamos la probabilidad de que las letras que buscamos estén en la cadena
                     Pcts(Fecha) = Len(buscado) - LevenshteinDistance(buscado, Texto)
