@@ -18,7 +18,7 @@ Partial Public Class frmVALCU1
                     "<td width='65%' align='left' bgcolor='#3366CC'>" & _
                         "<font color='FFFFFF' face='Verdana'><b><font size='4'>" & _
                             "Validaciones de FXCU1 - FIN y Cruce</font></b></font>" & _
-                        "<br><font size='2' color='FFFFFF face='Verdana'>Fecha:&nbsp;&nbsp;&nbsp;&nbsp; " & _
+                        "<br><font size='2' color='FFFFFF' face='Verdana'>Fecha:&nbsp;&nbsp;&nbsp;&nbsp; " & _
                             System.DateTime.Now.ToShortDateString & "</font></td><td width='34%' align='left' bgcolor='#3366CC' valign='top'>" & _
                             "<font color='#FFFFFF' face='Verdana' size='2'>Agencia Nacional de Fincas</font>" & _
                         "</td>" & _
@@ -69,7 +69,7 @@ Partial Public Class frmVALCU1
                 rutaCruce & "VistaResumen.htm'>Detalle de errores</a></font></td></tr>"
             Else
                 fichHTMLApertura = fichHTMLApertura & _
-                "<a href='" & rutaCruce & "\VistaResumen.htm'>Detalle de errores</a></font></td></tr>"
+                "<a href='" & rutaCruce & "VistaResumen.htm'>Detalle de errores</a></font></td></tr>"
             End If
 
             ' Each total adds one severity across FXCC, FIN and the cross-match. For example,
