@@ -133,23 +133,34 @@ Partial Public Class frmVALCU1
                                 rowsOrdenadoFXCU = textoErrFXCU1.Select("NOMBRE = '" & nombreBuscar & "' AND TEXTO like '" & "SUPPARCELA:*" & "'")
                                 ' Len - 11 drops "SUPPARCELA:". The areas are compared as whole
                                 ' numbers with no tolerance.
-                                Dim captionFXCU1_INT As Integer = modCadenas.Right(rowsOrdenadoFXCU(0).Item("TEXTO"), Len(rowsOrdenadoFXCU(0).Item("TEXTO")) - 11), captionFINN_INT As Integer
-                                captionFINN_INT = rowFincas.Item("SUPSOLAR")
+                                Dim captionFXCU1_INT As Integer, captionFINN_INT As Integer
                                 Dim difSup As Integer
-                                difSup = Math.Abs(captionFINN_INT - captionFXCU1_INT)
-                                If difSup <> 0 Then
-                                    cruceFXCU1FINN.insertaLinea(General.LEVEL_ERROR.LEVEL_WARNING, "Las superficies de parcela del FIN y el FXCC son diferentes en " & difSup & " m2", captionFinca)
+                                If rowsOrdenadoFXCU.Length <> 0 Then
+                                    captionFXCU1_INT = modCadenas.Right(rowsOrdenadoFXCU(0).Item("TEXTO"), Len(rowsOrdenadoFXCU(0).Item("TEXTO")) - 11)
+                                    captionFINN_INT = rowFincas.Item("SUPSOLAR")
+                                    difSup = Math.Abs(captionFINN_INT - captionFXCU1_INT)
+                                    If difSup <> 0 Then
+                                        cruceFXCU1FINN.insertaLinea(General.LEVEL_ERROR.LEVEL_WARNING, "Las superficies de parcela del FIN y el FXCC son diferentes en " & difSup & " m2", captionFinca)
+                                        cruzado = False
+                                    End If
+                                Else
+                                    cruceFXCU1FINN.insertaLinea(General.LEVEL_ERROR.LEVEL_WARNING, "El FXCC no tiene superficie de parcela.", captionFinca)
                                     cruzado = False
                                 End If
 
                                 rowsOrdenadoFXCU = textoErrFXCU1.Select("NOMBRE = '" & nombreBuscar & "' AND TEXTO like '" & "SUPTOTAL:*" & "'")
                                 ' Len - 9 drops "SUPTOTAL:", and Left keeps the next 7 characters.
                                 ' Example: "SUPTOTAL:0001234" gives 1234.
-                                captionFXCU1_INT = modCadenas.Left(modCadenas.Right(rowsOrdenadoFXCU(0).Item("TEXTO"), Len(rowsOrdenadoFXCU(0).Item("TEXTO")) - 9), 7)
-                                captionFINN_INT = CLng(rowFincas.Item("SUPCONSTRUTOTAL"))
-                                difSup = Math.Abs(captionFINN_INT - captionFXCU1_INT)
-                                If difSup <> 0 Then
-                                    cruceFXCU1FINN.insertaLinea(General.LEVEL_ERROR.LEVEL_WARNING, "Las superficies construidas del FIN y el FXCC son diferentes en " & difSup & " m2", captionFinca)
+                                If rowsOrdenadoFXCU.Length <> 0 Then
+                                    captionFXCU1_INT = modCadenas.Left(modCadenas.Right(rowsOrdenadoFXCU(0).Item("TEXTO"), Len(rowsOrdenadoFXCU(0).Item("TEXTO")) - 9), 7)
+                                    captionFINN_INT = CLng(rowFincas.Item("SUPCONSTRUTOTAL"))
+                                    difSup = Math.Abs(captionFINN_INT - captionFXCU1_INT)
+                                    If difSup <> 0 Then
+                                        cruceFXCU1FINN.insertaLinea(General.LEVEL_ERROR.LEVEL_WARNING, "Las superficies construidas del FIN y el FXCC son diferentes en " & difSup & " m2", captionFinca)
+                                        cruzado = False
+                                    End If
+                                Else
+                                    cruceFXCU1FINN.insertaLinea(General.LEVEL_ERROR.LEVEL_WARNING, "El FXCC no tiene superficie construida total.", captionFinca)
                                     cruzado = False
                                 End If
 
@@ -360,9 +371,11 @@ Partial Public Class frmVALCU1
             ' rutaTemp must end with a backslash for the report folder path to be valid.
             cruceFXCU1FINN.getRutaInforme = rutaTemp & "CRUCE\"
             cruceFXCU1FINN.generarInforme(txtFicheroFINN.Text, "Cruce FXCU1/FIN", Nothing)
-            frmPaciencia.Dispose()
+            realizarCruceFXCU1FINN = True
         Catch ex As Exception
             ShowError("realizarCruceFXCU1FINN", ex, False)
+        Finally
+            frmPaciencia.Dispose()
         End Try
     End Function
 
