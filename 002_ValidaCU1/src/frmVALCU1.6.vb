@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Collections.Generic
 Imports CatObjects
 Imports CatObjects.General
 Imports CatObjects.General.Excel
@@ -36,6 +37,8 @@ Partial Public Class frmVALCU1
             Dim rsLocales() As DataRow
             Dim Pos As Integer, i As Integer
             Dim trobat As Boolean, EscCruce As Boolean
+            Dim escOrig As Boolean = escIguales
+            Dim usados As New List(Of DataRow)
 
             rsLocales = rsLocalesSemilla.Select("PLANTA='" & Planta & "'")
             For i = 0 To rsLocales.Length - 1
@@ -46,9 +49,9 @@ Partial Public Class frmVALCU1
                 ' Rows for which esComun is true are not crossed here; the loop after this one
                 ' logs them as OK, in the table only, not in swTXT.
                 If Not esComun(rsLocales(i)) Then
-                    ' escIguales is never reset inside the loop, so once one seed row is AAL on
-                    ' stair T, or AAP on stair G or A, stairs are ignored for this row and every
-                    ' later row of the floor.
+                    ' escIguales is restored for each seed row, so a seed row that is AAL on
+                    ' stair T, or AAP on stair G or A, ignores stairs for that row only.
+                    escIguales = escOrig
                     If rsLocales(i).Item("Destino") = "AAL" And (Trim(rsLocales(i).Item("escalera")) = "T") And escIguales Then
                         escIguales = False
                     End If
@@ -60,10 +63,10 @@ Partial Public Class frmVALCU1
                     EscCruce = escIguales
 
                     ' The target table is not filtered by floor, so the Planta test in each branch
-                    ' does that. Matched target rows are not marked, so two equal seed rows both
-                    ' match the same target row.
+                    ' does that. Matched target rows are kept in usados, so two equal seed rows
+                    ' cannot match the same target row.
                     For Each rw As DataRow In rsLocalesDestino.Rows
-                        If Not trobat Then
+                        If Not trobat AndAlso Not usados.Contains(rw) Then
                             If rw.Item("Destino") = "AAL" And Trim(rw.Item("escalera")) = "T" And escIguales Then
                                 EscCruce = False
                             End If
@@ -91,6 +94,7 @@ Partial Public Class frmVALCU1
                             End If
                             ' EscCruce is reset for each target row, so the stair exception of one
                             ' target row does not carry over to the next.
+                            If trobat Then usados.Add(rw)
                             EscCruce = escIguales
                         End If
                     Next
@@ -139,7 +143,7 @@ Partial Public Class frmVALCU1
 
 
             If rsLocalesSemilla.Rows.Count > 0 Then
-                For Each rw As DataRow In rsLocalesSemilla.Rows
+                For Each rw As DataRow In rsLocales
                     If esComun(rw) Then
                         dtFileXLS.Rows.Add()
                         Pos = dtFileXLS.Rows.Count - 1
