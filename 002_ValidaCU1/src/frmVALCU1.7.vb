@@ -99,11 +99,11 @@ Partial Public Class frmVALCU1
                     RsDestinos = modRutinasOracle.ejecutaQuery("SELECT DESTINO, DEN_SIMBOLO, DENOMINACION FROM DESTINO", G_Paquete.ODBCAlfaConnector(), 0, False)
                     G_rsUsos = New DataTable
                     With G_rsUsos
-                        ' MaxLength is enforced on assignment. A DENOMINACION longer than 20
-                        ' characters throws, and the Catch skips the rest of the load.
+                        ' MaxLength is enforced on assignment. DESC has no length limit, so a
+                        ' DENOMINACION of any length is loaded whole.
                         .Columns.Add("DESTINO", Type.GetType("System.String")).MaxLength = 3
                         .Columns.Add("SIMBOL", Type.GetType("System.String")).MaxLength = 20
-                        .Columns.Add("DESC", Type.GetType("System.String")).MaxLength = 20
+                        .Columns.Add("DESC", Type.GetType("System.String")).MaxLength = -1
                     End With
                     For Each rss As DataRow In RsDestinos.Rows
                         G_rsUsos.Rows.Add()
