@@ -147,7 +147,7 @@ Public Module libFXCU1
                 'dd/mm/aaaa
                 dd = Val(Left(FechaReferenciaRevision, 2))
                 mm = Val(Mid(FechaReferenciaRevision, 4, 2))
-                aa = Val(Mid(FechaReferenciaRevision, 7, 2))
+                aa = Val(Mid(FechaReferenciaRevision, 7, 4))
             Else
                 If Mid(FechaReferenciaRevision, 5, 2) = "20" Then
                     'mmddaaaaa 
@@ -204,6 +204,7 @@ Public Module libFXCU1
             ' A count above 100 is rejected as a format error and returns Nothing.
             If intNumeroPlantasSignificativas > 100 Then
                 Motivo = "Hay más de 100 plantas significativas (" & intNumeroPlantasSignificativas & "). Seguramente hay un error de formato."
+                sr.Close()
                 Exit Function
             End If
             ' Index 0 is never used; groups run from 1 to the declared count, as do their
@@ -262,6 +263,7 @@ Public Module libFXCU1
                 ' A tuple count above 2500 is rejected as a format error before any tuple is read.
                 If intNumeroTuplas > 2500 Then
                     Motivo = "Hay más de 750 usos diferentes (" & intNumeroTuplas & "). Seguramente hay un error de formato."
+                    sr.Close()
                     Exit Function
                 End If
 
@@ -965,17 +967,17 @@ error_Renamed:
         tipo = Left(tipo, 3)
 
         ' Each letter family is collapsed to one letter so the Select below can match it. COM,
-        ' KPS, PTO, POR and TZA keep their three letters. V, A, M and R are not collapsed, so a
+        ' ESC, KPS, PTO, POR, TZA and YSP keep their three letters. V, A, M and R are not collapsed, so a
         ' longer code such as "VIV" reaches Case Else, which also gives "vivienda".
         If Left(tipo, 1) = "C" And tipo <> "COM" Then tipo = "C"
-        If Left(tipo, 1) = "E" Then tipo = "E"
+        If Left(tipo, 1) = "E" And tipo <> "ESC" Then tipo = "E"
         If Left(tipo, 1) = "G" Then tipo = "G"
         If Left(tipo, 1) = "I" Then tipo = "I"
         If Left(tipo, 1) = "K" And tipo <> "KPS" Then tipo = "K"
         If Left(tipo, 1) = "O" Then tipo = "O"
         If Left(tipo, 1) = "P" And tipo <> "PTO" And tipo <> "POR" Then tipo = "P"
         If Left(tipo, 1) = "T" And tipo <> "TZA" Then tipo = "T"
-        If Left(tipo, 1) = "Y" Then tipo = "Y"
+        If Left(tipo, 1) = "Y" And tipo <> "YSP" Then tipo = "Y"
 
         pintaSuelo = True
         pintaTecho = True
@@ -1359,7 +1361,7 @@ error_Renamed:
                 If Left(NumPlanInv2, 3) = "PTO" Or NumPlanInv2 = "HUE" Then Continue For
 
                 Superficie = Superficie + MiVal(sSuperficie) * MiVal(PlantaSignificativa(i))
-                If InStr(sSuperficie, ".") <> 0 And Len(sSuperficie) > 7 Then
+                If InStr(sSuperficie, ".") = 0 And Len(sSuperficie) > 7 Then
                     sSuperficie = Left(sSuperficie, 7) & "." & Right(sSuperficie, Len(sSuperficie) - 7)
                 End If
                 SupPlanta(i) = SupPlanta(i) + Val(sSuperficie)
@@ -1833,9 +1835,9 @@ error_Renamed:
 
         If formato <> "GML" Then
             ' On failure the function leaves here without writing the closing tags.
-            If Not salvarKML(MatrizPlantaS, swFile, KMLHelmert, plantasBajo, plantasRealesSalvadas) Then Exit Function
+            If Not salvarKML(MatrizPlantaS, swFile, KMLHelmert, plantasBajo, plantasRealesSalvadas) Then swFile.Close() : Exit Function
         Else
-            If Not salvarGML(MatrizPlantaS, swFile, modFileSystem.NoExten(NombreFicheroDXF), Left(FXgerencia, 2), plantasBajo, plantasRealesSalvadas) Then Exit Function
+            If Not salvarGML(MatrizPlantaS, swFile, modFileSystem.NoExten(NombreFicheroDXF), Left(FXgerencia, 2), plantasBajo, plantasRealesSalvadas) Then swFile.Close() : Exit Function
         End If
         'cerramos el archivo sea cual sea
         If formato <> "GML" Then
@@ -1858,6 +1860,8 @@ error_Renamed:
         Exit Function
 
 errror:
+        If srg IsNot Nothing Then srg.Close()
+        If srAsc IsNot Nothing Then srAsc.Close()
     End Function
 
     ''' <summary>
@@ -2065,7 +2069,7 @@ errror:
         swFile.WriteLine("      <color>af7d7d7d</color>")
         swFile.WriteLine("    </LineStyle>")
         swFile.WriteLine("    <PolyStyle>")
-        swFile.WriteLine("    <color>afe7d7d7d</color>")
+        swFile.WriteLine("    <color>af7d7d7d</color>")
         swFile.WriteLine("    </PolyStyle>")
         swFile.WriteLine("</Style>")
 
@@ -2298,7 +2302,7 @@ error_Renamed:
                         swFile.WriteLine("      <Placemark>")
                         swFile.WriteLine("         <name>" & atributo & "</name>")
                         swFile.WriteLine("         <description>" & dameTipoLocal(atributo) & " - Sup: " & filas(i)("Superficie") & "</description>")
-                        swFile.WriteLine("         <styleUrl>" & est & "</styleUrl>")
+                        swFile.WriteLine("         <styleUrl>#" & est & "</styleUrl>")
                         swFile.WriteLine("         <GeometryCollection>")
 
                     End If
@@ -2639,7 +2643,7 @@ error_Renamed:
             MatrizLineas = New DataTable
             MatrizTexto = New DataTable
             MatrizLocales = New DataTable
-            rellenaRecordset(MatrizLineas, MatrizTexto, MatrizLocales, EntradaFXCU1)
+            If Not rellenaRecordset(MatrizLineas, MatrizTexto, MatrizLocales, EntradaFXCU1) Then MatrizLineas = Nothing
             '_______________________________________________________________________
             If MatrizLineas Is Nothing OrElse MatrizTexto Is Nothing OrElse MatrizLocales Is Nothing Then
                 Motivo = "No se ha podido leer el fichero DXF"
@@ -2713,7 +2717,7 @@ error_Renamed:
                 crearAsc = False
                 Exit Function
             End If
-            srOrg = New StreamReader(dirOrg)
+            srOrg = New StreamReader(dirOrg, Encoding.GetEncoding(1252))
 
             'escribimos el asc
             srAsc = New StreamWriter(dirDst, False, Encoding.GetEncoding(1252))
@@ -2786,7 +2790,7 @@ error_Renamed:
                 srAsc.WriteLine(TextoCajonTP)
                 'Numero de filas
 
-                Dim numeroFilas As Integer = MatrizLocales.Rows.Count
+                Dim numeroFilas As Integer = aChequeoSuperficie.Length
 
                 srAsc.WriteLine(numeroFilas.ToString.PadLeft(2, "0"c))
 
@@ -3019,11 +3023,13 @@ error_Renamed:
                 cResultado = CStr(-0.000001)
 
                 'buscamos por x
-                For Each rowTexto As DataRow In MatrizTextoS.Rows
-                    If rowTexto("X") >= X - 0.05 Then Exit For
+                Dim u As Integer
+                For u = 0 To MatrizTextoS.Rows.Count - 1
+                    If MatrizTextoS.Rows(u)("X") >= X - 0.05 Then Exit For
                 Next
-                ' This scan starts at the first row and stops at the first text past X + 0.05.
-                For Each rowTexto As DataRow In MatrizTextoS.Rows
+                ' This scan starts where the first one stopped and stops at the first text past X + 0.05.
+                For u = u To MatrizTextoS.Rows.Count - 1
+                    Dim rowTexto As DataRow = MatrizTextoS.Rows(u)
                     If rowTexto("X") > X + 0.05 Then Exit For
                     UsoLocal = CStr(rowTexto("TIPO"))
                     If UsoLocal = "AS" And rowTexto("PLANTA") = PlantaLocal Then
