@@ -48,11 +48,11 @@ Public Module modCadenas
         If (TypeOf shape Is CatObjects.Point) Or (TypeOf shape Is CatObjects.Points) Then
             ' Es punto o multipoint
             If TypeOf shape Is CatObjects.Point Then
-                Return "POINT (" & shape.X & " " & shape.Y & ")"
+                Return "POINT (" & CStr(shape.X).Replace(",", ".") & " " & CStr(shape.Y).Replace(",", ".") & ")"
             Else
                 ' A collection holding a single point is written as POINT, not MULTIPOINT.
                 If shape.Count = 1 Then
-                    Return "POINT (" & shape(0).X & " " & shape(0).Y & ")"
+                    Return "POINT (" & CStr(shape(0).X).Replace(",", ".") & " " & CStr(shape(0).Y).Replace(",", ".") & ")"
                 End If
                 Return "MULTIPOINT " & PartToText(shape, False)
             End If
@@ -66,6 +66,7 @@ Public Module modCadenas
                 ifPoligono = False
             End If
             For Each oPart In shape.parts
+                If Right(aNewText, 1) = ")" Then aNewText = aNewText & " , "
                 aNewText = aNewText & PartToText((oPart), ifPoligono)
             Next
         End If
@@ -516,7 +517,7 @@ salir:
                     ' The digit counts as a code only when the character two places back is the
                     ' first character of a line break, so it sits right after CR LF, and when it
                     ' isn't followed by "." as in a numbered list.
-                    If Asc(System.Environment.NewLine) = Asc(Mid(Motivo, i - 2, 2)) And Mid(Motivo, i + 1, 1) <> "." Then
+                    If i > 2 AndAlso Asc(System.Environment.NewLine) = Asc(Mid(Motivo, i - 2, 2)) And Mid(Motivo, i + 1, 1) <> "." Then
                         esError = True
                     End If
                 Else
@@ -722,11 +723,12 @@ salir:
                     Exit Function
                 End If
                 Dim lastPar As Integer
-                ' Every "(" starts a part that runs up to the first ")" at or after it.
+                ' Each part runs from the innermost "(" up to the first ")" after it.
                 Do While nextPar <> 0
                     lastPar = InStr(nextPar, Text, ")")
+                    nextPar = Text.LastIndexOf("("c, lastPar - 1) + 1
                     TextToShape.Parts.Add(TextToPart(Mid(Text, nextPar, lastPar - nextPar + 1)))
-                    nextPar = InStr(nextPar + 1, Text, "(")
+                    nextPar = InStr(lastPar + 1, Text, "(")
                 Loop
             End If
         Catch
@@ -748,7 +750,7 @@ salir:
         init = 1
         nextComa = InStr(1, Text, ",")
         Do While nextComa <> 0
-            apartTexto = Mid(Text, init, nextComa - 1 - init)
+            apartTexto = Mid(Text, init, nextComa - init)
             TextToPart.Add(TextToPoint(apartTexto), "")
             init = nextComa + 1
             nextComa = InStr(nextComa + 1, Text, ",")
