@@ -145,7 +145,7 @@ Module modCatObjects
                     puntoCentral.X = X(P)
                     puntoCentral.Y = Y(P)
 
-                    If (P = 0) Then
+                    If (P = Pi) Then
 
 
                         Puntoanterior.X = X(Ps)
@@ -860,19 +860,19 @@ Module modCatObjects
 
             For Puntos = 0 To NumPuntos1 - 1
                 If Tolerancia < X1(Puntos) Then
-                    Tolerancia = X1(1)
+                    Tolerancia = X1(Puntos)
                 End If
                 If Tolerancia < Y1(Puntos) Then
-                    Tolerancia = Y1(1)
+                    Tolerancia = Y1(Puntos)
                 End If
             Next Puntos
 
             For Puntos = 0 To NumPuntos2 - 1
                 If Tolerancia < X2(Puntos) Then
-                    Tolerancia = X2(1)
+                    Tolerancia = X2(Puntos)
                 End If
                 If Tolerancia < Y2(Puntos) Then
-                    Tolerancia = Y2(1)
+                    Tolerancia = Y2(Puntos)
                 End If
             Next Puntos
             ' The value is divided by 1e10 and then cut after its first nonzero decimal digit. For
