@@ -62,7 +62,7 @@ Public Class dBASEField
                         ' ToString follows the current culture, which may use a comma as decimal
                         ' separator, while the field text needs a dot. Example: 3.456 with
                         ' FieldDec 2 and length 8 ends as "    3.46" after the alignment below.
-                        mValue = Replace(CDbl(Value).ToString(Formato), ",", ".", 0, 0, 0)
+                        mValue = Replace(CDbl(Value).ToString(Formato), ",", ".", 1, -1, 0)
                     End If
                 ElseIf FieldType = "L" Then
                     If CBool(Value) = True Then
@@ -176,7 +176,7 @@ Public Class FicheroDBASE
                     ' already being the final count.
                     If nRecordsInicial <> NumRecords Or NumRecords = 0 Then
                         MoveToBottom()
-                        writer.Write(&H1A)
+                        writer.Write(CByte(&H1A))
                         stream.Position = 4
                         writer.Write(NumRecords)
                     End If
@@ -212,7 +212,7 @@ Public Class FicheroDBASE
         'escribe la informacion del numero de registros
         If nRecordsInicial <> NumRecords Then
             MoveToBottom()
-            writer.Write(&H1A)
+            writer.Write(CByte(&H1A))
             stream.Position = 4
             writer.Write(NumRecords)
 
@@ -229,6 +229,7 @@ Public Class FicheroDBASE
         ' propagate, and ifOpen is set even when the header fails to parse.
         stream = New FileStream(NombreFichero, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
         reader = New BinaryReader(stream)
+        RegLeido = 0
 
 
         If ReadHeader() Then
@@ -251,7 +252,10 @@ Public Class FicheroDBASE
 
             NumRecords = 0
             nRecordsInicial = 0
-            WriteHeader()
+            If Not WriteHeader() Then
+                stream.Close()
+                Return False
+            End If
             Encoder = Encoding.GetEncoding(1252)
 
             AbrirFicheroEscritura = True
@@ -275,7 +279,7 @@ Public Class FicheroDBASE
             reader = New BinaryReader(stream)
             writer = New BinaryWriter(stream)
             AbrirFicheroAppend = ReadHeader()
-            EncoderWrite = Encoding.GetEncoding(1252)
+            EncoderWrite = If(AbrirFicheroAppend, Encoder, Encoding.GetEncoding(1252))
             ' Baseline for deciding on close whether the header count must be rewritten.
             nRecordsInicial = NumRecords
             If MoveToBottom() = False Then
@@ -490,8 +494,9 @@ error_:
             Dim mBuffer() As Byte
 
             Dim length As Integer = 0
-            ' At end of stream this returns Nothing, which the Boolean result turns into False.
-            If reader.PeekChar() = -1 Then Return Nothing
+            ' At end of stream or at the 0x1A end marker this returns Nothing, which the Boolean
+            ' result turns into False.
+            If reader.PeekChar() = -1 OrElse reader.PeekChar() = &H1A Then Return Nothing
             Marca = reader.ReadChar()
             If Marca = "*" Then
                 Borrado = True
@@ -636,7 +641,7 @@ error_:
                     value = Left(value, field.Fieldlen)
                 End If
 
-                ' Windows-1252 is single-byte, so the padded string yields exactly Fieldlen bytes
+                ' The code page (1252 or 850) is single-byte, so the padded string yields exactly Fieldlen bytes
                 ' and the record keeps its width.
                 Dim buffer() As Byte = EncoderWrite.GetBytes(value)
                 writer.Write(buffer)
