@@ -129,7 +129,7 @@ Public Module modFileSystem
 
     'Estos API se usan presuntamente para conectar con una ruta
     Private Declare Function WNetAddConnection2 Lib "mpr.dll" Alias "WNetAddConnection2A" (ByVal lpNetResource As NETRESOURCE, ByVal lpPassword As String, ByVal lpUserName As String, ByVal dwFlags As Integer) As Integer
-    Private Declare Function GetUserName Lib "advapi32.dll" Alias "GetUserNameA" (ByVal lpBuffer As String, ByVal nSize As Integer) As Integer
+    Private Declare Function GetUserName Lib "advapi32.dll" Alias "GetUserNameA" (ByVal lpBuffer As String, ByRef nSize As Integer) As Integer
     Private Declare Function GetVersionEx Lib "kernel32" Alias "GetVersionExA" (ByRef lpVersionInformation As OSVERSIONINFO) As Integer
 
     Private Declare Function FindExecutable Lib "shell32" Alias "FindExecutableA" (ByVal lpFile As String, ByVal lpDirectory As String, ByVal sResult As String) As Long
@@ -459,7 +459,6 @@ ErrorHandler:
                             IO.File.Delete(FileViejo)
                             BorraFichero = True
                         Catch exUnauthorized2 As Exception
-                            IO.File.Delete(FileViejo)
                             Motivo = exUnauthorized2.Message
                         End Try
                     End If
@@ -491,7 +490,7 @@ ErrorHandler:
                     Catch RenameEx As System.IO.IOException
                         Dim MySaveFileDialog As New SaveFileDialog()
                         MySaveFileDialog.FileName = FileNuevo
-                        MySaveFileDialog.ShowDialog()
+                        If MySaveFileDialog.ShowDialog() <> DialogResult.OK Then Return False
                         FileNuevo = MySaveFileDialog.FileName
                         My.Computer.FileSystem.MoveFile(FileViejo, FileNuevo, True)
                     Catch ex As Exception
@@ -735,7 +734,7 @@ ErrorHandler:
 
         Try
             Toright7 = LCase(Left(Url, 7))
-            If Toright7 <> "http://" Then
+            If Toright7 <> "http://" AndAlso LCase(Left(Url, 8)) <> "https://" Then
                 Url = "http://" & Url
             End If
             ret = InternetCheckConnection(Url, 1, 0)
@@ -800,6 +799,7 @@ ErrorHandler:
             sReader2.Close()
             sReader2.Dispose()
         Catch ex As Exception
+            If sReader1 IsNot Nothing Then sReader1.Dispose()
             Return False
         End Try
 
@@ -956,7 +956,7 @@ ErrorHandler:
                     Catch RenameEx As System.IO.IOException
                         Dim MySaveFileDialog As New SaveFileDialog()
                         MySaveFileDialog.FileName = FileNuevo
-                        MySaveFileDialog.ShowDialog()
+                        If MySaveFileDialog.ShowDialog() <> DialogResult.OK Then Return False
                         FileNuevo = MySaveFileDialog.FileName
                         My.Computer.FileSystem.CopyFile(FileViejo, FileNuevo, True)
                     Catch ex As Exception
@@ -1262,9 +1262,9 @@ ErrorHandler:
             If System.IO.File.Exists(FileIn) Then
                 Dim FS As IO.FileStream = New IO.FileStream(FileIn, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
                 FS.Position = 0
-                ' The array has Length + 1 elements, so the returned bytes end with an extra zero.
+                ' The array has exactly Length elements.
                 ' The temp file is deleted after reading.
-                Dim Bytes(CInt(FS.Length)) As Byte
+                Dim Bytes(CInt(FS.Length) - 1) As Byte
                 FS.Read(Bytes, 0, CInt(FS.Length))
                 FS.Close()
                 FS.Dispose()
@@ -1279,7 +1279,7 @@ ErrorHandler:
             If DescargaFicheroIE(Url, FileTempIE) Then
                 Dim FS As IO.FileStream = New IO.FileStream(FileTempIE, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
                 FS.Position = 0
-                Dim tv(CInt(FS.Length)) As Byte
+                Dim tv(CInt(FS.Length) - 1) As Byte
                 FS.Read(tv, 0, CInt(FS.Length))
                 FS.Close()
                 FS.Dispose()
@@ -1441,9 +1441,11 @@ ErrorHandler:
 
             ' Copying into a new Bitmap detaches the result from ImageStream. An image from
             ' Image.FromStream needs its stream open for its whole lifetime.
-            Dim DialogBoxImage As New Bitmap(Image.FromStream(ImageStream))
-            Motivo = ""
-            Return DialogBoxImage
+            Using SourceImage As Image = Image.FromStream(ImageStream)
+                Dim DialogBoxImage As New Bitmap(SourceImage)
+                Motivo = ""
+                Return DialogBoxImage
+            End Using
         Catch ex As Exception
             Motivo = "No se han podido encontrar datos en el servicio WMS"
             Return Nothing
@@ -1496,7 +1498,7 @@ ErrorHandler:
             WebReq.Headers.Add("SOAPAction", Url)
 
             If postData <> "" Then
-                WebReq.ContentLength = postData.Length
+                WebReq.ContentLength = System.Text.Encoding.UTF8.GetByteCount(postData)
             End If
 
             WebReq.Method = method
@@ -1522,6 +1524,8 @@ ErrorHandler:
                 ' After CopyTo, the returned MemoryStream has Position at its end. ToArray reads
                 ' it all, but a caller that calls Read must rewind first.
                 sResponse.CopyTo(strmRet)
+                sResponse.Close()
+                client.Dispose()
 
                 Return strmRet
 
