@@ -632,10 +632,11 @@ fin:
     Private pcat2t As String
     Private prefijot As String
     Private queryt As String
+    Private aapont As Integer
     ''' <summary>
     ''' Builds one OR list of street sections taken from both the parcel's soil rows and its
     ''' construction units. A section present in both appears twice, which the OR tolerates.
-    ''' AAPonencia is written into every condition, yet the cache key leaves it out.
+    ''' AAPonencia is written into every condition and is part of the cache key.
     ''' </summary>
     Public Function QueryTramo(ByVal Delegacion As Integer, _
                                           ByVal Municipio As Integer, _
@@ -644,7 +645,7 @@ fin:
                                           Optional ByVal host As String = "?", _
                                           Optional ByVal Prefijo As String = "") As String
         On Error GoTo fin
-        If Delegacion = delet And Municipio = munict And pCatastral1 = pcat1t And pCatastral2 = pcat2t And Prefijo = prefijot Then
+        If Delegacion = delet And Municipio = munict And pCatastral1 = pcat1t And pCatastral2 = pcat2t And Prefijo = prefijot And AAPonencia = aapont Then
             Return queryt
         End If
         If host = "?" Then
@@ -665,7 +666,7 @@ fin:
         End With
 
         'Tambien cogemos lo tramos de las contrucciones en ds, cuyo xnorma <> que el de las parcelas
-        Instruccion = QueryUnidad_Const(Delegacion, Municipio, pCatastral1, pCatastral2, host)
+        Instruccion = QueryUnidad_Const(Delegacion, Municipio, pCatastral1, pCatastral2, host, Prefijo)
         RegTemp = ejecutaQuery(Instruccion, G_Paquete.ODBCAlfaConnector, 0, False)
         With RegTemp
             For Each dr As DataRow In .Rows
@@ -690,6 +691,7 @@ fin:
         pcat2t = pCatastral2
         prefijot = Prefijo
         queryt = QueryTramo
+        aapont = AAPonencia
         Exit Function
 fin:
         QueryTramo = ""
@@ -889,10 +891,10 @@ fin:
             ' An impossible month or day makes DateTime throw, which jumps to fin and returns an
             ' empty string.
             Dim Fecha As New DateTime(nAno, nMes, nDia)
-            ' CStr renders the date in the current culture's short date format, so the literal
-            ' that reaches SQL depends on the machine's regional settings.
-            FechaBusqueda = CStr(Fecha)
-            Instruccion = Instruccion & " and a.desde <='" & TextoSQL(FechaBusqueda) & "' and (a.desdeh >'" & TextoSQL(FechaBusqueda) & "' or a.desdeh is null)"
+            ' The date is written as yyyymmdd and read with an explicit to_date format, so the
+            ' literal that reaches SQL does not depend on regional or session settings.
+            FechaBusqueda = Fecha.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
+            Instruccion = Instruccion & " and a.desde <=to_date('" & TextoSQL(FechaBusqueda) & "','YYYYMMDD') and (a.desdeh >to_date('" & TextoSQL(FechaBusqueda) & "','YYYYMMDD') or a.desdeh is null)"
         End If
         Return Instruccion
 fin:
@@ -1055,7 +1057,8 @@ fin:
                 ' Bajamos el numero para quitar los repetidos
                 ' Buscamos de abajo hacia arriba para borrar adecuadamente
                 For i As Integer = MapasLocal.Rows.Count - 1 To 1 Step -1
-                    If CDbl(MapasLocal.Rows(i)("Delegacio")) = CDbl(MapasLocal.Rows(i - 1)("Delegacio")) _
+                    If MapasLocal.Rows(i)("Mapa").Equals(MapasLocal.Rows(i - 1)("Mapa")) _
+                    And CDbl(MapasLocal.Rows(i)("Delegacio")) = CDbl(MapasLocal.Rows(i - 1)("Delegacio")) _
                     And CDbl(MapasLocal.Rows(i)("Municipio")) = CDbl(MapasLocal.Rows(i - 1)("Municipio")) Then
                         MapasLocal.Rows(i).Delete()
                     End If
@@ -1249,7 +1252,7 @@ fin:
                 Exit Function
             End If
             If General.IsNull(RegTemp.Rows(0)("CODENTGER")) Then
-                autsgps = "N"
+                autsgps = "S"
                 EsUsuarioSELDELIA = True
                 Exit Function
             End If
@@ -1278,7 +1281,7 @@ fin:
             Dim Comando As CatObjects.ComandoOracle
             Comando = New CatObjects.ComandoOracle
             Comando.CommandText = "select count(*) from cfinca " & _
-                                  "where Modificacion < to_date('01/01/2010') " & _
+                                  "where Modificacion < to_date('01/01/2010','DD/MM/YYYY') " & _
                                   " AND delegacion=:DELE " & _
                                   " AND municipio=:MUNI " & _
                                   " AND pcatastral1=:PCAT1 " & _
@@ -1305,6 +1308,7 @@ fin:
     ''' default False.
     ''' </summary>
     Public Function ValidarGeometria(ByVal Poligono As CatObjects.Polygon) As Boolean
+        Dim DReader As OracleDataReader = Nothing
         Try
             Dim Comando As OracleCommand
             Comando = New OracleCommand
@@ -1332,7 +1336,6 @@ fin:
             ' they come from the polygon.
             Punto = New CatObjects.SdoGeometry(Poligono.ShapeType, NumPar, NumPt, Parts, X, Y)
             Comando.Parameters("GEOM").Value = Punto
-            Dim DReader As OracleDataReader
             DReader = Comando.ExecuteReader()
             DReader.Read()
             Dim Valida As String
@@ -1345,6 +1348,8 @@ fin:
         Catch ex As Exception
             ShowError("ValidarGeometria", ex, False)
             ValidarGeometria = False
+        Finally
+            If DReader IsNot Nothing Then DReader.Dispose()
         End Try
 
     End Function
