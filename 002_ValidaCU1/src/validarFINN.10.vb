@@ -88,8 +88,9 @@ Partial Public Class validarFINN
         End If
 
         ' A.11 Si existe declaración alteración catastral, documento origen de la alteración.
+        Dim declaracion As String = d
         LeeDato(sr, d, 1)
-        If d <> "P" And d <> "R" Then
+        If declaracion <> "N" And d <> "P" And d <> "R" Then
             erroreshtml.insertaLinea(LEVEL_ERROR.LEVEL_AVISO, "El campo: 'Documento origen de la alteración (Público P, Privado R)' no es válido/a", "Expedientes erroneneos")
         End If
 
@@ -378,9 +379,6 @@ error_Renamed:
 
         ' W.32 Nombre del paraje. 
         LeeDato(sr, d, 30)
-        If Not EsNumero(d, True) Then
-            ListaAvisos.Add("Reg. de finca: 'Nombre del paraje' no es válido. Valor: " + d, "", "")
-        End If
 
         ' W.33 Superficie del solar (en metros cuadrados).
         LeeDato(sr, d, 7)
