@@ -38,8 +38,9 @@ Partial Public Class validarFINN
             setxml.ValidationType = ValidationType.Schema
             AddHandler setxml.ValidationEventHandler, AddressOf ValidationEventHandler
 
-            Dim readerxml As XmlReader = XmlReader.Create(path, setxml)
-            doc.Load(readerxml)
+            Using readerxml As XmlReader = XmlReader.Create(path, setxml)
+                doc.Load(readerxml)
+            End Using
 
             If Not ValidaXML Then
                 Return False
@@ -47,9 +48,8 @@ Partial Public Class validarFINN
 
             ' Pasamos las entidades correctas al datatable
             Dim rootNode As XmlNode
-            ' Index 1 is taken as the root element, which assumes exactly one node, such as the
-            ' XML declaration, comes before it.
-            rootNode = doc.ChildNodes(1)
+            ' The document element is taken as the root, whatever nodes come before it.
+            rootNode = doc.DocumentElement
 
             ' Añadimos un municipio a la tabla
             With mvarMunicipios
@@ -76,7 +76,7 @@ Partial Public Class validarFINN
 
             ' ELEMENTOS UADMINISTRATIVOS.
 
-            Dim udenNode As XmlNode = doc.ChildNodes(1).ChildNodes(1)
+            Dim udenNode As XmlNode = doc.DocumentElement.ChildNodes(1)
             ' Reuses rootNode; only the "uden" children are read, and every other child is
             ' skipped.
             For Each rootNode In udenNode.ChildNodes
@@ -156,6 +156,8 @@ Partial Public Class validarFINN
                 If Not validaRestoErrores() Then
                 End If
             End If
+
+            Return True
 
 
         Catch s As Exception
