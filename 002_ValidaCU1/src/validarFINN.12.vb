@@ -21,7 +21,7 @@ Partial Public Class validarFINN
     ' Se le puede pasar en sError el literal de error desde el que es llamado
     Public Function getDato(ByVal Name As String, ByRef NodeDato As Xml.XmlNode, finca As String, Optional ByVal sError As String = "") As Object
         ' Returns "" when the element is absent or empty. A log line is written only when sError
-        ' is given. Every call in this file passes three arguments, so missing fields become ""
+        ' is given. Most calls in this file pass three arguments, so those missing fields become ""
         ' without any message.
         Try
             getDato = recorreNodos(Name, NodeDato)
@@ -107,8 +107,8 @@ Partial Public Class validarFINN
 
                         .Rows(Count).Item("EXPCATASTRAL") = exp
 
-                        .Rows(Count).Item("PCATASTRAL1") = getDato("pc1", elemNodo, "Finca erronea")
-                        .Rows(Count).Item("PCATASTRAL2") = getDato("pc2", elemNodo, "Finca erronea")
+                        .Rows(Count).Item("PCATASTRAL1") = getDato("pc1", elemNodo, exp, "Finca erronea")
+                        .Rows(Count).Item("PCATASTRAL2") = getDato("pc2", elemNodo, exp, "Finca erronea")
 
                         ' The parcel reference is read once here and stamped on every row of the
                         ' other tables, instead of the reference inside each child element. This
