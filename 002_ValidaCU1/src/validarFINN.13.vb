@@ -35,6 +35,13 @@ Partial Public Class validarFINN
             Dim laTablaSubparcela As String
             Dim whereDelMuPortapar As String
 
+            ' Municipio is concatenated unquoted into every WHERE clause below, so it must be a
+            ' non-empty number before any of those queries are built.
+            If Municipio = "" Or Not EsNumero(Municipio, True) Then
+                erroreshtml.insertaLinea(General.LEVEL_ERROR.LEVEL_GRAVE, "No se ha indicado un muicipio en la validación SIGECA", "Tablas FIN")
+                Return False
+            End If
+
             ' Only FIN 2006 needs a submission. The user must pick exactly one; cancelling shows a
             ' message and throws, and the Catch logs it and returns False.
             If tipoTablaAlfa = LibCatastro.TipoTablas.ttTablaFIN2006 Then
@@ -121,13 +128,6 @@ Partial Public Class validarFINN
             Else
                 indiceFinca = "/*+ INDEX(" & tablaSigecaNorm & " " & "PK_" & tablaSigecaNorm & ") */"
                 tablaSigecaNorm = G_Paquete.PrefijoODBCAlfaConnector & tablaSigecaNorm & "_FINCA"
-            End If
-
-            ' Municipio is concatenated unquoted into every WHERE clause below, so it must be a
-            ' non-empty number before any of those queries are built.
-            If Municipio = "" Or Not EsNumero(Municipio, True) Then
-                erroreshtml.insertaLinea(General.LEVEL_ERROR.LEVEL_GRAVE, "No se ha indicado un muicipio en la validación SIGECA", "Tablas FIN")
-                Return False
             End If
 
             ' laTablaInmueble holds only a table name here. The SELECT built later replaces it, so
@@ -249,7 +249,7 @@ Partial Public Class validarFINN
                                         & " FROM " & tablaSigeca & "UNIDAD_CONST" & whereDelMuPortapar
 
                     laTablaInmueble = " SELECT nvl(REFCIA_EXP_ENT,0) as numero_exp, Pcatastral1, Pcatastral2, cargo, coef_propiedad, tipo_movimiento" _
-                                        & " FROM " & laTablaInmueble _
+                                        & " FROM AUXCAT_INMUEBLE" _
                                         & whereDelMuPortapar
 
                     laTablaConstru = " SELECT nvl(REFCIA_EXP_ENT,0) as numero_exp, Pcatastral1, Pcatastral2, orden, cargo, tipo_movimiento, escalera," _
@@ -398,6 +398,7 @@ Partial Public Class validarFINN
 
                         Next
 
+                        If sentenciaSQLFields <> "" Then
                         sentenciaSQLFields = Left(sentenciaSQLFields, Len(sentenciaSQLFields) - 6)
                         sentenciaSQLSuelos = Left(sentenciaSQLSuelos, Len(sentenciaSQLSuelos) - 6)
                         sentenciaSQLUniConstru = Left(sentenciaSQLUniConstru, Len(sentenciaSQLUniConstru) - 6)
@@ -416,6 +417,7 @@ Partial Public Class validarFINN
                         sentenciaSQLInmuebles = ""
                         sentenciaSQLConstru = ""
                         sentenciaSQLSubparcelas = ""
+                        End If
 
                     Else
                         erroreshtml.insertaLinea(General.LEVEL_ERROR.LEVEL_GRAVE, "No se han encontrado nungún FXCC, por lo que no se puede cruzar contra SIGECA", "Tablas FIN")
@@ -515,6 +517,7 @@ Partial Public Class validarFINN
                         Next
 
 
+                        If sentenciaSQLFields <> "" Then
                         sentenciaSQLFields = Left(sentenciaSQLFields, Len(sentenciaSQLFields) - 6)
                         sentenciaSQLSuelos = Left(sentenciaSQLSuelos, Len(sentenciaSQLSuelos) - 6)
                         sentenciaSQLUniConstru = Left(sentenciaSQLUniConstru, Len(sentenciaSQLUniConstru) - 6)
@@ -529,6 +532,7 @@ Partial Public Class validarFINN
                         sentenciaSQLInmuebles = ""
                         sentenciaSQLConstru = ""
                         sentenciaSQLSubparcelas = ""
+                        End If
 
                     Else
                         erroreshtml.insertaLinea(General.LEVEL_ERROR.LEVEL_GRAVE, "No se han encontrado nungún FXCC, por lo que no se puede cruzar contra SIGECA", "Tablas FIN")
@@ -540,6 +544,8 @@ Partial Public Class validarFINN
                     Throw New Exception("leeDatosSIGECA. No se ha seleccionado Operación")
 
             End Select
+
+            leeDatosSIGECA = True
 
 
 
