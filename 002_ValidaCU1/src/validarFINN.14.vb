@@ -28,6 +28,7 @@ Partial Public Class validarFINN
                     ' loop appended for the same key. Any other append to that table in between
                     ' would receive the sum instead.
                     mvarSubparcela.Rows(pos).Item("SUPERFICIE") = mvarSubparcela.Rows(pos).Item("SUPERFICIE") + rwItem.Item("superficie")
+                    mvarSubparcela.Rows(pos).EndEdit()
                 Else
                     With mvarSubparcela
                         .Rows().Add()
