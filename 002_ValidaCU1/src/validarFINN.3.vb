@@ -92,11 +92,11 @@ error_leeCabecera:
         On Error GoTo Error_LeeDato
         LeeDato = False
 
-        ' At end of stream the function returns False before clearing Valor, so the caller's Valor
-        ' keeps the previous field's text. No caller here checks the result, so a truncated file
-        ' writes the last read value into every remaining column.
-        If sr.EndOfStream Then Exit Function
+        ' At end of stream the function returns False after clearing Valor, so the caller's Valor
+        ' is empty. No caller here checks the result, so a truncated file
+        ' writes empty text into every remaining column.
         Valor = ""
+        If sr.EndOfStream Then Exit Function
 
         ' Valor always gets nCarac characters. If Read returns fewer, the unfilled slots stay
         ' Chr(0) and are appended as well. Line breaks are not skipped and are read as field
@@ -447,6 +447,7 @@ Error_LeeDato:
 
             Next
             errores = Nothing
+            getDatosFinca = True
         End If
 
         Exit Function
