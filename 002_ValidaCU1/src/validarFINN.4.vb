@@ -87,7 +87,7 @@ Partial Public Class validarFINN
         LeeDato(sr, dato, 3)
         mvarSuelo.Rows.Item(index)("CODTRAMOPONENCIA") = dato
         LeeDato(sr, dato, 1)
-        If Not EsNumero(dato, True) Then
+        If Not EsNumero(dato, True) Or dato = "3" Then
             errores.Add("Reg. de suelo: El campo: 'Código del tipo de valor a aplicar (valores admitidos: 0, 1, 2, 4, 5, 6, 7, 8, 9)' no tiene un valor no permitido:" & ListaDeErrores.ER_021.ToString.PadLeft(3, "0"), "", "")
         Else
             If dato = "" Then
@@ -143,10 +143,10 @@ Partial Public Class validarFINN
             errores.Add("Reg. de suelo: El campo: 'Indicador de aplicación de coeficiente corrector por depreciación funcional (S/N)' contiene un valor no válido. Valor: " & dato & ":" & ListaDeErrores.ER_050.ToString.PadLeft(3, "0"), "", "")
         End If
         LeeDato(sr, dato, 1)
+        LeeDato(sr, dato, 3)
         If Not EsNumero(dato, True) Then
             errores.Add("Reg. de suelo: El campo: 'Valor del coeficiente corrector por finca afectada por cargas singulares (1 entero y 2 decimales)' no es válido. Valor: " & dato & ":" & ListaDeErrores.ER_050.ToString.PadLeft(3, "0"), "", "")
         End If
-        LeeDato(sr, dato, 3)
         mvarSuelo.Rows.Item(index)("VALORCOEFCORR") = dato
         LeeDato(sr, dato, 1)
         If dato <> "S" And dato <> "N" And Trim(dato) <> "" Then
@@ -243,7 +243,7 @@ Partial Public Class validarFINN
             erroreshtml.insertaLinea(numerror, mensaje, clave)
         Next
         errores = Nothing
-        Return Nothing
+        Return True
 
 ' If the failure happens before a finca was matched, clave is still Nothing, so this line goes out
 ' without a finca key.
