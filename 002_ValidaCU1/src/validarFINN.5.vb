@@ -207,7 +207,7 @@ Partial Public Class validarFINN
         Next
         colErrores = Nothing
 
-        Return False
+        Return True
 ' On Error sends any runtime error here. b holds a parcel label only if the error came after a
 ' match was found.
 err:
