@@ -36,7 +36,7 @@ Partial Public Class validarFINN
         mvarReparto.Rows(i).Item("PCATASTRAL2") = a
 
         LeeDato(sr, a, 4)
-        ' NUMORDEN is stored even when it is not numeric, and the cargo lookup below uses it.
+        ' NUMORDEN is stored even when it is not numeric.
         If EsNumero(a) = False Then c.Add("El campo: 'Número de orden del registro o segmento de repartos. Valor igual a 1 salvo el caso en que sean precisos más de un registro (si hay más de 45 repartos para un mismo elemento común y tipo de movimiento)' no es válido. Valor: " & a & ":" & ListaDeErrores.ER_Sintaxis.ToString().PadLeft(3, "0"), "", "")
         mvarReparto.Rows(i).Item("NUMORDEN") = a
 
@@ -53,19 +53,20 @@ Partial Public Class validarFINN
             LeeDato(sr, a, 4)
             If EsNumero(a) = False Then
                 c.Add("El campo: 'Número del cargo o Unidad Fiscal de la finca al que se reparte el elemento común' no es válido. Valor: " & a & ":" & ListaDeErrores.ER_Sintaxis.ToString().PadLeft(3, "0"), "", "")
-            Else
+            ElseIf Val(a) <> 0 Then
                 ' Que exista el cargo
                 If mvarCargos.Rows.Count = 0 Then
                     c.Add("Un reg de reparto entre cargos hace referencia a un cargo inexistente para esta finca." & ListaDeErrores.ER_076.ToString().PadLeft(3, "0"), "", "")
                 Else
 
                     Dim resultados() As DataRow
-                    ' The lookup keys are this record's two parcel references and its NUMORDEN.
+                    ' The lookup keys are this record's two parcel references and the cargo number just read,
+                    ' which mvarCargos keeps as NUMORDEN. A blank or zero slot is unused and not looked up.
                     resultados = mvarCargos.Select("PCATASTRAL1 = '" & mvarReparto.Rows(i).Item("PCATASTRAL1") &
                                                    "' AND " &
                                                    "PCATASTRAL2 = '" & mvarReparto.Rows(i).Item("PCATASTRAL2") &
                                                    "' AND " &
-                                                   "NUMORDEN = '" & mvarReparto.Rows(i).Item("numorden") & "'")
+                                                   "NUMORDEN = '" & a & "'")
                     If resultados.Length = 0 Then
                         c.Add("Un reg de reparto entre cargos hace referencia a un cargo inexistente para esta finca." & ListaDeErrores.ER_076.ToString().PadLeft(3, "0"), "", "")
                     End If
@@ -79,7 +80,7 @@ Partial Public Class validarFINN
             If EsNumero(a) = False Then c.Add("El campo: 'Porcentaje de reparto en caso de ser necesario(tres enteros y tres decimales)' no es válido. Valor: " & a & ":" & ListaDeErrores.ER_Sintaxis.ToString().PadLeft(3, "0"), "", "")
             ' The six digits hold three integer and three decimal places, so "050500" becomes
             ' "050,500", that is 50.5.
-            lcCoeficiente = lcCoeficiente + CDbl(Left(a, 3) & "," & Right(a, 3))
+            If EsNumero(a, False) Then lcCoeficiente = lcCoeficiente + CDbl(Left(a, 3) & "," & Right(a, 3))
         Next
         ' Only totals above 100.2 are flagged, which leaves 0.2 of rounding slack; totals below
         ' 100 pass.
@@ -199,7 +200,7 @@ Error_Renamed:
 
             LeeDato(sr, a, 6)
             If EsNumero(a) = False Then c.Add("El campo: 'Porcentaje de reparto en caso de ser necesario(tres enteros y tres decimales)' no es válido. Valor: " & a & ":" & ListaDeErrores.ER_Sintaxis.ToString().PadLeft(3, "0"), "", "")
-            lcCoeficiente = lcCoeficiente + CDbl(Left(a, 3) & "," & Right(a, 3))
+            If EsNumero(a, False) Then lcCoeficiente = lcCoeficiente + CDbl(Left(a, 3) & "," & Right(a, 3))
         Next
         If lcCoeficiente > 100.2 And lcCoeficiente <> 0 Then c.Add("La suma de coeficientes de un reg. de repartos entre locale no es 100. Valor: " & lcCoeficiente & ":" & ListaDeErrores.ER_053.ToString().PadLeft(3, "0"), "", "")
 
@@ -298,6 +299,7 @@ Error_Renamed:
         Dim lcFecha As String
 
         If Trim(Fecha) <> "" Then
+            lcFecha = Fecha
             esUnaFecha = General.isDate(Fecha)
             If esUnaFecha = False Then
                 ' Llegados a este punto intentamos la del selector (dd/mm/yyyy)
