@@ -45,6 +45,7 @@ Partial Public Class validarFINN
             myPCATASTRAL2 = mvarFincas.rows(i).item("PCATASTRAL2")
             myEXPCATASTRAL = mvarFincas.rows(i).item("EXPCATASTRAL")
 
+            tipoExpediente = Nothing
             If mvarExpedientes IsNot Nothing Then
                 Dim drExp = mvarExpedientes.Select("EXPCATASTRAL='" & myEXPCATASTRAL & "'")
                 If drExp.Length <> 0 Then
@@ -147,7 +148,7 @@ Partial Public Class validarFINN
             '----------------------------------------------------------------------------------------------------------------------------
 
 
-            If mvarFincas.Rows(i).Item("TIPOMOV") <> "I" And mvarFincas.Rows(i).Item("TIPOMOV") <> "B" Then
+            If nvl(mvarFincas.Rows(i).Item("TIPOMOV"), "") <> "I" And nvl(mvarFincas.Rows(i).Item("TIPOMOV"), "") <> "B" Then
 
                 ' If mvarExpedientes is Nothing, tipoExpediente stays Nothing. Nothing compares
                 ' equal to "" in VB, so the surface checks still run.
@@ -177,7 +178,7 @@ Partial Public Class validarFINN
             drConstru = mvarConstru.Select("PCATASTRAL1 = '" & myPCATASTRAL1 & "' AND PCATASTRAL2 = '" & myPCATASTRAL2 & "' AND EXPCATASTRAL = '" & myEXPCATASTRAL & "' AND TIPOMOV<>'B' AND TIPOMOV<>'I'")
             If nvl(mvarFincas.Rows(i).Item("CODIGOFORMA"), "") <> "11" Then
                 ' Fincas with movement "B" are not required to have construction records.
-                If drConstru.Length = 0 And mvarFincas.Rows(i).Item("TipoMov") <> "B" Then
+                If drConstru.Length = 0 And nvl(mvarFincas.Rows(i).Item("TipoMov"), "") <> "B" Then
                     erroreshtml.insertaLinea(81, "No se ha encontrado ningún registro de construcción para esta finca", VSecuencia)
                 End If
             Else
@@ -190,7 +191,7 @@ Partial Public Class validarFINN
             Dim drCargo = mvarCargos.Select("PCATASTRAL1 = '" & myPCATASTRAL1 & "' AND PCATASTRAL2 = '" & myPCATASTRAL2 & "' AND EXPCATASTRAL = '" & myEXPCATASTRAL & "' AND TIPOMOV<>'B'")
             ' A "B" finca with no cargos falls into the Else branch. The Length guard there keeps
             ' it from being checked for participation.
-            If drCargo.Length = 0 And mvarFincas.Rows(i).Item("TipoMov") <> "B" Then
+            If drCargo.Length = 0 And nvl(mvarFincas.Rows(i).Item("TipoMov"), "") <> "B" Then
                 erroreshtml.insertaLinea(82, "No se ha encontrado ningún registro de cargo para esta finca", VSecuencia)
             Else
                 Dim participacion As Double = 0
@@ -338,7 +339,7 @@ Partial Public Class validarFINN
                 End If
 
                 If Trim(nvl(row("tiporeforma"), "")) <> "" Then
-                    If row("anoreforma") = "" Then
+                    If nvl(row("anoreforma"), "") = "" Then
                         erroreshtml.insertaLinea(42, "En un reg de constru se ha especificado tipo de reforma, pero no año de reformas. Valor = " & row("anoreforma"), VSecuencia)
                     End If
                 End If
@@ -346,7 +347,7 @@ Partial Public Class validarFINN
                 If Trim(nvl(row("MODALIDADREPARTO"), "")) <> "" Then
                     ' Only the escalera/planta pairs C/OM, A/CC and E/SC count as a common local.
                     ' Error 102 fires when reparto is given outside these pairs.
-                    If Not ((Trim(nvl(row("escalera"), "")) = "C" And Trim(nvl(row("Planta"), "")) = "OM") Or (Trim(nvl(row("escalera"), "")) = "A" And Trim(row("Planta")) = "CC") Or (Trim(row("escalera")) = "E" And Trim(nvl(row("Planta"), "")) = "SC")) Then
+                    If Not ((Trim(nvl(row("escalera"), "")) = "C" And Trim(nvl(row("Planta"), "")) = "OM") Or (Trim(nvl(row("escalera"), "")) = "A" And Trim(nvl(row("Planta"), "")) = "CC") Or (Trim(nvl(row("escalera"), "")) = "E" And Trim(nvl(row("Planta"), "")) = "SC")) Then
                         erroreshtml.insertaLinea(102, "Hay registros de reparto cuando el local figura como normal. Construccion: " & row("numorden"), VSecuencia)
                     End If
                 End If
@@ -413,7 +414,7 @@ Partial Public Class validarFINN
 
         If mvarReparto.Rows.Count > 0 Then
             For Each row As DataRow In mvarReparto.Rows
-                VSecuencia = row("EXPCATASTRAL") & vSeparador & row("PCATASTRAL1") & row("PCATASTRAL2")
+                VSecuencia = Trim(row("EXPCATASTRAL")) & vSeparador & row("PCATASTRAL1") & row("PCATASTRAL2")
                 If Left(row("codentiorigen"), 1) = "9" Then
                     If Not EsNumero(Trim(row("EXPCATASTRAL")), False) Then
                         erroreshtml.insertaLinea(131, "La entidad es de procedencia Gerencia y el expediente no es numérico", VSecuencia)
@@ -426,7 +427,7 @@ Partial Public Class validarFINN
 
         If mvarLocales.Rows.Count > 0 Then
             For Each row As DataRow In mvarLocales.Rows
-                VSecuencia = row("EXPCATASTRAL") & vSeparador & row("PCATASTRAL1") & row("PCATASTRAL2")
+                VSecuencia = Trim(row("EXPCATASTRAL")) & vSeparador & row("PCATASTRAL1") & row("PCATASTRAL2")
                 If Left(row("codentiorigen"), 1) = "9" Then
                     If Not EsNumero(Trim(row("EXPCATASTRAL")), False) Then
                         erroreshtml.insertaLinea(131, "La entidad es de procedencia Gerencia y el expediente no es numérico", VSecuencia)
@@ -463,7 +464,7 @@ Partial Public Class validarFINN
 Errores:
         ' VSecuencia holds the key of the last record reached. It is Nothing if the failure came
         ' before the first finca was processed.
-        erroreshtml.insertaLinea(LEVEL_ERROR.LEVEL_LEVE, "Error en la función 'validaRestoErrores'. Desc: ", VSecuencia)
+        erroreshtml.insertaLinea(LEVEL_ERROR.LEVEL_LEVE, "Error en la función 'validaRestoErrores'. Desc: " & Err.Description, VSecuencia)
     End Function
 
 End Class
