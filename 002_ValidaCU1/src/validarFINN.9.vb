@@ -155,9 +155,12 @@ Partial Public Class validarFINN
             Next y
 
         Next fila
+        If TypeOf objCmd Is Odbc.OdbcConnection Then objCmd.Dispose()
+        ValidaUsoDestinoTipolog = True
         Exit Function
 vacias:
         Call ShowError("Error en función 'ValidaUsoDestinoTipolog'. Desc: ", Nothing, False)
+        If TypeOf objCmd Is Odbc.OdbcConnection Then objCmd.Dispose()
     End Function
 
     ''' <summary>
