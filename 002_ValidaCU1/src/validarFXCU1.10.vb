@@ -103,8 +103,9 @@ Partial Public Class validarFXCU1
             dtFXCC = ResultFinca
             ObtieneFincasFXCC = True
         Catch ex As Exception
-            ' Any exception returns False without logging, and the ByRef tables may be left partly
-            ' assigned.
+            ' Any exception returns False and is logged when a writer is supplied, and the ByRef
+            ' tables may be left partly assigned.
+            If sw IsNot Nothing Then Call GenLog(sw, ListaDeErrores.ER_DePrograma, "Error obteniendo fincas y FXCC del municipio: " & Municipio & ". " & ex.Message, "")
             ObtieneFincasFXCC = False
         End Try
     End Function
