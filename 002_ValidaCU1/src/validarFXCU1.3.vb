@@ -482,7 +482,7 @@ Partial Public Class validarFXCU1
                         Exit For
                     End If
 
-                    If COMPRUEBAasc(sa, K, CantiPlanta, 1) = False Then
+                    If COMPRUEBAasc(sa, K, CantiPlanta, 3) = False Then
                         GenLog(sw, validarFXCU1.ListaDeErrores.ER_NumericoEnFicheroAsc, prefi & "La superficie dedicada a uso " & aUsosPlanta(a) & " en la planta significativa " & a & "," & msg, Ruta & fileEn)
                     Else
                         ' PTO and HUE surfaces are logged and left out of every total.
@@ -774,7 +774,7 @@ Partial Public Class validarFXCU1
                 End If
             Next
 
-            erroreshtml.insertaLinea(LEVEL_ERROR.LEVEL_CERO, "NUM_CENTROIDES:" & dtCenUsos.Rows.Count - 1, Ruta & fileEn)
+            erroreshtml.insertaLinea(LEVEL_ERROR.LEVEL_CERO, "NUM_CENTROIDES:" & dtCenUsos.Rows.Count, Ruta & fileEn)
 
             dtCen = Accesorios.OrdenaDataTable(dtCen, "X")
             For Each dr In dtCenUsos.Rows
@@ -821,8 +821,11 @@ Partial Public Class validarFXCU1
                 ' The fallback moves the centroid's Y onto the surface text's Y. If no fallback
                 ' exists, SUPERFICIE is left negative.
                 If Not TodoOKfx Then   ' Ahora chequeamos la superficie con punto
-                    ' CDbl on a non-numeric fallback text throws, which ends the whole file in the
-                    ' Catch.
+                    ' A non-numeric fallback text is logged and taken as a surface of 0.
+                    If Not IsNumeric(SupTexto) Then
+                        GenLog(sw, validarFXCU1.ListaDeErrores.ER_SuperficieRecinto, prefi & "La superficie no es un valor numérico, vale: '" & SupTexto & "'", Ruta & fileEn)
+                        SupTexto = "0"
+                    End If
                     If CDbl(SupTexto) >= 0 Then
                         dr("SUPERFICIE") = SupTexto
                         dr("Y") = suc
@@ -1077,8 +1080,8 @@ Partial Public Class validarFXCU1
                             If Min15 = 1 Then
                                 'Creamos el shape. Ahora, con la tramificación hecha, ya hay topología.
                                 Supe = dr1.Item("SUPERFICIE")
+                                polirecA = GeomShapeLib.ShapeCreate2(23, PoliUso, PoliAltu, ppx, ppy, ppy2)
                                 If Supe >= 0 Then
-                                    polirecA = GeomShapeLib.ShapeCreate2(23, PoliUso, PoliAltu, ppx, ppy, ppy2)
 
                                     SupDXF = polirecA.Area
 
@@ -1239,7 +1242,7 @@ Partial Public Class validarFXCU1
                             If ptc11 Is Nothing Then
                                 GenLog(sw, validarFXCU1.ListaDeErrores.ER_RecintoSinCentroide, prefi & "No se ha podido obtener el centroide del polígono", Ruta & fileEn)
                             Else
-                                If vr1.IsPointIn(ptc11) = True Then
+                                If Not vr1 Is Nothing AndAlso vr1.IsPointIn(ptc11) = True Then
                                     RecintoOK = RecintoOK + 1
                                     GenLog(sw, validarFXCU1.ListaDeErrores.ER_RecintoSinCentroide, prefi & "Recinto sin centroide" & enPlanta & " X=" & ptc11.X & " Y=" & ptc11.Y, Ruta & fileEn)
                                 End If
@@ -1521,12 +1524,13 @@ Partial Public Class validarFXCU1
                         End If
                     End If
 
-                    If (OK > 4) Then
-                        If Not soloEsenciales Then
-                            GenLog(sw, validarFXCU1.ListaDeErrores.ER_TextoLibreNoExiste, prefi & "Falta letra de puerta para usos: " & listSinLet & enPlanta, Ruta & fileEn)
-                        End If
-                    End If
                 Next
+
+                If (OK > 4) Then
+                    If Not soloEsenciales Then
+                        GenLog(sw, validarFXCU1.ListaDeErrores.ER_TextoLibreNoExiste, prefi & "Falta letra de puerta para usos: " & listSinLet & enPlanta, Ruta & fileEn)
+                    End If
+                End If
 
                 ' Nos salimos ya si existe el check de sólo
                 ' planta general, pues de lo contrario darían
@@ -1614,6 +1618,8 @@ Partial Public Class validarFXCU1
         Catch ex As System.Exception
             ' Any exception ends this file's validation with a single program-error line.
             GenLog(sw, validarFXCU1.ListaDeErrores.ER_DePrograma, prefi & "Error de programa: Módulo ValidarFXCU1 " & ex.Message, Ruta & fileEn)
+            If Not sa Is Nothing Then sa.Close()
+            If Not sr Is Nothing Then sr.Close()
 
         End Try
     End Sub
