@@ -383,6 +383,7 @@ L3L3:
 
         ' rutaCompleta has no extension; ".ASC" is added here.
         Dim swASC As New StreamReader(rutaCompleta & ".ASC")
+        Try
 
         Dim cadN As String
 
@@ -463,8 +464,10 @@ L3L3:
         COMPRUEBAasc(swASC, i, Cad, 3)
         erroreshtml.insertaLinea(General.LEVEL_ERROR.LEVEL_CERO, "PLANTAS:" & Cad, dirCOMPLETO)
 
-        swASC.Close()
-        swASC.Dispose()
+        Finally
+            swASC.Close()
+            swASC.Dispose()
+        End Try
 
     End Sub
 
