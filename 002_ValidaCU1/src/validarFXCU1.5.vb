@@ -12,8 +12,8 @@ Partial Public Class validarFXCU1
     ''' </summary>
     Private Function creaCabeceraKML(ByRef codGerencia As Integer, ByRef rsLineas As DataTable, ByRef swKML As StreamWriter, ByRef ExtParcela As CatObjects.Rectangle, _
                              ByRef KMLHelmert As Helmert, ByRef colFotos As CatObjects.Strings, ByRef Pcat1 As String, ByRef Pcat2 As String, ByRef CodMunicipio As Integer) As Object
-        ' Any runtime error jumps to Salir, which returns Nothing just as the normal path does.
-        ' The caller cannot tell a failure from success, and the stream may be left holding a
+        ' Any runtime error jumps to Salir, which passes the error on to the caller.
+        ' The stream may be left holding a
         ' partly written header.
         On Error GoTo Salir
 
@@ -219,7 +219,7 @@ Partial Public Class validarFXCU1
         swKML.WriteLine("      <color>af7d7d7d</color>")
         swKML.WriteLine("    </LineStyle>")
         swKML.WriteLine("    <PolyStyle>")
-        swKML.WriteLine("      <color>afe7d7d7d</color>")
+        swKML.WriteLine("      <color>af7d7d7d</color>")
         swKML.WriteLine("    </PolyStyle>")
         swKML.WriteLine("</Style>")
 
@@ -351,15 +351,15 @@ Partial Public Class validarFXCU1
 
         ' CDATA lets the raw & characters of the query string pass without escaping.
         swKML.WriteLine("  <description><![CDATA[<A")
-        swKML.WriteLine("  href = ""https://ovc.catastro.meh.es/CYCBienInmueble/OVCListaBienes.aspx?")
-        swKML.WriteLine("  del=" & codGerencia & "&muni=" & CodMunicipio & "&rc1=" & Pcat1 & "&rc2=" & Pcat2 & """>" & Pcat1 & Pcat2 & "</a><br>")
+        swKML.Write("  href = ""https://ovc.catastro.meh.es/CYCBienInmueble/OVCListaBienes.aspx?")
+        swKML.WriteLine("del=" & codGerencia & "&muni=" & CodMunicipio & "&rc1=" & Pcat1 & "&rc2=" & Pcat2 & """>" & Pcat1 & Pcat2 & "</a><br>")
         swKML.WriteLine("  Consultar en Oficina Virtual del Catastro la")
         swKML.WriteLine("  parcela]]></description>")
 
-        swKML.WriteLine("  <name>9398516VK3799G</name>")
+        swKML.WriteLine("  <name>" & Pcat1 & Pcat2 & "</name>")
         Return Nothing
 Salir:
-        Return Nothing
+        Throw Err.GetException()
     End Function
 
     ''' <summary>
