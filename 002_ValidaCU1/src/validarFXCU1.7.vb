@@ -97,7 +97,12 @@ Partial Public Class validarFXCU1
                                         modDXF.Punto(stFich, nLinea, valor, tipo_dato, coorx1, coory1, coorx2, coory2)
                                     Case "TEXT"   'Es un texto
                                         If Not modDXF.texto(MatrizTextoS, stFich, nLinea, valor, tipo_dato, coorx1, coory1, coorx2, coory2) Then
-                                            GenLog(swLog, ListaDeErrores.ER_Topologia, sName & "Texto erróneo en (o justo a continuación de) coordenadas " & MatrizTextoS.Rows(0)("X") & ", " & MatrizTextoS.Rows(0)("Y") & " " & MatrizTextoS.Rows(0)("texto"), "")
+                                            If MatrizTextoS.Rows.Count > 0 Then
+                                                Dim ultTexto As DataRow = MatrizTextoS.Rows(MatrizTextoS.Rows.Count - 1)
+                                                GenLog(swLog, ListaDeErrores.ER_Topologia, sName & "Texto erróneo en (o justo a continuación de) coordenadas " & ultTexto("X") & ", " & ultTexto("Y") & " " & ultTexto("texto"), "")
+                                            Else
+                                                GenLog(swLog, ListaDeErrores.ER_Topologia, sName & "Texto erróneo", "")
+                                            End If
                                         End If
                                         ' texto returns with the next entity's opening pair
                                         ' already read.
@@ -233,11 +238,14 @@ Partial Public Class validarFXCU1
 
                 If Not encontrada Then
 
-                    ' CDbl uses the current culture and throws on non-numeric text. That exception
-                    ' reaches the Catch, and the whole function returns False. Only texts from the
-                    ' range branch get here without an IsNumeric check.
-                    If CDbl(Valor_superficie) >= 0 Then
-                        row.Item("SUPERFICIE") = CStr(Valor_superficie)
+                    ' Texts from the range branch are checked here as in the exact branch: a
+                    ' non-numeric text is logged and taken as 0, and numeric ones are read with Val.
+                    If Not IsNumeric(Valor_superficie) Then
+                        GenLog(swLog, ListaDeErrores.ER_SuperficieRecinto, sName & "La superficie no es un valor numérico, vale: '" & Valor_superficie & "'", Ruta)
+                        Valor_superficie = "0"
+                    End If
+                    If Val(Valor_superficie) >= 0 Then
+                        row.Item("SUPERFICIE") = CDbl(Val(Valor_superficie))
                         ' The centroid's Y is moved to the surface text's Y. Y_T is only read here
                         ' after it was set, because Valor_superficie becomes >= 0 only once a
                         ' candidate was stored.
