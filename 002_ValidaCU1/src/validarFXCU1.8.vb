@@ -34,7 +34,7 @@ Partial Public Class validarFXCU1
         ' Returns True even when no pattern matched, leaving RefCat empty.
         Return True
 noref:
-        Return ""
+        Return False
     End Function
 
     Public Function COMPRUEBAasc(ByRef swASC As StreamReader, ByRef nReg As Integer,
