@@ -127,22 +127,27 @@ Partial Public Class validarFXCU1
                 Application.DoEvents()
 
                 Dim tieneFoto As Boolean = False
+                BytesDXF = Nothing
+                BytesASC = Nothing
                 ' Selects all documents of this parcel except those of type INCI.
                 Dim drFXCC() As DataRow = dt2.Select("MUNICIPIO='" & Municipio & "' AND PCATASTRAL1='" & dr("PCATASTRAL1") & "' AND PCATASTRAL2='" & dr("PCATASTRAL2") & "' AND TIPO<>'INCI'")
                 If drFXCC.Length <> 0 Then
                     For i As Integer = 0 To drFXCC.Length - 1
-                        ' Only DXF, ASC and JPG are used. tieneFoto ends as set by the last row
-                        ' that is neither DXF nor ASC.
+                        ' Only DXF, ASC and JPG are used. tieneFoto is set when any row is a
+                        ' JPG.
                         If drFXCC(i)("EXTENSION") = "DXF" Then
                             BytesDXF = modFXCC.GetBytesDocumento(drFXCC(i)("NINTERNO"))
                         ElseIf drFXCC(i)("EXTENSION") = "ASC" Then
                             BytesASC = modFXCC.GetBytesDocumento(drFXCC(i)("NINTERNO"))
                         ElseIf drFXCC(i)("EXTENSION") = "JPG" Then
                             tieneFoto = True
-                        Else
-                            tieneFoto = False
                         End If
                     Next i
+
+                    If BytesDXF Is Nothing Or BytesASC Is Nothing Then
+                        Call GenLog(MyStreamWriterLog, ER_AperturaFichero, dr("PCATASTRAL1") & dr("PCATASTRAL2") & " Falta el fichero DXF o el ASC de la parcela", dr("PCATASTRAL1") & dr("PCATASTRAL2"))
+                        Continue For
+                    End If
 
                     Dim streamDXF As New IO.MemoryStream(BytesDXF)
                     Dim streamASC As New IO.MemoryStream(BytesASC)
@@ -503,7 +508,7 @@ Partial Public Class validarFXCU1
                                 Exit For
                             End If
 
-                            If Not COMPRUEBAasc(sr2, numLinea, cod8, 1) Then
+                            If Not COMPRUEBAasc(sr2, numLinea, cod8, 3) Then
                                 Call GenLog(MyStreamWriterLog, ER_NumericoEnFicheroAsc, tramo & "La superficie dedicada a uso " & coduso2(pl) & " en la planta significativa " & CStr(pl) & "," & ULTIMOCAR, expediente)
                             Else
                                 ' PTO and HUE surfaces are reported and left out of both sums.
@@ -799,7 +804,7 @@ Partial Public Class validarFXCU1
                     'Conectamos el DXF en memoria a las capas
                     If Not Conexiones.conectaLayersDXF(streamDXF2, dLayerGeneral, dLayerArea, dLayerTextos, dLayerText, "Memoria") Then
                         Call GenLog(MyStreamWriterLog, ER_AperturaFichero, tramo & "No se ha podido abrir el fichero DXF. Posiblemente está corrupto", expediente)
-                        Exit Sub 'Salimos. Está corrupto el DXF
+                        Continue For 'Pasamos a la siguiente parcela. Está corrupto el DXF
                     End If
 
                     Dim rs As CatObjects.RecordSet = dLayerArea.Records
@@ -824,7 +829,7 @@ Partial Public Class validarFXCU1
                             ' For example, "AB12-LP" gives floor 12 and type LP.
                             codpla = Left(s1, (InStr(1, s1, "-", General.CompareMethod.Binary) - 1))
                             codpla = Trim(codpla)
-                            codpla = Right(codpla, (Len(codpla) - 2))
+                            codpla = Mid(codpla, 3)
 
                             ' Only LP, LI, LS and LF lines are kept. A layer that contains '-' but
                             ' has any other ending is dropped without a message.
@@ -873,7 +878,7 @@ Partial Public Class validarFXCU1
                             dtText.Rows(filaCent)("USO") = textosuperficie
                         End If
                     Next dr1
-                    erroreshtml.insertaLinea(General.LEVEL_ERROR.LEVEL_CERO, "NUM_CENTROIDES:" & CStr(dtText.Rows.Count - 1), expediente)
+                    erroreshtml.insertaLinea(General.LEVEL_ERROR.LEVEL_CERO, "NUM_CENTROIDES:" & CStr(dtText.Rows.Count), expediente)
 
                     ' Los textos se ordenan por X creciente para buscar la superficie asociada a cada centroide
                     dtTXTDXF = OrdenaDataTable(dtTXTDXF, "X")
@@ -1001,7 +1006,7 @@ Partial Public Class validarFXCU1
                     Dim ColPlantaGen As New CatObjects.Collection 'Contendrá la planta general y todas las subparcelas de planta general
                     Dim ListaAlturasSobre As New CatObjects.Strings
                     Dim ListaAlturasBajo As New CatObjects.Strings
-                    Dim PlantaGeneral As CatObjects.Polygon
+                    Dim PlantaGeneral As CatObjects.Polygon = Nothing
                     Dim PoliLocal As CatObjects.Polygon
                     Dim numPartes As Integer
                     Dim numPuntos As Integer
@@ -1248,10 +1253,10 @@ Partial Public Class validarFXCU1
 
                                     If resTram = 1 Then
                                         supDeclarada = CDbl(rowCent("SUPERFICIE"))
+                                        PoliLocal = ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
                                         ' Centroids that still carry the no-surface marker skip
                                         ' the comparison.
                                         If supDeclarada >= 0 Then
-                                            PoliLocal = ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
                                             supCalculada = PoliLocal.Area
                                             codlocal = UCase(Trim(CStr(rowCent("USO"))))
                                             codlocal = GetFirstWord(codlocal, ".", True)
@@ -1410,7 +1415,7 @@ Partial Public Class validarFXCU1
                                     If centroRecinto Is Nothing Then
                                         Call GenLog(MyStreamWriterLog, ER_RecintoSinCentroide, tramo & "No se ha podido obtener el centroide del polígono", expediente)
                                     Else
-                                        If PlantaGeneral.IsPointIn(centroRecinto) Then
+                                        If Not PlantaGeneral Is Nothing AndAlso PlantaGeneral.IsPointIn(centroRecinto) Then
                                             numRecintosSinCentroide = numRecintosSinCentroide + 1
                                             Call GenLog(MyStreamWriterLog, ER_RecintoSinCentroide, tramo & "Recinto sin centroide" & nomPla & " X=" & CStr(centroRecinto.X) & " Y=" & CStr(centroRecinto.Y), expediente)
                                         End If
