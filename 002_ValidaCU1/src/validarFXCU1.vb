@@ -339,9 +339,9 @@ Partial Public Class validarFXCU1
                     ResumenText = ResumenText & aCadena & vbCrLf
                 End If
 
-                ' The caller receives the per-level lines gathered in sTexto, whose labels carry
-                ' two trailing spaces.
-                ResumenText = sTexto
+                ' Otherwise the caller receives the per-level lines gathered in sTexto, whose labels
+                ' carry two trailing spaces.
+                If Not (LimiteErrores = "Información" Or LimiteErrores = "Aviso") Then ResumenText = sTexto
 
                 sw.Close()
                 sw.Dispose()
@@ -647,8 +647,10 @@ Partial Public Class validarFXCU1
 L0:
         GenResumenFichero = ListaDeErrores.ER_DirVacio
         ShowError("GenResumenFichero", Err.GetException(), False)
-        mifichero.Close()
-        mifichero.Dispose()
+        If Not mifichero Is Nothing Then
+            mifichero.Close()
+            mifichero.Dispose()
+        End If
     End Function
 
 
