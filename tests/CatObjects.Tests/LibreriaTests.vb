@@ -337,4 +337,29 @@ Public Class LibreriaTests
         Assert.Equal("xy", c("A") & c("B"))
         Assert.Equal("xy", g("A") & g("B"))
     End Sub
+
+    ''' <summary>
+    ''' A table written record by record ends with a one-byte end marker; it was written as four bytes.
+    ''' </summary>
+    <Fact>
+    Public Sub DbfEndsWithOneEndMarker()
+        Dim dbf As New FicheroDBASE With {.NombreFichero = Path.Combine(Carpeta, "t.dbf")}
+        dbf.Fields.Add(New dBASEField With {.FieldName = "N", .FieldType = "N", .Fieldlen = 5, .FieldDec = 1}, "N", "")
+        dbf.AbrirFicheroEscritura()
+        dbf.Fields("N").Value = 1.5
+        dbf.WriteRecord()
+        dbf.CerrarFichero()
+        Dim bytes = File.ReadAllBytes(dbf.NombreFichero)
+        Assert.Equal(65 + 6 + 1, bytes.Length)
+        Assert.Equal(&H1A, CInt(bytes.Last))
+    End Sub
+
+    ''' <summary>
+    ''' The parts of a line as text are parted by commas; they were run together.
+    ''' </summary>
+    <Fact>
+    Public Sub LineOfTwoPartsAsText()
+        Dim linea As New Line(2, 4, {0, 2}, {0.0, 1, 5, 6}, {0.0, 0, 0, 0})
+        Assert.Equal("MULTILINESTRING ((0 0 , 1 0) , (5 0 , 6 0))", linea.ToText)
+    End Sub
 End Class
