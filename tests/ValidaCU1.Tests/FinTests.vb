@@ -89,6 +89,18 @@ Public Class FinTests
     End Sub
 
     <Fact>
+    Public Sub Fin98ConRepartoEntreCargos()
+        ' FIN98.txt with a 16 after its 15: the finca's element 0001 goes to its cargo 0001, with
+        ' no percentage; the other 44 slots are blank. It reads through, as FIN98.txt does.
+        Dim lineas = File.ReadAllLines(Path.Combine(Datos, "FIN98.txt"), Ansi).ToList()
+        lineas.Insert(4, "169872023VH5797S00010001" & New String(" "c, 34) & "0001" & New String(" "c, 472) & "M20242024000012345001" & "20240115" & New String(" "c, 157))
+        Dim fin = Path.Combine(NuevaCarpeta(), "FIN98.txt")
+        File.WriteAllLines(fin, lineas, Ansi)
+        Assert.Empty(Valida(fin, NuevaCarpeta()))
+        Assert.Equal(String.Join(ChrW(10), {"Errores LEVES:  2", "Errores GRAVES: 1", "Errores FATALES: 0"}), Ventana())
+    End Sub
+
+    <Fact>
     Public Sub Fin2006()
         Dim trabajo = NuevaCarpeta()
         Assert.Empty(Valida(Path.Combine(Datos, "FIN06.xml"), trabajo))
