@@ -101,6 +101,14 @@ Public Class FinTests
     End Sub
 
     <Fact>
+    Public Sub Fin2006SinDeclaracionXml()
+        Dim fin = Path.Combine(NuevaCarpeta(), "FIN06.xml")
+        File.WriteAllText(fin, File.ReadAllText(Path.Combine(Datos, "FIN06.xml")).Replace("<?xml version=""1.0"" encoding=""UTF-8""?>", ""))
+        Assert.Empty(Valida(fin, NuevaCarpeta()))
+        Assert.Equal(SinErrores.Replace("LEVES:  0", "LEVES:  1"), Ventana())
+    End Sub
+
+    <Fact>
     Public Sub Fin2006()
         Dim trabajo = NuevaCarpeta()
         Assert.Empty(Valida(Path.Combine(Datos, "FIN06.xml"), trabajo))
