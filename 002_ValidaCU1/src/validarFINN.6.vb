@@ -436,6 +436,7 @@ Partial Public Class validarFINN
             erroreshtml.insertaLinea(cod, sobra, nombreFichero)
         Next
         col = Nothing
+        getDatosCargo = True
         ' Leaving here keeps the normal path from running into the error handler below.
         Exit Function
 ' Any runtime error in the record, such as a missing column in either table, ends up here as one
