@@ -145,6 +145,7 @@ Partial Public Class validarFINN
         Next
 
         c = Nothing
+        getDatosRepartos = True
 
         Exit Function
 ' Any runtime error during parsing, such as a failed conversion, jumps here and ends the record
@@ -249,6 +250,7 @@ Error_Renamed:
         Next
 
         c = Nothing
+        getDatosLocales = True
 
         Exit Function
 Error_Renamed:
@@ -283,6 +285,7 @@ Error_Renamed:
         If EsNumero(a) = False Then erroreshtml.insertaLinea(General.LEVEL_ERROR.LEVEL_AVISO, "El campo: 'Número total de registros de tipo igual a 17, 27 ó 37 (Reparto de construcción a elementos normales)' no es válido. Valor: " & a, "Municipio")
 
         LeeDato(sr, a, 669)
+        getDatosCola = True
 
         Exit Function
 Error_Renamed:
