@@ -459,7 +459,7 @@ Partial Public Class validarFINN
             End If
         Next
 
-
+        validaRestoErrores = True
         Exit Function
 Errores:
         ' VSecuencia holds the key of the last record reached. It is Nothing if the failure came
