@@ -276,7 +276,7 @@ vacias:
             mStr = Nothing
         End If
 
-
+        comprobarRedundancias = True
         Exit Function
 fallo:
         ShowError("comprobarRedundancias", Nothing, False)
