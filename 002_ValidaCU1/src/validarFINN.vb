@@ -348,6 +348,7 @@ Partial Public Class validarFINN
 
         End If
 
+        leeFicheroFINN = True
         lectFIN.Close()
         lectFIN.Dispose()
         Exit Function
