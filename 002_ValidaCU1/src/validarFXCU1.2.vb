@@ -101,8 +101,8 @@ Partial Public Class validarFXCU1
                                 generadoASC = True
                             End If
                         Else
-                            GenLog(sw, ListaDeErrores.ER_FaltaFichero, "Falta el fichero " & dirCompletoFich & ".dxf o su correspondiente .asc ", "")
-                            GenResumenFichero(DirTmp, DirectorioInicio, dirCompletoFich & ".dxf")
+                            GenLog(sw, ListaDeErrores.ER_FaltaFichero, "Falta el fichero " & NoExten(dirCompletoFich) & ".dxf o su correspondiente .asc ", "")
+                            GenResumenFichero(DirTmp, DirectorioInicio, NoExten(dirCompletoFich) & ".dxf")
                         End If
                     End If
                     If generadoASC Then
@@ -220,13 +220,16 @@ Partial Public Class validarFXCU1
                             GenLog(sw, ListaDeErrores.ER_FotoNoConformeANorma, "El FXCC trae fotos no conformes a norma: " & foto, DirectorioInicio & dirSinruta)
                         Else
                             Dim directorioRaizRef As String = FileName(NoExten(foto)) 'cojo el directorio raiz
-                            ' An exception while reading EXIF skips Dispose and goes to the Catch,
-                            ' which ends the walk.
+                            ' An exception while reading EXIF goes to the Catch, which ends the
+                            ' walk.
                             Dim objExif As New ExifWorks(DirectorioInicio & foto)
-                            If objExif.GPSDatum = "" Then
-                                GenLog(sw, ListaDeErrores.ER_FotoSinExif, "El FXCC trae fotos sin cabecera EXIF, o con cabecera EXIT sin datos GPS: " & foto, DirectorioInicio & dirSinruta)
-                            End If
-                            objExif.Dispose()
+                            Try
+                                If objExif.GPSDatum = "" Then
+                                    GenLog(sw, ListaDeErrores.ER_FotoSinExif, "El FXCC trae fotos sin cabecera EXIF, o con cabecera EXIT sin datos GPS: " & foto, DirectorioInicio & dirSinruta)
+                                End If
+                            Finally
+                                objExif.Dispose()
+                            End Try
                         End If
                     End If
                 End If
@@ -357,18 +360,21 @@ Partial Public Class validarFXCU1
                         If UCase(FileName(fich)) = refCat & ".ASC" Then
                             esta = True
                             Dim sR As New StreamReader(fich)
-                            Dim refe, cadena2 As String
-                            ' Skips the first 26 values read by LeeAsc. The 27th, read as a
-                            ' number, sets tienePlantasS, and non-numeric text reads as 0.
-                            For I = 1 To 26 'me salto la cabecera.
-                                Dim x = 1
-                                LeeAsc(sR, x, refe)
-                            Next
-                            Dim x1 = 1
-                            LeeAsc(sR, x1, cadena2)
-                            tienePlantasS = (Val(cadena2) > 0) 'si hay 0 no pasa la ley
-                            sR.Close()
-                            sR.Dispose()
+                            Try
+                                Dim refe, cadena2 As String
+                                ' Skips the first 26 values read by LeeAsc. The 27th, read as a
+                                ' number, sets tienePlantasS, and non-numeric text reads as 0.
+                                For I = 1 To 26 'me salto la cabecera.
+                                    Dim x = 1
+                                    LeeAsc(sR, x, refe)
+                                Next
+                                Dim x1 = 1
+                                LeeAsc(sR, x1, cadena2)
+                                tienePlantasS = (Val(cadena2) > 0) 'si hay 0 no pasa la ley
+                            Finally
+                                sR.Close()
+                                sR.Dispose()
+                            End Try
                             Exit For
                         End If
                     Next
