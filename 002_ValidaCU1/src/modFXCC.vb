@@ -73,6 +73,7 @@ Public Module modFXCC
 
                     a = ReadCodes(sr)
                 Loop
+                If a(1) = "EOF" Then Exit Do
 
                 sw.WriteLine(a(0))
                 sw.WriteLine(a(1))
@@ -252,6 +253,7 @@ Public Module modFXCC
 
             End If
 
+            ZipFile.ExtractToDirectory(rutaBorrar, rutaDestino)
             ' Success depends on a folder named rutaDestino & refCat joined with no separator,
             ' so rutaDestino must end in "\" to name a subfolder.
             If Not Directory.Exists(rutaDestino & refCat) Then
@@ -320,7 +322,7 @@ Public Module modFXCC
                 End If
 
 
-                If UCase(dtFicheros.Rows(i).Item("extension") = "JPG") And NoJPG Then GuardaASC = False
+                If UCase(CStr(dtFicheros.Rows(i).Item("extension"))) = "JPG" And NoJPG Then GuardaASC = False
                 If GuardaASC Then
                     Dim CAMPOSOBJETO2(0) As Byte
                     Dim CAMPOSOBJETO(1) As Object
@@ -969,7 +971,7 @@ Public Module modFXCC
             Dim fechaDesde As String = File.GetCreationTime(ficheroCU1).ToString("dd/MM/yyyy HH:mm:ss")
 
             Dim historia As Boolean = False
-            If UCase(Right(ficheroCU1, 10)) = "\HISTORIA\" Then historia = True
+            If UCase(Right(dirName(ficheroCU1), 9)) = "\HISTORIA" Then historia = True
             insertarFicheroFXCCExp = insertarFicheroFXCCExp(sReader, aplicacionOrigen, objParcela, FileName(NoExten(ficheroCU1)), UCase(GetExtension(ficheroCU1)), _
                                           fechaEdicion, fechaDesde, historia, motivoError, Proyec, simulacion, validarFechas)
 
@@ -1022,6 +1024,7 @@ Public Module modFXCC
             'comprobamos el Nombre
             If Nombre.Length = 14 Then
             End If
+            Return True
         Catch ex As Exception
         End Try
     End Function
