@@ -71,9 +71,10 @@ Public Class ZipUtilsNET
     ''' without a check. An entry of 0 bytes gives Dim mvarResult(-1), which is an empty array.
     ''' </summary>
     Public Function UnzipFileBytes(Optional ByVal FullName As String = "") As Byte()
-        Dim mvarStream As System.IO.Stream = UnzipFileStream(FullName)
         Dim result As New MemoryStream
-        mvarStream.CopyTo(result)
+        Using mvarStream As System.IO.Stream = UnzipFileStream(FullName)
+            mvarStream.CopyTo(result)
+        End Using
         result.Position = 0
         Dim mvarResult(CInt(result.Length - 1)) As Byte
         result.Read(mvarResult, 0, CInt(result.Length))
@@ -94,8 +95,9 @@ Public Class ZipUtilsNET
                     mvarStream = New System.IO.FileStream(destinationPath, FileMode.Create, FileAccess.Write)
                     ' The entry is looked up again by name, so with an empty FullName both lookups
                     ' pick the first entry.
-                    Dim mvarItem As System.IO.Stream = UnzipFileStream(FullName)
-                    mvarItem.CopyTo(mvarStream)
+                    Using mvarItem As System.IO.Stream = UnzipFileStream(FullName)
+                        mvarItem.CopyTo(mvarStream)
+                    End Using
                     mvarStream.Close()
                     Exit For
                 End If
@@ -204,7 +206,7 @@ Public Class ZipUtilsNET
         End If
     End Sub
     ''' <summary>
-    ''' Requires at least one path. dir shrinks until every path contains it. "C:\data\a\x.txt" and
+    ''' Requires at least one path. dir shrinks until every path starts with it. "C:\data\a\x.txt" and
     ''' "C:\data\b\y.txt" start from "C:\data\a", end at "C:\data", and are stored as "a\x.txt" and
     ''' "b\y.txt". A dir of 5 characters or fewer means full paths are stored.
     ''' </summary>
@@ -212,9 +214,9 @@ Public Class ZipUtilsNET
         Dim dir As String = IO.Path.GetDirectoryName(fichero(0))
         For Each f As String In fichero
             If dir.Length > 5 Then
-                ' InStr with Text compare ignores case and finds dir anywhere in f, not only at
-                ' the start.
-                Do While InStr(f, dir, General.CompareMethod.Text) = 0
+                ' The match ignores case and requires f to start with dir followed by a
+                ' separator.
+                Do While Not f.StartsWith(dir & IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase)
                     dir = IO.Path.GetDirectoryName(dir)
                     If dir.Length <= 5 Then Exit Do
                 Loop
@@ -251,9 +253,10 @@ Public Class ZipUtilsNET
                     Return False
                 End If
             End If
-            Dim result As New FileStream(FilePath, FileMode.Create, FileAccess.Write)
-            Me.WriteZipStream.CopyTo(result)
-            result.Close()
+            Using result As New FileStream(FilePath, FileMode.Create, FileAccess.Write)
+                Me.WriteZipStream.CopyTo(result)
+                result.Close()
+            End Using
             Return True
         Catch ex As Exception
             Return False
