@@ -494,7 +494,7 @@ Partial Public Class validarFXCU1
                             ' covering 3 real floors adds 240. aSuperficieLocal keeps the
                             ' one-floor value for the per-floor check further on.
                             SupConstruida = SupConstruida + (MiVal(CantiPlanta) * MiVal(aPlantas(a)))
-                            If InStr(CantiPlanta, ".", General.CompareMethod.Binary) <> 0 And Len(CantiPlanta) > 7 Then CantiPlanta = Left(CantiPlanta, 7) & "." & Right(CantiPlanta, Len(CantiPlanta) - 7)
+                            If InStr(CantiPlanta, ".", General.CompareMethod.Binary) = 0 And Len(CantiPlanta) > 7 Then CantiPlanta = Left(CantiPlanta, 7) & "." & Right(CantiPlanta, Len(CantiPlanta) - 7)
                             aSuperficieLocal(a) = aSuperficieLocal(a) + Val(CantiPlanta)
                         End If
                     End If
@@ -826,8 +826,8 @@ Partial Public Class validarFXCU1
                         GenLog(sw, validarFXCU1.ListaDeErrores.ER_SuperficieRecinto, prefi & "La superficie no es un valor numérico, vale: '" & SupTexto & "'", Ruta & fileEn)
                         SupTexto = "0"
                     End If
-                    If CDbl(SupTexto) >= 0 Then
-                        dr("SUPERFICIE") = SupTexto
+                    If Val(SupTexto) >= 0 Then
+                        dr("SUPERFICIE") = Val(SupTexto)
                         dr("Y") = suc
                         TodoOKfx = True
                     Else
