@@ -521,11 +521,10 @@ Partial Public Class validarFXCU1
                                     ' built surface.
                                     SupUsos = SupUsos + MiVal(cod8) * MiVal(Plant(pl))
                                     ' SupUsos has already taken the full value. For the per-floor
-                                    ' sum only, a value longer than seven characters that contains
-                                    ' a point gets a second point inserted after its seventh
-                                    ' character, so Val reads no further than those seven.
-                                    ' "12.34567" becomes "12.3456.7" and counts as 12.3456.
-                                    If InStr(cod8, ".", General.CompareMethod.Binary) <> 0 And Len(cod8) > 7 Then cod8 = Left(cod8, 7) & "." & Right(cod8, Len(cod8) - 7)
+                                    ' sum only, a value longer than seven characters without a
+                                    ' point gets one after its seventh character, so "000012345"
+                                    ' counts as 123.45.
+                                    If InStr(cod8, ".", General.CompareMethod.Binary) = 0 And Len(cod8) > 7 Then cod8 = Left(cod8, 7) & "." & Right(cod8, Len(cod8) - 7)
                                     SupPla(pl) = SupPla(pl) + Val(cod8)
                                 End If
                             End If
@@ -941,9 +940,13 @@ Partial Public Class validarFXCU1
 
                         If Not Mayor Then
                             ' When only an offset text was found, the centroid's Y is moved to
-                            ' that text's Y.
-                            If CDbl(SuperTextoCentroide) >= 0 Then
-                                rowText("SUPERFICIE") = SuperTextoCentroide
+                            ' that text's Y. A non-numeric text is logged and taken as 0.
+                            If Not IsNumeric(SuperTextoCentroide) Then
+                                Call GenLog(MyStreamWriterLog, ER_SuperficieRecinto, tramo & "La superficie no es un valor numérico, vale: '" & SuperTextoCentroide & "'", expediente)
+                                SuperTextoCentroide = "0"
+                            End If
+                            If Val(SuperTextoCentroide) >= 0 Then
+                                rowText("SUPERFICIE") = Val(SuperTextoCentroide)
                                 rowText("Y") = PosYtxt3
                                 Mayor = True
                             Else
@@ -1691,11 +1694,11 @@ Partial Public Class validarFXCU1
                                     End If
                                 End If
                             End If
-
-                            If tsc > 4 Then
-                                If Not soloEsenciales Then Call GenLog(MyStreamWriterLog, ER_TextoLibreNoExiste, tramo & "Falta letra de puerta para usos: " & Mas & nomPla, expediente)
-                            End If
                         Next
+
+                        If tsc > 4 Then
+                            If Not soloEsenciales Then Call GenLog(MyStreamWriterLog, ER_TextoLibreNoExiste, tramo & "Falta letra de puerta para usos: " & Mas & nomPla, expediente)
+                        End If
 
                         'Si sólo se valida la planta general, fuera del bucle.
                         If SoloPlantaGeneral Then Exit For
