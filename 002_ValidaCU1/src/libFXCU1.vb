@@ -1512,7 +1512,7 @@ error_Renamed:
             X = CDbl(r1("x"))
             Y = CDbl(r1("y"))
             PlantaLocal = CInt(r1("PLANTA"))
-            ' A negative sentinel; CDbl(cResultado) >= 0 below is how a found surface text is told
+            ' A negative sentinel; Val(cResultado) >= 0 below is how a found surface text is told
             ' apart from none.
             cResultado = CStr(-0.000001)
 
@@ -1549,8 +1549,8 @@ error_Renamed:
             ' Without any match the surface stays at -0.000001, so later code can tell an
             ' unmatched unit from a real zero surface.
             If Not answer Then
-                If CDbl(cResultado) >= 0 Then
-                    r1("SUPERFICIE") = cResultado
+                If Val(cResultado) >= 0 Then
+                    r1("SUPERFICIE") = Val(cResultado)
                     r1("Y") = superaux
                     answer = True
                 Else
@@ -2197,10 +2197,10 @@ errror:
 
         swFile.WriteLine("  <description><![CDATA[<A")
 
-        swFile.WriteLine("  href = ""https://www1.sedecatastro.gob.es/CYCBienInmueble/OVCListaBienes.aspx?")
+        swFile.Write("  href = ""https://www1.sedecatastro.gob.es/CYCBienInmueble/OVCListaBienes.aspx?")
         ' The query string carries the office code, the municipality and the two halves of the
         ' reference, in that order.
-        swFile.WriteLine("  del=" & codGerencia & "&muni=" & CStr(CodMunicipio) & "&rc1=" & pCat1 & "&rc2=" & pCat2 & """>" & pCat1 & pCat2 & "</a><br>")
+        swFile.WriteLine("del=" & codGerencia & "&muni=" & CStr(CodMunicipio) & "&rc1=" & pCat1 & "&rc2=" & pCat2 & """>" & pCat1 & pCat2 & "</a><br>")
         swFile.WriteLine("  Consultar en Oficina Virtual del Catastro la")
         swFile.WriteLine("  parcela]]></description>")
         swFile.WriteLine("  <name>" & pCat1 & pCat2 & "</name>")
@@ -3050,8 +3050,8 @@ error_Renamed:
                     End If
                 Next
                 If answer = False Then
-                    If CDbl(cResultado) >= 0 Then
-                        r1("SUPERFICIE") = cResultado
+                    If Val(cResultado) >= 0 Then
+                        r1("SUPERFICIE") = Val(cResultado)
                         r1("Y") = superaux
                         answer = True
                     Else
