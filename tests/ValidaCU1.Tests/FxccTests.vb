@@ -158,6 +158,28 @@ Public Class FxccTests
         Assert.Matches(" 36 +Grave", File.ReadAllText(Path.Combine(trabajo, "valcu1.res"), Ansi))
     End Sub
 
+    ''' <summary>
+    ''' The clean parcel with its PG surface text moved out of reach and its PS01 one mistyped: both are
+    ''' reported, and the file is validated to its end.
+    ''' </summary>
+    <Fact>
+    Public Sub SuperficiesErroneas()
+        Dim origen = NuevaCarpeta(), d = Path.Combine(origen, "9872023VH5797S")
+        Directory.CreateDirectory(d)
+        For Each f In Directory.GetFiles(Path.Combine(Datos, "Carpeta", "9872023VH5797S"))
+            File.Copy(f, Path.Combine(d, Path.GetFileName(f)))
+        Next
+        Dim dxf = Path.Combine(d, "9872023VH5797S.DXF"), t = File.ReadAllText(dxf)
+        Dim i = t.IndexOf("4372005.50"), j = t.LastIndexOf(ControlChars.Lf & "200" & ControlChars.Cr) + 1
+        File.WriteAllText(dxf, t.Substring(0, i) & "4372009.00" & t.Substring(i + 10, j - i - 10) & "abc" & t.Substring(j + 3))
+        Dim trabajo = NuevaCarpeta()
+        Assert.Empty(Valida(origen, False, trabajo).Dialogos)
+        Dim log = File.ReadAllLines(Path.Combine(trabajo, "valcu1.log"), Ansi)
+        Assert.DoesNotContain(log, Function(l) l.Contains("Error de programa"))
+        Assert.Contains(log, Function(l) l.Contains("Falta texto de superficie para uso= I"))
+        Assert.Contains(log, Function(l) l.Contains("La superficie no es un valor numérico, vale: 'abc'"))
+    End Sub
+
     ''' <summary>chkKML writes <temp>\KML\<name>.KML, the drawing in geographic coordinates.</summary>
     <Fact>
     Public Sub OpcionKML()
@@ -166,6 +188,8 @@ Public Class FxccTests
         Dim kml = File.ReadAllText(Path.Combine(r.Temp, "KML", "9872023VH5797S.KML"), Ansi)
         ' X 725000, Y 4372000 (UTM 30) lies at about 0.384 W, 39.468 N (Valencia).
         Assert.Matches("<coordinates>\s*-0\.38\d*,39\.46\d*,", kml)
+        ' Placemarks name their style by its id after a hash.
+        Assert.Contains("<styleUrl>#vivienda</styleUrl>", kml)
     End Sub
 
     ''' <summary>
