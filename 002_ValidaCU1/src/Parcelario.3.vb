@@ -215,10 +215,8 @@ Partial Public Class Parcelario
                     End If
                 End While
 
-                ' This assignment replaces any message gathered so far. Because Motivo is no
-                ' longer empty, the function returns False.
                 If mvarShape.Area = 0 Then
-                    Motivo = "ERROR de programa: aparece el FXCC con superficie cero. Se corrige, pero es un error que hay que investigar!"
+                    Motivo = Motivo & "ERROR de programa: aparece el FXCC con superficie cero. Es un error que hay que investigar!"
                 End If
 
                 ' Creamos la linea del poligono
@@ -622,10 +620,7 @@ Partial Public Class Parcelario
                                 PuntoPg.Y = coorY1(i)
                                 Dentro = mvarShape.IsPointIn(PuntoPg)
                                 If Dentro Then
-                                    ' This assignment replaces Motivo, so only the last unused
-                                    ' label inside the outline is named, but the result is still
-                                    ' False.
-                                    Motivo = "Hay centroides sin recinto: " & ref(i)
+                                    Motivo = Motivo & " Hay centroides sin recinto: " & ref(i)
                                 End If
                             End If
                         Next i
