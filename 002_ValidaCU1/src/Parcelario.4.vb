@@ -231,7 +231,17 @@ Partial Public Class Parcelario
             ' GetDangle keeps returning 1 while open segments remain, and any other value ends the
             ' loop. Segments shorter than Tolerancia, 0.05 by default, are not reported.
             While numDangle = 1
+                NumPartesH = UBound(PListaNodos, 0)
+                NumPtosH = UBound(PListaCoordenadasX, 0)
                 numDangle = InfoTramos.GetDangle(NumPartes, NumPartesH, NumPtosH, PListaNodos(0), PListaCoordenadasX(0), PListaCoordenadasY(0))
+                If numDangle = -3000 Then
+                    If NumPartesH > UBound(PListaNodos, 0) Then ReDim PListaNodos(NumPartesH + 1)
+                    If NumPtosH > UBound(PListaCoordenadasX, 0) Then
+                        ReDim PListaCoordenadasX(NumPtosH + 1)
+                        ReDim PListaCoordenadasY(NumPtosH + 1)
+                    End If
+                    numDangle = InfoTramos.GetDangle(NumPartes, NumPartesH, NumPtosH, PListaNodos(0), PListaCoordenadasX(0), PListaCoordenadasY(0))
+                End If
                 If numDangle <> 0 Then
                     Dim esSobre = False
                     If numDangle = 1 Then
@@ -575,7 +585,9 @@ Partial Public Class Parcelario
                         If mvarTipoParcela = "U" Or mvarTipoParcela = "D" Then
                             POBJ2.Constru = "?"
                         Else
+                            POBJ2.Tipo = CatObjects.declaresSDE.TiposObjetos.subparcela
                             POBJ2.Subparcela = "   0"
+                            POBJ2.Constru = "   0"
                         End If
                         ' An unlabelled recinto inside the parcel is reported. One outside the
                         ' parcel but inside its hole-free outline, that is lying in a hole, is
@@ -591,7 +603,9 @@ Partial Public Class Parcelario
                         If mvarTipoParcela = "U" Or mvarTipoParcela = "D" Then
                             POBJ2.Constru = VectorCodigo(p02)
                         Else
+                            If LibCatastro.CodigoEsSubparcela(VectorCodigo(p02)) Then POBJ2.Tipo = CatObjects.declaresSDE.TiposObjetos.subparcela
                             POBJ2.Subparcela = VectorCodigo(p02)
+                            POBJ2.Constru = VectorCodigo(p02)
                         End If
                         VectorCodigo(p02) = ""
                     End If
@@ -650,7 +664,17 @@ Partial Public Class Parcelario
             ' Comprobar si hay segmentos abiertos e informar sobre ellos
             numDangle = 1
             While numDangle = 1
+                NumPartesH = UBound(PListaNodos, 0)
+                NumPtosH = UBound(PListaCoordenadasX, 0)
                 numDangle = InfoTramos.GetDangle(NumPartes, NumPartesH, NumPtosH, PListaNodos(0), PListaCoordenadasX(0), PListaCoordenadasY(0))
+                If numDangle = -3000 Then
+                    If NumPartesH > UBound(PListaNodos, 0) Then ReDim PListaNodos(NumPartesH + 1)
+                    If NumPtosH > UBound(PListaCoordenadasX, 0) Then
+                        ReDim PListaCoordenadasX(NumPtosH + 1)
+                        ReDim PListaCoordenadasY(NumPtosH + 1)
+                    End If
+                    numDangle = InfoTramos.GetDangle(NumPartes, NumPartesH, NumPtosH, PListaNodos(0), PListaCoordenadasX(0), PListaCoordenadasY(0))
+                End If
                 If numDangle <> 0 Then
                     Dim esSobre = False
                     If numDangle = 1 Then
