@@ -124,8 +124,8 @@ Partial Public Class Parcelario
                         Case "ALTITUD"
                             mvarAltitud = IIf(Convert.IsDBNull(.Rows(0).Item(Column.ColumnName)), 0, .Rows(0).Item(Column.ColumnName))
                         Case "PENDIENTE"
-                            ' Math.Round rounds halves to even, so 2.5 gives 2 and 3.5 gives 4.
-                            mvarPendiente = If(Convert.IsDBNull(.Rows(0).Item(Column.ColumnName)), 0, Math.Round(.Rows(0).Item(Column.ColumnName)))
+                            ' Math.Round keeps two decimals and rounds halves to even.
+                            mvarPendiente = If(Convert.IsDBNull(.Rows(0).Item(Column.ColumnName)), 0, Math.Round(.Rows(0).Item(Column.ColumnName), 2))
                         Case "TEMATICO"
                             Tag = .Rows(0).Item(Column.ColumnName)
                     End Select
