@@ -54,7 +54,7 @@ Partial Public Class Parcelario
                     Case "DELEGACIO" : mvarDelegacion = nvl(DataRow(DataColumn), 0)
                     Case "MUNICIPIO"
                         Dim Municipio As String
-                        Municipio = DataRow(DataColumn)
+                        Municipio = nvl(DataRow(DataColumn), "")
                         ' An empty municipality string is stored as 0.
                         mvarMunicipio = IIf(Municipio = "", 0, Municipio)
                     Case "SHAPE"
