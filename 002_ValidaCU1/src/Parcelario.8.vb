@@ -389,6 +389,7 @@ Partial Public Class Parcelario
                 .fields.Item("area").Value = System.Math.Round(Me.area, 0)
             End If
         End With
+        ActualizaMORecSet = True
     End Function
 
     Public Function SetPoligono(ByVal Poligono As Integer)
