@@ -96,6 +96,30 @@ Public Class CruceTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A copy of the agreeing pair (Cruza takes its full path) whose DXF labels its one piece "I+", an
+    ''' empty height block, and puts a second label "V" in it: the notice that the DXF cannot be read
+    ''' for the subparcel cross gives both reasons, the later not replacing the earlier.
+    ''' </summary>
+    <Fact>
+    Public Sub CruceAvisaDeCadaMotivoDelDxf()
+        Using g As New GuardaCruce, f As New frmVALCU1
+            Dim origen = Path.Combine(Datos, "Coinciden"), copia = Path.Combine(g.Temp, "Etiquetas"), trabajo = Path.Combine(g.Temp, "Trabajo")
+            Directory.CreateDirectory(trabajo)
+            For Each fichero In Directory.GetFiles(origen, "*", SearchOption.AllDirectories)
+                Directory.CreateDirectory(Path.GetDirectoryName(copia & fichero.Substring(origen.Length)))
+                File.Copy(fichero, copia & fichero.Substring(origen.Length))
+            Next
+            Dim dxf = Path.Combine(copia, "FXCC", "9872023VH5797S", "9872023VH5797S.DXF")
+            File.WriteAllText(dxf, File.ReadAllText(dxf, Ansi).Replace(String.Join(ControlChars.Lf, {"", "1", "I", ""}), String.Join(ControlChars.Lf, {"", "1", "I+", "0", "TEXT", "8", "PG-AA", "10", "725000.50", "20", "4372000.50", "1", "V", ""})), Ansi)
+            f.Show()
+            Cruza(f, copia, trabajo)
+            Dim cruce = Texto(Path.Combine(trabajo, "CRUCE", "VistaParcelas.htm"))
+            Assert.Contains("Código de construcción no conforme a norma: I+", cruce)
+            Assert.Contains("Hay centroides sin recinto: V", cruce)
+        End Using
+    End Sub
+
     ''' <summary>"Ver Informe" of the result window: the log in FormFichero, shown as FormFichero is.</summary>
     Private Shared Function VerInforme(log As String) As Form
         Dim v As New FrmVentanaMensajes With {.G_Ficherolog = log}
