@@ -108,10 +108,21 @@ Public Class frmPaciencia
 
     End Sub
 
+    Private m_CierreUsuario As Boolean
+
+    ''' <summary>
+    ''' SC_CLOSE marks a close by the user; Mono sends its WM_CLOSE only after this returns.
+    ''' </summary>
+    Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
+        If m.Msg = &H112 AndAlso (m.WParam.ToInt64() And &HFFF0L) = &HF060L Then m_CierreUsuario = True
+        MyBase.WndProc(m)
+    End Sub
+
     Private Sub frmPaciencia_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         ' A user close only minimizes the window, so it survives while the process runs; closing
         ' from code is not blocked.
-        If e.CloseReason = CloseReason.UserClosing Then
+        If e.CloseReason = CloseReason.UserClosing AndAlso m_CierreUsuario Then
+            m_CierreUsuario = False
             Me.WindowState = FormWindowState.Minimized
             e.Cancel = True
         End If
