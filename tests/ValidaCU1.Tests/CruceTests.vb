@@ -96,20 +96,47 @@ Public Class CruceTests
         End Using
     End Sub
 
+    ''' <summary>A copy of Datos/CRUCE/Coinciden in g.Temp\nombre (Cruza takes its full path).</summary>
+    Private Shared Function CopiaCoinciden(g As GuardaCruce, nombre As String) As String
+        Dim origen = Path.Combine(Datos, "Coinciden"), copia = Path.Combine(g.Temp, nombre)
+        For Each fichero In Directory.GetFiles(origen, "*", SearchOption.AllDirectories)
+            Directory.CreateDirectory(Path.GetDirectoryName(copia & fichero.Substring(origen.Length)))
+            File.Copy(fichero, copia & fichero.Substring(origen.Length))
+        Next
+        Return copia
+    End Function
+
     ''' <summary>
-    ''' A copy of the agreeing pair (Cruza takes its full path) whose DXF labels its one piece "I+", an
-    ''' empty height block, and puts a second label "V" in it: the notice that the DXF cannot be read
-    ''' for the subparcel cross gives both reasons, the later not replacing the earlier.
+    ''' A copy of the agreeing pair whose FXCC holds its one premise (V, 200 m2 on floor 00) twice: the
+    ''' FIN's one premise crosses one of the two in CruceLocalesCU1vsFIN; the other fails.
+    ''' </summary>
+    <Fact>
+    Public Sub UnLocalDelFinNoCruzaDosDelFxcc()
+        Using g As New GuardaCruce, f As New frmVALCU1
+            Dim copia = CopiaCoinciden(g, "Repetido"), trabajo = Path.Combine(g.Temp, "Trabajo")
+            Directory.CreateDirectory(trabajo)
+            Dim asc = Path.Combine(copia, "FXCC", "9872023VH5797S", "9872023VH5797S.ASC"), lineas = File.ReadAllLines(asc, Ansi).ToList()
+            lineas(29) = "02"
+            lineas.InsertRange(32, {"V", "0000200"})
+            File.WriteAllLines(asc, lineas, Ansi)
+            f.Show()
+            Cruza(f, copia, trabajo)
+            Dim cruce = File.ReadAllText(Path.Combine(trabajo, "CruceLocalesCU1vsFIN.txt"), Ansi)
+            Assert.Matches("\tV\s*\t200\tOK", cruce)
+            Assert.Matches("\tV\s*\t200\tFALLO", cruce)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A copy of the agreeing pair whose DXF labels its one piece "I+", an empty height block, and
+    ''' puts a second label "V" in it: the notice that the DXF cannot be read for the subparcel cross
+    ''' gives both reasons, the later not replacing the earlier.
     ''' </summary>
     <Fact>
     Public Sub CruceAvisaDeCadaMotivoDelDxf()
         Using g As New GuardaCruce, f As New frmVALCU1
-            Dim origen = Path.Combine(Datos, "Coinciden"), copia = Path.Combine(g.Temp, "Etiquetas"), trabajo = Path.Combine(g.Temp, "Trabajo")
+            Dim copia = CopiaCoinciden(g, "Etiquetas"), trabajo = Path.Combine(g.Temp, "Trabajo")
             Directory.CreateDirectory(trabajo)
-            For Each fichero In Directory.GetFiles(origen, "*", SearchOption.AllDirectories)
-                Directory.CreateDirectory(Path.GetDirectoryName(copia & fichero.Substring(origen.Length)))
-                File.Copy(fichero, copia & fichero.Substring(origen.Length))
-            Next
             Dim dxf = Path.Combine(copia, "FXCC", "9872023VH5797S", "9872023VH5797S.DXF")
             File.WriteAllText(dxf, File.ReadAllText(dxf, Ansi).Replace(String.Join(ControlChars.Lf, {"", "1", "I", ""}), String.Join(ControlChars.Lf, {"", "1", "I+", "0", "TEXT", "8", "PG-AA", "10", "725000.50", "20", "4372000.50", "1", "V", ""})), Ansi)
             f.Show()
