@@ -467,10 +467,9 @@ L0:
         obj.x = ptsX(0)
         obj.y = ptsY(0)
       End If
-      ' RegLeido counts sequential reads, so it equals the record number only when reading started
-      ' at the first record. ReadShape2 uses it as its cache key. Point records return before this
-      ' line.
-      RegLeido = RegLeido + 1
+      ' RegLeido takes the record number from the record header. ReadShape2 uses it as its cache
+      ' key. Point records return before this line.
+      RegLeido = Tipo_Registro
       ShapeCache = obj
       If ifOpenWrite Then ifOpen = True : modoEscrituraLectura = True
       Return obj
@@ -1158,7 +1157,7 @@ L0:
 		For nContCaracteres = 1 To 4
 			Dim nContCorte As Integer
 			For nContCorte = 1 To 8
-				nByte = readerS.ReadByte()
+				nCaracetes(nContCorte) = readerS.ReadByte()
 			Next
 			For nContCorte = 8 To 1 Step -1
 				writer.Write(nCaracetes(nContCorte))
