@@ -523,7 +523,7 @@ error1:
                 ReadShape.x = PointsX(0)
                 ReadShape.y = PointsY(0)
             End If
-            RegLeido = RegLeido + 1
+            RegLeido = Id
             ShapeCache = ReadShape
 
             If ifOpenWrite Then
