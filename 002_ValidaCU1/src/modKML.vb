@@ -155,7 +155,7 @@ Module modKML
                 End If
 
                 If DBNull.Value.Equals(DTStyle.Rows(ind)("PolyStylecolor")) = False Then
-                    symbol.OutlineColor = DameColorKML(DTStyle.Rows(ind)("linestylecolor"))
+                    If DBNull.Value.Equals(DTStyle.Rows(ind)("linestylecolor")) = False Then symbol.OutlineColor = DameColorKML(DTStyle.Rows(ind)("linestylecolor"))
                     symbol.Color = DameColorKML(DTStyle.Rows(ind)("PolyStylecolor"))
                     symbol.SymbolType = 2
                 End If
@@ -214,10 +214,12 @@ Module modKML
                         Area = New CatObjects.Polygon
                         If Not DBNull.Value.Equals(dr("Coordenadas")) Then
                             dPtos = coordinates_as_part(dr("Coordenadas"), True)
+                            If dPtos Is Nothing Then Continue For
                             Area.Parts.Add(dPtos, "")
                         End If
                         If Not DBNull.Value.Equals(dr("CoordenadasOut")) Then
                             dPtos = coordinates_as_part(dr("CoordenadasOut"), False)
+                            If dPtos Is Nothing Then Continue For
                             Area.Parts.Add(dPtos, "")
                         End If
                         mvarKMLArea.Rows.Add()
@@ -247,6 +249,7 @@ Module modKML
                         '--------------------------------------------------------
                         lin = New CatObjects.Line
                         dPtos = coordinates_as_part(dr("Coordenadas"), False)
+                        If dPtos Is Nothing Then Continue For
                         lin.Parts.Add(dPtos, "")
 
                         mvarKMLLine.Rows.Add()
@@ -276,6 +279,7 @@ Module modKML
                         '-----------------------------------------------------------------
                         pto = New CatObjects.Point
                         dPtos = coordinates_as_part(dr("Coordenadas"), False)
+                        If dPtos Is Nothing Then Continue For
                         pto.X = dPtos.Item(0).X
                         pto.Y = dPtos.Item(0).Y
 
@@ -542,13 +546,15 @@ Module modKML
         Dim dr As DataRow
         Try
             dr = DTtable.NewRow()
-            dr("Nombre") = NodeList(0).ChildNodes(0).InnerText
-            dr("RutaFoto") = NodeList(1).ChildNodes(0).InnerText
-            dr("Norte") = NodeList(2).ChildNodes(0).InnerText
-            dr("Sur") = NodeList(2).ChildNodes(1).InnerText
-            dr("Este") = NodeList(2).ChildNodes(2).InnerText
-            dr("Oeste") = NodeList(2).ChildNodes(3).InnerText
-            dr("Rotation") = NodeList(2).ChildNodes(4).InnerText
+            Dim Overlay As XmlNode = NodeList(0).ParentNode
+            Dim Caja As XmlNode = Overlay("LatLonBox")
+            dr("Nombre") = Overlay("name").InnerText
+            dr("RutaFoto") = Overlay("Icon")("href").InnerText
+            dr("Norte") = Caja("north").InnerText
+            dr("Sur") = Caja("south").InnerText
+            dr("Este") = Caja("east").InnerText
+            dr("Oeste") = Caja("west").InnerText
+            dr("Rotation") = If(Caja("rotation") Is Nothing, "", Caja("rotation").InnerText)
             dr("Descripcion") = ""
             dr("TipoShape") = "Imagen"
             dr("Coordenadas") = ""
@@ -651,7 +657,7 @@ Module modKML
                 ListaCoordenadas = ListaCoordenadas.Replace(" ", "")
                 ListaCoordenadas = Trim(ListaCoordenadas.Replace(Convert.ToChar(13) & Convert.ToChar(10), " "))
             End If
-            Dim coords = ListaCoordenadas.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim coords = ListaCoordenadas.Split(New Char() {" "c, ControlChars.Tab, ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
             Ptos = New CatObjects.Points
             Dim valoresCoords() As String
             Dim itemStop As Integer = coords.Length - 1
@@ -682,6 +688,7 @@ Module modKML
             Next
             coordinates_as_part = Ptos
         Catch ex As Exception
+            ShowError("coordinates_as_part", ex, True)
             Return Nothing
         End Try
     End Function
