@@ -276,11 +276,13 @@ Module modKML
                         Dim poly As New Polygon()
                         If Not DBNull.Value.Equals(row("Coordenadas")) Then
                             puntos = coordinates_as_part(row("Coordenadas"), True)
+                            If puntos Is Nothing Then Continue For
                             poly.Parts.Add(puntos, "")
                         End If
                         If Not DBNull.Value.Equals(row("CoordenadasOut")) Then
 
                             puntos = coordinates_as_part(row("CoordenadasOut"), False)
+                            If puntos Is Nothing Then Continue For
                             poly.Parts.Add(puntos, "")
                         End If
 
@@ -310,6 +312,7 @@ Module modKML
                     ElseIf row("TipoShape") = "LineString" Then
                         Dim linea As New Line()
                         puntos = coordinates_as_part(row("Coordenadas"), False)
+                        If puntos Is Nothing Then Continue For
                         linea.Parts.Add(puntos, "")
 
                         mvarKMLLine.Rows.Add()
@@ -339,6 +342,7 @@ Module modKML
                         Dim punto As New Point
                         'VALORES X E Y
                         puntos = coordinates_as_part(row("Coordenadas"), False)
+                        If puntos Is Nothing Then Continue For
 
                         punto.X = puntos(0).X
                         punto.Y = puntos(0).Y
@@ -495,13 +499,15 @@ Module modKML
         Try
             Dim row As DataRow
             row = DTtable.NewRow()
-            row("Nombre") = NodeList.Item(0).ChildNodes(0).InnerText
-            row("RutaFoto") = NodeList.Item(1).ChildNodes(0).InnerText
-            row("Norte") = NodeList.Item(2).ChildNodes(0).InnerText
-            row("Sur") = NodeList.Item(2).ChildNodes(1).InnerText
-            row("Este") = NodeList.Item(2).ChildNodes(2).InnerText
-            row("Oeste") = NodeList.Item(2).ChildNodes(3).InnerText
-            row("Rotation") = NodeList.Item(2).ChildNodes(4).InnerText
+            Dim Overlay As Xml.XmlNode = NodeList.Item(0).ParentNode
+            Dim Caja As Xml.XmlNode = Overlay("LatLonBox")
+            row("Nombre") = Overlay("name").InnerText
+            row("RutaFoto") = Overlay("Icon")("href").InnerText
+            row("Norte") = Caja("north").InnerText
+            row("Sur") = Caja("south").InnerText
+            row("Este") = Caja("east").InnerText
+            row("Oeste") = Caja("west").InnerText
+            row("Rotation") = If(Caja("rotation") Is Nothing, "", Caja("rotation").InnerText)
             row("Descripcion") = ""
             row("TipoShape") = "Imagen"
             row("Coordenadas") = ""
@@ -589,7 +595,7 @@ Module modKML
                 ListaCoordenadas = modCadenas.Trim(ListaCoordenadas.Replace(Convert.ToChar(13) & Convert.ToChar(10), " "))
             End If
             Dim ArrayCoor() As String
-            ArrayCoor = ListaCoordenadas.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+            ArrayCoor = ListaCoordenadas.Split(New Char() {" "c, ControlChars.Tab, ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
             Dim arraypoint() As String
             Dim i As Integer
             Dim listPoints As Points
@@ -625,6 +631,7 @@ Module modKML
             coleccionPoints = listPoints
             coordinates_as_part = coleccionPoints
         Catch ex As Exception
+            ShowError("coordinates_as_part", ex, True)
             coordinates_as_part = Nothing
         End Try
     End Function
