@@ -70,4 +70,20 @@ Public Class GeometryTests
         linea.SetPoligono(declaresSDE.TiposObjetos.miLinea, 1, 3, {0}, {0.0, 0, 10}, {0.0, 10, 10})
         Assert.False(linea.HayCortesConSegmento(2, 5, 8, 5, 0))
     End Sub
+
+    ''' <summary>
+    ''' KML coordinates on tab-indented lines were one token (only spaces split them), so the
+    ''' line was not read.
+    ''' </summary>
+    <Fact>
+    Public Sub KmlCoordinatesOnSeveralLines()
+        Dim kml = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".kml")
+        File.WriteAllText(kml, "<kml><Document><Placemark><LineString><coordinates>" & vbLf & vbTab & "-3,40,0" & vbLf & vbTab & "-2,41,0" & vbLf &
+            "</coordinates></LineString></Placemark></Document></kml>")
+        Dim areas, lineas, textos, puntos As MapLayer
+        Dim leido = Conexiones.conectaLayersKML(kml, areas, lineas, textos, puntos)
+        File.Delete(kml)
+        Assert.True(leido)
+        Assert.Equal(41, CType(lineas.SearchExpression("").fields("SHAPE").Value, Line).Extent.Top, 6)
+    End Sub
 End Class
