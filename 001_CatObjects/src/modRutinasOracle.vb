@@ -97,7 +97,7 @@ Public Module modRutinasOracle
                         ElseIf TypeOf (mparam) Is SdoGeometry Then
                             mParameter.OracleDbType = OracleDbType.Object
                             mParameter.UdtTypeName = "MDSYS.SDO_GEOMETRY"
-                        ElseIf TypeOf (mparam) Is Object Then
+                        ElseIf mparam Is Nothing OrElse TypeOf (mparam) Is Object Then
                             If mparam Is Nothing Then
                                 mParameter.OracleDbType = OracleDbType.Blob
                             Else
@@ -286,7 +286,7 @@ Public Module modRutinasOracle
                         ElseIf TypeOf (mparam) Is SdoGeometry Then
                             mParameter.OracleDbType = OracleDbType.Object
                             mParameter.UdtTypeName = "MDSYS.SDO_GEOMETRY"
-                        ElseIf TypeOf (mparam) Is Object Then
+                        ElseIf mparam Is Nothing OrElse TypeOf (mparam) Is Object Then
                             If mparam Is Nothing Then
                                 mParameter.OracleDbType = OracleDbType.Blob
                             Else
@@ -456,7 +456,7 @@ Public Module modRutinasOracle
                         ElseIf TypeOf (mparam) Is SdoGeometry Then
                             mParameter.OracleDbType = OracleDbType.Object
                             mParameter.UdtTypeName = "MDSYS.SDO_GEOMETRY"
-                        ElseIf TypeOf (mparam) Is Object Then
+                        ElseIf mparam Is Nothing OrElse TypeOf (mparam) Is Object Then
                             If mparam Is Nothing Then
                                 mParameter.OracleDbType = OracleDbType.Blob
                             Else

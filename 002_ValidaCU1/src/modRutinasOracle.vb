@@ -291,14 +291,14 @@ L0:
 					i = i + 1
 				Next
 			End If
-			Dim reader As OracleDataReader = cmd.ExecuteReader()
-			' When there are no rows, the result is an empty DataTable rather than Nothing.
-			' Nothing means an error occurred.
-			If reader.HasRows Then
-				ejecutaQueryOptimizado = New DataTable()
-				ejecutaQueryOptimizado.Load(reader)
-			End If
-			reader.Dispose()
+			Using reader As OracleDataReader = cmd.ExecuteReader()
+				' When there are no rows, the result is an empty DataTable rather than Nothing.
+				' Nothing means an error occurred.
+				If reader.HasRows Then
+					ejecutaQueryOptimizado = New DataTable()
+					ejecutaQueryOptimizado.Load(reader)
+				End If
+			End Using
 
 		Catch ex As Exception
 			ejecutaQueryOptimizado = Nothing
@@ -440,7 +440,7 @@ L0:
 
 						' A Nothing value binds as Blob, an Integer as Int32, and everything else
 						' as VarChar2. Arrays are passed as the value itself with no Size.
-						If TypeOf x Is Object Then
+						If x Is Nothing OrElse TypeOf x Is Object Then
 							If x Is Nothing Then
 								p1.OracleDbType = OracleDbType.Blob
 							ElseIf TypeOf x Is Integer Then
@@ -508,7 +508,7 @@ L0:
 							Parametros(i - 1) = p1.Value
 							Dim length As Integer = Parametros(i - 1).Length
 							If length Then
-								Dim buffer(length) As Byte
+								Dim buffer(length - 1) As Byte
 								Parametros(i - 1).Read(buffer, 0, length)
 								Parametros(i - 1) = buffer
 							Else
