@@ -878,14 +878,14 @@ Err_:
             End If
 
             ' Ejecutamos y devolvemos el datareader
-            Dim cDataReader As OracleDataReader = mCommand.ExecuteReader()
+            Using cDataReader As OracleDataReader = mCommand.ExecuteReader()
 
-            ' With no rows, the empty table created earlier is returned, and it has no columns.
-            If cDataReader.HasRows Then
-                ejecutaQueryOptimizado = New DataTable
-                ejecutaQueryOptimizado.Load(cDataReader)
-            End If
-            cDataReader.Dispose()
+                ' With no rows, the empty table created earlier is returned, and it has no columns.
+                If cDataReader.HasRows Then
+                    ejecutaQueryOptimizado = New DataTable
+                    ejecutaQueryOptimizado.Load(cDataReader)
+                End If
+            End Using
 
         Catch ex As Exception
             ejecutaQueryOptimizado = Nothing
@@ -1038,7 +1038,7 @@ Err_:
                         If lTamanyo = 0 Then lTamanyo = 1
                         mParameter = mCommand.CreateParameter()
                         mParameter.ParameterName = ""
-                        If TypeOf (mparam) Is Object Then
+                        If mparam Is Nothing OrElse TypeOf (mparam) Is Object Then
                             If mparam Is Nothing Then
                                 mParameter.OracleDbType = OracleDbType.Blob
                             ElseIf TypeOf (mparam) Is Integer Then
