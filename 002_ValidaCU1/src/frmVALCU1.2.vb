@@ -457,9 +457,9 @@ Partial Public Class frmVALCU1
             ' Schema errors raise an XmlException from the handler, which ends up in the
             ' XmlException Catch below.
             docXML.Validate(ventEsquema)
-            ' The document's child 1 and then its child 1 are taken by position, so a comment or
-            ' other extra node before them shifts which elements are read.
-            uDen = docXML.ChildNodes.Item(1).ChildNodes.Item(1)
+            ' The root's child 1 is taken by position, so a comment or other extra node before it
+            ' shifts which elements are read.
+            uDen = docXML.DocumentElement.ChildNodes.Item(1)
             For Each child In uDen.ChildNodes
                 If child.Name = "uden" Then
                     ' An element name other than elemv, elemf or elemr leaves dirFXCC at its value
