@@ -137,7 +137,7 @@ Public Class frmIncluirFXCC
             xmlDoc.Validate(eventHandler)
 
             'Inicio de fin06
-            Dim nodo As XmlNode = xmlDoc.ChildNodes(1).ChildNodes(1)
+            Dim nodo As XmlNode = xmlDoc.DocumentElement.ChildNodes(1)
 
 
             'Reccorremos el directorio para buscar ascs
