@@ -218,7 +218,7 @@ Partial Public Module ConsultaAlfa
 						' exception and ends the load with False.
 						.Columns.Add("DESTINO", System.Type.GetType("System.String")).MaxLength = 3
 						.Columns.Add("SIMBOL", System.Type.GetType("System.String")).MaxLength = 20
-						.Columns.Add("DESC", System.Type.GetType("System.String")).MaxLength = 20
+						.Columns.Add("DESC", System.Type.GetType("System.String")).MaxLength = -1
 					End With
 					For Each rs As DataRow In dTemp.Rows
 						G_rsUsos.Rows.Add()

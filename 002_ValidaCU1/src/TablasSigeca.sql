@@ -11,8 +11,7 @@ CREATE OPERATOR & (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);
 -- (libFXCU1.vb) accepts an FXCC use code when it is a DESTINO here. The codes are those the code
 -- names: the uses of dameDestinoPS/validarFXCU1.6 with the names given there, the technical PTO and
 -- HUE, the use letters of consultaAlfa.6 and the codes of the DESTINO filter in ConsultaAlfa.3.
--- DENOMINACION goes into a column of MaxLength 20. COM, ACC, ESC, COMUN and ACCES are accepted by
--- UsoValido itself.
+-- COM, ACC, ESC, COMUN and ACCES are accepted by UsoValido itself.
 DROP TABLE IF EXISTS DESTINO;
 CREATE TABLE DESTINO (DESTINO TEXT PRIMARY KEY, DENOMINACION TEXT);
 INSERT INTO DESTINO VALUES
