@@ -106,6 +106,7 @@ Public Class Multipolygon
             Dim t As String
             For Each p As Polygon In mvarPolygons
                 t = p.ToText
+                If s <> "" Then s = s & " , "
                 s = s & Mid(t, 15, Len(t) - 15)
             Next
             Return "MULTIPOLYGON (" & s & ")"
