@@ -192,7 +192,17 @@ Partial Public Class Parcelario
                 ' and then the loop ends.
                 While a = 1
                     ' Rescatamos todos los dangles hasta que ya no hay más
+                    nPartes = UBound(Partes)
+                    nPuntos = UBound(CoorX)
                     a = Tmf.GetDangle(ArrayModif, nPartes, nPuntos, Partes(0), CoorX(0), CoorY(0))
+                    If a = -3000 Then
+                        If nPartes > UBound(Partes) Then ReDim Partes(nPartes + 1)
+                        If nPuntos > UBound(CoorX) Then
+                            ReDim CoorX(nPuntos + 1)
+                            ReDim CoorY(nPuntos + 1)
+                        End If
+                        a = Tmf.GetDangle(ArrayModif, nPartes, nPuntos, Partes(0), CoorX(0), CoorY(0))
+                    End If
                     If a <> 0 Then
                         Dim TramoAceptado As Boolean = False
                         If a = 1 Then
@@ -205,10 +215,8 @@ Partial Public Class Parcelario
                     End If
                 End While
 
-                ' This assignment replaces any message gathered so far. Because Motivo is no
-                ' longer empty, the function returns False.
                 If mvarShape.Area = 0 Then
-                    Motivo = "ERROR de programa: aparece el FXCC con superficie cero. Se corrige, pero es un error que hay que investigar!"
+                    Motivo = Motivo & "ERROR de programa: aparece el FXCC con superficie cero. Es un error que hay que investigar!"
                 End If
 
                 ' Creamos la linea del poligono
@@ -537,7 +545,9 @@ Partial Public Class Parcelario
                                     If mvarTipoParcela = "U" Or mvarTipoParcela = "D" Then
                                         hijo1.Constru = "?"
                                     Else
+                                        hijo1.Tipo = declaresSDE.TiposObjetos.Subparcela
                                         hijo1.Subparcela = "   0"
+                                        hijo1.Constru = "   0"
                                     End If
                                     PuntoPg = hijo1.Centroide
                                     Dentro = mvarShape.IsPointIn(PuntoPg)
@@ -554,7 +564,9 @@ Partial Public Class Parcelario
                                     If mvarTipoParcela = "U" Or mvarTipoParcela = "D" Then
                                         hijo1.Constru = ref(ConstruccionConCentroideYEnviada)
                                     Else
+                                        If CodigoEsSubparcela(ref(ConstruccionConCentroideYEnviada)) Then hijo1.Tipo = declaresSDE.TiposObjetos.Subparcela
                                         hijo1.Subparcela = ref(ConstruccionConCentroideYEnviada)
+                                        hijo1.Constru = ref(ConstruccionConCentroideYEnviada)
                                     End If
                                     ref(ConstruccionConCentroideYEnviada) = ""
                                 End If
@@ -608,10 +620,7 @@ Partial Public Class Parcelario
                                 PuntoPg.Y = coorY1(i)
                                 Dentro = mvarShape.IsPointIn(PuntoPg)
                                 If Dentro Then
-                                    ' This assignment replaces Motivo, so only the last unused
-                                    ' label inside the outline is named, but the result is still
-                                    ' False.
-                                    Motivo = "Hay centroides sin recinto: " & ref(i)
+                                    Motivo = Motivo & " Hay centroides sin recinto: " & ref(i)
                                 End If
                             End If
                         Next i
@@ -622,7 +631,17 @@ Partial Public Class Parcelario
                         ' first and last points of each open stretch not accepted.
                         While a = 1
                             ' Rescatamos todos los dangles hasta que ya no hay más
+                            nPartes = UBound(Partes)
+                            nPuntos = UBound(CoorX)
                             a = Tmf.GetDangle(ArrayModif, nPartes, nPuntos, Partes(0), CoorX(0), CoorY(0))
+                            If a = -3000 Then
+                                If nPartes > UBound(Partes) Then ReDim Partes(nPartes + 1)
+                                If nPuntos > UBound(CoorX) Then
+                                    ReDim CoorX(nPuntos + 1)
+                                    ReDim CoorY(nPuntos + 1)
+                                End If
+                                a = Tmf.GetDangle(ArrayModif, nPartes, nPuntos, Partes(0), CoorX(0), CoorY(0))
+                            End If
                             If a <> 0 Then
                                 Dim TramoAceptado As Boolean = False
                                 If a = 1 Then
