@@ -34,15 +34,7 @@ Public Class Collection(Of T)
                     Exit For
                 End If
             Next
-            Dim auxkeys As New Dictionary(Of String, Integer)
-            For Each Entry In keys
-                If Entry.Value > vntIndexKey - 1 Then
-                    auxkeys.Add(Entry.Key, Entry.Value)
-                End If
-            Next
-            For Each Entry In auxkeys
-                keys(Entry.Key) = Entry.Value - 1
-            Next
+            DesplazaClaves(vntIndexKey, -1)
         Catch ex As Exception
             ShowError("Remove", ex, True)
         End Try
@@ -51,22 +43,29 @@ Public Class Collection(Of T)
     Public Sub Remove(ByVal vntIndexKey As String)
         Try
             Dim obj As Integer = keys.Item(UCase(vntIndexKey))
-            Dim Entry As KeyValuePair(Of String, Integer)
             mCol.RemoveAt(obj)
             keys.Remove(UCase(vntIndexKey))
-            Dim auxkeys As New Dictionary(Of String, Integer)
-            For Each Entry In keys
-                If Entry.Value > obj Then
-                    auxkeys.Add(Entry.Key, Entry.Value)
-                End If
-            Next
-            For Each Entry In auxkeys
-                keys(Entry.Key) = Entry.Value - 1
-            Next
+            DesplazaClaves(obj + 1, -1)
         Catch ex As Exception
             ShowError("Error en Collection.Remove.", ex)
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Adds Cambio to the position of every key at Desde or above. The keys to move are gathered
+    ''' first, as the dictionary cannot be changed while it is enumerated.
+    ''' </summary>
+    Private Sub DesplazaClaves(ByVal Desde As Integer, ByVal Cambio As Integer)
+        Dim auxkeys As New Dictionary(Of String, Integer)
+        For Each Entry As KeyValuePair(Of String, Integer) In keys
+            If Entry.Value >= Desde Then
+                auxkeys.Add(Entry.Key, Entry.Value)
+            End If
+        Next
+        For Each Entry As KeyValuePair(Of String, Integer) In auxkeys
+            keys(Entry.Key) = Entry.Value + Cambio
+        Next
     End Sub
 
     Public Sub Clear()
@@ -136,15 +135,7 @@ Public Class Collection(Of T)
                         index = keys(UCase(Before))
                     End If
                     mCol.Insert(index, objeto)
-                    Dim auxkeys As New Dictionary(Of String, Integer)
-                    For Each Entry As KeyValuePair(Of String, Integer) In keys
-                        If Entry.Value >= index Then
-                            auxkeys.Add(Entry.Key, Entry.Value)
-                        End If
-                    Next
-                    For Each Entry As KeyValuePair(Of String, Integer) In auxkeys
-                        keys(Entry.Key) = Entry.Value + 1
-                    Next
+                    DesplazaClaves(index, 1)
                 Catch ex As System.Collections.Generic.KeyNotFoundException
                     mCol.Add(objeto)
                 End Try
