@@ -496,7 +496,8 @@ error_:
             Dim length As Integer = 0
             ' At end of stream or at the 0x1A end marker this returns Nothing, which the Boolean
             ' result turns into False.
-            If reader.PeekChar() = -1 OrElse reader.PeekChar() = &H1A Then Return Nothing
+            Dim Siguiente As Integer = reader.PeekChar()
+            If Siguiente = -1 OrElse Siguiente = &H1A Then Return Nothing
             Marca = reader.ReadChar()
             If Marca = "*" Then
                 Borrado = True
