@@ -703,13 +703,9 @@ Partial Public Class Parcelario
 
         Catch excep As Exception
             Motivo = "Error de programa en LeeFicheroDXF: " & excep.Message
-            ' The reader is closed here on any exception, and also in Finally on every exit.
-            If Canv IsNot Nothing Then
-                Canv.Close()
-                Canv.Dispose()
-            End If
             ExitCode_Renamed = False
         Finally
+            ' The reader is closed on every exit, an exception's too.
             If Canv IsNot Nothing Then Canv.Close()
         End Try
 
