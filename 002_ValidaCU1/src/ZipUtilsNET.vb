@@ -255,7 +255,6 @@ Public Class ZipUtilsNET
             End If
             Using result As New FileStream(FilePath, FileMode.Create, FileAccess.Write)
                 Me.WriteZipStream.CopyTo(result)
-                result.Close()
             End Using
             Return True
         Catch ex As Exception
