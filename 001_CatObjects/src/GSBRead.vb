@@ -53,7 +53,7 @@ Public Class GSBRead
     ''' </summary>
     Private Structure sub_grid
         Dim eti1 As String ' 1 SUB_NAME
-        Dim PrivateSUB_NAME As String
+        Dim SUB_NAME As String
         Dim eti2 As String ' 2 PARENT
         Dim PARENT As String
         Dim eti3 As String ' 3 CREATED
@@ -174,7 +174,7 @@ Public Class GSBRead
         Try
 
             Leeggrid.eti1 = br.ReadChars(8)
-            Leeggrid.PrivateSUB_NAME = br.ReadChars(8)
+            Leeggrid.SUB_NAME = br.ReadChars(8)
             Leeggrid.eti2 = br.ReadChars(8)
             Leeggrid.PARENT = br.ReadChars(8)
             Leeggrid.eti3 = br.ReadChars(8)

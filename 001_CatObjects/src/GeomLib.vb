@@ -49,7 +49,7 @@ Public Module GeomLib
         Dim MinDistP As Double
         Dim ip1 As Integer
         Dim ip2 As Integer
-        Dim ParteAcutal As Integer
+        Dim ParteActual As Integer
 
         ' The search box uses the larger tolerance so that both kinds of candidate get past the
         ' box filter below.
@@ -71,9 +71,9 @@ Public Module GeomLib
         RmLinPoint = 0
 
         'Ver si hay un punto cercano y si hay una arista cercana
-        ParteAcutal = -1
+        ParteActual = -1
         For Each P In CType(shape.parts, Parts)
-            ParteAcutal = ParteAcutal + 1
+            ParteActual = ParteActual + 1
 
             'm: numero de lados 
             If ShapeType = ShapeTypeConstants.moShapeTypePolygon Then
@@ -88,7 +88,7 @@ Public Module GeomLib
                 ' The excluded vertex (part ExcludePart, index ExcludePoint) is never a vertex
                 ' candidate and never the start of an edge candidate, so a vertex being dragged
                 ' cannot snap to itself.
-                If ParteAcutal <> ExcludePart Or ip1 <> ExcludePoint Then
+                If ParteActual <> ExcludePart Or ip1 <> ExcludePoint Then
                     p1 = P.Item(ip1)
                     If ip1 = ValuesTotal - 1 Then
                         'Si es la última parte de la shape
@@ -104,12 +104,12 @@ Public Module GeomLib
                             ' This test runs before the box filter.
                             d = Point.DistanceTo(p2)
                             If d < MinComDist Then
-                                If ParteAcutal <> ExcludePart Or ip2 <> ExcludePoint Then
+                                If ParteActual <> ExcludePart Or ip2 <> ExcludePoint Then
 
                                     PuntoCercano.x = p2.X
                                     PuntoCercano.y = p2.Y
                                     MinComDist = d
-                                    RmPunPart = ParteAcutal
+                                    RmPunPart = ParteActual
                                     RmPunPoint = ip1 + 1
                                 End If
                             End If
@@ -142,16 +142,16 @@ Public Module GeomLib
                         PuntoCercano.X = p1.X
                         PuntoCercano.Y = p1.Y
                         MinComDist = d
-                        RmPunPart = ParteAcutal
+                        RmPunPart = ParteActual
                         RmPunPoint = ip1
                     End If
                     'Comprobación de la arista formada por el punto inicial y final
-                    If ParteAcutal <> ExcludePart Or ip2 <> ExcludePoint Then
+                    If ParteActual <> ExcludePart Or ip2 <> ExcludePoint Then
                         If PointInSegment(MinLineDist, Point, p1, p2, MinDistP, PuntoCorte) Then
                             MinLineDist = MinDistP
                             LineaCercana.x = PuntoCorte.X
                             LineaCercana.y = PuntoCorte.Y
-                            RmLinPart = ParteAcutal
+                            RmLinPart = ParteActual
                             RmLinPoint = ip1
                         End If
                     End If
@@ -2157,7 +2157,7 @@ L0:
         Dim MinDistP As Double
         Dim ip1 As Integer
         Dim ip2 As Integer
-        Dim ParteAcutal As Integer
+        Dim ParteActual As Integer
         Dim DPour As Double
         Dim ModuloRest As Double
 
@@ -2177,9 +2177,9 @@ L0:
         RmLinPoint = 0
 
         'Ver si hay un punto cercano y si hay una arista cercana
-        ParteAcutal = -1
+        ParteActual = -1
         For Each P In shape.parts
-            ParteAcutal = ParteAcutal + 1
+            ParteActual = ParteActual + 1
 
             'm: numero de lados 
             If ShapeType = ShapeTypeConstants.moShapeTypePolygon Then
@@ -2189,7 +2189,7 @@ L0:
             End If
 
             For ip1 = 0 To ValuesTotal - 1
-                If ParteAcutal <> ExcludePart Or ip1 <> ExcludePoint Then
+                If ParteActual <> ExcludePart Or ip1 <> ExcludePoint Then
                     p1 = P.Item(ip1)
                     If ip1 = ValuesTotal - 1 Then
                         'Si es la última parte de la shape
@@ -2216,11 +2216,11 @@ L0:
 
                                 If ModuloRest < ToleranciaDistancia Then
 
-                                    If ParteAcutal <> ExcludePart Or ip2 <> ExcludePoint Then
+                                    If ParteActual <> ExcludePart Or ip2 <> ExcludePoint Then
                                         PuntoCercano.x = p2.X
                                         PuntoCercano.y = p2.Y
                                         MinComDist = d
-                                        RmPunPart = ParteAcutal
+                                        RmPunPart = ParteActual
                                         RmPunPoint = ip1 + 1
                                     End If
                                 End If
@@ -2263,14 +2263,14 @@ L0:
                             PuntoCercano.X = p1.X
                             PuntoCercano.Y = p1.Y
                             MinComDist = d
-                            RmPunPart = ParteAcutal
+                            RmPunPart = ParteActual
                             RmPunPoint = ip1
                         End If
 
                     End If
                     'Comprobación de la arista formada por el punto inicial y final
 
-                    If ParteAcutal <> ExcludePart Or ip2 <> ExcludePoint Then
+                    If ParteActual <> ExcludePart Or ip2 <> ExcludePoint Then
                         If PointInSegment(MinLineDist, Point, p1, p2, MinDistP, PuntoCorte) Then
 
                             DPour = DistanciaSegunLinea(shape, PuntoCorte, 0.01)
@@ -2284,7 +2284,7 @@ L0:
                                 MinLineDist = MinDistP
                                 LineaCercana.x = PuntoCorte.X
                                 LineaCercana.y = PuntoCorte.Y
-                                RmLinPart = ParteAcutal
+                                RmLinPart = ParteActual
                                 RmLinPoint = ip1
                             End If
                         End If

@@ -227,15 +227,15 @@ Partial Public Module GeomShapeLib
                                     For Each Particion As Points In Poligono1.Parts
                                         For Each Punto As Point In Particion
                                             'SI EXISTE ALGUN PUNTO DE SU BORDE FUERA DE ALGUNO DE LOS POLIGONOS
-                                            Dim KKKK1 = PuntoEnPoligono(NumPartesB2, NumPuntosB2, PartesB2, xB2, yB2, Punto.X, Punto.Y, Precis)
-                                            If KKKK1 = 1 Then
+                                            Dim kVertice = PuntoEnPoligono(NumPartesB2, NumPuntosB2, PartesB2, xB2, yB2, Punto.X, Punto.Y, Precis)
+                                            If kVertice = 1 Then
                                                 NoQuedaFuera = False
                                                 ' Exit For leaves only the inner loop. The flag is
                                                 ' already False, so the piece is still dropped.
                                                 Exit For
                                             End If
-                                            KKKK1 = PuntoEnPoligono(NumPartes2, NumPuntos2, Partes2, x3, y3, Punto.X, Punto.Y, Precis)
-                                            If KKKK1 = 1 Then
+                                            kVertice = PuntoEnPoligono(NumPartes2, NumPuntos2, Partes2, x3, y3, Punto.X, Punto.Y, Precis)
+                                            If kVertice = 1 Then
                                                 NoQuedaFuera = False
                                                 Exit For
                                             End If

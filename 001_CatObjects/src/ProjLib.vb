@@ -473,7 +473,7 @@ Public Module ProjLib
 
 #End Region
 
-#Region "Helmet"
+#Region "Helmert"
 
     ''' <summary>
     ''' Returns the short code that DameObjetoProyeccion and GetSRSHuso accept. WGS84 zones 29 to

@@ -159,7 +159,7 @@ Partial Public Module GeomShapeLib
                         ' example, with Tol = 0.009 the threshold is 0.0135.
                         If Indice > Tol * 1.5 Then
                             'Compruebo otros puntos del polígono generado
-                            Dim NoEstaennijnguno As Boolean = True
+                            Dim NoQuedaFuera As Boolean = True
                             ' Every vertex is tested against both outlines, and a single vertex
                             ' returning 1 excludes the piece. Exit For only leaves the inner loop,
                             ' but the flag stays False once set.
@@ -168,17 +168,17 @@ Partial Public Module GeomShapeLib
                                     insujeto = PuntoEnPoligono(npSal, nvSal, StartPolySal, XSal, YSal, Punto.X,
                                                               Punto.Y, Tol)
                                     If insujeto = 1 Then
-                                        NoEstaennijnguno = False
+                                        NoQuedaFuera = False
                                         Exit For
                                     End If
                                     inclip = PuntoEnPoligono(npClip, nvClip, StartpolyClip, XClip, YClip, Punto.X, Punto.Y, Tol)
                                     If inclip = 1 Then
-                                        NoEstaennijnguno = False
+                                        NoQuedaFuera = False
                                         Exit For
                                     End If
                                 Next
                             Next
-                            If NoEstaennijnguno = True Then
+                            If NoQuedaFuera = True Then
                                 NuevaColeccion.Add(PoligonoSalida)
                             End If
                         End If

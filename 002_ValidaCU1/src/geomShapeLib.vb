@@ -325,7 +325,7 @@ Partial Public Module GeomShapeLib
                 Return Nothing
             End If
 
-            Dim Reascpuie As Integer
+            Dim PosClip As Integer
             Dim PosSujeto As Integer
             Dim Interseccion As New CatObjects.Collection(Of CatObjects.Polygon)
             Dim polig As CatObjects.Polygon
@@ -371,7 +371,7 @@ Partial Public Module GeomShapeLib
                     ' A test point outside the reference subject drops the piece.
                     If PosSujeto <> MI_FUERA Then
                         'comprobamos si el punto es interior alguno de los Clip
-                        Reascpuie = MI_FUERA
+                        PosClip = MI_FUERA
                         ' A test point on the subject's border keeps the piece only if it is wider
                         ' than 1.5 × toleranciaMinima.
                         If PosSujeto = MI_APROX Then
@@ -385,10 +385,10 @@ Partial Public Module GeomShapeLib
                             mult = (4 * polig.Area / polig.Perimeter)
                             ' -----------------
                             If mult < toleranciaMinima * 1.5 Then
-                                Reascpuie = -1
+                                PosClip = -1
                             End If
                         End If
-                        If Reascpuie = MI_FUERA Then
+                        If PosClip = MI_FUERA Then
                             For Each pol1 As Object In ColClip
                                 If TypeOf pol1 Is CatObjects.Line Or TypeOf pol1 Is CatObjects.Polygon Then
                                     polig = CType(pol1, CatObjects.Polygon)
@@ -400,12 +400,12 @@ Partial Public Module GeomShapeLib
                                 ReDim PuntoYL(100)
                                 PoliCreate2(polig, NumPartesP, NumPuntosP, ListaPol, PuntoXL, PuntoYL)
                                 'COMPROBAMOS EL PUNTO
-                                Reascpuie = PuntoEnPoligono(NumPartesP, NumPuntosP, ListaPol, PuntoXL, PuntoYL, PuntoXP, PuntoYP, toleranciaMinima)
+                                PosClip = PuntoEnPoligono(NumPartesP, NumPuntosP, ListaPol, PuntoXL, PuntoYL, PuntoXP, PuntoYP, toleranciaMinima)
                                 ' A test point inside any clip drops the piece.
-                                If Reascpuie = -1 Then
+                                If PosClip = -1 Then
                                     'EL PUNTO ESTA DENTRO DEL CLIP
                                     Exit For
-                                ElseIf Reascpuie = MI_APROX Then
+                                ElseIf PosClip = MI_APROX Then
                                     polig = ShapeCreate2(CatObjects.eShapeType.SHPT_POLYGON, NumPartes, NumPuntos, Partes, PuntoX, PuntoY)
                                     ' !!!!!!!!!!!!!ojo aqui codigo repetido
                                     Dim mult As Double
@@ -417,7 +417,7 @@ Partial Public Module GeomShapeLib
                                     If mult > toleranciaMinima * 1.5 Then
                                         'situamos el punto  fuera de la interseccion, esta muy lejos de la linea
                                         Dim bEncontrado As Boolean = True
-                                        Reascpuie = MI_FUERA
+                                        PosClip = MI_FUERA
                                         For Each Parte As CatObjects.Points In polig.Parts
                                             For Each PuntoINS As CatObjects.Point In Parte
                                                 If PuntoEnPoligono(NumPartesO, NumPuntosO, PartesO, PuntoXO, PuntoYO, PuntoINS.X, PuntoINS.Y, toleranciaMinima) = MI_FUERA Then
@@ -431,19 +431,19 @@ Partial Public Module GeomShapeLib
                                             Next
                                         Next
                                         If Not bEncontrado Then
-                                            Reascpuie = -1
+                                            PosClip = -1
                                             Exit For
                                         End If
                                     Else
                                         'el fallo era muy pequeño
-                                        Reascpuie = -1
+                                        PosClip = -1
                                         Exit For
                                     End If
                                 End If
                             Next
                         End If
                         ' Fuera de los Clip, lo añadimos
-                        If Reascpuie = MI_FUERA Then
+                        If PosClip = MI_FUERA Then
                             polig = ShapeCreate2(CatObjects.eShapeType.SHPT_POLYGON, NumPartes, NumPuntos, Partes, PuntoX, PuntoY)
                             Interseccion.Add(polig, "", "")
                         End If
@@ -555,7 +555,7 @@ Partial Public Module GeomShapeLib
                 Return Nothing
             End If
 
-            Dim Reascpuie As Integer
+            Dim PosClip As Integer
             Dim PosSujeto As Integer
             Dim Interseccion As New CatObjects.Collection
             Dim polig As CatObjects.Polygon
@@ -598,7 +598,7 @@ Partial Public Module GeomShapeLib
                     PosSujeto = PuntoEnPoligono(NumPartesO, NumPuntosO, PartesO, PuntoXO, PuntoYO, PuntoXP, PuntoYP, toleranciaMinima)
                     If PosSujeto <> MI_FUERA Then
                         'comprobamos si el punto es interior alguno de los Clip
-                        Reascpuie = MI_FUERA
+                        PosClip = MI_FUERA
                         If PosSujeto = MI_APROX Then
                             'si no he situado el punto a una distancia mayor de Tolerancia*1,5
                             polig = ShapeCreate2(CatObjects.eShapeType.SHPT_POLYGON, NumPartes, NumPuntos, Partes, PuntoX, PuntoY)
@@ -606,10 +606,10 @@ Partial Public Module GeomShapeLib
                             mult = (4 * polig.Area / polig.Perimeter)
                             ' -----------------
                             If mult < toleranciaMinima * 1.5 Then
-                                Reascpuie = -1
+                                PosClip = -1
                             End If
                         End If
-                        If Reascpuie = MI_FUERA Then
+                        If PosClip = MI_FUERA Then
                             For Each pol1 As Object In ColClip
                                 If TypeOf pol1 Is CatObjects.Line Or TypeOf pol1 Is CatObjects.Polygon Then
                                     polig = CType(pol1, CatObjects.Polygon)
@@ -621,11 +621,11 @@ Partial Public Module GeomShapeLib
                                 ReDim PuntoYL(100)
                                 PoliCreate2(polig, NumPartesP, NumPuntosP, ListaPol, PuntoXL, PuntoYL)
                                 'COMPROBAMOS EL PUNTO
-                                Reascpuie = PuntoEnPoligono(NumPartesP, NumPuntosP, ListaPol, PuntoXL, PuntoYL, PuntoXP, PuntoYP, toleranciaMinima)
-                                If Reascpuie = -1 Then
+                                PosClip = PuntoEnPoligono(NumPartesP, NumPuntosP, ListaPol, PuntoXL, PuntoYL, PuntoXP, PuntoYP, toleranciaMinima)
+                                If PosClip = -1 Then
                                     'EL PUNTO ESTA DENTRO DEL CLIP
                                     Exit For
-                                ElseIf Reascpuie = MI_APROX Then
+                                ElseIf PosClip = MI_APROX Then
                                     polig = ShapeCreate2(CatObjects.eShapeType.SHPT_POLYGON, NumPartes, NumPuntos, Partes, PuntoX, PuntoY)
                                     ' !!!!!!!!!!!!!ojo aqui codigo repetido
                                     Dim mult As Double
@@ -633,7 +633,7 @@ Partial Public Module GeomShapeLib
                                     If mult > toleranciaMinima * 1.5 Then
                                         'situamos el punto  fuera de la interseccion, esta muy lejos de la linea
                                         Dim bEncontrado As Boolean = True
-                                        Reascpuie = MI_FUERA
+                                        PosClip = MI_FUERA
                                         For Each Parte As CatObjects.Points In polig.Parts
                                             For Each PuntoINS As CatObjects.Point In Parte
                                                 If PuntoEnPoligono(NumPartesO, NumPuntosO, PartesO, PuntoXO, PuntoYO, PuntoINS.X, PuntoINS.Y, toleranciaMinima) = MI_FUERA Then
@@ -647,19 +647,19 @@ Partial Public Module GeomShapeLib
                                             Next
                                         Next
                                         If Not bEncontrado Then
-                                            Reascpuie = -1
+                                            PosClip = -1
                                             Exit For
                                         End If
                                     Else
                                         'el fallo era muy pequeño
-                                        Reascpuie = -1
+                                        PosClip = -1
                                         Exit For
                                     End If
                                 End If
                             Next
                         End If
                         ' Fuera de los Clip, lo añadimos
-                        If Reascpuie = MI_FUERA Then
+                        If PosClip = MI_FUERA Then
                             polig = ShapeCreate2(CatObjects.eShapeType.SHPT_POLYGON, NumPartes, NumPuntos, Partes, PuntoX, PuntoY)
                             Interseccion.Add(polig, "", "")
                         End If
@@ -712,13 +712,13 @@ Partial Public Module GeomShapeLib
 
         Try
 
-            Dim ABnShpTyp, MinPuntosParte As Integer
+            Dim tipoShape, MinPuntosParte As Integer
             Dim Punto As CatObjects.Point
             Dim Pts As CatObjects.Points
             Dim PtsI As CatObjects.Parts
 
             ' Shape is late-bound. ShapeType and Parts are resolved at run time.
-            ABnShpTyp = (Shape.ShapeType)
+            tipoShape = (Shape.ShapeType)
             MinPuntosParte = 2
 
             NumPartes = Shape.Parts.Count
@@ -739,7 +739,7 @@ Partial Public Module GeomShapeLib
 
             ' One extra slot per kept part for the closing point. Only polygons get it, so lines
             ' keep their open ends.
-            If ABnShpTyp = CatObjects.eShapeType.SHPT_POLYGON Then NumPuntos = NumPuntos + NumPartes 'Para tener en cuenta los cierres de partes
+            If tipoShape = CatObjects.eShapeType.SHPT_POLYGON Then NumPuntos = NumPuntos + NumPartes 'Para tener en cuenta los cierres de partes
 
             ' ReDim without Preserve is enough because the second pass rewrites every used entry.
             ' The arrays are ByRef, so the caller's variables hold the new arrays afterwards.
@@ -763,7 +763,7 @@ Partial Public Module GeomShapeLib
                     Next
 
                     'si el shape es un poligono hay que colocar como último punto el primero
-                    If ABnShpTyp = CatObjects.eShapeType.SHPT_POLYGON Then
+                    If tipoShape = CatObjects.eShapeType.SHPT_POLYGON Then
                         ' The first point is appended even when the part already ends on it.
                         ' PuntoEnPoligono then sees first = last and uses the repeat only as the
                         ' end of the last edge.
