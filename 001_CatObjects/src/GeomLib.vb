@@ -1364,7 +1364,6 @@ D140:
         Dim CY As Double
         Dim MP As Double
         Dim DN As Double
-        Dim Ct As Double
         Dim NM As Double
 
 
@@ -1401,8 +1400,7 @@ D140:
         MP = X21 * Y2 - X2 * Y21
         NM = (CY * X1 + CX * Y1 - MP) ^ 2
         DN = CY ^ 2 + CX ^ 2
-        Ct = NM / DN
-        Return Ct
+        Return NM / DN
 
     End Function
 

@@ -100,7 +100,7 @@ Partial Public Module GeomShapeLib
         End Select
 ' Reached from engine failures and from On Error, so the caller gets Nothing after ShowInfo.
 L1:
-        LineOper = CType(Nothing, Collection)
+        LineOper = Nothing
         ShowInfo(NameOf(LineOper))
     End Function
     ''' <summary>

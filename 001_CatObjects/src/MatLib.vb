@@ -722,7 +722,7 @@ ErrorHandler:
             Else
                 Segundos_resultado = CType(SegundosDecimal, String) + ".00"
             End If
-            Resultado = CType(Grados, String) + "° " + CType(Minutos, String) + "' " + CType(Segundos_resultado, String) + "''" + " " + Direccion
+            Resultado = CType(Grados, String) + "° " + CType(Minutos, String) + "' " + Segundos_resultado + "''" + " " + Direccion
         Catch ex As Exception
             ShowError("CalculaGradosMinutos", ex, False)
             Resultado = ""

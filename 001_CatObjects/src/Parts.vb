@@ -118,12 +118,12 @@ Public Class Parts
            mvarNumPartes = NumPartes
            mvarNumPuntos = NumPuntos
 
-           ReDim mvarPartes(CInt(mvarNumPartes))
+           ReDim mvarPartes(mvarNumPartes)
            For i = 0 To (mvarNumPartes - 1)
                mvarPartes(i) = Partes(i)
            Next i
-           ReDim mvarX(CInt(NumPuntos))
-           ReDim mvarY(CInt(NumPuntos))
+           ReDim mvarX(NumPuntos)
+           ReDim mvarY(NumPuntos)
            For i = 0 To (NumPuntos - 1)
                mvarX(i) = X(i)
                mvarY(i) = Y(i)
@@ -354,16 +354,16 @@ Public Class Parts
                ' rather than array lengths.
                If Not mvarPartes Is Nothing Then
                    If mvarNumPartes > UBound(mvarPartes) Then
-                       ReDim mvarPartes(CInt(mvarNumPartes + 1))
+                       ReDim mvarPartes(mvarNumPartes + 1)
                    End If
-                   If CInt(mvarNumPuntos) > UBound(mvarX) Then
-                       ReDim mvarX(CInt(mvarNumPuntos + 1))
-                       ReDim mvarY(CInt(mvarNumPuntos + 1))
+                   If mvarNumPuntos > UBound(mvarX) Then
+                       ReDim mvarX(mvarNumPuntos + 1)
+                       ReDim mvarY(mvarNumPuntos + 1)
                    End If
 			Else
-                   ReDim mvarPartes(CInt(mvarNumPartes + 1))
-                   ReDim mvarX(CInt(mvarNumPuntos + 1))
-                   ReDim mvarY(CInt(mvarNumPuntos + 1))
+                   ReDim mvarPartes(mvarNumPartes + 1)
+                   ReDim mvarX(mvarNumPuntos + 1)
+                   ReDim mvarY(mvarNumPuntos + 1)
                End If
 			' Parts with fewer than two points are skipped and get no entry in Partes.
 			nump = 2

@@ -213,7 +213,7 @@ Namespace Tramificador
         Public Sub New()
             ' Only the handle is set here. The cached properties stay at 0 until assigned,
             ' whatever defaults the native object uses.
-            mvarObjeto = CType(mvarCreaObjetoVacio(), IntPtr)
+            mvarObjeto = mvarCreaObjetoVacio()
         End Sub
         ' Constructor con parámetros
         Public Sub New( _

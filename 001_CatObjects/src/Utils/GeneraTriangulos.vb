@@ -269,8 +269,7 @@ Namespace Utils
         Public Function LayerTriangulos(Optional dtTriangulos As DataTable = Nothing) As MemoryLayer
             Try
                 If dtTriangulos Is Nothing Then dtTriangulos = DatatableTriangulos()
-                Dim Layer = New MemoryLayer("TRIANGULOS", dtTriangulos, Nothing)
-                Return Layer
+                Return New MemoryLayer("TRIANGULOS", dtTriangulos, Nothing)
             Catch ex As Exception
                 ShowError("LayerTriangulos", ex, False)
             End Try
