@@ -980,9 +980,9 @@ L0:
 
         ' -3000 means the buffers were too small. ValuesLine and ValuesTotal then hold the sizes
         ' needed, the buffers are regrown and the same piece is fetched again.
-        Do While Rcode = 1 Or Rcode = -3000
+        Do While Rcode = 1 Or Rcode = Tramificador.RetornosTramificador.trBufferInsuficiente
 
-            If Rcode = -3000 Then
+            If Rcode = Tramificador.RetornosTramificador.trBufferInsuficiente Then
 
                 If ValuesLine > UBound(LineArray, 0) Then ReDim LineArray(ValuesLine + 1)
                 If ValuesTotal > UBound(XS, 0) Then ReDim XS(ValuesTotal + 1), YS(ValuesTotal + 1)
@@ -1516,7 +1516,7 @@ D140:
                 ValuesLine = UBound(LineArray, 0)
                 ValuesTotal = UBound(XS, 0)
                 Rcode = tramifica1.GetPoligono(ValuesLine, ValuesTotal, LineArray(0), XS(0), YS(0))
-                If Rcode = -3000 Then
+                If Rcode = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                     If ValuesLine > UBound(LineArray, 0) Then ReDim LineArray(ValuesLine + 1)
                     If ValuesTotal > UBound(XS, 0) Then ReDim XS(ValuesTotal + 1), YS(ValuesTotal + 1)
                     Rcode = tramifica1.GetPoligono(ValuesLine, ValuesTotal, LineArray(0), XS(0), YS(0))

@@ -111,7 +111,7 @@ Partial Public Module GeomShapeLib
             ' -3000 means a buffer is too small. Each buffer is regrown to the returned size plus
             ' one and the fetch is retried exactly once. ReDim without Preserve is enough because
             ' the data is fetched again.
-            If Resp = -3000 Then
+            If Resp = RetornosTramificador.trBufferInsuficiente Then
                 If NumPartes > UBound(Partes, 0) Then
                     ReDim Partes(NumPartes + 1)
                 End If
@@ -170,7 +170,7 @@ Partial Public Module GeomShapeLib
                 NumPuntos = UBound(x2, 0)
                 Resp = Tram.GetPoligono(NumPartes, NumPuntos, Partes(0), x2(0), y2(0))
 
-                If Resp = -3000 Then        'AUMENTANDO LA ENTIDAD DE MEMORIA
+                If Resp = RetornosTramificador.trBufferInsuficiente Then        'AUMENTANDO LA ENTIDAD DE MEMORIA
                     If NumPartes > UBound(Partes, 0) Then
                         ReDim Partes(NumPartes + 1)
                     End If
@@ -448,7 +448,7 @@ Errores:
             Resp = Tram.GetPolilinea(Patir, NumPartes, NumPuntos, Partes(0), x2(0), y2(0))
 
             ' Buffers too small: grow to the returned sizes plus one and retry once.
-            If Resp = -3000 Then
+            If Resp = RetornosTramificador.trBufferInsuficiente Then
                 If NumPartes > UBound(Partes, 0) Then
                     ReDim Partes(NumPartes + 1)
                 End If
@@ -502,7 +502,7 @@ Errores:
                 NumPuntos = UBound(x2, 0)
                 Resp = Tram.GetPoligono(NumPartes, NumPuntos, Partes(0), x2(0), y2(0))
 
-                If Resp = -3000 Then        'AUMENTANDO LA ENTIDAD DE MEMORIA
+                If Resp = RetornosTramificador.trBufferInsuficiente Then        'AUMENTANDO LA ENTIDAD DE MEMORIA
                     If NumPartes > UBound(Partes, 0) Then
                         ReDim Partes(NumPartes + 1)
                     End If
@@ -644,7 +644,7 @@ Errores:
                 NumPuntos = UBound(x2, 0)
                 Resp = Tram.GetPoligono(NumPartes, NumPuntos, Partes(0), x2(0), y2(0))
 
-                If Resp = -3000 Then        'AUMENTANDO LA ENTIDAD DE MEMORIA
+                If Resp = RetornosTramificador.trBufferInsuficiente Then        'AUMENTANDO LA ENTIDAD DE MEMORIA
                     If NumPartes > UBound(Partes, 0) Then
                         ReDim Partes(NumPartes + 1)
                     End If
@@ -807,7 +807,7 @@ Errores:
             NumPuntos = UBound(x2, 0)
             ' Patir is never assigned, so polyline 0 is requested.
             Resp = Tram.GetPolilinea(Patir, NumPartes, NumPuntos, Partes(0), x2(0), y2(0))
-            If Resp = -3000 Then
+            If Resp = RetornosTramificador.trBufferInsuficiente Then
                 If NumPartes > UBound(Partes, 0) Then
                     ReDim Partes(NumPartes + 1)
                 End If
@@ -854,7 +854,7 @@ Errores:
                 NumPuntos = UBound(x2, 0)
                 Resp = Tram.GetPoligono(NumPartes, NumPuntos, Partes(0), x2(0), y2(0))
 
-                If Resp = -3000 Then        'AUMENTANDO LA ENTIDAD DE MEMORIA
+                If Resp = RetornosTramificador.trBufferInsuficiente Then        'AUMENTANDO LA ENTIDAD DE MEMORIA
                     If NumPartes > UBound(Partes, 0) Then
                         ReDim Partes(NumPartes + 1)
                     End If

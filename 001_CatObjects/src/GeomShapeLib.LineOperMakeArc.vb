@@ -71,7 +71,7 @@ Partial Public Module GeomShapeLib
                         ' sizes plus one and the piece is read again once; a second failure goes
                         ' to the error branch. ReDim drops the old contents, which the retry
                         ' refills.
-                        If CodigoError = -3000 Then
+                        If CodigoError = RetornosTramificador.trBufferInsuficiente Then
                             If NumPuntsP > UBound(LinsP) Then
                                 ReDim LinsP(NumPuntsP + 1)
                             End If
@@ -439,7 +439,7 @@ L0:
             piy = UBound(pxo)
             cod = TramifT.GetPoligonoComplementario(pix, piy, pam(0), pxo(0), pyo(0))
             ' Uses the same grow-and-retry-once as LineOper.
-            If cod = -3000 Then
+            If cod = RetornosTramificador.trBufferInsuficiente Then
                 If pix > UBound(pam) Then
                     ReDim pam(pix + 1)
                 End If
@@ -475,7 +475,7 @@ L0:
                 pix = UBound(pam)
                 piy = UBound(pxo)
                 cod = TramifT.GetPoligono(pix, piy, pam(0), pxo(0), pyo(0))
-                If cod = -3000 Then
+                If cod = RetornosTramificador.trBufferInsuficiente Then
                     If pix > UBound(pam) Then
                         ReDim pam(pix + 1)
                     End If
@@ -549,7 +549,7 @@ L1:
             pix = UBound(pam)
             piy = UBound(pxo)
             cod = TramifT.GetPoligonoComplementario(pix, piy, pam(0), pxo(0), pyo(0))
-            If cod = -3000 Then
+            If cod = RetornosTramificador.trBufferInsuficiente Then
                 If pix > UBound(pam) Then
                     ReDim pam(pix + 1)
                 End If
@@ -581,7 +581,7 @@ L1:
                 pix = UBound(pam)
                 piy = UBound(pxo)
                 cod = TramifT.GetPoligono(pix, piy, pam(0), pxo(0), pyo(0))
-                If cod = -3000 Then
+                If cod = RetornosTramificador.trBufferInsuficiente Then
                     If pix > UBound(pam) Then
                         ReDim pam(pix + 1)
                     End If
@@ -657,7 +657,7 @@ L1:
         pix = UBound(pam)
         piy = UBound(pxo)
         cod = TramifT.GetPoligonoComplementario(pix, piy, pam(0), pxo(0), pyo(0))
-        If cod = -3000 Then
+        If cod = RetornosTramificador.trBufferInsuficiente Then
             If pix > UBound(pam) Then
                 ReDim pam(pix + 1)
             End If
@@ -690,7 +690,7 @@ L1:
             pix = UBound(pam)
             piy = UBound(pxo)
             cod = TramifT.GetPoligono(pix, piy, pam(0), pxo(0), pyo(0))
-            If cod = -3000 Then
+            If cod = RetornosTramificador.trBufferInsuficiente Then
                 If pix > UBound(pam) Then
                     ReDim pam(pix + 1)
                 End If

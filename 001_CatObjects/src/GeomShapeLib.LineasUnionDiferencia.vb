@@ -191,7 +191,7 @@ Partial Public Module GeomShapeLib
             NumVtesIn = UBound(Rigidez)
             NumParIn = UBound(PartIn)
             NumSubTra = tramificador.GetTramo(tipotramo, NumVtesIn, NumParIn, Rigidez(0), PartIn(0), YpIn(0))
-            If NumSubTra = -3000 Then
+            If NumSubTra = CatObjects.Tramificador.RetornosTramificador.trBufferInsuficiente Then
                 If NumVtesIn > UBound(Rigidez) Then ReDim Rigidez(0 To NumVtesIn + 1)
                 If NumParIn > UBound(PartIn) Then
                     ReDim PartIn(0 To NumParIn + 1)
@@ -274,7 +274,7 @@ error_handler:
 
             NumSubTra = tramificador.GetTramo(TipoTramo, NumVtesIn, NumParIn, Rigidez(0), PartIn(0), YpIn(0))
 
-            If NumSubTra = -3000 Then
+            If NumSubTra = CatObjects.Tramificador.RetornosTramificador.trBufferInsuficiente Then
 
                 If NumVtesIn > UBound(Rigidez) Then ReDim Rigidez(0 To NumVtesIn + 1)
                 If NumParIn > UBound(PartIn) Then
@@ -437,7 +437,7 @@ error_handler:
                 NumParts = UBound(PartIn)
 
                 i = tramificador.GetPoligono(NumVtes, NumParts, Rigidez(0), PartIn(0), YpIn(0))
-                If i = -3000 Then
+                If i = CatObjects.Tramificador.RetornosTramificador.trBufferInsuficiente Then
                     If NumVtes > UBound(Rigidez) Then ReDim Rigidez(0 To NumVtes + 1)
                     If NumParts > UBound(PartIn) Then
                         ReDim PartIn(0 To NumParts + 1)

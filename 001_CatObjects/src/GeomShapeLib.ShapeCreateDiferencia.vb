@@ -150,7 +150,7 @@ Partial Public Module GeomShapeLib
                 ' -3000 means the buffers were too small. Arrays whose bounds are exceeded by the
                 ' returned counts are regrown without keeping their contents, and the call is
                 ' repeated once. A second -3000 ends the loop with False.
-                If ret = -3000 Then
+                If ret = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                     If pelx > UBound(index, 0) Then ReDim index(pelx + 1)
                     If pely > UBound(Ex, 0) Then ReDim Ex(pely + 1) : ReDim Ey(pely + 1)
                     'UPGRADE_ISSUE: No se pudo resolver la referencia predeterminada de la propiedad del objeto lTramificador.GetTramo(). Clic aquí para obtener más información.
@@ -604,7 +604,7 @@ ErrorHandler:
             ret = lTramificador.GetPolilinea(fuente, nPartes, npuntos, tmppartesX(0), tmpX(0), tmpY(0))
             ' -3000 means the buffers were too small. They are regrown from the returned counts
             ' without keeping their contents, and the call is repeated once.
-            If ret = -3000 Then
+            If ret = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                 ' no es una excepción, por tanto no cogemos con el try del llamador
                 If nPartes > UBound(tmppartesX, 0) Then ReDim tmppartesX(nPartes + 1)
                 If npuntos > UBound(tmpX, 0) Then ReDim tmpX(npuntos + 1) : ReDim tmpY(npuntos + 1)
@@ -659,7 +659,7 @@ ErrorHandler:
                 npuntos = UBound(tmpX, 0)
                 'UPGRADE_WARNING: No se pudo resolver la propiedad predeterminada del objeto lTramificador.GetPoligono(). Clic aquí para obtener más información.
                 ret = lTramificador.GetPoligono(nPartes, npuntos, tmppartesX(0), tmpX(0), tmpY(0))
-                If ret = -3000 Then
+                If ret = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                     ' no es una excepción, por tanto no cogemos con el try del llamador
                     If nPartes > UBound(tmppartesX, 0) Then ReDim tmppartesX(nPartes + 1)
                     If npuntos > UBound(tmpX, 0) Then ReDim tmpX(npuntos + 1) : ReDim tmpY(npuntos + 1)

@@ -319,7 +319,7 @@ salir:
             NumPart1 = UBound(Partes1, 0)
             NumP1 = UBound(X1, 0)
             Res = Tram.GetPolilinea(TipoLinea.plTramificada, NumPart1, NumP1, Partes1(0), X1(0), Y1(0))
-            If Res = -3000 Then  'Tramificada en + de Numpart + y NumP +
+            If Res = RetornosTramificador.trBufferInsuficiente Then  'Tramificada en + de Numpart + y NumP +
                 If NumPart1 > UBound(Partes1, 0) Then
                     ReDim Partes1(NumPart1 + 1)
 
@@ -369,7 +369,7 @@ salir:
                 NumPart1 = UBound(Partes1, 0)
                 NumP1 = UBound(X1, 0)
                 Res = Tram.GetPoligono(NumPart1, NumP1, Partes1(0), X1(0), Y1(0))
-                If Res = -3000 Then  'Tramificada en + de Numpart + y NumP +
+                If Res = RetornosTramificador.trBufferInsuficiente Then  'Tramificada en + de Numpart + y NumP +
                     If NumPart1 > UBound(Partes1, 0) Then
                         ReDim Partes1(NumPart1 + 1)
                     End If
@@ -573,7 +573,7 @@ salir:
             NumPart1 = UBound(Partes1, 0)
             NumP1 = UBound(X1, 0)
             Res = Tram.GetPolilinea(TipoLinea.plTramificada, NumPart1, NumP1, Partes1(0), X1(0), Y1(0))
-            If Res = -3000 Then  'Tramificada en + de Numpart + y NumP +
+            If Res = RetornosTramificador.trBufferInsuficiente Then  'Tramificada en + de Numpart + y NumP +
                 If NumPart1 > UBound(Partes1, 0) Then
                     ReDim Partes1(NumPart1 + 1)
 
@@ -617,7 +617,7 @@ salir:
                 NumPart1 = UBound(Partes1, 0)
                 NumP1 = UBound(X1, 0)
                 Res = Tram.GetPoligono(NumPart1, NumP1, Partes1(0), X1(0), Y1(0))
-                If Res = -3000 Then  'Tramificada en + de Numpart + y NumP +
+                If Res = RetornosTramificador.trBufferInsuficiente Then  'Tramificada en + de Numpart + y NumP +
                     If NumPart1 > UBound(Partes1, 0) Then
                         ReDim Partes1(NumPart1 + 1)
                     End If
