@@ -54,8 +54,7 @@ Namespace Tramificador
 
         ' Declaraciones de la librería
         ' The library's functions are those of stubs/Tramificador (module LibTramificador.Exportaciones,
-        ' imported above), under the names and with the signatures of the Declares that stood here;
-        ' mvarAddPoliLineaPtr, which nothing called, is gone.
+        ' imported above).
 
         ''' <summary>
         ''' Returns a new handle as Integer without storing it in mvarObjeto, so this instance keeps
