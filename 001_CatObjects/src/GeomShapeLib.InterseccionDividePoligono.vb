@@ -111,7 +111,7 @@ Partial Public Module GeomShapeLib
             ' -3000 means a buffer is too small. Each buffer is regrown to the returned size plus
             ' one and the fetch is retried exactly once. ReDim without Preserve is enough because
             ' the data is fetched again.
-            If Resp = -3000 Then
+            If Resp = RetornosTramificador.trBufferInsuficiente Then
                 If NumPartes > UBound(Partes, 0) Then
                     ReDim Partes(NumPartes + 1)
                 End If
@@ -170,7 +170,7 @@ Partial Public Module GeomShapeLib
                 NumPuntos = UBound(x2, 0)
                 Resp = Tram.GetPoligono(NumPartes, NumPuntos, Partes(0), x2(0), y2(0))
 
-                If Resp = -3000 Then        'AUMENTANDO LA ENTIDAD DE MEMORIA
+                If Resp = RetornosTramificador.trBufferInsuficiente Then        'AUMENTANDO LA ENTIDAD DE MEMORIA
                     If NumPartes > UBound(Partes, 0) Then
                         ReDim Partes(NumPartes + 1)
                     End If
@@ -227,15 +227,15 @@ Partial Public Module GeomShapeLib
                                     For Each Particion As Points In Poligono1.Parts
                                         For Each Punto As Point In Particion
                                             'SI EXISTE ALGUN PUNTO DE SU BORDE FUERA DE ALGUNO DE LOS POLIGONOS
-                                            Dim KKKK1 = PuntoEnPoligono(NumPartesB2, NumPuntosB2, PartesB2, xB2, yB2, Punto.X, Punto.Y, Precis)
-                                            If KKKK1 = 1 Then
+                                            Dim kVertice = PuntoEnPoligono(NumPartesB2, NumPuntosB2, PartesB2, xB2, yB2, Punto.X, Punto.Y, Precis)
+                                            If kVertice = 1 Then
                                                 NoQuedaFuera = False
                                                 ' Exit For leaves only the inner loop. The flag is
                                                 ' already False, so the piece is still dropped.
                                                 Exit For
                                             End If
-                                            KKKK1 = PuntoEnPoligono(NumPartes2, NumPuntos2, Partes2, x3, y3, Punto.X, Punto.Y, Precis)
-                                            If KKKK1 = 1 Then
+                                            kVertice = PuntoEnPoligono(NumPartes2, NumPuntos2, Partes2, x3, y3, Punto.X, Punto.Y, Precis)
+                                            If kVertice = 1 Then
                                                 NoQuedaFuera = False
                                                 Exit For
                                             End If
@@ -448,7 +448,7 @@ Errores:
             Resp = Tram.GetPolilinea(Patir, NumPartes, NumPuntos, Partes(0), x2(0), y2(0))
 
             ' Buffers too small: grow to the returned sizes plus one and retry once.
-            If Resp = -3000 Then
+            If Resp = RetornosTramificador.trBufferInsuficiente Then
                 If NumPartes > UBound(Partes, 0) Then
                     ReDim Partes(NumPartes + 1)
                 End If
@@ -502,7 +502,7 @@ Errores:
                 NumPuntos = UBound(x2, 0)
                 Resp = Tram.GetPoligono(NumPartes, NumPuntos, Partes(0), x2(0), y2(0))
 
-                If Resp = -3000 Then        'AUMENTANDO LA ENTIDAD DE MEMORIA
+                If Resp = RetornosTramificador.trBufferInsuficiente Then        'AUMENTANDO LA ENTIDAD DE MEMORIA
                     If NumPartes > UBound(Partes, 0) Then
                         ReDim Partes(NumPartes + 1)
                     End If
@@ -644,7 +644,7 @@ Errores:
                 NumPuntos = UBound(x2, 0)
                 Resp = Tram.GetPoligono(NumPartes, NumPuntos, Partes(0), x2(0), y2(0))
 
-                If Resp = -3000 Then        'AUMENTANDO LA ENTIDAD DE MEMORIA
+                If Resp = RetornosTramificador.trBufferInsuficiente Then        'AUMENTANDO LA ENTIDAD DE MEMORIA
                     If NumPartes > UBound(Partes, 0) Then
                         ReDim Partes(NumPartes + 1)
                     End If
@@ -807,7 +807,7 @@ Errores:
             NumPuntos = UBound(x2, 0)
             ' Patir is never assigned, so polyline 0 is requested.
             Resp = Tram.GetPolilinea(Patir, NumPartes, NumPuntos, Partes(0), x2(0), y2(0))
-            If Resp = -3000 Then
+            If Resp = RetornosTramificador.trBufferInsuficiente Then
                 If NumPartes > UBound(Partes, 0) Then
                     ReDim Partes(NumPartes + 1)
                 End If
@@ -854,7 +854,7 @@ Errores:
                 NumPuntos = UBound(x2, 0)
                 Resp = Tram.GetPoligono(NumPartes, NumPuntos, Partes(0), x2(0), y2(0))
 
-                If Resp = -3000 Then        'AUMENTANDO LA ENTIDAD DE MEMORIA
+                If Resp = RetornosTramificador.trBufferInsuficiente Then        'AUMENTANDO LA ENTIDAD DE MEMORIA
                     If NumPartes > UBound(Partes, 0) Then
                         ReDim Partes(NumPartes + 1)
                     End If
