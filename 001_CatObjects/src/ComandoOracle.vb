@@ -7,7 +7,7 @@ Public Class ComandoOracle
 	Implements IDisposable
 
 	Private mvarConexion As Object
-	Private mvarVerionORA As Integer
+	Private mvarVersionORA As Integer
 	Private mvarParameters As Collection
 	Private m_cmd As Object
 	Private mvarAss As System.Reflection.Assembly
@@ -501,7 +501,7 @@ Public Class ComandoOracle
 	Public Sub Dispose() Implements IDisposable.Dispose
 		mvarParameters = Nothing
 		mvarConexion = Nothing
-		mvarVerionORA = Nothing
+		mvarVersionORA = Nothing
 		m_cmd = Nothing
 		mvarAss = Nothing
 		mvarCommandType = CStr(1)

@@ -671,7 +671,7 @@ hayerror:
         Dim campoDia As String
         Dim fichtemp As String
         Dim newLayer As MapLayer
-        Dim shrpS As ClassBreaksRenderer
+        Dim Breaks As ClassBreaksRenderer
         ' Estados: A GPS funcionando
         '          v Dead reckoning navigation mode, GPS data MAY NOT be valid)
         '          D DIfFerential, GPS en modo differencial
@@ -914,18 +914,18 @@ rellenar2:
         ' y ahora conecto con la tabla
         newLayer = ConectaShapefile(shpXY.NombreFicheroShapes, True)
         ConectaFicheroGPS = newLayer
-        shrpS = New ClassBreaksRenderer()
-        shrpS.BreakCount = 2
-        shrpS.Field = "DOP"
-        shrpS.SymbolType = SymbolTypeConstants.moLineSymbol
-        shrpS.Symbol(0).Color = &H2000080
-        shrpS.Symbol(0).Size = 5
+        Breaks = New ClassBreaksRenderer()
+        Breaks.BreakCount = 2
+        Breaks.Field = "DOP"
+        Breaks.SymbolType = SymbolTypeConstants.moLineSymbol
+        Breaks.Symbol(0).Color = &H2000080
+        Breaks.Symbol(0).Size = 5
         ' Break 0.5 splits on DOP. The track line, whose record has DOP 0, and fixes on the low
         ' side of 0.5 take Symbol(0). The rest are drawn grey with size 0.
-        shrpS.Break(0) = 0.5
-        shrpS.Symbol(1).Color = RGB(128, 128, 128) 'Gris
-        shrpS.Symbol(1).Size = 0
-        newLayer.Renderer = shrpS
+        Breaks.Break(0) = 0.5
+        Breaks.Symbol(1).Color = RGB(128, 128, 128) 'Gris
+        Breaks.Symbol(1).Size = 0
+        newLayer.Renderer = Breaks
         Exit Function
 ' Reached when the log can't be opened or on errors after it is read. The files are closed and
 ' the function returns Nothing.

@@ -166,7 +166,7 @@ Public Class DataConnection
             'creamos el shape
             Dim Shape As New ficheroShapes
             Dim Dbase As New FicheroDBASE
-            Dim pestera As Collection = Dbase.Fields
+            Dim Campos As Collection = Dbase.Fields
 
             Dim i As Integer
             For i = 0 To TableDesc.FieldCount - 1
@@ -191,7 +191,7 @@ Public Class DataConnection
                 End Select
                 ' The field name is the collection key. A duplicate name throws, so the whole
                 ' method returns Nothing.
-                pestera.Add(campo, campo.FieldName, "")
+                Campos.Add(campo, campo.FieldName, "")
             Next
 
             'Crear el fichero DBASE
@@ -398,13 +398,13 @@ Public Class DataConnection
 
             Dim sAplicacion As String
             sAplicacion = "SIGCA 3"
-            Dim srtconexion As String
-            srtconexion = "Data Source=" & Server & ";" _
+            Dim strConexion As String
+            strConexion = "Data Source=" & Server & ";" _
                     & "User Id=" & Usuario & ";" _
                     & "Password=" & Password & ";"
 
-            Dim cnOracle As New OracleConnection(srtconexion)
-            cnOracle.ConnectionString = srtconexion
+            Dim cnOracle As New OracleConnection(strConexion)
+            cnOracle.ConnectionString = strConexion
 
 
             Try

@@ -49,7 +49,7 @@ Public Class ImageLayer
                 Dim paginasArrayTmp(mvarPDF.NumberOfPages) As String
 
                 For a As Integer = 1 To mvarPDF.NumberOfPages
-                    Dim dicionario As PdfDictionary = mvarPDF.GetPageN(a)
+                    Dim diccionario As PdfDictionary = mvarPDF.GetPageN(a)
                     paginasArrayTmp(a) = CStr(a)
                 Next
                 PDFPaginas = paginasArrayTmp
@@ -1391,11 +1391,11 @@ Public Class ImageLayer
 
 
                                     ' Obtiene el formato de pixel de la imagen original.
-                                    Dim formaoPixel As System.Drawing.Imaging.PixelFormat
-                                    formaoPixel = mvarBitmap.PixelFormat
+                                    Dim formatoPixel As System.Drawing.Imaging.PixelFormat
+                                    formatoPixel = mvarBitmap.PixelFormat
 
                                     ' Bloquea la imagen y nos da acceso a los datos del bitmap.
-                                    bmpDatos = mvarBitmap.LockBits(New System.Drawing.Rectangle(0, 0, mvarBitmap.Width, mvarBitmap.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, formaoPixel)
+                                    bmpDatos = mvarBitmap.LockBits(New System.Drawing.Rectangle(0, 0, mvarBitmap.Width, mvarBitmap.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, formatoPixel)
 
                                     ' puntero a los pixels del bitmap.
                                     ' Para poder acceder a ellos usaremos PtrToStructure.
@@ -1409,7 +1409,7 @@ Public Class ImageLayer
                                     Dim puntero As Integer = 0
 
                                     ' Fila a fila...
-                                    For blucle2 As Integer = 0 To mvarBitmap.Height - 1
+                                    For bucle2 As Integer = 0 To mvarBitmap.Height - 1
                                         ' Columna pixel por pixel...
                                         For bucle1 As Integer = 0 To mvarBitmap.Width - 1
 
@@ -1689,9 +1689,9 @@ Public Class ImageLayer
                 Dim punteroNewImagen As IntPtr
 
                 'variables de mi propio puntero
-                Dim bytersPorPixel As Integer
+                Dim bytesPorPixel As Integer
 
-                bytersPorPixel = 4
+                bytesPorPixel = 4
 
                 ' Bloquea la imagen y nos da acceso a los datos del bitmap.
                 bmpDatosNuevoBitmap = mNewBitmap.LockBits(New System.Drawing.Rectangle(0, 0, lBitmap.Width, lBitmap.Height), ImageLockMode.ReadWrite, pf)
@@ -1711,14 +1711,14 @@ Public Class ImageLayer
                     For fila = 0 To lBitmap.Height - 1
                         ' Columna pixel por pixel...
                         For columna = 0 To lBitmap.Width - 1
-                            Dim pixelValue As Integer = System.Runtime.InteropServices.Marshal.ReadInt32(punteroImagen, (ByteOffset1 * fila) + (bytersPorPixel * columna))
+                            Dim pixelValue As Integer = System.Runtime.InteropServices.Marshal.ReadInt32(punteroImagen, (ByteOffset1 * fila) + (bytesPorPixel * columna))
                             Dim cl1 As Color = Drawing.Color.FromArgb(pixelValue)
                             If cl1.A <> 255 Then
                                 cl1 = Color.FromArgb(255, 255 - cl1.A, 255 - cl1.A, 255 - cl1.A)
                             Else
                                 cl1 = Color.FromArgb(255, 255 - cl1.R, 255 - cl1.G, 255 - cl1.B)
                             End If
-                            System.Runtime.InteropServices.Marshal.WriteInt32(punteroNewImagen, (ByteOffset * fila) + (bytersPorPixel * columna), cl1.ToArgb)
+                            System.Runtime.InteropServices.Marshal.WriteInt32(punteroNewImagen, (ByteOffset * fila) + (bytesPorPixel * columna), cl1.ToArgb)
                         Next
                     Next
                 Finally

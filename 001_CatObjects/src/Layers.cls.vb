@@ -138,20 +138,20 @@ Public Class Layers
                 ' B,C,A,D and MoveTo(3,1) gives A,D,B,C.
                 For iIndex = 1 To mColLayers.Count
                     If iIndex <> fromIndex Then
-                        Dim sKay As String
-                        sKay = mColLayers.Key(iIndex - 1)
+                        Dim sKey As String
+                        sKey = mColLayers.Key(iIndex - 1)
                         If iIndex = toIndex Then
                             If fromIndex > toIndex Then
                                 ' Layer moving down.
                                 colTemp.Add(obj, cLayerName)
-                                colTemp.Add(mColLayers(iIndex), sKay)
+                                colTemp.Add(mColLayers(iIndex), sKey)
                             Else
                                 ' Layer moving up.
-                                colTemp.Add(mColLayers(iIndex), sKay)
+                                colTemp.Add(mColLayers(iIndex), sKey)
                                 colTemp.Add(obj, cLayerName)
                             End If
                         Else
-                            colTemp.Add(mColLayers(iIndex), sKay)
+                            colTemp.Add(mColLayers(iIndex), sKey)
                         End If
                     End If
                 Next

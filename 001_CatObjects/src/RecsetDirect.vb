@@ -972,19 +972,19 @@ Public Class RecSetDirect
                 If clausulaWhere <> "" Then clausulaWhere = "AND  " & clausulaWhere & " "
 
                 Dim mvarPalabra As String
-                Dim mvarClausulaWhoreOptimizada As String
+                Dim mvarClausulaWhereOptimizada As String
                 mvarPalabra = ""
-                mvarClausulaWhoreOptimizada = ""
+                mvarClausulaWhereOptimizada = ""
                 mvarPalabra = modCadenas.GetFirstWord(clausulaWhere, " ", True)
                 Do While mvarPalabra <> ""
                     If isAlfa(mvarPalabra) And Not (UCase(mvarPalabra) = "AND" Or UCase(mvarPalabra) = "OR" Or UCase(mvarPalabra) = "XAND" Or UCase(mvarPalabra) = "XOR" Or UCase(mvarPalabra) = "NOT" Or UCase(mvarPalabra) = "SORT") Then
                         If InStr(1, mvarPalabra, ".", General.CompareMethod.Binary) = 0 Then mvarPalabra = "B." & mvarPalabra
                     End If
-                    mvarClausulaWhoreOptimizada = mvarClausulaWhoreOptimizada & " " & mvarPalabra
+                    mvarClausulaWhereOptimizada = mvarClausulaWhereOptimizada & " " & mvarPalabra
                     mvarPalabra = GetFirstWord(clausulaWhere, " ", True)
                 Loop
 
-                clausulaWhere = mvarClausulaWhoreOptimizada
+                clausulaWhere = mvarClausulaWhereOptimizada
                 queryBusqueda = "SELECT /*+ FIRST_ROWS INDEX(F F'" & miCapa & "'_UK1) INDEX(B A'" & miCapa & "'_IX1) */ B.*, " _
                     & "F.entity, f.EMINX, f.EMINY, f.EMAXX, f.EMAXY, F.numofpts, F.points " _
                     & "FROM " & miOwner & "." & tablaName & " B, " & miOwner & ".f" & miCapa & " F" & otraCondicion _

@@ -730,11 +730,11 @@ ErrorHandler:
 
     Public Function hayConexiónInternet(ByVal Url As String) As Boolean
         Dim ret As Integer
-        Dim Toright7 As String
+        Dim prefijo As String
 
         Try
-            Toright7 = LCase(Left(Url, 7))
-            If Toright7 <> "http://" AndAlso LCase(Left(Url, 8)) <> "https://" Then
+            prefijo = LCase(Left(Url, 7))
+            If prefijo <> "http://" AndAlso LCase(Left(Url, 8)) <> "https://" Then
                 Url = "http://" & Url
             End If
             ret = InternetCheckConnection(Url, 1, 0)
@@ -767,16 +767,16 @@ ErrorHandler:
             If modCadenas.UBound(Source, 0) <> modCadenas.UBound(Dest, 0) Then
                 Return False
             Else
-                Dim heyExit As Boolean
+                Dim iguales As Boolean
                 Dim iu As Integer = modCadenas.UBound(Source, 0)
                 For i = 0 To iu
-                    heyExit = True
+                    iguales = True
                     If Source(i) <> Dest(i) Then
-                        heyExit = False
+                        iguales = False
                         Exit For
                     End If
                 Next
-                Return heyExit
+                Return iguales
             End If
         Catch ex As Exception
             Return False
@@ -859,19 +859,19 @@ ErrorHandler:
                 FicheroIgualOracle = False
                 Exit Function
             Else
-                Dim heyExit As Boolean
+                Dim iguales As Boolean
                 Dim iu As Integer = modCadenas.UBound(Source, 0)
                 For i = 0 To iu
-                    heyExit = True
+                    iguales = True
                     If Source(i) <> Dest(i) Then
-                        heyExit = False
+                        iguales = False
                         Exit For
                     End If
                 Next
                 ' When the bytes differ, sReader1 is passed through repixelaSiEsNecesarioJPG, and
                 ' its output sSal is compared with sReader2 as read. If that call returns False,
                 ' the files count as different.
-                If Not heyExit Then
+                If Not iguales Then
                     'Puede que sea un JPG muy pesado (que no entra en el modelo de datos)
                     If repixelaSiEsNecesarioJPG(sReader1, sSal, Motivo) Then
                         Source = Nothing
@@ -883,13 +883,13 @@ ErrorHandler:
                             FicheroIgualOracle = False
                             Exit Function
                         Else
-                            heyExit = True
+                            iguales = True
                             iu = modCadenas.UBound(Source, 0)
                             For i = 0 To iu
-                                heyExit = True
+                                iguales = True
                                 If Source(i) <> Dest(i) Then
                                     FicheroIgualOracle = False
-                                    heyExit = False
+                                    iguales = False
                                     Exit For
                                 End If
                             Next
@@ -900,7 +900,7 @@ ErrorHandler:
                     End If
                 End If
 
-                FicheroIgualOracle = heyExit
+                FicheroIgualOracle = iguales
             End If
         Catch ex As Exception
             Return False

@@ -693,15 +693,15 @@ Public Module modGDAL
               row(nameField) = Valor
             Next
           ElseIf fd.GetFieldType() = OSGeo.OGR.FieldType.OFTIntegerList Then
-            Dim citaCapacidad As Integer
-            Dim Valores() As Integer = feat.GetFieldAsIntegerList(i, citaCapacidad)
-            For tam As Integer = 0 To citaCapacidad - 1
+            Dim numValores As Integer
+            Dim Valores() As Integer = feat.GetFieldAsIntegerList(i, numValores)
+            For tam As Integer = 0 To numValores - 1
               row(nameField) = Valores(tam)
             Next
           ElseIf fd.GetFieldType() = OSGeo.OGR.FieldType.OFTRealList Then
-            Dim citaCapacidad As Integer
-            Dim Valores() As Double = feat.GetFieldAsDoubleList(i, citaCapacidad)
-            For tam As Integer = 0 To citaCapacidad - 1
+            Dim numValores As Integer
+            Dim Valores() As Double = feat.GetFieldAsDoubleList(i, numValores)
+            For tam As Integer = 0 To numValores - 1
               Console.Write(Valores(tam).ToString + " ")
               row(nameField) = Valores(tam).ToString
             Next

@@ -603,14 +603,14 @@ Module modKML
 
 
             Dim indInicio As Integer = 0
-            Dim indoFinal As Integer = ArrayCoor.Length - 1
+            Dim indFinal As Integer = ArrayCoor.Length - 1
             Dim indSalto As Integer = 1
             If Reverse Then
-                indInicio = indoFinal
-                indoFinal = 0
+                indInicio = indFinal
+                indFinal = 0
                 indSalto = -1
             End If
-            For i = indInicio To indoFinal Step indSalto
+            For i = indInicio To indFinal Step indSalto
                 arraypoint = ArrayCoor(i).Split(",")
                 If arraypoint.Length = 2 Or arraypoint.Length = 3 Then
                     punto.X = modCadenas.Val(arraypoint(0))

@@ -756,12 +756,12 @@ Public Module modRutinasOracle
         Try
             Dim _conn As OracleConnection = CType(conexion, OracleConnection)
             Dim odataAdapter As New OracleDataAdapter(query, _conn)
-            Dim ocommandBuider As New OracleCommandBuilder()
+            Dim ocommandBuilder As New OracleCommandBuilder()
 
-            ocommandBuider.DataAdapter = odataAdapter
+            ocommandBuilder.DataAdapter = odataAdapter
             ' Generating the update command needs the query to return key column information. If
             ' it does not, this throws and the function returns Nothing.
-            odataAdapter.UpdateCommand = ocommandBuider.GetUpdateCommand()
+            odataAdapter.UpdateCommand = ocommandBuilder.GetUpdateCommand()
             getDataAdapterUpdatable = odataAdapter
         Catch ex As Exception
             ' Every error, including a connection that is not Oracle, is reported and returns

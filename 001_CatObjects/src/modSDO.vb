@@ -77,10 +77,10 @@ Private Function getSDO_GEOMETRY(ByVal tipoShape As ShapeTypeConstants, ByVal Nu
 
     If tipoShape = ShapeTypeConstants.moShapeTypePolygon Then
       For j = 0 To NumPartes - 1
-        Dim Firts As Integer
+        Dim First As Integer
         Dim last As Integer
 
-        Firts = Partes(j)
+        First = Partes(j)
         If j = NumPartes - 1 Then
           last = NumPuntos - 1
         Else
@@ -89,8 +89,8 @@ Private Function getSDO_GEOMETRY(ByVal tipoShape As ShapeTypeConstants, ByVal Nu
 
         ' Each ring is written in reverse vertex order inside its own slot range. LeePuntosSDO
         ' reverses it back for gtype 2003 and 2007.
-        ipos = Firts
-        For i As Integer = last To Firts Step -1
+        ipos = First
+        For i As Integer = last To First Step -1
 
           getSDO_GEOMETRY._ordinates(ipos * 2) = X(i)
           getSDO_GEOMETRY._ordinates(ipos * 2 + 1) = Y(i)
@@ -104,9 +104,9 @@ Private Function getSDO_GEOMETRY(ByVal tipoShape As ShapeTypeConstants, ByVal Nu
 
       ' Only the first part of the shape is copied, which matches the ordinate size chosen above.
       j = 0
-      Dim Firts As Integer
+      Dim First As Integer
       Dim last As Integer
-      Firts = Partes(j)
+      First = Partes(j)
 
       If j = NumPartes - 1 Then
         last = NumPuntos - 1
@@ -114,7 +114,7 @@ Private Function getSDO_GEOMETRY(ByVal tipoShape As ShapeTypeConstants, ByVal Nu
         last = Partes(j + 1) - 1
       End If
 
-      For i As Integer = Firts To last
+      For i As Integer = First To last
         getSDO_GEOMETRY._ordinates(i * 2) = X(i)
         getSDO_GEOMETRY._ordinates(i * 2 + 1) = Y(i)
       Next i
@@ -187,10 +187,10 @@ Public Function LeePuntosSDO(ByVal SDO As SdoGeometry, ByRef Numpuntos As Intege
         If NumPartes > 1 Then polygon = True
 
         For j = 0 To NumPartes - 1
-          Dim Firts As Integer
+          Dim First As Integer
           Dim last As Integer
 
-          Firts = Partes(j)
+          First = Partes(j)
           If j = NumPartes - 1 Then
             last = Numpuntos - 1
           Else
@@ -198,14 +198,14 @@ Public Function LeePuntosSDO(ByVal SDO As SdoGeometry, ByRef Numpuntos As Intege
           End If
 
           If SDO._gtype = 2003 Or SDO._gtype = 2007 Then
-            ipos = Firts
-            For i = last To Firts Step -1
+            ipos = First
+            For i = last To First Step -1
               X(i) = Ords(ipos * 2)
               Y(i) = Ords(ipos * 2 + 1)
               ipos = ipos + 1
             Next i
           Else
-            For i = Firts To last
+            For i = First To last
               X(i) = Ords(i * 2)
               Y(i) = Ords(i * 2 + 1)
             Next i
