@@ -10,7 +10,7 @@ Public Class ComandoOracle
 	Private mvarVersionORA As Integer
 	Private mvarParameters As Collection
 	Private m_cmd As Object
-	Private mvarAss As System.Reflection.Assembly
+	Private mvarAssembly As System.Reflection.Assembly
 	Private mvarCommandType As String
 	Private mvarCommandText As String
 
@@ -26,7 +26,7 @@ Public Class ComandoOracle
 
 			intLength = mvarParameters.Count 'es colección
 			If m_cmd Is Nothing Then 'sólo se crea el comando si no existe
-				m_cmd = mvarAss.CreateInstance("Oracle.DataAccess.Client.OracleCommand")
+				m_cmd = mvarAssembly.CreateInstance("Oracle.DataAccess.Client.OracleCommand")
 
 				'ajusta las propiedades del comando
 				m_cmd.Connection = mvarConexion
@@ -53,7 +53,7 @@ Public Class ComandoOracle
 			Next
 
 			TheDataTable = New DataTable
-			TheDataAdapter = mvarAss.CreateInstance("Oracle.DataAccess.Client.OracleDataAdapter")
+			TheDataAdapter = mvarAssembly.CreateInstance("Oracle.DataAccess.Client.OracleDataAdapter")
 			TheDataAdapter.SelectCommand = m_cmd
 			TheDataAdapter.FillSchema(TheDataTable, SchemaType.Source)
 			TheDataAdapter.Fill(TheDataTable)
@@ -271,7 +271,7 @@ Public Class ComandoOracle
 			intLength = mvarParameters.Count
 
 			If m_cmd Is Nothing Then
-				m_cmd = mvarAss.CreateInstance("Oracle.DataAccess.Client.OracleCommand")
+				m_cmd = mvarAssembly.CreateInstance("Oracle.DataAccess.Client.OracleCommand")
 
 				'ajusta las propiedades del comando
 				m_cmd.Connection = mvarConexion
@@ -503,7 +503,7 @@ Public Class ComandoOracle
 		mvarConexion = Nothing
 		mvarVersionORA = Nothing
 		m_cmd = Nothing
-		mvarAss = Nothing
+		mvarAssembly = Nothing
 		mvarCommandType = CStr(1)
 		mvarCommandText = ""
 	End Sub

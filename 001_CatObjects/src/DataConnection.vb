@@ -70,10 +70,10 @@ Public Class DataConnection
     Function ExtendedError() As Integer
 
     End Function
-    Private mvarAss As System.Reflection.Assembly
+    Private mvarAssembly As System.Reflection.Assembly
     Public ReadOnly Property Assembly As System.Reflection.Assembly
         Get
-            Assembly = mvarAss
+            Assembly = mvarAssembly
         End Get
     End Property
 
