@@ -1679,7 +1679,7 @@ Public Class RecSetDirect
     ''' </summary>
     ''' <param name="queryBusqueda">Consulta SQl que no necesita parametrizarse</param>
     ''' <param name="RestoParametros">Array de Strings [1] primer dato para el primer parámetro</param>
-    ''' <returns>Orcale DataReader con el resultado de la consulta SQL</returns>
+    ''' <returns>Oracle DataReader con el resultado de la consulta SQL</returns>
     ''' <remarks></remarks>
     Private Function ejecutaReader(ByVal queryBusqueda As String, Optional ByVal RestoParametros() As String = Nothing) As OracleDataReader
         Try
@@ -1726,7 +1726,7 @@ Public Class RecSetDirect
     ''' <param name="d_MaxY">Coordenada Y máxima de la caja de búsqueda</param>
     ''' <param name="OtraCondicion">Expresión Where</param>
     ''' <param name="RestoParametros">Array de Strings [1] primer dato para el primer parámetro</param>
-    ''' <returns>Orcale DataReader con el resultado de la consulta SQL</returns>
+    ''' <returns>Oracle DataReader con el resultado de la consulta SQL</returns>
     ''' <remarks></remarks>
     Private Function ejecutaReaderOptimizado(ByVal queryBusqueda As String, ByVal d_MinX As Double, ByVal d_MinY As Double, ByVal d_MaxX As Double, ByVal d_MaxY As Double, ByVal OtraCondicion As String, Optional ByVal RestoParametros() As String = Nothing) As OracleDataReader
         Try

@@ -733,7 +733,7 @@ Public Module modRutinasOracle
                     ValorRetorno.TableName = "main"
                 End If
             Else
-                ' Para el caso de orcale
+                ' Para el caso de oracle
                 ValorRetorno = ejecutaSelectOptimizado(query, conexion, maxRecords)
             End If
 
