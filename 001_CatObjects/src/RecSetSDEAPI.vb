@@ -855,16 +855,16 @@ salir:
                     ' Only types 1 to 5 and 8 are kept. Update writes 1 to 5 through the small
                     ' integer, integer, float, double and string setters and 8 as the shape, and
                     ' raises errors for 6 and 7, so other column types never reach the cursor.
-                    If campo.FieldType = 5 _
-                            Or campo.FieldType = 1 _
-                            Or campo.FieldType = 2 _
-                            Or campo.FieldType = 3 _
-                            Or campo.FieldType = 4 _
-                            Or campo.FieldType = 8 Then
+                    If campo.FieldType = declaresSDE.SE_STRING_TYPE _
+                            Or campo.FieldType = declaresSDE.SE_SMALLINT_TYPE _
+                            Or campo.FieldType = declaresSDE.SE_INTEGER_TYPE _
+                            Or campo.FieldType = declaresSDE.SE_FLOAT_TYPE _
+                            Or campo.FieldType = declaresSDE.SE_DOUBLE_TYPE _
+                            Or campo.FieldType = declaresSDE.SE_SHAPE_TYPE Then
                         Campos.Add(campo)
                     End If
 
-                    If (campo.FieldType = 8) Then
+                    If (campo.FieldType = declaresSDE.SE_SHAPE_TYPE) Then
                         ' The shape was just added, so its place in Campos is its stream position.
                         rem_ColumaShape = Campos.Count
                     End If
@@ -874,7 +874,7 @@ salir:
                 ' skip it.
                 campo = New Campo
                 campo.FieldName = "FEATUREID"
-                campo.FieldType = 2
+                campo.FieldType = declaresSDE.SE_INTEGER_TYPE
                 campo.DefinedSize = 20
                 Campos.Add(campo)
                 declaresSDE.SE_table_free_descriptions(Columnas_Array)
@@ -1662,23 +1662,23 @@ salir:
                 ' InicioEscritura or InicioActualizacion gave the stream.
                 For i = 1 To rem_fields.Count - 1
                     FieldType = rem_fields.Item(i).fieldtype
-                    If FieldType = 1S Then
+                    If FieldType = declaresSDE.SE_SMALLINT_TYPE Then
                         Dim aux As Short
                         aux = mvarFields.Item(rem_fields.Item(i).fieldname).Value
                         ErrNum = declaresSDE.SE_stream_set_smallint(rem_stream, i, aux)
-                    ElseIf FieldType = 2S Then
+                    ElseIf FieldType = declaresSDE.SE_INTEGER_TYPE Then
                         Dim aux As Integer
                         aux = mvarFields.Item(rem_fields.Item(i).fieldname).Value
                         ErrNum = declaresSDE.SE_stream_set_integer(rem_stream, i, aux)
-                    ElseIf FieldType = 3S Then
+                    ElseIf FieldType = declaresSDE.SE_FLOAT_TYPE Then
                         Dim aux As Single
                         aux = mvarFields.Item(rem_fields.Item(i).fieldname).Value
                         ErrNum = declaresSDE.SE_stream_set_float(rem_stream, i, aux)
-                    ElseIf FieldType = 4S Then
+                    ElseIf FieldType = declaresSDE.SE_DOUBLE_TYPE Then
                         Dim aux As Double
                         aux = mvarFields.Item(rem_fields.Item(i).fieldname).Value
                         ErrNum = declaresSDE.SE_stream_set_double(rem_stream, i, aux)
-                    ElseIf FieldType = 5S Then
+                    ElseIf FieldType = declaresSDE.SE_STRING_TYPE Then
                         Dim aux As String
                         aux = mvarFields.Item(rem_fields.Item(i).fieldname).Value & Convert.ToChar(0) & Convert.ToChar(0)
                         ' Values of up to 97 characters fit here. The text plus two NULs fills
@@ -1696,11 +1696,11 @@ salir:
                         buffer(ktoc) = 0
                         ErrNum = declaresSDE.SE_stream_set_string(rem_stream, i, buffer(0))
 
-                    ElseIf FieldType = 6S Then
+                    ElseIf FieldType = declaresSDE.SE_BLOB_TYPE Then
                         Throw New Exception("Sin programar la inserción de BLOB")
-                    ElseIf FieldType = 7S Then
+                    ElseIf FieldType = declaresSDE.SE_DATE_TYPE Then
                         Throw New Exception("Sin programar la inserción de FECHAS")
-                    ElseIf FieldType = 8S Then
+                    ElseIf FieldType = declaresSDE.SE_SHAPE_TYPE Then
                         ' rem_shape was filled by setShape at the start of this Update.
                         ErrNum = declaresSDE.SE_stream_set_shape(rem_stream, i, rem_shape)
                     Else
