@@ -401,16 +401,14 @@ Public Module General
     End Function
 
     Public Function PunteroAObjeto(ByVal Objeto As Object) As IntPtr
-        Dim handle As IntPtr
         Dim id As Long
 
         Dim gc As System.Runtime.InteropServices.GCHandle
         ' A pinned handle requires a blittable object. Any other object makes Alloc throw.
         gc = System.Runtime.InteropServices.GCHandle.Alloc(Objeto, Runtime.InteropServices.GCHandleType.Pinned)
         id = gc.AddrOfPinnedObject().ToInt64()
-        handle = New IntPtr(id)
 
-        Return handle
+        Return New IntPtr(id)
     End Function
 
     Public Function DameEntorno(NombreBDD As String, NombreServidorSDE As String) As String

@@ -170,7 +170,7 @@ Public Class MemoryLayer
 				Return SearchExpression("")
 
 			Catch ex As Exception
-				ShowError("Catobjects.Records. " & CStr(ex.Message & ""), Nothing, False)
+				ShowError("Catobjects.Records. " & ex.Message & "", Nothing, False)
 				Return Nothing
 			End Try
 		End Get
