@@ -653,7 +653,7 @@ hayerror:
         Dim ScrPoint As Point
         Dim procPuntosLinea As Points
         Dim l As Line
-        Dim episodioHoraInicial As Double
+        Dim TiempoTrama As Double
         Dim latDegMin As Double
         Dim longDegMin As Double
         Dim latitud As Double
@@ -785,7 +785,7 @@ hayerror:
                 End If
                 Select Case splitNMEA
                     Case "$GPRMC"
-                        episodioHoraInicial = modCadenas.Val(modCadenas.GetFirstWord(linea, ",", True))      '  hora
+                        TiempoTrama = modCadenas.Val(modCadenas.GetFirstWord(linea, ",", True))      '  hora
                         estado = modCadenas.GetFirstWord(linea, ",", True)             ' Estado
                         latDegMin = modCadenas.Val(modCadenas.GetFirstWord(linea, ",", True))            ' latitud
                         latNS = modCadenas.GetFirstWord(linea, ",", True)            ' N / S
@@ -859,17 +859,17 @@ hayerror:
                     shpXY.WriteShape(l)
 
                     ' (hh * 10000) + (mm * 100) + ss
-                    horaEpoch = Math.Truncate(episodioHoraInicial)
+                    horaEpoch = Math.Truncate(TiempoTrama)
                     ' Example: 123456.78 gives horas 12 and minutos 34, and leaves 56.78 in
-                    ' episodioHoraInicial for SEGUNDOS.
+                    ' TiempoTrama for SEGUNDOS.
                     horas = Math.Truncate(horaEpoch / 10000)
                     horaEpoch = horaEpoch - (horas * 10000)
                     minutos = Math.Truncate(horaEpoch / 100)
-                    episodioHoraInicial = episodioHoraInicial - (horas * 10000) - (minutos * 100)
+                    TiempoTrama = TiempoTrama - (horas * 10000) - (minutos * 100)
 
                     stcCampos("HORAS").Value = horas
                     stcCampos("MINUTOS").Value = minutos
-                    stcCampos("SEGUNDOS").Value = episodioHoraInicial
+                    stcCampos("SEGUNDOS").Value = TiempoTrama
                     stcCampos("NSATELI").Value = numsat
                     ' DOP stores the HDOP field of $GPGSA, while the ring above is sized from
                     ' PDOP. The renderer below classifies on this field.
