@@ -1489,8 +1489,8 @@ salir:
                 Exit Function
             End If
 
-            Dim mvarFieldsAaux As Collection
-            ErrNum = ejecuta_qry_remoto(mvarFieldsAaux, expression)
+            Dim mvarFieldsAux As Collection
+            ErrNum = ejecuta_qry_remoto(mvarFieldsAux, expression)
             If ErrNum <> 0 Then
                 SearchExpression = False
                 ShowError("SearchExpression en " & Tabla, Nothing, False)
@@ -1526,7 +1526,7 @@ salir:
                 Exit Function
             End If
 
-            Dim mvarFieldsAaux As Collection
+            Dim mvarFieldsAux As Collection
 
             ' A method not listed here leaves NOverlap at 0.
             If metodoBusqueda = SearchMethodConstants.moAreaIntersect Then
@@ -1599,7 +1599,7 @@ salir:
                 Exit Function
             End If
 
-            ErrNum = ejecuta_qry_remoto(mvarFieldsAaux, clausulaWhere)
+            ErrNum = ejecuta_qry_remoto(mvarFieldsAux, clausulaWhere)
             If ErrNum <> 0 Then
                 Eof_Renamed = True
                 Exit Function
