@@ -653,7 +653,7 @@ hayerror:
         Dim ScrPoint As Point
         Dim procPuntosLinea As Points
         Dim l As Line
-        Dim episodioHoraInicial As Double
+        Dim TiempoTrama As Double
         Dim latDegMin As Double
         Dim longDegMin As Double
         Dim latitud As Double
@@ -671,7 +671,7 @@ hayerror:
         Dim campoDia As String
         Dim fichtemp As String
         Dim newLayer As MapLayer
-        Dim shrpS As ClassBreaksRenderer
+        Dim Breaks As ClassBreaksRenderer
         ' Estados: A GPS funcionando
         '          v Dead reckoning navigation mode, GPS data MAY NOT be valid)
         '          D DIfFerential, GPS en modo differencial
@@ -785,7 +785,7 @@ hayerror:
                 End If
                 Select Case splitNMEA
                     Case "$GPRMC"
-                        episodioHoraInicial = modCadenas.Val(modCadenas.GetFirstWord(linea, ",", True))      '  hora
+                        TiempoTrama = modCadenas.Val(modCadenas.GetFirstWord(linea, ",", True))      '  hora
                         estado = modCadenas.GetFirstWord(linea, ",", True)             ' Estado
                         latDegMin = modCadenas.Val(modCadenas.GetFirstWord(linea, ",", True))            ' latitud
                         latNS = modCadenas.GetFirstWord(linea, ",", True)            ' N / S
@@ -859,17 +859,17 @@ hayerror:
                     shpXY.WriteShape(l)
 
                     ' (hh * 10000) + (mm * 100) + ss
-                    horaEpoch = Math.Truncate(episodioHoraInicial)
+                    horaEpoch = Math.Truncate(TiempoTrama)
                     ' Example: 123456.78 gives horas 12 and minutos 34, and leaves 56.78 in
-                    ' episodioHoraInicial for SEGUNDOS.
+                    ' TiempoTrama for SEGUNDOS.
                     horas = Math.Truncate(horaEpoch / 10000)
                     horaEpoch = horaEpoch - (horas * 10000)
                     minutos = Math.Truncate(horaEpoch / 100)
-                    episodioHoraInicial = episodioHoraInicial - (horas * 10000) - (minutos * 100)
+                    TiempoTrama = TiempoTrama - (horas * 10000) - (minutos * 100)
 
                     stcCampos("HORAS").Value = horas
                     stcCampos("MINUTOS").Value = minutos
-                    stcCampos("SEGUNDOS").Value = episodioHoraInicial
+                    stcCampos("SEGUNDOS").Value = TiempoTrama
                     stcCampos("NSATELI").Value = numsat
                     ' DOP stores the HDOP field of $GPGSA, while the ring above is sized from
                     ' PDOP. The renderer below classifies on this field.
@@ -914,18 +914,18 @@ rellenar2:
         ' y ahora conecto con la tabla
         newLayer = ConectaShapefile(shpXY.NombreFicheroShapes, True)
         ConectaFicheroGPS = newLayer
-        shrpS = New ClassBreaksRenderer()
-        shrpS.BreakCount = 2
-        shrpS.Field = "DOP"
-        shrpS.SymbolType = SymbolTypeConstants.moLineSymbol
-        shrpS.Symbol(0).Color = &H2000080
-        shrpS.Symbol(0).Size = 5
+        Breaks = New ClassBreaksRenderer()
+        Breaks.BreakCount = 2
+        Breaks.Field = "DOP"
+        Breaks.SymbolType = SymbolTypeConstants.moLineSymbol
+        Breaks.Symbol(0).Color = &H2000080
+        Breaks.Symbol(0).Size = 5
         ' Break 0.5 splits on DOP. The track line, whose record has DOP 0, and fixes on the low
         ' side of 0.5 take Symbol(0). The rest are drawn grey with size 0.
-        shrpS.Break(0) = 0.5
-        shrpS.Symbol(1).Color = RGB(128, 128, 128) 'Gris
-        shrpS.Symbol(1).Size = 0
-        newLayer.Renderer = shrpS
+        Breaks.Break(0) = 0.5
+        Breaks.Symbol(1).Color = RGB(128, 128, 128) 'Gris
+        Breaks.Symbol(1).Size = 0
+        newLayer.Renderer = Breaks
         Exit Function
 ' Reached when the log can't be opened or on errors after it is read. The files are closed and
 ' the function returns Nothing.

@@ -972,19 +972,19 @@ Public Class RecSetDirect
                 If clausulaWhere <> "" Then clausulaWhere = "AND  " & clausulaWhere & " "
 
                 Dim mvarPalabra As String
-                Dim mvarClausulaWhoreOptimizada As String
+                Dim mvarClausulaWhereOptimizada As String
                 mvarPalabra = ""
-                mvarClausulaWhoreOptimizada = ""
+                mvarClausulaWhereOptimizada = ""
                 mvarPalabra = modCadenas.GetFirstWord(clausulaWhere, " ", True)
                 Do While mvarPalabra <> ""
                     If isAlfa(mvarPalabra) And Not (UCase(mvarPalabra) = "AND" Or UCase(mvarPalabra) = "OR" Or UCase(mvarPalabra) = "XAND" Or UCase(mvarPalabra) = "XOR" Or UCase(mvarPalabra) = "NOT" Or UCase(mvarPalabra) = "SORT") Then
                         If InStr(1, mvarPalabra, ".", General.CompareMethod.Binary) = 0 Then mvarPalabra = "B." & mvarPalabra
                     End If
-                    mvarClausulaWhoreOptimizada = mvarClausulaWhoreOptimizada & " " & mvarPalabra
+                    mvarClausulaWhereOptimizada = mvarClausulaWhereOptimizada & " " & mvarPalabra
                     mvarPalabra = GetFirstWord(clausulaWhere, " ", True)
                 Loop
 
-                clausulaWhere = mvarClausulaWhoreOptimizada
+                clausulaWhere = mvarClausulaWhereOptimizada
                 queryBusqueda = "SELECT /*+ FIRST_ROWS INDEX(F F'" & miCapa & "'_UK1) INDEX(B A'" & miCapa & "'_IX1) */ B.*, " _
                     & "F.entity, f.EMINX, f.EMINY, f.EMAXX, f.EMAXY, F.numofpts, F.points " _
                     & "FROM " & miOwner & "." & tablaName & " B, " & miOwner & ".f" & miCapa & " F" & otraCondicion _
@@ -1679,7 +1679,7 @@ Public Class RecSetDirect
     ''' </summary>
     ''' <param name="queryBusqueda">Consulta SQl que no necesita parametrizarse</param>
     ''' <param name="RestoParametros">Array de Strings [1] primer dato para el primer parámetro</param>
-    ''' <returns>Orcale DataReader con el resultado de la consulta SQL</returns>
+    ''' <returns>Oracle DataReader con el resultado de la consulta SQL</returns>
     ''' <remarks></remarks>
     Private Function ejecutaReader(ByVal queryBusqueda As String, Optional ByVal RestoParametros() As String = Nothing) As OracleDataReader
         Try
@@ -1726,7 +1726,7 @@ Public Class RecSetDirect
     ''' <param name="d_MaxY">Coordenada Y máxima de la caja de búsqueda</param>
     ''' <param name="OtraCondicion">Expresión Where</param>
     ''' <param name="RestoParametros">Array de Strings [1] primer dato para el primer parámetro</param>
-    ''' <returns>Orcale DataReader con el resultado de la consulta SQL</returns>
+    ''' <returns>Oracle DataReader con el resultado de la consulta SQL</returns>
     ''' <remarks></remarks>
     Private Function ejecutaReaderOptimizado(ByVal queryBusqueda As String, ByVal d_MinX As Double, ByVal d_MinY As Double, ByVal d_MaxX As Double, ByVal d_MaxY As Double, ByVal OtraCondicion As String, Optional ByVal RestoParametros() As String = Nothing) As OracleDataReader
         Try
