@@ -10,7 +10,7 @@ CREATE OPERATOR & (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);
 -- DESTINO: read by ConsultaAlfa.aseguraRsUsos ("SELECT DESTINO, DENOMINACION FROM DESTINO"); UsoValido
 -- (libFXCU1.vb) accepts an FXCC use code when it is a DESTINO here. The codes are those the code
 -- names: the uses of dameDestinoPS/validarFXCU1.6 with the names given there, the technical PTO and
--- HUE, the use letters of consultaAlfa.6 and the codes of the DESTINO filter in ConsultaAlfa.3.
+-- HUE, the use letters of ConsultaAlfa.DatosAlfaEdificio and the codes of the DESTINO filter in ConsultaAlfa.MapaINEUsos.
 -- COM, ACC, ESC, COMUN and ACCES are accepted by UsoValido itself.
 DROP TABLE IF EXISTS DESTINO;
 CREATE TABLE DESTINO (DESTINO TEXT PRIMARY KEY, DENOMINACION TEXT);
