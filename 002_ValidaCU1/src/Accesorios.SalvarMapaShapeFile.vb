@@ -198,7 +198,7 @@ Error_Renamed:
             RetBuffer = ObtenerFirma(1)
 
             'Move the output message into a string.
-            sphexbuffer = CStr(RetBuffer)
+            sphexbuffer = RetBuffer
             'We use only 8 bits to represent the pixel value.
             'Take a string made of bits (8 bits per group) and 
             'convert it to Byte type.

@@ -596,7 +596,7 @@ Partial Public Module Accesorios
                                         If existeMuni = False Then
                                             dbf.Fields("MUNICIPIO").value = dtBuf.Rows(J)("MUNICIPIO")
                                         End If
-                                        If Not SalvarRegistro(CType(dtBuf.Rows(J)("shape"), CatObjects.Polygon), CType(dtBuf.Rows(J)("masa"), String), dT, shp, dbf, proyeccionHusoRef, proyeccionHusoUrba, proyeccionHusoRust, existeRefCat, CInt(i), campoPcat1, CampoPcat2, GenerarShapePuntos) Then
+                                        If Not SalvarRegistro(CType(dtBuf.Rows(J)("shape"), CatObjects.Polygon), CType(dtBuf.Rows(J)("masa"), String), dT, shp, dbf, proyeccionHusoRef, proyeccionHusoUrba, proyeccionHusoRust, existeRefCat, i, campoPcat1, CampoPcat2, GenerarShapePuntos) Then
                                             frmPaciencia.Dispose()
                                             MessageBox.Show("Error salvando")
                                             Exit Function
@@ -612,7 +612,7 @@ Partial Public Module Accesorios
                                         If existeMuni = False Then
                                             dbf.Fields("MUNICIPIO").value = dtBuf.Rows(J)("MUNICIPIO")
                                         End If
-                                        If Not SalvarRegistro(CType(dtBuf.Rows(J)("shape"), CatObjects.Polygon), CType(dtBuf.Rows(J)("masa"), String), dT, shp, dbf, proyeccionHusoRef, proyeccionHusoUrba, proyeccionHusoRust, existeRefCat, CInt(i), campoPcat1, CampoPcat2, GenerarShapePuntos) Then
+                                        If Not SalvarRegistro(CType(dtBuf.Rows(J)("shape"), CatObjects.Polygon), CType(dtBuf.Rows(J)("masa"), String), dT, shp, dbf, proyeccionHusoRef, proyeccionHusoUrba, proyeccionHusoRust, existeRefCat, i, campoPcat1, CampoPcat2, GenerarShapePuntos) Then
                                             frmPaciencia.Dispose()
                                             MessageBox.Show("Error salvando")
                                             Exit Function
@@ -655,7 +655,7 @@ Partial Public Module Accesorios
 
                                 If munAPintar <> nomBufMun Or Deleg <> nomBufDelMun Then
                                     nomBufDelMun = CInt(Deleg)
-                                    nomBufMun = CInt(munAPintar)
+                                    nomBufMun = munAPintar
 
 
                                     'CODIGO PARA RECUPERAR PROYECCIONES
@@ -711,7 +711,7 @@ Partial Public Module Accesorios
                                 ' In the direct lookup a failed save only records the row in
                                 ' dtErroneos and the loop continues. In the bulk path a failure
                                 ' ends the export.
-                                If Not SalvarRegistro(CType(mRecordSet.fields("shape").Value, CatObjects.Polygon), CType(mRecordSet.fields("masa").Value, String), dT, shp, dbf, proyeccionHusoRef, proyeccionHusoUrba, proyeccionHusoRust, existeRefCat, CInt(i), campoPcat1, CampoPcat2, GenerarShapePuntos) Then
+                                If Not SalvarRegistro(CType(mRecordSet.fields("shape").Value, CatObjects.Polygon), CType(mRecordSet.fields("masa").Value, String), dT, shp, dbf, proyeccionHusoRef, proyeccionHusoUrba, proyeccionHusoRust, existeRefCat, i, campoPcat1, CampoPcat2, GenerarShapePuntos) Then
                                     dtErroneos.ImportRow(dT.Rows(i))
                                     frmPaciencia.Hide()
                                     MessageBox.Show("Ha habido un error salvando un registro")

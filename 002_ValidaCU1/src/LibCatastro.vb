@@ -665,9 +665,8 @@ TratarError:
                     MessageBox.Show("ERROR grave: Delegación desconocida. Posiblemente País Vasco o Navarra")
                     GetHuso = 30
             End Select
-            GetHuso = CInt(GetHuso.ToString)
         Catch ex As Exception
-            GetHuso = CInt("0")
+            GetHuso = 0
         End Try
     End Function
 
