@@ -232,10 +232,7 @@ Partial Public Module Accesorios
             ' The SSCC delegation is left out of the list.
             strSQL = "SELECT DENOMINACION FROM DELEGACION WHERE DENOMINACION<>'SSCC' ORDER BY DENOMINACION ASC"
 
-            Dim Musrs As DataTable = Nothing
-            Musrs = modRutinasOracle.ejecutaQuery(strSQL, G_Paquete.ODBCAlfaConnector, 0, False)
-
-            Return Musrs
+            Return modRutinasOracle.ejecutaQuery(strSQL, G_Paquete.ODBCAlfaConnector, 0, False)
         Catch ex As Exception
             ShowError("ListaProvincias", ex, True)
             ' Returns Nothing on any error, so callers must check before binding.
@@ -247,9 +244,7 @@ Partial Public Module Accesorios
             Dim strSQL As String = ""
             ' Municipality code 999 is excluded. The delegation is compared as a quoted literal.
             strSQL = "SELECT DENOMINACION FROM MUNICIPIO WHERE MUNICIPIO<>999 AND DELEGACION='" & Delegacion & " ' ORDER BY DENOMINACION ASC"
-            Dim Musrs As DataTable = modRutinasOracle.ejecutaQuery(strSQL, G_Paquete.ODBCAlfaConnector, 0, False)
-
-            Return Musrs
+            Return modRutinasOracle.ejecutaQuery(strSQL, G_Paquete.ODBCAlfaConnector, 0, False)
         Catch ex As Exception
             ShowError("ListaMunicipios", ex, True)
             Return Nothing
@@ -260,9 +255,7 @@ Partial Public Module Accesorios
             Dim strSQL As String = ""
             ' Both codes are concatenated straight into the SQL text.
             strSQL = "SELECT SIGLA, DENOMINACION FROM VIA WHERE DELEGACION=" & Delegacion & "  AND MUNICIPIO=" & Municipio & " ORDER BY DENOMINACION ASC"
-            Dim Musrs As DataTable = modRutinasOracle.ejecutaQuery(strSQL, G_Paquete.ODBCAlfaConnector, 0, False)
-
-            Return Musrs
+            Return modRutinasOracle.ejecutaQuery(strSQL, G_Paquete.ODBCAlfaConnector, 0, False)
         Catch ex As Exception
             ShowError("ListaMunicipios", ex, True)
             Return Nothing
@@ -387,8 +380,7 @@ Partial Public Module Accesorios
 
             ano = fecha.Substring(0, 4)
 
-            Dim fechaPro As Date = New Date(ano, mes, dia)
-            Return fechaPro
+            Return New Date(ano, mes, dia)
         Catch ex As Exception
             ShowError("GetFechaDate", ex, False)
             ' For a Date, Nothing is the default value 0001-01-01. Unparseable input, or a value

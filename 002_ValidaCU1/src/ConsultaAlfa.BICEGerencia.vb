@@ -362,9 +362,7 @@ tratar_error:
             ' The fallback retries with no connection and builds the same number as year*10000 +
             ' month*100 + day. An error here reaches the caller.
             Dim FechaServidor As DateTime = FechaActual(Nothing)
-            Dim dateNumNow As Integer
-            dateNumNow = Year(FechaServidor) * 10000 + Month(FechaServidor) * 100 + Day(FechaServidor)
-            Return dateNumNow
+            Return Year(FechaServidor) * 10000 + Month(FechaServidor) * 100 + Day(FechaServidor)
         End Try
     End Function
 

@@ -331,8 +331,7 @@ ControlError:
                 Dim año As Integer = Fecha_.Substring(4, 2)
                 Dim dia As Integer = Fecha_.Substring(6, 2)
                 Dim mess As Integer = Fecha_.Substring(0, 4)
-                Dim fff As New Date(mess, año, dia)
-                FechaBusqueda = fff
+                FechaBusqueda = New Date(mess, año, dia)
                 ' A row is valid from desde up to desdeh, not including desdeh; a null desdeh
                 ' means it is still valid.
                 QueryFinca = QueryFinca & " and a.desde <='" & FechaBusqueda & "' and (a.desdeh >'" & FechaBusqueda & "' or a.desdeh is null)"
