@@ -328,10 +328,10 @@ ControlError:
                 If Fecha_.Length = 7 Then Fecha_ = Fecha_.Substring(0, 4) & "0" & Fecha_.Substring(4) ' SI LA MES SOLO TIENE UN CARACTER.
                 ' The string is read by position: characters 0-3 are the year, 4-5 the month and
                 ' 6-7 the day.
-                Dim año As Integer = Fecha_.Substring(4, 2)
+                Dim mes As Integer = Fecha_.Substring(4, 2)
                 Dim dia As Integer = Fecha_.Substring(6, 2)
-                Dim mess As Integer = Fecha_.Substring(0, 4)
-                FechaBusqueda = New Date(mess, año, dia)
+                Dim año As Integer = Fecha_.Substring(0, 4)
+                FechaBusqueda = New Date(año, mes, dia)
                 ' A row is valid from desde up to desdeh, not including desdeh; a null desdeh
                 ' means it is still valid.
                 QueryFinca = QueryFinca & " and a.desde <='" & FechaBusqueda & "' and (a.desdeh >'" & FechaBusqueda & "' or a.desdeh is null)"
