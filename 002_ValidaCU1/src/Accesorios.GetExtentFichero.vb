@@ -169,7 +169,7 @@ Partial Public Module Accesorios
         Return Replace(Numero.ToString(""), ",", ".", 0, 0, 0)
     End Function
 
-    Sub MuestraVentanaWindows(ByVal hwnd As Integer, Optional ByVal ModoVentana As Integer = 9)
+    Sub MuestraVentanaWindows(ByVal hwnd As Integer, Optional ByVal ModoVentana As Integer = SW_RESTORE)
         Dim r As Integer
         r = ShowWindow(hwnd, ModoVentana)
         r = SetForegroundWindow(hwnd)
@@ -180,7 +180,7 @@ Partial Public Module Accesorios
         If (Top) Then
             ' -1 moves the window into the topmost band and -2 takes it out. Flag 3 keeps the
             ' current position and size, so the zero coordinates are ignored.
-            Dim r = SetWindowPos(hwnd, -1, 0, 0, 0, 0, 3)
+            Dim r = SetWindowPos(hwnd, HWND_TOPMOST, 0, 0, 0, 0, 3)
         Else
             Dim r = SetWindowPos(hwnd, -2, 0, 0, 0, 0, 3)
         End If

@@ -352,7 +352,7 @@ fallo:
         hWnd = Formulario.Handle.ToInt32()
 
         If FormularioPadre Is Nothing Then
-            Posicion = -1
+            Posicion = HWND_TOPMOST
             Dim RetVal = SetWindowPos(hWnd, Posicion, 0, 0, 0, 0, SWP_FLAGS)
         Else
             Posicion = FormularioPadre.Handle.ToInt32()
