@@ -9,14 +9,14 @@ Imports System.Runtime.InteropServices
 
 Partial Public Module ConsultaAlfa
 
-    Private dz As Integer
-    Private ea As String
-    Private eb As String
-    Private ec As String
-    Private ed As String
-    Private ee As String
-    Private ef As String
-    Private eg As String
+    Private ultCodigoDelegacion As Integer
+    Private ultDirEscaneado As String
+    Private ultDirMapas As String
+    Private ultDirPonencias As String
+    Private ultDirPorciones As String
+    Private ultDirOrtos As String
+    Private ultDirRedes As String
+    Private ultDirRestringida As String
 
 ''' <summary>
 ''' QUERY para abrir la tabla de notificaciones
@@ -74,15 +74,15 @@ err_:
             If G_Paquete Is Nothing OrElse G_Paquete.FicheroPaq <> "" Then Exit Function
             ' A repeat call for the last delegation loaded returns the cached folders without
             ' querying.
-            If CodigoDelegacion = dz Then
-                CodigoDelegacion = dz
-                DirEscaneado = ea
-                DirMapas = eb
-                DirPonencias = ec
-                DirPorciones = ed
-                DirOrtos = ee
-                DirRedes = ef
-                DirRestringida = eg
+            If CodigoDelegacion = ultCodigoDelegacion Then
+                CodigoDelegacion = ultCodigoDelegacion
+                DirEscaneado = ultDirEscaneado
+                DirMapas = ultDirMapas
+                DirPonencias = ultDirPonencias
+                DirPorciones = ultDirPorciones
+                DirOrtos = ultDirOrtos
+                DirRedes = ultDirRedes
+                DirRestringida = ultDirRestringida
                 OpcionesSigcaOracle = True
                 Exit Function
             End If
@@ -117,14 +117,14 @@ err_:
 
             ' The cache is written only after all seven folders are read, so a failed call leaves
             ' the previous cache in place.
-            dz = CodigoDelegacion
-            ea = DirEscaneado
-            eb = DirMapas
-            ec = DirPonencias
-            ed = DirPorciones
-            ee = DirOrtos
-            ef = DirRedes
-            eg = DirRestringida
+            ultCodigoDelegacion = CodigoDelegacion
+            ultDirEscaneado = DirEscaneado
+            ultDirMapas = DirMapas
+            ultDirPonencias = DirPonencias
+            ultDirPorciones = DirPorciones
+            ultDirOrtos = DirOrtos
+            ultDirRedes = DirRedes
+            ultDirRestringida = DirRestringida
             OpcionesSigcaOracle = True
 
         Catch ex As Exception
