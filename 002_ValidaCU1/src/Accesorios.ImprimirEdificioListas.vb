@@ -92,10 +92,10 @@ Partial Public Module Accesorios
                 ' ToString follows the current culture, which may use a decimal comma; replacing
                 ' it gives the decimal point that GML requires. The same replacement is applied to
                 ' every vertex below.
-                Dim CcerrandaInf As String = X.ToString.Replace(",", ".") & " " & Y.ToString.Replace(",", ".")
-                Dim CcerrandaSup As String = X1.ToString.Replace(",", ".") & " " & Y1.ToString.Replace(",", ".")
-                sw.WriteLine("         <gml:lowerCorner>" & CcerrandaInf & "</gml:lowerCorner>")
-                sw.WriteLine("         <gml:upperCorner>" & CcerrandaSup & "</gml:upperCorner>")
+                Dim EsquinaInf As String = X.ToString.Replace(",", ".") & " " & Y.ToString.Replace(",", ".")
+                Dim EsquinaSup As String = X1.ToString.Replace(",", ".") & " " & Y1.ToString.Replace(",", ".")
+                sw.WriteLine("         <gml:lowerCorner>" & EsquinaInf & "</gml:lowerCorner>")
+                sw.WriteLine("         <gml:upperCorner>" & EsquinaSup & "</gml:upperCorner>")
 
                 sw.WriteLine("      </gml:Envelope>")
                 sw.WriteLine("    </gml:boundedBy>")
