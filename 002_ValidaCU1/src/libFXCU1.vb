@@ -1753,19 +1753,19 @@ error_Renamed:
                     'omitimos los usos problematicos y las subparcelas
                     If Left(Trim(CStr(row("USO"))), 1) <> "?" And Not LibCatastro.CodigoEsSubparcela(CStr(row("USO"))) Then
 
-                        Dim ptofirstional As New CatObjects.Point
-                        ptofirstional.X = CDbl(row("X"))
-                        ptofirstional.Y = CDbl(row("Y"))
+                        Dim ptoCentroide As New CatObjects.Point
+                        ptoCentroide.X = CDbl(row("X"))
+                        ptoCentroide.Y = CDbl(row("Y"))
                         If Not poligono Is Nothing Then
-                            If poligono.IsPointIn(ptofirstional) Then
+                            If poligono.IsPointIn(ptoCentroide) Then
 
-                                Dim codUsoFirstional As String = CStr(row("USO"))
+                                Dim codUsoCentroide As String = CStr(row("USO"))
 
                                 Dim atd2 As Double = 0
 
                                 ' `And` evaluates both sides, so AlturasCU1 runs for every unit
                                 ' inside the outline, even those whose Planta is not 0.
-                                If LibCatastro.AlturasCU1(codUsoFirstional, alturaSobre, alturaBajo, atd2, numeroPlanta) And row("Planta") = 0 Then
+                                If LibCatastro.AlturasCU1(codUsoCentroide, alturaSobre, alturaBajo, atd2, numeroPlanta) And row("Planta") = 0 Then
                                     If row("SUPERFICIE") > 10 Then
                                         ' Only units above 10 m² count. The 0.0001 keeps a height
                                         ' such as 2.5 from being rounded to the even 2 by CLng; it

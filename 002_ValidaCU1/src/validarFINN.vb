@@ -111,7 +111,7 @@ Partial Public Class validarFINN
                                Optional ByVal ValidarRestoErrores As Boolean = True,
                                Optional ByVal usuarioExterno As String = "") As Boolean
 
-        Dim cpcro As System.IO.StreamWriter
+        Dim swLog As System.IO.StreamWriter
         Dim codigoImagen As String
         Dim mensaje As String
         Dim titulo As String
@@ -147,16 +147,16 @@ Partial Public Class validarFINN
             lonQueja = Len(FullFile)
             ' The log uses code page 1252, the same encoding used to read the FIN file, so
             ' accented text is written unchanged.
-            cpcro = New System.IO.StreamWriter(rutaTemp & "ValFinn.log", False, System.Text.Encoding.GetEncoding(1252))
+            swLog = New System.IO.StreamWriter(rutaTemp & "ValFinn.log", False, System.Text.Encoding.GetEncoding(1252))
 
-            cpcro.WriteLine("0" & "    **************************************************************")
-            cpcro.WriteLine("0" & "      DIRECCION GENERAL       " & "VALIDACIÓN DE FIN")
-            cpcro.WriteLine("0" & "        DEL  CATASTRO                INFORME DE ERRORES")
-            cpcro.WriteLine("0" & "    **************************************************************")
-            cpcro.WriteLine("0" & "       Directorio seleccionado: " & FullFile)
-            cpcro.WriteLine("0" & "       Fecha    : " & Date.Now.ToShortDateString)
-            cpcro.WriteLine("0" & "       Hora     : " & Date.Now.ToShortTimeString)
-            cpcro.WriteLine("0" & "    **************************************************************")
+            swLog.WriteLine("0" & "    **************************************************************")
+            swLog.WriteLine("0" & "      DIRECCION GENERAL       " & "VALIDACIÓN DE FIN")
+            swLog.WriteLine("0" & "        DEL  CATASTRO                INFORME DE ERRORES")
+            swLog.WriteLine("0" & "    **************************************************************")
+            swLog.WriteLine("0" & "       Directorio seleccionado: " & FullFile)
+            swLog.WriteLine("0" & "       Fecha    : " & Date.Now.ToShortDateString)
+            swLog.WriteLine("0" & "       Hora     : " & Date.Now.ToShortTimeString)
+            swLog.WriteLine("0" & "    **************************************************************")
             ' A new gestorErrores is created on every run, so the counts and the report cover only
             ' this validation.
             erroreshtml = New gestorErrores
@@ -187,8 +187,8 @@ Partial Public Class validarFINN
             FrmVentanaMensajes.cmdInformesHTML.Visible = True
             FrmVentanaMensajes.rutaInformeHTML = erroreshtml.getRutaInforme & erroreshtml.getNombreFichPrincipal()
 
-            cpcro.Close()
-            cpcro.Dispose()
+            swLog.Close()
+            swLog.Dispose()
             frmPaciencia.Dispose()
             ' The log written above, named as written ("Ver Informe" shows it).
             FrmVentanaMensajes.G_Ficherolog = rutaTemp & "ValFinn.log"
@@ -205,9 +205,9 @@ Partial Public Class validarFINN
             ' The progress form is closed and the log writer is released before the error is
             ' shown, so the form does not stay open and the log file is not left locked.
             frmPaciencia.Dispose()
-            If Not cpcro Is Nothing Then
-                cpcro.Close()
-                cpcro.Dispose()
+            If Not swLog Is Nothing Then
+                swLog.Close()
+                swLog.Dispose()
             End If
             ShowError("validaFINN", e, False)
         End Try
@@ -247,7 +247,7 @@ Partial Public Class validarFINN
         Dim saltosDeLinea As Integer
 
         esFIN06 = determinaTipoFIN(FullFile)
-        saltosDeLinea = dedeterminarSaltosDeLinea(FullFile, esFIN06)
+        saltosDeLinea = determinarSaltosDeLinea(FullFile, esFIN06)
 
         Dim lectFIN As New StreamReader(FullFile, System.Text.Encoding.GetEncoding(1252))
 
@@ -370,7 +370,7 @@ salir2:
     ''' character (1). Otherwise it assumes two, as with CR LF (2). This relies on every record type
     ''' code being numeric.
     ''' </summary>
-    Private Function dedeterminarSaltosDeLinea(ByVal FullFile As String,
+    Private Function determinarSaltosDeLinea(ByVal FullFile As String,
                                                ByVal esFIN06 As Boolean) As Integer
         Dim lectFIN As New StreamReader(FullFile, System.Text.Encoding.GetEncoding(1252))
         Dim dato As String
@@ -389,15 +389,15 @@ salir2:
 
         If EsNumero(dato, False) Then
             '' Longitudes estrictas
-            dedeterminarSaltosDeLinea = 0
+            determinarSaltosDeLinea = 0
         Else
             LeeDato(lectFIN, dato, 1)
             If EsNumero(dato, False) Then
                 ' Un salto de linea
-                dedeterminarSaltosDeLinea = 1
+                determinarSaltosDeLinea = 1
             Else
                 ' Dos saltos de linea
-                dedeterminarSaltosDeLinea = 2
+                determinarSaltosDeLinea = 2
             End If
         End If
         lectFIN.Close()

@@ -1569,7 +1569,7 @@ Partial Public Class validarFXCU1
                 End If
                 ' ahora comparamos con m1 y m2 el porcentaje
                 If m2 >= m1 * tolSuperficies Then
-                    Dim ypFsCnst As Double = 0
+                    Dim mitadSupTzaPorSop As Double = 0
                     For Each drPG As DataRow In dtCenUsos.Rows
                         If drPG.Item("PLANTA") = 0 Then
                             Dim UsoPG As String = UCase(Trim(drPG.Item("USO")))
@@ -1577,14 +1577,14 @@ Partial Public Class validarFXCU1
                             If Left(UsoPG, 3) = "TZA" _
                                 Or Left(UsoPG, 3) = "POR" _
                                 Or Left(UsoPG, 3) = "SOP" Then
-                                ypFsCnst = ypFsCnst + drPG.Item("SUPERFICIE") / 2.0
+                                mitadSupTzaPorSop = mitadSupTzaPorSop + drPG.Item("SUPERFICIE") / 2.0
                             End If
                         End If
                     Next
                     ' The upper bound is widened by half the surface of the TZA, POR and SOP uses
                     ' on plant 0, so those may be declared in full or at half.
                     If Val(CU15) < (SupAcum - m1 * tolSuperficies) Or _
-                        Val(CU15) > (SupAcum + ypFsCnst + m1 * tolSuperficies) Then
+                        Val(CU15) > (SupAcum + mitadSupTzaPorSop + m1 * tolSuperficies) Then
                         GenLog(sw, validarFXCU1.ListaDeErrores.ER_SuperConstruNOconcuerda, prefi & "La superficie construida del ASC: " & CU15 & " no es igual a la superficie del DXF: " & SupAcum & ". La diferencia supera la tolerancia del " & (tolSuperficies * 100) & "%", Ruta & fileEn)
                     End If
                 End If

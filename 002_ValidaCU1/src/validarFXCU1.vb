@@ -368,7 +368,7 @@ Partial Public Class validarFXCU1
             Dim gnTEDIR As Integer
             Dim rsGeoFeatures As DataTable
 
-            Dim sista As String
+            Dim ResultadoFinal As String
             Dim cP As Integer
             Dim resumenfichero As String
 
@@ -515,7 +515,7 @@ Partial Public Class validarFXCU1
             ' GenResumen reads ListaErroresTotales as it stands here, so it must run after the
             ' search and overlap checks. It also appends to valcu1.res, so it must follow the
             ' deletion above.
-            sista = GenResumen(dirTmp, FechaFin, resumenfichero)
+            ResultadoFinal = GenResumen(dirTmp, FechaFin, resumenfichero)
 
             Call GenLog(sw, ListaDeErrores.ER_Informacion, "", "")
             Call GenLog(sw, ListaDeErrores.ER_Informacion, "    **************************************************************", "")
@@ -535,7 +535,7 @@ Partial Public Class validarFXCU1
             ' With conResultado False no window is shown, but the log, the summary and the HTML
             ' report are still written.
             If (conResultado) Then
-                Call VentanaMensajes(resumenfichero, sista, 4, "Resultado final")
+                Call VentanaMensajes(resumenfichero, ResultadoFinal, 4, "Resultado final")
             End If
 
         Catch ex As Exception
