@@ -86,9 +86,9 @@ Partial Public Class validarFXCU1
         Dim SupTexto As String
         Dim suc As Double
         Dim iCen As Integer, jCen As Integer
-        Dim ppx() As Integer
-        Dim ppy() As Double
-        Dim ppy2() As Double
+        Dim ComponentesPoligono() As Integer
+        Dim VectorX() As Double
+        Dim VectorY() As Double
         Dim Tramif1 As Tramificador.Tramifica
         Dim Tramif As Tramificador.Tramifica
         Dim idr() As DataRow
@@ -101,9 +101,9 @@ Partial Public Class validarFXCU1
         Dim NumPla As Integer
         Dim NumUso As Integer
         Dim HayLF As Boolean
-        Dim PoliUso As Integer
-        Dim PoliAltu As Integer
-        Dim Min15 As Integer
+        Dim numPartes As Integer
+        Dim numPuntos As Integer
+        Dim resTram As Integer
         Dim counter As Integer
         Dim vr1 As CatObjects.Polygon
         Dim vR1DXF As CatObjects.Polygon
@@ -837,9 +837,9 @@ Partial Public Class validarFXCU1
                 End If
             Next
 
-            ReDim ppx(10)
-            ReDim ppy(100)
-            ReDim ppy2(100)
+            ReDim ComponentesPoligono(10)
+            ReDim VectorX(100)
+            ReDim VectorY(100)
             Tramif1 = New Tramificador.Tramifica
             Tramif = New Tramificador.Tramifica
             Tramif.Precision = 0.01#
@@ -921,9 +921,9 @@ Partial Public Class validarFXCU1
                         If ComprobarTopologia And dr1.Item("TIPO") <> "LF" Then
                             ' LF access lines never take part in topology. LP lines go to both
                             ' tramificadores, and LI and LS lines only to Tramif.
-                            GeomShapeLib.PoliCreate2(dr1.Item("SHAPE"), PoliUso, PoliAltu, ppx, ppy, ppy2)
-                            Tramif.AddPoliLinea(1, PoliUso, PoliAltu, ppx(0), ppy(0), ppy2(0))
-                            If dr1.Item("TIPO") = "LP" Then Tramif1.AddPoliLinea(1, PoliUso, PoliAltu, ppx(0), ppy(0), ppy2(0))
+                            GeomShapeLib.PoliCreate2(dr1.Item("SHAPE"), numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
+                            Tramif.AddPoliLinea(1, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
+                            If dr1.Item("TIPO") = "LP" Then Tramif1.AddPoliLinea(1, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
                         End If
                     End If
                 Next
@@ -936,27 +936,27 @@ Partial Public Class validarFXCU1
                 If ComprobarTopologia = True Then
                     Tramif1.EjecutaTramificacion()
                     Tramif1.ConstruyePoligonos(1)
-                    PoliUso = UBound(ppx, 0)
-                    PoliAltu = UBound(ppy, 0)
-                    ' PoliUso and PoliAltu go in as the buffer capacities. A result of -3000
+                    numPartes = UBound(ComponentesPoligono, 0)
+                    numPuntos = UBound(VectorX, 0)
+                    ' numPartes and numPuntos go in as the buffer capacities. A result of -3000
                     ' leaves in them the sizes needed, so the buffers are regrown and the call is
                     ' made once more. 1 means a polygon came back, and any other value ends the
                     ' loops below. Every GetPoligono, GetDangle and GetPoligonoCentroide call here
                     ' follows the same pattern.
-                    Min15 = Tramif1.GetPoligono(PoliUso, PoliAltu, ppx(0), ppy(0), ppy2(0))
-                    If Min15 = -3000 Then
+                    resTram = Tramif1.GetPoligono(numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
+                    If resTram = -3000 Then
                         ' Los arrays son pequeños: los ampliamos y repetimos
-                        If PoliUso > UBound(ppx, 0) Then
-                            ReDim ppx(PoliUso + 1)
+                        If numPartes > UBound(ComponentesPoligono, 0) Then
+                            ReDim ComponentesPoligono(numPartes + 1)
                         End If
-                        If PoliAltu > UBound(ppy, 0) Then
-                            ReDim ppy(PoliAltu + 1)
-                            ReDim ppy2(PoliAltu + 1)
+                        If numPuntos > UBound(VectorX, 0) Then
+                            ReDim VectorX(numPuntos + 1)
+                            ReDim VectorY(numPuntos + 1)
                         End If
-                        Min15 = Tramif1.GetPoligono(PoliUso, PoliAltu, ppx(0), ppy(0), ppy2(0))
+                        resTram = Tramif1.GetPoligono(numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
                     End If
 
-                    If Min15 <> 1 Then
+                    If resTram <> 1 Then
                         If HayLF Then
                             GenLog(sw, validarFXCU1.ListaDeErrores.ER_Topologia, prefi & "La línea perimetral " & enPlanta & " no está cerrada", Ruta & fileEn)
                         Else
@@ -964,30 +964,30 @@ Partial Public Class validarFXCU1
                         End If
                     Else    'Montamos el recinto
                         counter = 1
-                        vr1 = GeomShapeLib.ShapeCreate2(23, PoliUso, PoliAltu, ppx, ppy, ppy2)
-                        vR1DXF = GeomShapeLib.ShapeCreate2(23, PoliUso, PoliAltu, ppx, ppy, ppy2)
+                        vr1 = GeomShapeLib.ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
+                        vR1DXF = GeomShapeLib.ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
                         ColSF.Add(vR1DXF, "", "")
 
                         ' vr1 gathers the parts of every polygon that does not overlap what it
                         ' already holds, and counter counts those separate enclosures. ColSF keeps
                         ' each enclosure as its own shape.
-                        Do Until Min15 <> 1
-                            Min15 = Tramif1.GetPoligono(PoliUso, PoliAltu, ppx(0), ppy(0), ppy2(0))
-                            If Min15 = -3000 Then
-                                If PoliUso > UBound(ppx, 0) Then
-                                    ReDim ppx(PoliUso + 1)
+                        Do Until resTram <> 1
+                            resTram = Tramif1.GetPoligono(numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
+                            If resTram = -3000 Then
+                                If numPartes > UBound(ComponentesPoligono, 0) Then
+                                    ReDim ComponentesPoligono(numPartes + 1)
                                 End If
-                                If PoliAltu > UBound(ppy, 0) Then
-                                    ReDim ppy(PoliAltu + 1)
-                                    ReDim ppy2(PoliAltu + 1)
+                                If numPuntos > UBound(VectorX, 0) Then
+                                    ReDim VectorX(numPuntos + 1)
+                                    ReDim VectorY(numPuntos + 1)
                                 End If
-                                Min15 = Tramif1.GetPoligono(PoliUso, PoliAltu, ppx(0), ppy(0), ppy2(0))
+                                resTram = Tramif1.GetPoligono(numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
                             End If
-                            If Min15 = 1 Then
-                                vr2 = GeomShapeLib.ShapeCreate2(23, PoliUso, PoliAltu, ppx, ppy, ppy2)
+                            If resTram = 1 Then
+                                vr2 = GeomShapeLib.ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
                                 If Not GeomShapeLib.ShapeOverlap(vr2, vr1, 0, True) Then
                                     counter = counter + 1
-                                    vRecDXFVR = GeomShapeLib.ShapeCreate2(23, PoliUso, PoliAltu, ppx, ppy, ppy2)
+                                    vRecDXFVR = GeomShapeLib.ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
                                     ColSF.Add(vRecDXFVR, "", "")
                                     For Each S2 As CatObjects.Points In vRecDXFVR.Parts
                                         vr1.Parts.Add(S2, "")
@@ -1016,36 +1016,36 @@ Partial Public Class validarFXCU1
                         End If
                     End If
 
-                    PoliUso = UBound(ppx, 0)
-                    PoliAltu = UBound(ppy, 0)
+                    numPartes = UBound(ComponentesPoligono, 0)
+                    numPuntos = UBound(VectorX, 0)
                     coldifb = New CatObjects.Collection
-                    Min15 = 1
+                    resTram = 1
                     ' Open pieces of the perimeter are merged first, and only the first merged
                     ' line is reported with its two ends.
-                    Do Until Min15 <> 1
-                        PoliUso = UBound(ppx, 0)
-                        PoliAltu = UBound(ppy, 0)
-                        Min15 = Tramif1.GetDangle(ipDxf, PoliUso, PoliAltu, ppx(0), ppy(0), ppy2(0))
-                        If Min15 = -3000 Then
-                            If PoliUso > UBound(ppx, 0) Then
-                                ReDim ppx(PoliUso + 1)
+                    Do Until resTram <> 1
+                        numPartes = UBound(ComponentesPoligono, 0)
+                        numPuntos = UBound(VectorX, 0)
+                        resTram = Tramif1.GetDangle(ipDxf, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
+                        If resTram = -3000 Then
+                            If numPartes > UBound(ComponentesPoligono, 0) Then
+                                ReDim ComponentesPoligono(numPartes + 1)
                             End If
-                            If PoliAltu > UBound(ppy, 0) Then
-                                ReDim ppy(PoliAltu + 1)
-                                ReDim ppy2(PoliAltu + 1)
+                            If numPuntos > UBound(VectorX, 0) Then
+                                ReDim VectorX(numPuntos + 1)
+                                ReDim VectorY(numPuntos + 1)
                             End If
-                            Min15 = Tramif1.GetDangle(ipDxf, PoliUso, PoliAltu, ppx(0), ppy(0), ppy2(0))
+                            resTram = Tramif1.GetDangle(ipDxf, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
                         End If
-                        If Min15 = 1 Then coldifb.Add(GeomShapeLib.ShapeCreate2(22, PoliUso, PoliAltu, ppx, ppy, ppy2), "", "")
+                        If resTram = 1 Then coldifb.Add(GeomShapeLib.ShapeCreate2(22, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY), "", "")
                     Loop
 
                     If coldifb.Count > 0 Then
                         coldifb = GeomShapeLib.LineasUnion(coldifb, Tramif1.TolPuntos, 0.01)
                         If coldifb.Count > 0 Then
                             Primeralinea = coldifb(1)
-                            PoliAltu = Primeralinea.Parts(0).Count
+                            numPuntos = Primeralinea.Parts(0).Count
                             puncab = Primeralinea.Parts(0).Item(0)
-                            PuntoF = Primeralinea.Parts(0).Item(PoliAltu - 1)
+                            PuntoF = Primeralinea.Parts(0).Item(numPuntos - 1)
                             GenLog(sw, validarFXCU1.ListaDeErrores.ER_Topologia, prefi & "Existen tramos abiertos en la línea perimetral " & enPlanta & ". Extremo1 x= " & puncab.X & ", Y= " & puncab.Y & ". Extremo2 x= " & PuntoF.X & ", Y= " & PuntoF.Y, Ruta & fileEn)
                         End If
                     End If
@@ -1063,24 +1063,24 @@ Partial Public Class validarFXCU1
                         If dr1.Item("PLANTA") = K1 Then
 
                             'Buscamos, a partir del centroide, el poligono que lo contiene
-                            PoliUso = UBound(ppx, 0)
-                            PoliAltu = UBound(ppy, 0)
-                            Min15 = Tramif.GetPoligonoCentroide(CDbl(dr1.Item("X")), CDbl(dr1.Item("Y")), PoliUso, PoliAltu, ppx(0), ppy(0), ppy2(0))
-                            If Min15 = -3000 Then
-                                If PoliUso > UBound(ppx, 0) Then
-                                    ReDim ppx(PoliUso + 1)
+                            numPartes = UBound(ComponentesPoligono, 0)
+                            numPuntos = UBound(VectorX, 0)
+                            resTram = Tramif.GetPoligonoCentroide(CDbl(dr1.Item("X")), CDbl(dr1.Item("Y")), numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
+                            If resTram = -3000 Then
+                                If numPartes > UBound(ComponentesPoligono, 0) Then
+                                    ReDim ComponentesPoligono(numPartes + 1)
                                 End If
-                                If PoliAltu > UBound(ppy, 0) Then
-                                    ReDim ppy(PoliAltu + 1)
-                                    ReDim ppy2(PoliAltu + 1)
+                                If numPuntos > UBound(VectorX, 0) Then
+                                    ReDim VectorX(numPuntos + 1)
+                                    ReDim VectorY(numPuntos + 1)
                                 End If
-                                Min15 = Tramif.GetPoligonoCentroide(CDbl(dr1.Item("X")), CDbl(dr1.Item("Y")), PoliUso, PoliAltu, ppx(0), ppy(0), ppy2(0))
+                                resTram = Tramif.GetPoligonoCentroide(CDbl(dr1.Item("X")), CDbl(dr1.Item("Y")), numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
                             End If
 
-                            If Min15 = 1 Then
+                            If resTram = 1 Then
                                 'Creamos el shape. Ahora, con la tramificación hecha, ya hay topología.
                                 Supe = dr1.Item("SUPERFICIE")
-                                polirecA = GeomShapeLib.ShapeCreate2(23, PoliUso, PoliAltu, ppx, ppy, ppy2)
+                                polirecA = GeomShapeLib.ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
                                 If Supe >= 0 Then
 
                                     SupDXF = polirecA.Area
@@ -1218,26 +1218,26 @@ Partial Public Class validarFXCU1
 
                     ' Each polygon GetPoligono still returns here is reported when its centroid
                     ' lies inside the general outline.
-                    Min15 = 1
+                    resTram = 1
                     RecintoOK = 0
-                    Do Until Min15 <> 1
+                    Do Until resTram <> 1
                         'Obtenemos los poligonillos...
-                        PoliUso = UBound(ppx, 0)
-                        PoliAltu = UBound(ppy, 0)
-                        Min15 = Tramif.GetPoligono(PoliUso, PoliAltu, ppx(0), ppy(0), ppy2(0))
-                        If Min15 = -3000 Then
-                            If PoliUso > UBound(ppx, 0) Then
-                                ReDim ppx(PoliUso + 1)
+                        numPartes = UBound(ComponentesPoligono, 0)
+                        numPuntos = UBound(VectorX, 0)
+                        resTram = Tramif.GetPoligono(numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
+                        If resTram = -3000 Then
+                            If numPartes > UBound(ComponentesPoligono, 0) Then
+                                ReDim ComponentesPoligono(numPartes + 1)
                             End If
-                            If PoliAltu > UBound(ppy, 0) Then
-                                ReDim ppy(PoliAltu + 1)
-                                ReDim ppy2(PoliAltu + 1)
+                            If numPuntos > UBound(VectorX, 0) Then
+                                ReDim VectorX(numPuntos + 1)
+                                ReDim VectorY(numPuntos + 1)
                             End If
-                            Min15 = Tramif.GetPoligono(PoliUso, PoliAltu, ppx(0), ppy(0), ppy2(0))
+                            resTram = Tramif.GetPoligono(numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
                         End If
 
-                        If Min15 = 1 Then
-                            polirecAux = GeomShapeLib.ShapeCreate2(23, PoliUso, PoliAltu, ppx, ppy, ppy2)
+                        If resTram = 1 Then
+                            polirecAux = GeomShapeLib.ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
                             ptc11 = GeomLib.GetCentroide(polirecAux, 0)
                             If ptc11 Is Nothing Then
                                 GenLog(sw, validarFXCU1.ListaDeErrores.ER_RecintoSinCentroide, prefi & "No se ha podido obtener el centroide del polígono", Ruta & fileEn)
@@ -1250,26 +1250,26 @@ Partial Public Class validarFXCU1
                         End If
                     Loop
 
-                    Min15 = 1
+                    resTram = 1
                     i1 = 0
-                    Do Until Min15 <> 1
-                        PoliUso = UBound(ppx, 0)
-                        PoliAltu = UBound(ppy, 0)
-                        Min15 = Tramif.GetDangle(ipDxf, PoliUso, PoliAltu, ppx(0), ppy(0), ppy2(0))
-                        If Min15 = -3000 Then
-                            If PoliUso > UBound(ppx, 0) Then
-                                ReDim ppx(PoliUso + 1)
+                    Do Until resTram <> 1
+                        numPartes = UBound(ComponentesPoligono, 0)
+                        numPuntos = UBound(VectorX, 0)
+                        resTram = Tramif.GetDangle(ipDxf, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
+                        If resTram = -3000 Then
+                            If numPartes > UBound(ComponentesPoligono, 0) Then
+                                ReDim ComponentesPoligono(numPartes + 1)
                             End If
-                            If PoliAltu > UBound(ppy, 0) Then
-                                ReDim ppy(PoliAltu + 1)
-                                ReDim ppy2(PoliAltu + 1)
+                            If numPuntos > UBound(VectorX, 0) Then
+                                ReDim VectorX(numPuntos + 1)
+                                ReDim VectorY(numPuntos + 1)
                             End If
-                            Min15 = Tramif.GetDangle(ipDxf, PoliUso, PoliAltu, ppx(0), ppy(0), ppy2(0))
+                            resTram = Tramif.GetDangle(ipDxf, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
                         End If
-                        If Min15 = 1 Then
-                            ' ppy holds the X and ppy2 the Y of each vertex, so these are the
+                        If resTram = 1 Then
+                            ' VectorX holds the X and VectorY the Y of each vertex, so these are the
                             ' first and last vertices of the open piece.
-                            GenLog(sw, validarFXCU1.ListaDeErrores.ER_Topologia, prefi & "Tramo abierto" & enPlanta & " DESDE X=" & ppy(0) & " Y=" & ppy2(0) & " HASTA X=" & ppy(PoliAltu - 1) & " Y=" & ppy2(PoliAltu - 1), Ruta & fileEn)
+                            GenLog(sw, validarFXCU1.ListaDeErrores.ER_Topologia, prefi & "Tramo abierto" & enPlanta & " DESDE X=" & VectorX(0) & " Y=" & VectorY(0) & " HASTA X=" & VectorX(numPuntos - 1) & " Y=" & VectorY(numPuntos - 1), Ruta & fileEn)
                             i1 = i1 + 1
                         End If
                     Loop
