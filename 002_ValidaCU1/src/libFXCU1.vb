@@ -1633,7 +1633,7 @@ error_Renamed:
             End If
             If estado = 1 Then
                 Dim n_poligonos As Integer = 1
-                poligono = GeomShapeLib.ShapeCreate2(23, nglXY, ngnXY, poliParts, poliPointX, poliPointY)
+                poligono = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, nglXY, ngnXY, poliParts, poliPointX, poliPointY)
                 Dim Poligono2 As CatObjects.Polygon
                 While estado = 1
                     estado = Dang.GetPoligono(nglXY, ngnXY, poliParts(0), poliPointX(0), poliPointY(0))
@@ -1646,7 +1646,7 @@ error_Renamed:
                         estado = Dang.GetPoligono(nglXY, ngnXY, poliParts(0), poliPointX(0), poliPointY(0))
                     End If
                     If estado = 1 Then
-                        Poligono2 = GeomShapeLib.ShapeCreate2(23, nglXY, ngnXY, poliParts, poliPointX, poliPointY)
+                        Poligono2 = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, nglXY, ngnXY, poliParts, poliPointX, poliPointY)
                         ' Later outlines that do not overlap the first are merged into it as extra
                         ' parts, so a parcel made of separate pieces yields one multi-part
                         ' polygon. Overlapping outlines are dropped.
@@ -1654,7 +1654,7 @@ error_Renamed:
                             n_poligonos = n_poligonos + 1
 
                             Dim Poligono3 As CatObjects.Polygon
-                            Poligono3 = GeomShapeLib.ShapeCreate2(23, nglXY, ngnXY, poliParts, poliPointX, poliPointY)
+                            Poligono3 = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, nglXY, ngnXY, poliParts, poliPointX, poliPointY)
 
                             For Each p As CatObjects.Points In Poligono3.Parts
                                 poligono.Parts.Add(p, "")
@@ -1685,7 +1685,7 @@ error_Renamed:
                 End If
                 If estado = 1 Then
 
-                    ClDangle.Add(GeomShapeLib.ShapeCreate2(22, nglXY, ngnXY, poliParts, poliPointX, poliPointY), "", "")
+                    ClDangle.Add(GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, nglXY, ngnXY, poliParts, poliPointX, poliPointY), "", "")
 
                 End If
 
@@ -1727,7 +1727,7 @@ error_Renamed:
                         Dim superficiecentrointxt As Double = CDbl(row("SUPERFICIE"))
                         Dim poligonoLocal As CatObjects.Polygon
                         'Aqui tengo el poligono y la superficie calculada a partir del centroide
-                        poligonoLocal = GeomShapeLib.ShapeCreate2(23, nglXY, ngnXY, poliParts, poliPointX, poliPointY)
+                        poligonoLocal = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, nglXY, ngnXY, poliParts, poliPointX, poliPointY)
 
                         MatrizPlantaS.Rows.Add()
                         Dim ul As Integer = MatrizPlantaS.Rows.Count - 1
@@ -1852,7 +1852,7 @@ error_Renamed:
         If abrirConGoogleEarth Then
             ' ShellExecute opens the file with whatever program is registered for its extension. A
             ' return of 32 or less means failure, and 31 is the no-association case.
-            If ShellExecute(0, "Open", crc, "", "", 1) = 31 Then
+            If ShellExecute(0, "Open", crc, "", "", SW_SHOWNORMAL) = 31 Then
                 MessageBox.Show("No está instalado el Google Earth", "No se puede ver el KML", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
         End If

@@ -21,14 +21,14 @@ Partial Public Class validarFINN
         ' A blank key goes straight to the report instead of colErrores, so it is still listed
         ' when the record cannot be linked to a parcel.
         If Trim(texto) = "" Then
-            erroreshtml.insertaLinea(20, "Un reg. de Construccion viene con la PCtastral 1 vacia", "Errores MUY GRAVES")
+            erroreshtml.insertaLinea(General.LEVEL_ERROR.LEVEL_MUY_GRAVE, "Un reg. de Construccion viene con la PCtastral 1 vacia", "Errores MUY GRAVES")
 
         End If
         mvarConstru.Rows(registroActual).Item("PCATASTRAL1") = texto
 
         LeeDato(sr, texto, 7)
         If Trim(texto) = "" Then
-            erroreshtml.insertaLinea(20, "Un reg. de Construcción viene con la PCtastral 2 vacia", "Errores MUY GRAVES")
+            erroreshtml.insertaLinea(General.LEVEL_ERROR.LEVEL_MUY_GRAVE, "Un reg. de Construcción viene con la PCtastral 2 vacia", "Errores MUY GRAVES")
 
         End If
         mvarConstru.Rows(registroActual).Item("PCATASTRAL2") = texto
@@ -160,7 +160,7 @@ Partial Public Class validarFINN
         End If
         LeeDato(sr, texto, 13)               'Identificación del Expediente administrativo catastral
         If Trim(texto) = "" Then
-            erroreshtml.insertaLinea(77, "El expediente de la finca " & mvarConstru.Rows(registroActual).Item("PCATASTRAL1") & " " & mvarConstru.Rows(registroActual).Item("PCATASTRAL2") & " viene vacio", "Errores MUY GRAVES")
+            erroreshtml.insertaLinea(General.LEVEL_ERROR.LEVEL_SIN_EXPEDIENTE, "El expediente de la finca " & mvarConstru.Rows(registroActual).Item("PCATASTRAL1") & " " & mvarConstru.Rows(registroActual).Item("PCATASTRAL2") & " viene vacio", "Errores MUY GRAVES")
 
         End If
         ' The file number is stored trimmed, so the match below compares trimmed values. The
@@ -188,7 +188,7 @@ Partial Public Class validarFINN
             ' A record with any blank key is not reported as unlinked, since blank keys were
             ' already reported above.
             If Not Trim(mvarConstru.Rows(registroActual).Item("EXPCATASTRAL")) = "" And Not Trim(mvarConstru.Rows(registroActual).Item("PCATASTRAL1")) = "" And Not Trim(mvarConstru.Rows(registroActual).Item("PCATASTRAL2")) = "" Then
-                erroreshtml.insertaLinea(78, "Hay un registro de Constru que no está asociado a ninguna finca", "Registros sin asociacion")
+                erroreshtml.insertaLinea(General.LEVEL_ERROR.LEVEL_SIN_ASOCIACION, "Hay un registro de Constru que no está asociado a ninguna finca", "Registros sin asociacion")
             End If
             Return False
         Else

@@ -264,7 +264,7 @@ error_Renamed:
         ' The trimmed reference must fill all 14 characters. For example, a 13-character reference
         ' padded with a space trims to length 13 and rejects the record.
         If Len(Trim(d)) <> 14 Then
-            erroreshtml.insertaLinea(20, "La PCtastral viene vacia", "Errores MUY GRAVES")
+            erroreshtml.insertaLinea(General.LEVEL_ERROR.LEVEL_MUY_GRAVE, "La PCtastral viene vacia", "Errores MUY GRAVES")
             ' Reading continues after a rejection so that the stream still ends at the close of
             ' this record.
             ErrorCrit = False

@@ -1125,8 +1125,8 @@ Partial Public Class validarFXCU1
 
                                 ' The first closed polygon of the perimeter lines becomes the
                                 ' general plan and is also the first entry of ColPol.
-                                PlantaGeneral = ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
-                                PoliDestiza1 = ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
+                                PlantaGeneral = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
+                                PoliDestiza1 = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
                                 ColPol.Add(PoliDestiza1, "", "")
 
                                 ' GetPoligono is called until it stops returning 1. Each further
@@ -1145,10 +1145,10 @@ Partial Public Class validarFXCU1
                                     End If
                                     If resTram = 1 Then
                                         'Si el nuevo polígono no se solapa con el recinto, es un recinto separado y se añade
-                                        PoliDestiza2 = ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
+                                        PoliDestiza2 = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
                                         If Not ShapeOverlap(PoliDestiza2, PlantaGeneral, 0, True) Then
                                             nvecesencontrada = nvecesencontrada + 1
-                                            PoliNueva = ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
+                                            PoliNueva = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
                                             ColPol.Add(PoliNueva, "", "")
                                             For Each parte As CatObjects.Points In PoliNueva.Parts
                                                 PlantaGeneral.Parts.Add(parte, "")
@@ -1201,7 +1201,7 @@ Partial Public Class validarFXCU1
                                     End If
                                     resTram = TramLineas2.GetDangle(idDangle, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
                                 End If
-                                If resTram = 1 Then ColDangles.Add(ShapeCreate2(22, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY), "", "")
+                                If resTram = 1 Then ColDangles.Add(ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY), "", "")
                             End While
 
                             If ColDangles.Count > 0 Then
@@ -1256,7 +1256,7 @@ Partial Public Class validarFXCU1
 
                                     If resTram = 1 Then
                                         supDeclarada = CDbl(rowCent("SUPERFICIE"))
-                                        PoliLocal = ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
+                                        PoliLocal = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
                                         ' Centroids that still carry the no-surface marker skip
                                         ' the comparison.
                                         If supDeclarada >= 0 Then
@@ -1413,7 +1413,7 @@ Partial Public Class validarFXCU1
                                     resTram = TramLineas1.GetPoligono(numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
                                 End If
                                 If resTram = 1 Then
-                                    PoliRecinto = ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
+                                    PoliRecinto = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
                                     centroRecinto = GeomLib.GetCentroide(PoliRecinto, 0)
                                     If centroRecinto Is Nothing Then
                                         Call GenLog(MyStreamWriterLog, ER_RecintoSinCentroide, tramo & "No se ha podido obtener el centroide del polígono", expediente)

@@ -964,8 +964,8 @@ Partial Public Class validarFXCU1
                         End If
                     Else    'Montamos el recinto
                         counter = 1
-                        vr1 = GeomShapeLib.ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
-                        vR1DXF = GeomShapeLib.ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
+                        vr1 = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
+                        vR1DXF = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
                         ColSF.Add(vR1DXF, "", "")
 
                         ' vr1 gathers the parts of every polygon that does not overlap what it
@@ -984,10 +984,10 @@ Partial Public Class validarFXCU1
                                 resTram = Tramif1.GetPoligono(numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
                             End If
                             If resTram = 1 Then
-                                vr2 = GeomShapeLib.ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
+                                vr2 = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
                                 If Not GeomShapeLib.ShapeOverlap(vr2, vr1, 0, True) Then
                                     counter = counter + 1
-                                    vRecDXFVR = GeomShapeLib.ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
+                                    vRecDXFVR = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
                                     ColSF.Add(vRecDXFVR, "", "")
                                     For Each S2 As CatObjects.Points In vRecDXFVR.Parts
                                         vr1.Parts.Add(S2, "")
@@ -1036,7 +1036,7 @@ Partial Public Class validarFXCU1
                             End If
                             resTram = Tramif1.GetDangle(ipDxf, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
                         End If
-                        If resTram = 1 Then coldifb.Add(GeomShapeLib.ShapeCreate2(22, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY), "", "")
+                        If resTram = 1 Then coldifb.Add(GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY), "", "")
                     Loop
 
                     If coldifb.Count > 0 Then
@@ -1080,7 +1080,7 @@ Partial Public Class validarFXCU1
                             If resTram = 1 Then
                                 'Creamos el shape. Ahora, con la tramificación hecha, ya hay topología.
                                 Supe = dr1.Item("SUPERFICIE")
-                                polirecA = GeomShapeLib.ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
+                                polirecA = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
                                 If Supe >= 0 Then
 
                                     SupDXF = polirecA.Area
@@ -1237,7 +1237,7 @@ Partial Public Class validarFXCU1
                         End If
 
                         If resTram = 1 Then
-                            polirecAux = GeomShapeLib.ShapeCreate2(23, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
+                            polirecAux = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY)
                             ptc11 = GeomLib.GetCentroide(polirecAux, 0)
                             If ptc11 Is Nothing Then
                                 GenLog(sw, validarFXCU1.ListaDeErrores.ER_RecintoSinCentroide, prefi & "No se ha podido obtener el centroide del polígono", Ruta & fileEn)
