@@ -845,9 +845,9 @@ Public Module modFXCC
             'si hay des = 5 --> la cambiamos a los dos formatos del FXCC
 
             If Len(Pcat1) = 5 And Len(Pcat2) = 9 Then
-                Dim Refcatalastral As String = Pcat2 & Pcat1
-                Pcat1 = Trim(Left(Refcatalastral, 7))
-                Pcat2 = Trim(Right(Refcatalastral, 7))
+                Dim refCatastral As String = Pcat2 & Pcat1
+                Pcat1 = Trim(Left(refCatastral, 7))
+                Pcat2 = Trim(Right(refCatastral, 7))
             End If
 
             If Not libFXCU1.LeeAsc(sr, bLFXCU1, Pdc) Then getDatosASC = False

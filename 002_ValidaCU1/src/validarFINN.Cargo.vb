@@ -19,7 +19,7 @@ Partial Public Class validarFINN
     Private Function getDatosCargo(ByRef sr As StreamReader) As Boolean
         On Error GoTo ErrorHandler
         Dim strXXX As String
-        Dim datosRare As Object
+        Dim lcError As Object
         Dim col As New CatObjects.Collection
         Dim fila As Integer
 
@@ -425,14 +425,14 @@ Partial Public Class validarFINN
         ' The case-file name is the trimmed case number, a dash and both parcel parts joined. For
         ' example "E1", "1111111" and "2222222" give "E1-11111112222222".
         nombreFichero = modCadenas.Trim(filas(0)("EXPCATASTRAL")) & "-" & filas(0)("PCATASTRAL1") & filas(0)("PCATASTRAL2")
-        For Each datosRare In col
+        For Each lcError In col
             Dim sobra As String
             Dim cod As Integer
             ' Each col entry has the form "message:ER_xxx", so the text is cut at the last colon to
             ' leave the message, and the ListaDeErrores member named after it gives the code. For
             ' example "... Valor: 12A:ER_Sintaxis" gives message "... Valor: 12A" and code 1.
-            sobra = modCadenas.Trim(modCadenas.Left(datosRare, InStrRev(datosRare, ":") - 1))
-            cod = [Enum].Parse(GetType(ListaDeErrores), modCadenas.Mid(datosRare, InStrRev(datosRare, ":") + 1))
+            sobra = modCadenas.Trim(modCadenas.Left(lcError, InStrRev(lcError, ":") - 1))
+            cod = [Enum].Parse(GetType(ListaDeErrores), modCadenas.Mid(lcError, InStrRev(lcError, ":") + 1))
             erroreshtml.insertaLinea(cod, sobra, nombreFichero)
         Next
         col = Nothing
