@@ -72,8 +72,8 @@ Partial Public Class Parcelario
                 Case Else
                     DataRow("lonmasa") = 5
             End Select
-            ' Objects of type 33 leave Parcela and LONPARCELA untouched.
-            If Me.mvarTipo <> 33 Then
+            ' MASA objects leave Parcela and LONPARCELA untouched.
+            If Me.mvarTipo <> TiposObjetos.cuMasa Then
                 DataRow("Parcela") = Me.Parcela
                 ' Digit width of Parcela: U and S give 2, D gives 3, R, X and any other type give
                 ' 5.
@@ -88,17 +88,17 @@ Partial Public Class Parcelario
                         DataRow("LONPARCELA") = 5
                 End Select
             End If
-            If Me.mvarTipo = 34 Then
+            If Me.mvarTipo = TiposObjetos.PARCELA Then
                 DataRow("Via") = Me.Via
                 DataRow("Numero") = Me.Numero
                 DataRow("Numerodup") = Me.Numerodup
             End If
             DataRow("CoorX") = Me.CoorX
             DataRow("CoorY") = Me.CoorY
-            ' While editing, a nonzero CampoArea takes priority unless Estado is 2. Hectares are
+            ' While editing, a nonzero CampoArea takes priority unless Estado is Segregada. Hectares are
             ' square units divided by 10000, so 25000 gives 2.5.
             If G_Paquete.EdicionEnCurso Then
-                If Me.CampoArea <> 0 And Me.Estado <> 2 Then
+                If Me.CampoArea <> 0 And Me.Estado <> e_estado.Segregada Then
                     DataRow("area") = Me.CampoArea
                     DataRow("hectarea") = Me.CampoArea / 10000
                 Else
@@ -122,7 +122,7 @@ Partial Public Class Parcelario
             DataRow("FECHAALTA") = Me.mvarFechaAlta
             DataRow("FECHABAJA") = Me.mvarFechaBaja
 
-            If Me.mvarTipo = 35 Then
+            If Me.mvarTipo = TiposObjetos.cuSubparcela Then
                 DataRow("ALTITUD") = Me.mvarAltitud
                 DataRow("PENDIENTE") = Me.mvarPendiente
             End If
@@ -186,7 +186,7 @@ Partial Public Class Parcelario
                 FiltroLayer = "MAPA=" & mvarMapa
                 If Me.mvarVpd <> 0 Then FiltroLayer &= " AND VPD=" & Me.mvarVpd
                 If Me.mvarTipo = TiposObjetos.cuMasa And Me.mvarTipoParcela = "R" Then FiltroLayer &= " AND (TIPO='R' OR TIPO='X')"
-                If Me.mvarTipo = 34 And Me.mvarTipoParcela = "X" Then FiltroLayer &= " AND (TIPO='X')"
+                If Me.mvarTipo = TiposObjetos.PARCELA And Me.mvarTipoParcela = "X" Then FiltroLayer &= " AND (TIPO='X')"
                 ' An empty filter is replaced by the global one, which is always joined with " and
                 ' ".
                 If Filtro = "" Then Filtro = G_Paquete.Filtro
@@ -356,7 +356,7 @@ Partial Public Class Parcelario
 
             .fields.Item("masa").Value = Me.mvarMasa
             If Me.mvarTipo <> TiposObjetos.cuMasa Then .fields.Item("Parcela").Value = Me.Parcela
-            If Me.mvarTipo = 34 Then
+            If Me.mvarTipo = TiposObjetos.PARCELA Then
                 .fields.Item("Via").Value = Me.Via
                 ' Keeps only the last four characters, so "12345" is stored as "2345".
                 .fields.Item("Numero").Value = Right(Me.Numero, 4)

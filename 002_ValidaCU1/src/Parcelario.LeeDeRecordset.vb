@@ -29,13 +29,13 @@ Partial Public Class Parcelario
             ' A table name not listed here leaves the object type unchanged.
             Select Case mvarTabla
                 Case "MASA"
-                    mvarTipo = 33
+                    mvarTipo = declaresSDE.TiposObjetos.MASA
                 Case "PARCELA"
-                    mvarTipo = 34
+                    mvarTipo = declaresSDE.TiposObjetos.PARCELA
                 Case "SUBPARCE"
-                    mvarTipo = 35
+                    mvarTipo = declaresSDE.TiposObjetos.SUBPARCELA
                 Case "CONSTRU"
-                    mvarTipo = 39
+                    mvarTipo = declaresSDE.TiposObjetos.CONSTRUCCION
             End Select
             
             mvarFieldSearch = False
@@ -108,9 +108,9 @@ Partial Public Class Parcelario
 
                     Case "CONTROL"
                         If Not IsNull(mvarField.Value) Then
-                            ' Only fields of type 8 go through the empty-text and zero checks. Any
+                            ' Only fields of type moString go through the empty-text and zero checks. Any
                             ' other type is assigned directly.
-                            If mvarField.Type = 8 Then
+                            If mvarField.Type = FieldTypeConstants.moString Then
                                 If Not EsNumero(mvarField.Value) Then
                                     If mvarField.Value = "" Then
                                         mvarControl_exp = 0
