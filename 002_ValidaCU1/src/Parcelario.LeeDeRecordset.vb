@@ -10,7 +10,7 @@ Partial Public Class Parcelario
         Try
             
             Dim mvarField As CatObjects.Field
-            Dim mvarFieldSearch As Boolean
+            Dim blnTieneFeatureId As Boolean
             Dim mvarFields As CatObjects.Fields
             
             ' Ini variables
@@ -38,7 +38,7 @@ Partial Public Class Parcelario
                     mvarTipo = declaresSDE.TiposObjetos.CONSTRUCCION
             End Select
             
-            mvarFieldSearch = False
+            blnTieneFeatureId = False
             mvarFields = RecordSet.Fields
             
             For Each mvarField In mvarFields
@@ -48,8 +48,8 @@ Partial Public Class Parcelario
                     ' read first is overwritten by FEATUREID, and one read after FEATUREID is
                     ' ignored because the flag is already set.
                     Case "NINTERNO", "FEATUREID"
-                        If UCase(mvarField.Name) = "FEATUREID" Then mvarFieldSearch = True
-                        If UCase(mvarField.Name) = "FEATUREID" Or Not mvarFieldSearch Then mvarFeatureID = mvarField.Value
+                        If UCase(mvarField.Name) = "FEATUREID" Then blnTieneFeatureId = True
+                        If UCase(mvarField.Name) = "FEATUREID" Or Not blnTieneFeatureId Then mvarFeatureID = mvarField.Value
                     Case "MAPA"
                         mvarMapa = mvarField.Value
                     Case "VPD"

@@ -36,9 +36,9 @@ Partial Public Class Parcelario
 		Dim VectorY() As Double
 		Dim VectorCodigo() As String
 		
-		Dim ContTramos As Integer
+		Dim NumEtiquetas As Integer
 		
-		Dim mIngremetro As CatObjects.Polygon
+		Dim ContornoSinHuecos As CatObjects.Polygon
 		Dim SHPParcela As CatObjects.Polygon
 		Dim PerimetroCU1 As CatObjects.Polygon
 		Dim SHPParcelaAsLine As CatObjects.Line
@@ -58,14 +58,14 @@ Partial Public Class Parcelario
 		
 		Dim ExitCode As Integer
 		
-		Dim EncontradoNumerico As Boolean 'OUT
+		Dim Dentro As Boolean 'OUT
 		
-		Dim ContorAQuitarHuecos As CatObjects.Polygon, Distancia As Double
+		Dim OtroRecinto As CatObjects.Polygon, Distancia As Double
 		
 		' Variables del Tramificador
 		Dim InfoTramos2 As CatObjects.Tramificador.Tramifica
 		Dim LineaPerimetroCU1 As CatObjects.Line
-		Dim SegmentoMasCercano As CatObjects.Line
+		Dim LineaRecinto As CatObjects.Line
 		Dim POBJH As Parcelario
 		
 		Dim ValorK As Double
@@ -99,16 +99,16 @@ Partial Public Class Parcelario
 			Dim SCGLayerT As CatObjects.MapLayer = Nothing, SCGLayerC As CatObjects.MapLayer = Nothing
 			If Not Conexiones.conectaLayersDXF(FicheroCU1, SCGLayerP, SCGLayerL, SCGLayerT, SCGLayerC, True) Then Exit Function
 
-            Dim paramfilas As CatObjects.RecordSet
-            paramfilas = SCGLayerL.SearchExpression("LAYER='PG-LP'")
-            If paramfilas.EOF Then
+            Dim rsLineas As CatObjects.RecordSet
+            rsLineas = SCGLayerL.SearchExpression("LAYER='PG-LP'")
+            If rsLineas.EOF Then
                 Motivo = "No existe línea perimetral de la parcela (PG-LP)"
                 Exit Function
             End If
             ' Only the first PG-LP record gives the reference corner. Its top-right extent,
             ' rounded, becomes the XOffset/YOffset of both tramificadores, e.g. 445123.67 becomes
             ' 445124.
-            LineaPerimetroCU1 = paramfilas.fields("SHAPE").Value
+            LineaPerimetroCU1 = rsLineas.fields("SHAPE").Value
             CoorX = LineaPerimetroCU1.Extent.Right
             CoorY = LineaPerimetroCU1.Extent.Top
             If CoorY < 3000000 Then
@@ -129,18 +129,18 @@ Partial Public Class Parcelario
             ReDim PListaNodos(1), PListaCoordenadasX(1), PListaCoordenadasY(1)
 
 			
-            paramfilas.MoveFirst()
-            Dim lineareclin As CatObjects.Line
-            While Not paramfilas.EOF
-                lineareclin = paramfilas.fields("Shape").Value
-                GeomShapeLib.PoliCreate2(lineareclin, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
+            rsLineas.MoveFirst()
+            Dim Linea As CatObjects.Line
+            While Not rsLineas.EOF
+                Linea = rsLineas.fields("Shape").Value
+                GeomShapeLib.PoliCreate2(Linea, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
 
                 ExitCode = InfoTramos.AddPoliLinea(3, NumPartesH, NumPtosH, PListaNodos(0), PListaCoordenadasX(0), PListaCoordenadasY(0))
                 If ExitCode <> 1 Then
                     Motivo = "ERROR en ADD, código: " & CStr(ExitCode)
                     Exit Function
                 End If
-                paramfilas.MoveNext()
+                rsLineas.MoveNext()
             End While
 
             ExitCode = InfoTramos.ConstruyePoligonos(2)
@@ -208,12 +208,12 @@ Partial Public Class Parcelario
                 End If
 
                 If ExitCode = 1 Then
-                    ContorAQuitarHuecos = GeomShapeLib.ShapeCreate2(23, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
-                    mIngremetro = GeomLib.QuitaAgujeros(SHPParcela) 'Consigue contorno sin huecos
-                    EncontradoNumerico = SHPParcela.IsPointIn(ContorAQuitarHuecos.Parts(0)(0))
-                    If Not EncontradoNumerico Then
+                    OtroRecinto = GeomShapeLib.ShapeCreate2(23, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
+                    ContornoSinHuecos = GeomLib.QuitaAgujeros(SHPParcela) 'Consigue contorno sin huecos
+                    Dentro = SHPParcela.IsPointIn(OtroRecinto.Parts(0)(0))
+                    If Not Dentro Then
                         Motivo = Motivo & "ERROR: el FXCC tiene más de un recinto. No se puede incorporar."
-                        For Each Parte In ContorAQuitarHuecos.Parts
+                        For Each Parte In OtroRecinto.Parts
                             If Parte(Parte.Count - 1).DistanceTo(Parte(0)) > 0 Then
                                 Parte.Add(Parte(0), "")
                             End If
@@ -280,19 +280,19 @@ Partial Public Class Parcelario
             Dim LineasAIncorporar As CatObjects.Collection = New CatObjects.Collection
 
 
-            paramfilas = SCGLayerL.SearchExpression("LAYER='PG-LI' OR LAYER='PG-LS'")
-            While Not paramfilas.EOF
-                lineareclin = paramfilas.fields("SHAPE").Value
-                LineasAIncorporar.Add(lineareclin, "", "")
-                paramfilas.MoveNext()
+            rsLineas = SCGLayerL.SearchExpression("LAYER='PG-LI' OR LAYER='PG-LS'")
+            While Not rsLineas.EOF
+                Linea = rsLineas.fields("SHAPE").Value
+                LineasAIncorporar.Add(Linea, "", "")
+                rsLineas.MoveNext()
             End While
 
             ' Lines are merged using the same 0.0095 and 0.0005 values as TolPuntos and Precision,
             ' so the joins agree with the tramificador's own tolerances.
             LineasAIncorporar = GeomShapeLib.LineasUnion(LineasAIncorporar, 0.0095, 0.0005)
 
-            For Each lineareclin In LineasAIncorporar
-                GeomShapeLib.PoliCreate2(lineareclin, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
+            For Each Linea In LineasAIncorporar
+                GeomShapeLib.PoliCreate2(Linea, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
 
                 Dim PuntoPMaL As New CatObjects.Point
                 PuntoPMaL.X = PListaCoordenadasX(0)
@@ -337,14 +337,14 @@ Partial Public Class Parcelario
                 Exit Function
             End If
 
-            ' Labels are stored from index 1, and index 0 is never used. When ContTramos reaches
+            ' Labels are stored from index 1, and index 0 is never used. When NumEtiquetas reaches
             ' MAXETIQ the arrays grow by 19, e.g. the 19th label raises MAXETIQ to 38, so the
             ' index never exceeds the bound.
-            ContTramos = 0
+            NumEtiquetas = 0
             MAXETIQ = 19
             ReDim VectorX(MAXETIQ) : ReDim VectorY(MAXETIQ)
             ReDim VectorCodigo(MAXETIQ)
-            paramfilas = Nothing
+            rsLineas = Nothing
 
             ' The file is read a second time as raw DXF text, only to collect PG-AA labels. Only
             ' the first ENTITIES section is scanned, and reading stops at its ENDSEC.
@@ -385,12 +385,12 @@ Partial Public Class Parcelario
                                         Dim paramalgbis As Double
                                         Dim param1bis As String
 
-                                        Dim Orient As Integer
-                                        Dim RefCat As Integer
+                                        Dim iAlign72 As Integer
+                                        Dim iAlign73 As Integer
 
                                         ' Pasa por la Cola
-                                        Orient = 0
-                                        RefCat = 0
+                                        iAlign72 = 0
+                                        iAlign73 = 0
                                         Do
                                             If Not Lee2dxf(Canv, Code, Valor) Then Exit Do
                                             If Val(Trim(Code)) = 8 Then param8bis = Valor
@@ -401,15 +401,15 @@ Partial Public Class Parcelario
                                             If Val(Trim(Code)) = 40 Then paramaltbis = MiVal(Valor)
                                             If Val(Trim(Code)) = 1 Then param1bis = Valor
                                             If Val(Trim(Code)) = 50 Then paramalgbis = MiVal(Valor)
-                                            If Val(Trim(Code)) = 72 Then Orient = MiVal(Valor)
-                                            If Val(Trim(Code)) = 73 Then RefCat = MiVal(Valor)
+                                            If Val(Trim(Code)) = 72 Then iAlign72 = MiVal(Valor)
+                                            If Val(Trim(Code)) = 73 Then iAlign73 = MiVal(Valor)
                                         Loop Until Val(Trim(Code)) = 0
 
                                         ' In DXF, TEXT with horizontal (72) and vertical (73)
                                         ' justification both 0 is placed at its insertion point
                                         ' 10/20. Any other justification is placed at the
                                         ' alignment point 11/21.
-                                        If Orient = 0 And RefCat = 0 Then
+                                        If iAlign72 = 0 And iAlign73 = 0 Then
                                             paramcoorXBis = param10bis
                                             paramcoorYBis = param20bis
                                         Else
@@ -419,15 +419,15 @@ Partial Public Class Parcelario
 
                                         If param8bis = "PG-AA" Then 'Puntos de Acotación
                                             ' Almacena la Acotación y sus coordenadas de Pegado, sino será la última la buena...
-                                            ContTramos = ContTramos + 1
-                                            If ContTramos >= MAXETIQ Then
+                                            NumEtiquetas = NumEtiquetas + 1
+                                            If NumEtiquetas >= MAXETIQ Then
                                                 MAXETIQ = MAXETIQ + 19
                                                 ReDim Preserve VectorX(MAXETIQ)
                                                 ReDim Preserve VectorY(MAXETIQ)
                                                 ReDim Preserve VectorCodigo(MAXETIQ)
                                             End If
-                                            VectorX(ContTramos) = paramcoorXBis
-                                            VectorY(ContTramos) = paramcoorYBis
+                                            VectorX(NumEtiquetas) = paramcoorXBis
+                                            VectorY(NumEtiquetas) = paramcoorYBis
                                             Dim ESC As Boolean
                                             ' Subparcel codes are lowercased as they are. Other
                                             ' codes are trimmed and uppercased, "PTO" becomes "P"
@@ -441,7 +441,7 @@ Partial Public Class Parcelario
                                             Else
                                                 param1bis = LCase(param1bis)
                                             End If
-                                            VectorCodigo(ContTramos) = param1bis
+                                            VectorCodigo(NumEtiquetas) = param1bis
 
                                         Else
                                             ' Acotaciones de otras capas que no sean PG-AA
@@ -487,14 +487,14 @@ Partial Public Class Parcelario
                     SHPRecinto = GeomShapeLib.ShapeCreate2(23, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
                     UnCentroide = New CatObjects.Point
                     Dim PosCentroide As CatObjects.Point = Nothing
-                    Dim NumeroDeHijos As Integer = 0
+                    Dim NumCentroides As Integer = 0
 
-                    For k As Integer = 1 To ContTramos
+                    For k As Integer = 1 To NumEtiquetas
                         If VectorCodigo(k) <> "" Then
                             UnCentroide.X = VectorX(k)
                             UnCentroide.Y = VectorY(k)
                             If SHPRecinto.IsPointIn(UnCentroide) Then
-                                NumeroDeHijos = NumeroDeHijos + 1
+                                NumCentroides = NumCentroides + 1
                                 p02 = k
                             End If
                         End If
@@ -502,18 +502,18 @@ Partial Public Class Parcelario
                     ' When several labels fall inside one recinto, the one kept is the label
                     ' farthest from its boundary, the most interior one. Labels stored with ""
                     ' were already consumed and are skipped.
-                    If NumeroDeHijos > 1 Then
-                        SegmentoMasCercano = GeomShapeLib.PoliAsLine(SHPRecinto)
-                        Dim MenorDistancia As Double = 0
-                        Dim DistanciaPCoorX As Double
-                        For k As Integer = 1 To ContTramos
+                    If NumCentroides > 1 Then
+                        LineaRecinto = GeomShapeLib.PoliAsLine(SHPRecinto)
+                        Dim MayorDistancia As Double = 0
+                        Dim DistanciaAlBorde As Double
+                        For k As Integer = 1 To NumEtiquetas
                             If VectorCodigo(k) = "" Then Continue For
                             UnCentroide.X = VectorX(k)
                             UnCentroide.Y = VectorY(k)
                             If SHPRecinto.IsPointIn(UnCentroide) Then
-                                DistanciaPCoorX = SegmentoMasCercano.DistanceTo(UnCentroide)
-                                If DistanciaPCoorX > MenorDistancia Then
-                                    MenorDistancia = DistanciaPCoorX
+                                DistanciaAlBorde = LineaRecinto.DistanceTo(UnCentroide)
+                                If DistanciaAlBorde > MayorDistancia Then
+                                    MayorDistancia = DistanciaAlBorde
                                     p02 = k
                                 End If
                             End If
@@ -523,7 +523,7 @@ Partial Public Class Parcelario
                     Dim CodigoCentroide As String
                     ' A recinto with no label still becomes a child, at its centroid with code
                     ' "¿*?". The pass below then tries to assign it the nearest remaining label.
-                    If NumeroDeHijos = 0 Then
+                    If NumCentroides = 0 Then
                         PosCentroide = GeomLib.GetCentroide(SHPRecinto, 0)
                         CodigoCentroide = "¿*?"
                     Else
@@ -568,12 +568,12 @@ Partial Public Class Parcelario
                     Dim mindistanciaPCoor As Double
                     mindistanciaPCoor = 2
                     p02 = 0
-                    SegmentoMasCercano = GeomShapeLib.PoliAsLine(POBJ2.shape)
-                    For IndC = 1 To ContTramos
+                    LineaRecinto = GeomShapeLib.PoliAsLine(POBJ2.shape)
+                    For IndC = 1 To NumEtiquetas
                         If VectorCodigo(IndC) <> "" Then
                             UnCentroide.X = VectorX(IndC)
                             UnCentroide.Y = VectorY(IndC)
-                            Distancia = SegmentoMasCercano.DistanceTo(UnCentroide)
+                            Distancia = LineaRecinto.DistanceTo(UnCentroide)
                             If Distancia < mindistanciaPCoor Then
                                 mindistanciaPCoor = Distancia
                                 p02 = IndC
@@ -652,7 +652,7 @@ Partial Public Class Parcelario
             Next POBJH
 
             ' Genera los puntos que no ha encontrado hueco.
-            For IndP = 1 To ContTramos
+            For IndP = 1 To NumEtiquetas
                 If VectorCodigo(IndP) <> "" Then
                     UnCentroide = New CatObjects.Point ' Almacena el centroides que va buscando
                     UnCentroide.X = VectorX(IndP)

@@ -335,10 +335,10 @@ Partial Public Class Parcelario
                                                     Case "TEXT"
                                                         ' These locals have no initializer, so a TEXT entity
                                                         ' that lacks a group code keeps the value read for
-                                                        ' the previous TEXT entity. Only iAlign83 and
-                                                        ' iAlign84 are reset to 0 each time.
+                                                        ' the previous TEXT entity. Only iAlign72 and
+                                                        ' iAlign73 are reset to 0 each time.
                                                         Dim x1 As Double, x2 As Double, y1 As Double, y2 As Double, nivel As Double
-                                                        Dim iAlign83 As Integer = 0, iAlign84 As Integer = 0
+                                                        Dim iAlign72 As Integer = 0, iAlign73 As Integer = 0
                                                         Dim ref1 As String
                                                         Do
                                                             If Not Lee2dxf(sr, codigo, texto) Then Exit Do
@@ -360,9 +360,9 @@ Partial Public Class Parcelario
                                                                 Case 50 ' Text rotation [In Radians].
                                                                     Rot1 = MiVal(texto)
                                                                 Case 72 '  Horizontal text justification type.
-                                                                    iAlign83 = CInt(MiVal(texto))
+                                                                    iAlign72 = CInt(MiVal(texto))
                                                                 Case 73 '  Vertical text justification type.
-                                                                    iAlign84 = CInt(MiVal(texto))
+                                                                    iAlign73 = CInt(MiVal(texto))
                                                                     '  88  Result of calling define after having applied variables to the raw default value string.  [Obsolete]
                                                                     '  255 Raw default value string.  [Obsolete]
                                                             End Select
@@ -371,7 +371,7 @@ Partial Public Class Parcelario
                                                         ' are 0, the text sits at its insertion point
                                                         ' (10/20). Otherwise it sits at the second alignment
                                                         ' point (11/21).
-                                                        If iAlign83 = 0 And iAlign84 = 0 Then
+                                                        If iAlign72 = 0 And iAlign73 = 0 Then
                                                             cX1 = x1
                                                             cY1 = y1
                                                         Else
