@@ -311,21 +311,21 @@ Public Class frmSeleccionarUno
 
 
     Private Function FiltraDatatable(dtOrig As DataTable, Texto As String) As DataTable
-        Static gg As DataTable
-        Static gh() As String
+        Static tablaCacheada As DataTable
+        Static textosCacheados() As String
         Dim buscado As String
         Dim Temporal As DataTable
         Try
             ' The cached search values are rebuilt only when a different table object is passed
             ' in.
-            If gg Is dtOrig Then
+            If tablaCacheada Is dtOrig Then
             Else
-                gg = dtOrig
-                ReDim gh(dtOrig.Rows.Count)
+                tablaCacheada = dtOrig
+                ReDim textosCacheados(dtOrig.Rows.Count)
                 For Dato = 0 To dtOrig.Rows.Count - 1
                     ' The search column is uppercased and stripped of accents once per table, so
                     ' typing is matched without regard to case or accents.
-                    gh(Dato) = UCase(QuitaAcentos(dtOrig.Rows(Dato)(CampoBusqueda)))
+                    textosCacheados(Dato) = UCase(QuitaAcentos(dtOrig.Rows(Dato)(CampoBusqueda)))
                 Next
             End If
 
@@ -343,10 +343,10 @@ Public Class frmSeleccionarUno
             Next
 
             '' Recorremos todas las filas, y si encontramos la cadena añadimos esa fila
-            For Fecha = 0 To dtOrig.Rows.Count - 1
-                buscado = gh(Fecha)
+            For i = 0 To dtOrig.Rows.Count - 1
+                buscado = textosCacheados(i)
                 If buscado.IndexOf(Texto, System.StringComparison.CurrentCultureIgnoreCase) <> -1 Then
-                    Dim fila As DataRow = dtOrig.Rows(Fecha)
+                    Dim fila As DataRow = dtOrig.Rows(i)
                     Dim filatemporal As DataRow = Temporal.NewRow
                     'El primer paso que tenemos que dar es rellenar esta fila
                     For Each col As DataColumn In dtOrig.Columns
@@ -364,18 +364,18 @@ Public Class frmSeleccionarUno
                 Dim Pcts(dtOrig.Rows.Count) As Double
 
                 Dim pctMax As Double = 0
-                For Fecha = 0 To dtOrig.Rows.Count - 1
-                    buscado = gh(Fecha)
+                For i = 0 To dtOrig.Rows.Count - 1
+                    buscado = textosCacheados(i)
                     'Calculamos la probabilidad de que las letras que buscamos estén en la cadena
-                    Pcts(Fecha) = Len(buscado) - LevenshteinDistance(buscado, Texto)
-                    If Pcts(Fecha) > pctMax Then pctMax = Pcts(Fecha)
+                    Pcts(i) = Len(buscado) - LevenshteinDistance(buscado, Texto)
+                    If Pcts(i) > pctMax Then pctMax = Pcts(i)
                 Next
                 If pctMax > 0 Then
-                    For Fecha = 0 To dtOrig.Rows.Count - 1
+                    For i = 0 To dtOrig.Rows.Count - 1
                         ' This keeps every row within 1 of the best score, so with a best of 5,
                         ' rows scoring 4 or 5 are added.
-                        If Pcts(Fecha) >= (pctMax - 1) Then
-                            Dim fila As DataRow = dtOrig.Rows(Fecha)
+                        If Pcts(i) >= (pctMax - 1) Then
+                            Dim fila As DataRow = dtOrig.Rows(i)
                             Dim filatemporal As DataRow = Temporal.NewRow
                             'El primer paso que tenemos que dar es rellenar esta fila
                             For Each col As DataColumn In dtOrig.Columns

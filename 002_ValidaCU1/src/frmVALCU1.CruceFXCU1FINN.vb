@@ -276,22 +276,22 @@ Partial Public Class frmVALCU1
                                         i += 1
                                     Case 0
                                         'son iguales... Miro superficie
-                                        Dim double1 As Double, double2 As Double, double3 As Double, double4 As Double
+                                        Dim supFIN As Double, supFXCC As Double, porcentajeMaximo As Double, diferenciaMinima As Double
                                         Dim strsuperficie As String
-                                        double1 = rowsOrdenadoFINNs(i).Item("superficie")
+                                        supFIN = rowsOrdenadoFINNs(i).Item("superficie")
                                         strsuperficie = listaFXCC(j)
                                         ' The return value is discarded; the area is read from
                                         ' strsuperficie after this call.
                                         GetFirstWord(strsuperficie, "-", True)
-                                        double2 = CDbl(strsuperficie)
+                                        supFXCC = CDbl(strsuperficie)
                                         ' txtTolerancia must hold a number. Otherwise CDbl throws
                                         ' and the Catch ends the whole cross-check.
-                                        double3 = CDbl(txtTolerancia.Text)
-                                        double4 = 10
+                                        porcentajeMaximo = CDbl(txtTolerancia.Text)
+                                        diferenciaMinima = 10
                                         ' Subparcel area differences are reported but do not clear
                                         ' cruzado.
-                                        If DiferenciaSuperficiesDentroTolerancia(double1, double2, double3, double4) = False Then
-                                            cruceFXCU1FINN.insertaLinea(General.LEVEL_ERROR.LEVEL_ERROR_SUBPARCELA, "Diferencia (" & Math.Abs(double1 - double2) & "m) de superficies de la Subparcela '" & rowsOrdenadoFINNs(i).Item("subparcela") &
+                                        If DiferenciaSuperficiesDentroTolerancia(supFIN, supFXCC, porcentajeMaximo, diferenciaMinima) = False Then
+                                            cruceFXCU1FINN.insertaLinea(General.LEVEL_ERROR.LEVEL_ERROR_SUBPARCELA, "Diferencia (" & Math.Abs(supFIN - supFXCC) & "m) de superficies de la Subparcela '" & rowsOrdenadoFINNs(i).Item("subparcela") &
                                             "' superior a tolerancia del " & txtTolerancia.Text & "%", captionFinca)
 
                                         End If

@@ -46,7 +46,7 @@ Partial Public Class frmVALCU1
             Me.Enabled = False
             Dim dirTrabajo As String = Nothing
             Dim tipoHTML As String = Nothing
-            Dim rutaZIP As String
+            Dim rutaSalvaguarda As String
             Dim numFincas As Integer
             Dim numRefCat As Integer
             Dim i As Integer
@@ -143,33 +143,33 @@ Partial Public Class frmVALCU1
                 respuesta = MessageBox.Show("Ya existe una validación anterior en el directorio de trabajo seleccionado." + vbCrLf + "Si elije 'SI', se sustituirán los ficheros de resumen de la validación anterior." + vbCrLf + "Si elije 'NO', se creará un directorio con la salvaguarda de la validación anterior", "Aviso de sustitución de resumen", MessageBoxButtons.YesNo, MessageBoxIcon.Asterisk)
                 If respuesta = Windows.Forms.DialogResult.No Then
                     'Crear un directorio con la fecha y hora actuales
-                    rutaZIP = dirTrabajo & "valFXCCyFIN " & DateTime.Now.Day & "-" & DateTime.Now.Month & "-" & DateTime.Now.Year & "-" & DateTime.Now.Hour & DateTime.Now.Minute
+                    rutaSalvaguarda = dirTrabajo & "valFXCCyFIN " & DateTime.Now.Day & "-" & DateTime.Now.Month & "-" & DateTime.Now.Year & "-" & DateTime.Now.Hour & DateTime.Now.Minute
                     ' Only a failure to create the backup folder stops the run. The results of the
                     ' copies that follow are not checked.
-                    If CreaDirectorio(rutaZIP) = False Then
+                    If CreaDirectorio(rutaSalvaguarda) = False Then
                         MessageBox.Show("No se puede crear la estructura ficheros de resumen. " + vbCrLf + "Probablemente la ruta indicada no existe o no tiene premisos de escritura")
                         Me.Enabled = True
                         Exit Sub
                     End If
 
                     'Copiar los ficheros del resumen en el nuevo directorio
-                    If File.Exists(dirTrabajo + "valcu1.log") Then CopiaFichero(dirTrabajo + "valcu1.log", rutaZIP + "\valcu1.log", False, False, "")
-                    If File.Exists(dirTrabajo + "valcu1.res") Then CopiaFichero(dirTrabajo + "valcu1.res", rutaZIP + "\valcu1.res", False, False, "")
-                    If File.Exists(dirTrabajo + "ValFinn.log") Then CopiaFichero(dirTrabajo + "ValFinn.log", rutaZIP + "\valfinn.log", False, False, "")
-                    CopiaFichero(dirTrabajo + "Validaciones.htm", rutaZIP + "\validaciones.htm", False, False, "")
+                    If File.Exists(dirTrabajo + "valcu1.log") Then CopiaFichero(dirTrabajo + "valcu1.log", rutaSalvaguarda + "\valcu1.log", False, False, "")
+                    If File.Exists(dirTrabajo + "valcu1.res") Then CopiaFichero(dirTrabajo + "valcu1.res", rutaSalvaguarda + "\valcu1.res", False, False, "")
+                    If File.Exists(dirTrabajo + "ValFinn.log") Then CopiaFichero(dirTrabajo + "ValFinn.log", rutaSalvaguarda + "\valfinn.log", False, False, "")
+                    CopiaFichero(dirTrabajo + "Validaciones.htm", rutaSalvaguarda + "\validaciones.htm", False, False, "")
                     'Copiar el directorio del cruce
-                    CreaDirectorio(rutaZIP + "\CRUCE")
-                    CopiaDirectorio(dirTrabajo + "CRUCE", rutaZIP + "\CRUCE", "", False, False)
+                    CreaDirectorio(rutaSalvaguarda + "\CRUCE")
+                    CopiaDirectorio(dirTrabajo + "CRUCE", rutaSalvaguarda + "\CRUCE", "", False, False)
                     'Duplicidad de ficheros FXCC - Si existen los directorios de validación, se copian también, si no no se hace nada
 
                     If Directory.Exists(dirTrabajo + "ValidaFIN") Then
-                        CreaDirectorio(rutaZIP + "\ValidaFIN")
-                        CopiaDirectorio(dirTrabajo + "ValidaFIN", rutaZIP + "\ValidaFIN", "", False, False)
+                        CreaDirectorio(rutaSalvaguarda + "\ValidaFIN")
+                        CopiaDirectorio(dirTrabajo + "ValidaFIN", rutaSalvaguarda + "\ValidaFIN", "", False, False)
 
                     End If
                     If Directory.Exists(dirTrabajo + "validaFXCU1") Then
-                        CreaDirectorio(rutaZIP + "\validaFXCU1")
-                        CopiaDirectorio(dirTrabajo + "validaFXCU1", rutaZIP + "\validaFXCU1", "", False, False)
+                        CreaDirectorio(rutaSalvaguarda + "\validaFXCU1")
+                        CopiaDirectorio(dirTrabajo + "validaFXCU1", rutaSalvaguarda + "\validaFXCU1", "", False, False)
                     End If
 
                 End If
