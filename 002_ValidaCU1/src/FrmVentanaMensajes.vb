@@ -93,10 +93,9 @@ Public Class FrmVentanaMensajes
     Private Sub cmdInformesHTML_Click(sender As Object, e As EventArgs) Handles cmdInformesHTML.Click
         ' Lanza en el navegador el informe en formato HTML
         Try
-            Dim RutaONavegador As String = Me.rutaInformeHTML
             ' A path or URL opens in the default browser (through xdg-open under Mono, where a missing
             ' file is xdg-open's own failure). Elsewhere a missing file throws and ShowError reports it.
-            AbrirConProgramaAsociado(RutaONavegador)
+            AbrirConProgramaAsociado(Me.rutaInformeHTML)
 
         Catch ex As Exception
             ShowError("cmdInformesHTML_Click", ex, False)

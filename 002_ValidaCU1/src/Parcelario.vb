@@ -775,11 +775,10 @@ error_handler:
     ''' </summary>
     Public ReadOnly Property Centroide() As CatObjects.Point
         Get
-            Dim retPoint As New CatObjects.Point() With {
+            Centroide = New CatObjects.Point() With {
                     .X = mvarCoorX,
                     .Y = mvarCoorY
                 }
-            Centroide = retPoint
         End Get
     End Property
 
