@@ -24,16 +24,16 @@ Partial Public Class FormFichero
     Friend Sub MuestraFicheroLog(PathFicheroLog As String)
         Dim sr As IO.StreamReader = Nothing
         Dim enc As System.Text.Encoding
-        Dim linea As String
-        Dim lineaTemp As String
+        Dim nivelesVisibles As String
+        Dim nivelVisible As String
         Dim Nivel As Integer
         Dim NivelLinea As Integer
 
         Try
-            linea = ""
+            nivelesVisibles = ""
             ' The leading 1 keeps the five flag digits at a fixed width even when the first flags
             ' are off. With the three error boxes checked, this gives 100000+100+10+1 = 100111,
-            ' and linea becomes "00111".
+            ' and nivelesVisibles becomes "00111".
             Nivel = 100000
             pathfichero = PathFicheroLog
             ' mostrar frame con los chks
@@ -49,9 +49,9 @@ Partial Public Class FormFichero
                 If chkNivelErrorLeve.Checked = True Then Nivel = Nivel + 100
                 If chkNivelErrorGrave.Checked = True Then Nivel = Nivel + 10
                 If chkNivelErrorFatal.Checked = True Then Nivel = Nivel + 1
-                ' linea is only filled for .log files. Every other text file keeps linea empty and
+                ' nivelesVisibles is only filled for .log files. Every other text file keeps nivelesVisibles empty and
                 ' shows all its lines.
-                linea = Mid(CStr(Nivel), 2, Len(CStr(Nivel)) - 1)
+                nivelesVisibles = Mid(CStr(Nivel), 2, Len(CStr(Nivel)) - 1)
             Else
                 Frame2.Visible = False
             End If
@@ -77,15 +77,15 @@ Partial Public Class FormFichero
                 While sr.EndOfStream <> True
                     cadena = sr.ReadLine
                     ' mirar nivel
-                    If linea <> "" Then
+                    If nivelesVisibles <> "" Then
                         ' The first character of a log line is its level, 0 to 4 in checkbox order
                         ' from Información to Error fatal. Val gives 0 for a non-numeric or empty
                         ' start, so such lines count as Información.
                         NivelLinea = Val(modCadenas.Left(cadena, 1))
-                        ' A level above 4 falls past the end of linea, Mid returns "", and the
+                        ' A level above 4 falls past the end of nivelesVisibles, Mid returns "", and the
                         ' line is dropped.
-                        lineaTemp = Mid(linea, NivelLinea + 1, 1)
-                        If lineaTemp = "1" Then ' escribe linea
+                        nivelVisible = Mid(nivelesVisibles, NivelLinea + 1, 1)
+                        If nivelVisible = "1" Then ' escribe linea
                             ' Drops the level digit, when the line has one, before showing the line.
                             If cadena <> "" AndAlso Char.IsDigit(cadena(0)) Then cadena = Mid(cadena, 2)
                             sb.Append(cadena + System.Environment.NewLine)
