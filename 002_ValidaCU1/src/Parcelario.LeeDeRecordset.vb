@@ -10,7 +10,7 @@ Partial Public Class Parcelario
         Try
             
             Dim mvarField As CatObjects.Field
-            Dim mvarFieldSearch As Boolean
+            Dim blnTieneFeatureId As Boolean
             Dim mvarFields As CatObjects.Fields
             
             ' Ini variables
@@ -29,16 +29,16 @@ Partial Public Class Parcelario
             ' A table name not listed here leaves the object type unchanged.
             Select Case mvarTabla
                 Case "MASA"
-                    mvarTipo = 33
+                    mvarTipo = declaresSDE.TiposObjetos.MASA
                 Case "PARCELA"
-                    mvarTipo = 34
+                    mvarTipo = declaresSDE.TiposObjetos.PARCELA
                 Case "SUBPARCE"
-                    mvarTipo = 35
+                    mvarTipo = declaresSDE.TiposObjetos.SUBPARCELA
                 Case "CONSTRU"
-                    mvarTipo = 39
+                    mvarTipo = declaresSDE.TiposObjetos.CONSTRUCCION
             End Select
             
-            mvarFieldSearch = False
+            blnTieneFeatureId = False
             mvarFields = RecordSet.Fields
             
             For Each mvarField In mvarFields
@@ -48,8 +48,8 @@ Partial Public Class Parcelario
                     ' read first is overwritten by FEATUREID, and one read after FEATUREID is
                     ' ignored because the flag is already set.
                     Case "NINTERNO", "FEATUREID"
-                        If UCase(mvarField.Name) = "FEATUREID" Then mvarFieldSearch = True
-                        If UCase(mvarField.Name) = "FEATUREID" Or Not mvarFieldSearch Then mvarFeatureID = mvarField.Value
+                        If UCase(mvarField.Name) = "FEATUREID" Then blnTieneFeatureId = True
+                        If UCase(mvarField.Name) = "FEATUREID" Or Not blnTieneFeatureId Then mvarFeatureID = mvarField.Value
                     Case "MAPA"
                         mvarMapa = mvarField.Value
                     Case "VPD"
@@ -108,9 +108,9 @@ Partial Public Class Parcelario
 
                     Case "CONTROL"
                         If Not IsNull(mvarField.Value) Then
-                            ' Only fields of type 8 go through the empty-text and zero checks. Any
+                            ' Only fields of type moString go through the empty-text and zero checks. Any
                             ' other type is assigned directly.
-                            If mvarField.Type = 8 Then
+                            If mvarField.Type = FieldTypeConstants.moString Then
                                 If Not EsNumero(mvarField.Value) Then
                                     If mvarField.Value = "" Then
                                         mvarControl_exp = 0
