@@ -1,6 +1,6 @@
 -- The two tables of TablasSigeca.mdb that ValidaCU1 reads, in their plainest working form, as a
 -- PostgreSQL script (psql -d tablassigeca -f TablasSigeca.sql), read through ODBC (the setting
--- TablasSigeca). The given Access SQL of validarFINN.9 runs unchanged: Access' mid and len, and &
+-- TablasSigeca). The given Access SQL of validarFINN.UsoDestinoRedundanciasTipoFIN runs unchanged: Access' mid and len, and &
 -- joining texts, are defined here (Abs is PostgreSQL's own abs).
 CREATE OR REPLACE FUNCTION mid(text, integer, integer) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT substr($1, $2, $3)';
 CREATE OR REPLACE FUNCTION len(text) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT length($1)';
@@ -9,7 +9,7 @@ CREATE OPERATOR & (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);
 --
 -- DESTINO: read by ConsultaAlfa.aseguraRsUsos ("SELECT DESTINO, DENOMINACION FROM DESTINO"); UsoValido
 -- (libFXCU1.vb) accepts an FXCC use code when it is a DESTINO here. The codes are those the code
--- names: the uses of dameDestinoPS/validarFXCU1.6 with the names given there, the technical PTO and
+-- names: the uses of dameDestinoPS/validarFXCU1.DestinosCrearAsc with the names given there, the technical PTO and
 -- HUE, the use letters of ConsultaAlfa.DatosAlfaEdificio and the codes of the DESTINO filter in ConsultaAlfa.MapaINEUsos.
 -- COM, ACC, ESC, COMUN and ACCES are accepted by UsoValido itself.
 DROP TABLE IF EXISTS DESTINO;
@@ -26,7 +26,7 @@ INSERT INTO DESTINO VALUES
  ('ZCT',NULL), ('ZDE',NULL), ('ZDG',NULL), ('ZDL',NULL), ('ZGV',NULL), ('ZMA',NULL), ('ZME',NULL),
  ('ZPC',NULL), ('ZSL',NULL), ('ZVR',NULL);
 
--- Destinos_tipologias_permitidos: read by validarFINN.9 (ValidaUsoDestinoTipolog) for each
+-- Destinos_tipologias_permitidos: read by validarFINN.UsoDestinoRedundanciasTipoFIN (ValidaUsoDestinoTipolog) for each
 -- construction's use, destination and 5-character tipologia. '.' alone is any use or destination;
 -- a prefix ending in '.' is any tipologia that starts with it; resto/baja/br (from 2006) and
 -- baja2005/resto2005/br2005 hold the value types allowed above ground, on the ground floor and below

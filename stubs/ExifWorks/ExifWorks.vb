@@ -1,4 +1,4 @@
-' Stand-in for the ExifWorks library: just the members that validarFXCU1.2.vb calls on a JPG photo
+' Stand-in for the ExifWorks library: just the members that validarFXCU1.BuscarPasillosPlantasBD.vb calls on a JPG photo
 ' (open it, read the GPS map datum, close it). Reads the EXIF tags through System.Drawing's
 ' PropertyItems (libgdiplus under Mono).
 Imports System.Drawing
