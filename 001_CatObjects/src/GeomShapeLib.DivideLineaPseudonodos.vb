@@ -75,7 +75,7 @@ Partial Public Module GeomShapeLib
             ' Only segments whose idpoli equals ESTADO_OK are returned.
             If res = 1 And idpoli = Tramificador.Estado.ESTADO_OK Then
                 ' Es un tramo de salida
-                nshape = ShapeCreate2(22, numPuntos, idr, PuntosX, PuntosY, PuntosZ)
+                nshape = ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, numPuntos, idr, PuntosX, PuntosY, PuntosZ)
                 col.Add(nshape, "", "")
             End If
         End While
@@ -185,7 +185,7 @@ errTag:
             End If
             ' Every output segment is kept, whatever its idpoli.
             If res = 1 Then
-                shape = ShapeCreate2(22, numPuntos, idr, PuntosX, PuntosY, PuntosZ)
+                shape = ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, numPuntos, idr, PuntosX, PuntosY, PuntosZ)
                 col.Add(shape, "", "")
             End If
         End While
@@ -440,7 +440,7 @@ salirError:
             If res = 1 Then
                 ' Only segments whose idpoli equals ICAPA_NOEXISTE are returned.
                 If idpoli = Tramificador.CapaTramif.ICAPA_NOEXISTE Then
-                    shape = ShapeCreate2(22, numPuntos, idr, PuntosX, PuntosY, PuntosZ)
+                    shape = ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, numPuntos, idr, PuntosX, PuntosY, PuntosZ)
                     col.Add(shape, "", "")
                 End If
             End If

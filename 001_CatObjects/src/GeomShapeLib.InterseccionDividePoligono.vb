@@ -126,7 +126,7 @@ Partial Public Module GeomShapeLib
                 ' The re-split outline replaces the subject only when it has the same number of
                 ' parts. Otherwise the original subject is used as the reference zone.
                 If NumPartes = sujeto.Parts.Count Then
-                    Polilineas = ShapeCreate2(23, NumPartes, NumPuntos, Partes, x2, y2)
+                    Polilineas = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, Partes, x2, y2)
                 Else
                     Polilineas = sujeto
                 End If
@@ -209,10 +209,10 @@ Partial Public Module GeomShapeLib
                             ' checks. If either result is borderline, the piece goes through the
                             ' shape and vertex checks below.
                             If k1 = -1 And k2 = -1 Then
-                                Poligono1 = ShapeCreate2(23, NumPartes, NumPuntos, Partes, x2, y2)
+                                Poligono1 = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, Partes, x2, y2)
                                 Objetos.Add(Poligono1)
                             Else
-                                Poligono1 = ShapeCreate2(23, NumPartes, NumPuntos, Partes, x2, y2)
+                                Poligono1 = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, Partes, x2, y2)
 
                                 'COMPROBACION ADICIONAL: FORMA NO RAZONABLE
                                 Trapeco = 4 * Poligono1.Area / Poligono1.Perimeter
@@ -466,7 +466,7 @@ Errores:
                 ' The re-split outline is used as the reference zone only when its part count
                 ' matches the input polygon.
                 If NumPartes = Poligono.Parts.Count Then
-                    Polilineas = ShapeCreate2(23, NumPartes, NumPuntos, Partes, x2, y2)
+                    Polilineas = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, Partes, x2, y2)
                 Else
                     Polilineas = Poligono
                 End If
@@ -525,11 +525,11 @@ Errores:
                     ' -1 (inside) keeps the piece. A result of 1 drops it, which removes faces
                     ' made by cutters outside the polygon. The point test uses half the tolerance.
                     If Res = -1 Then
-                        Poligono1 = ShapeCreate2(23, NumPartes, NumPuntos, Partes, x2, y2)
+                        Poligono1 = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, Partes, x2, y2)
                         Objetos.Add(Poligono1)
                     ElseIf Res = 0 Then
 
-                        Poligono1 = ShapeCreate2(23, NumPartes, NumPuntos, Partes, x2, y2)
+                        Poligono1 = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, Partes, x2, y2)
                         ' For a square this value is the side length, and for a strip it is about
                         ' twice the width. With the default tolerance of 0.0099 the limit is
                         ' 0.01485.
@@ -678,7 +678,7 @@ Errores:
                     ' A centre found in two or more originals marks the face as an overlap. Faces
                     ' covered once are ignored.
                     If ENCONTRADO > 1 Then
-                        Dim Poligono1 As Polygon = ShapeCreate2(23, NumPartes, NumPuntos, Partes, x2, y2)
+                        Dim Poligono1 As Polygon = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, Partes, x2, y2)
                         Objetos.Add(Poligono1)
                     End If
                 End If
@@ -821,7 +821,7 @@ Errores:
 
             If Resp = 1 Then
                 If NumPartes = Poligono.Parts.Count Then
-                    Polilineas = ShapeCreate2(23, NumPartes, NumPuntos, Partes, x2, y2)
+                    Polilineas = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, Partes, x2, y2)
                 Else
                     Polilineas = Poligono
                 End If
@@ -888,11 +888,11 @@ Errores:
 
                     ' -1 keeps the piece, and 1 (outside the polygon) drops it.
                     If Res = -1 Then
-                        Poligono1 = ShapeCreate2(23, NumPartes, NumPuntos, Partes, x2, y2)
+                        Poligono1 = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, Partes, x2, y2)
                         Objetos.Add(Poligono1)
                     ElseIf Res = 0 Then
 
-                        Poligono1 = ShapeCreate2(23, NumPartes, NumPuntos, Partes, x2, y2)
+                        Poligono1 = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, Partes, x2, y2)
                         Trapeco = 4 * Poligono1.Area / Poligono1.Perimeter
                         ' This overload allows 1.7 × Precis, which is 0.0153 with the defaults. A
                         ' wider piece with a borderline centre throws, and the Catch turns that
@@ -983,7 +983,7 @@ Errores:
                 ' A single three-point ring is a triangle, and a triangle's centroid is always
                 ' inside it.
                 If NumPuntos = 3 Then   'SI ES UN TRIANGULO, TOTAL, NI TE LO PIENSES
-                    PoliBueno = ShapeCreate2(23, NumPartes, NumPuntos, Partes, X, Y)
+                    PoliBueno = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, Partes, X, Y)
                     Centrecillo = GeomLib.polyCentroid(PoliBueno)
                     CoorX = Centrecillo.X
                     CoorY = Centrecillo.Y
@@ -992,7 +992,7 @@ Errores:
                     ' Four points with the first equal to the last close a three-vertex ring, so
                     ' its centroid is also inside.
                     If X(0) = X(NumPuntos - 1) And Y(0) = Y(NumPuntos - 1) Then     'SI ES UN CUADRADO TAMBIEN ME QUEDO CON EL CENTROIDE
-                        PoliBueno = ShapeCreate2(23, NumPartes, NumPuntos, Partes, X, Y)
+                        PoliBueno = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, Partes, X, Y)
                         Centrecillo = GeomLib.polyCentroid(PoliBueno)
                         CoorX = Centrecillo.X
                         CoorY = Centrecillo.Y
@@ -1111,7 +1111,7 @@ Errores:
             '   TRATARE DE BUSCAR EL CENTROIDE Y ME LO QUEDO SI NO QUEDA FUERA
             ' =========================================================================
 
-            PoliBueno = ShapeCreate2(23, NumPartes, NumPuntos, Partes, X, Y)
+            PoliBueno = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, Partes, X, Y)
             ' Reached only when no vertex step landed inside.
             Centrecillo = GeomLib.polyCentroid(PoliBueno)
             CoorX = Centrecillo.X        'TENTATIVA 

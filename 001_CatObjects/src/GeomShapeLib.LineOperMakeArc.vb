@@ -83,7 +83,7 @@ Partial Public Module GeomShapeLib
                         End If
                         If CodigoError = 1 Then
                             If (Operacion = 2 And TipoTramo = 3) Or (Operacion = 3 And TipoTramo = 1) Then
-                                Shp = ShapeCreate2(22, NumPuntsP, NumPuntsT, LinsP, pxs, pys)
+                                Shp = ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, NumPuntsP, NumPuntsT, LinsP, pxs, pys)
                                 ColResultado.Add(Shp, "", "")
                             End If
 
@@ -486,7 +486,7 @@ L0:
                     cod = TramifT.GetPoligono(pix, piy, pam(0), pxo(0), pyo(0))
                 End If
                 If cod = 1 Then
-                    SegE = ShapeCreate2(23, pix, piy, pam, pxo, pyo)
+                    SegE = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, pix, piy, pam, pxo, pyo)
                     ' The first polygon becomes the result, and the parts of later ones are
                     ' appended to it.
                     If GetPoligonoExterno Is Nothing Then
@@ -592,7 +592,7 @@ L1:
                     cod = TramifT.GetPoligono(pix, piy, pam(0), pxo(0), pyo(0))
                 End If
                 If cod = 1 Then
-                    SegE = ShapeCreate2(23, pix, piy, pam, pxo, pyo)
+                    SegE = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, pix, piy, pam, pxo, pyo)
                     If GetPoligonoExterno Is Nothing Then
                         GetPoligonoExterno = SegE
                     Else
@@ -701,7 +701,7 @@ L1:
                 cod = TramifT.GetPoligono(pix, piy, pam(0), pxo(0), pyo(0))
             End If
             If cod = 1 Then
-                SegE = ShapeCreate2(23, pix, piy, pam, pxo, pyo)
+                SegE = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, pix, piy, pam, pxo, pyo)
                 ColPols.Add(SegE, "", "")
             End If
         End While

@@ -173,7 +173,7 @@ Partial Public Class Parcelario
                     Exit Function
                 End If
 
-                SHPParcela = GeomShapeLib.ShapeCreate2(23, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
+                SHPParcela = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
                 mvarShape = SHPParcela
                 If SHPParcela Is Nothing Then
                     Motivo = "Error: PerimetroCU1 es Nothing"
@@ -208,7 +208,7 @@ Partial Public Class Parcelario
                 End If
 
                 If ExitCode = 1 Then
-                    OtroRecinto = GeomShapeLib.ShapeCreate2(23, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
+                    OtroRecinto = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
                     ContornoSinHuecos = GeomLib.QuitaAgujeros(SHPParcela) 'Consigue contorno sin huecos
                     Dentro = SHPParcela.IsPointIn(OtroRecinto.Parts(0)(0))
                     If Not Dentro Then
@@ -245,7 +245,7 @@ Partial Public Class Parcelario
                 If numDangle <> 0 Then
                     Dim esSobre = False
                     If numDangle = 1 Then
-                        Dim Lsobre As CatObjects.Line = GeomShapeLib.ShapeCreate2(22, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
+                        Dim Lsobre As CatObjects.Line = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
                         If Lsobre.Length < Tolerancia Then esSobre = True
                     End If
                     If Not esSobre Then Motivo = Motivo & "ERROR: Hay tramos abiertos: (" & CStr(PListaCoordenadasX(0)) & ", " & CStr(PListaCoordenadasY(0)) & ") (" & CStr(PListaCoordenadasX(1)) & ", " & CStr(PListaCoordenadasY(1)) & ") ..."
@@ -484,7 +484,7 @@ Partial Public Class Parcelario
 
                 If ExitCode = 1 Then
                     Dim SHPRecinto As CatObjects.Polygon
-                    SHPRecinto = GeomShapeLib.ShapeCreate2(23, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
+                    SHPRecinto = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
                     UnCentroide = New CatObjects.Point
                     Dim PosCentroide As CatObjects.Point = Nothing
                     Dim NumCentroides As Integer = 0
@@ -678,7 +678,7 @@ Partial Public Class Parcelario
                 If numDangle <> 0 Then
                     Dim esSobre = False
                     If numDangle = 1 Then
-                        Dim Lsobre As CatObjects.Line = GeomShapeLib.ShapeCreate2(22, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
+                        Dim Lsobre As CatObjects.Line = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
                         If Lsobre.Length < Tolerancia Then esSobre = True
                     End If
                     If Not esSobre Then

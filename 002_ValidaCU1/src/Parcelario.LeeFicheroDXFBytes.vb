@@ -135,7 +135,7 @@ Partial Public Class Parcelario
                         Motivo = "Numpartes = " & nPartes & ", NumPuntos = " & nPuntos
                         Exit Try
                     Else
-                        mvarShape = ShapeCreate2(23, nPartes, nPuntos, Partes, CoorX, CoorY)
+                        mvarShape = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, nPartes, nPuntos, Partes, CoorX, CoorY)
                         If mvarShape Is Nothing Then
                             Motivo = "Error: PerimetroCU1 es Nothing"
                             Exit Try
@@ -165,7 +165,7 @@ Partial Public Class Parcelario
                     End If
                     If a = 1 Then
                         Dim PgPAux As Polygon
-                        PgPAux = ShapeCreate2(23, nPartes, nPuntos, Partes, CoorX, CoorY)
+                        PgPAux = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, nPartes, nPuntos, Partes, CoorX, CoorY)
                         Dim PgP As Polygon = QuitaAgujeros(mvarShape)
 
                         '   los fxcc, ya llegan calados, con coordenadas proyectadas y comprobar la validez del fxcc NO es necesario
@@ -206,7 +206,7 @@ Partial Public Class Parcelario
                     If a <> 0 Then
                         Dim TramoAceptado As Boolean = False
                         If a = 1 Then
-                            Lin1 = ShapeCreate2(22, nPartes, nPuntos, Partes, CoorX, CoorY)
+                            Lin1 = ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, nPartes, nPuntos, Partes, CoorX, CoorY)
                             If Lin1.Length < Tolerancia Then TramoAceptado = True
                         End If
                         If TramoAceptado = False Then
@@ -442,7 +442,7 @@ Partial Public Class Parcelario
                                 a = Tmf.GetPoligono(nPartes, nPuntos, Partes(0), CoorX(0), CoorY(0))
                             End If
                             If a = 1 Then
-                                Dim PgP As Polygon = ShapeCreate2(23, nPartes, nPuntos, Partes, CoorX, CoorY)
+                                Dim PgP As Polygon = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, nPartes, nPuntos, Partes, CoorX, CoorY)
                                 PuntoPg = New CatObjects.Point ' punto patata
                                 Dim CentroidePg As CatObjects.Point = Nothing ' centroide de la construcción del punto patata
                                 Dim NumCentroides As Integer = 0
@@ -645,7 +645,7 @@ Partial Public Class Parcelario
                             If a <> 0 Then
                                 Dim TramoAceptado As Boolean = False
                                 If a = 1 Then
-                                    Dim Lin1B1 As CatObjects.Line = ShapeCreate2(22, nPartes, nPuntos, Partes, CoorX, CoorY)
+                                    Dim Lin1B1 As CatObjects.Line = ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, nPartes, nPuntos, Partes, CoorX, CoorY)
                                     If Lin1B1.Length < Tolerancia Then TramoAceptado = True
                                 End If
                                 If TramoAceptado = False Then

@@ -192,7 +192,7 @@ Partial Public Class Parcelario
                     ' only their two endpoints are stored, as text keys, to mark where
                     ' internal lines meet a boundary.
                     If i = 1 Then
-                        ShLinea = GeomShapeLib.ShapeCreate2(22, npar, nptos, Lin, PX, PY)
+                        ShLinea = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, npar, nptos, Lin, PX, PY)
                         ColI2.Add(ShLinea, "", "")
                     Else
                         Lineas.Add(modCadenas.Trim(PX(0).ToString) & ";" & modCadenas.Trim(PY(0).ToString))
@@ -466,7 +466,7 @@ Partial Public Class Parcelario
                 End If
 
                 If resB = 1 Then
-                    shpoli = GeomShapeLib.ShapeCreate2(23, npar, nptos, Lin, PX, PY)
+                    shpoli = GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, npar, nptos, Lin, PX, PY)
                     ' Each built polygon starts as a clone of this parcel. Subparcels yield
                     ' constructions. Types "U" and "D" yield municipal enclosures with no
                     ' Constru, and anything else yields a Parcela with no Subparcela.
