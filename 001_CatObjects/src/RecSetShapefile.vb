@@ -1153,7 +1153,7 @@ Public Class RecSetShapefile
 
                         ' On -3000 the arrays are grown to the sizes GetTramo reported, and
                         ' the same call is repeated.
-                        If Res = -3000 Then
+                        If Res = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                             If ResulPolL > UBound(px1, 0) Then
                                 ReDim px1(ResulPolL + 1)
                             End If

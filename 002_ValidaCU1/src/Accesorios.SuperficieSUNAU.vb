@@ -197,7 +197,7 @@ Partial Public Module Accesorios
                     sistem2 = UBound(XYSUNAU, 0)
                     'Scan coverage for nodes without connected arcs.
                     error_ = NewTramifi.GetDangle(numparSUNAU, sistem1, sistem2, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
-                    If error_ = -3000 Then
+                    If error_ = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                         If sistem1 > UBound(puntosSUNAU, 0) Then ReDim puntosSUNAU(sistem1 + 1)
                         If sistem2 > UBound(XYSUNAU, 0) Then
                             ReDim XYSUNAU(sistem2 + 1)
@@ -391,7 +391,7 @@ Partial Public Module Accesorios
                 ' sizes the call left in sistem1 and sistem2, plus one spare slot, and the call is
                 ' retried once. ReDim drops the contents, which does no harm because the retry
                 ' refills them.
-                If error_ = -3000 Then
+                If error_ = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                     If sistem1 > UBound(puntosSUNAU, 0) Then ReDim puntosSUNAU(sistem1 + 1)
                     If sistem2 > UBound(XYSUNAU, 0) Then
                         ReDim XYSUNAU(sistem2 + 1)
@@ -438,7 +438,7 @@ Partial Public Module Accesorios
             ' 0; any result other than 0 or 1 closes the output files and fails the check.
             Do While error_ 'Hay polígono
                 error_ = NewTramifi.GetPoligono(sistem1, sistem2, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
-                If error_ = -3000 Then
+                If error_ = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                     If sistem1 > UBound(puntosSUNAU, 0) Then ReDim puntosSUNAU(sistem1 + 1)
                     If sistem2 > UBound(XYSUNAU, 0) Then
                         ReDim XYSUNAU(sistem2 + 1)

@@ -156,7 +156,7 @@ Partial Public Class Parcelario
             ' they are grown to the counts returned in NumPartesH/NumPtosH plus one, and the call
             ' is made once more.
             ExitCode = InfoTramos.GetPoligono(NumPartesH, NumPtosH, PListaNodos(0), PListaCoordenadasX(0), PListaCoordenadasY(0))
-            If ExitCode = -3000 Then
+            If ExitCode = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                 If NumPartesH > UBound(PListaNodos, 0) Then ReDim PListaNodos(NumPartesH + 1)
                 If NumPtosH > UBound(PListaCoordenadasX, 0) Then
                     ReDim PListaCoordenadasX(NumPtosH + 1)
@@ -198,7 +198,7 @@ Partial Public Class Parcelario
             Do While ExitCode <> 0
                 ExitCode = InfoTramos.GetPoligono(NumPartesH, NumPtosH, PListaNodos(0), PListaCoordenadasX(0), PListaCoordenadasY(0))
 
-                If ExitCode = -3000 Then
+                If ExitCode = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                     If NumPartesH > UBound(PListaNodos, 0) Then ReDim PListaNodos(NumPartesH + 1)
                     If NumPtosH > UBound(PListaCoordenadasX, 0) Then
                         ReDim PListaCoordenadasX(NumPtosH + 1)
@@ -234,7 +234,7 @@ Partial Public Class Parcelario
                 NumPartesH = UBound(PListaNodos, 0)
                 NumPtosH = UBound(PListaCoordenadasX, 0)
                 numDangle = InfoTramos.GetDangle(NumPartes, NumPartesH, NumPtosH, PListaNodos(0), PListaCoordenadasX(0), PListaCoordenadasY(0))
-                If numDangle = -3000 Then
+                If numDangle = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                     If NumPartesH > UBound(PListaNodos, 0) Then ReDim PListaNodos(NumPartesH + 1)
                     If NumPtosH > UBound(PListaCoordenadasX, 0) Then
                         ReDim PListaCoordenadasX(NumPtosH + 1)
@@ -473,7 +473,7 @@ Partial Public Class Parcelario
 
                 ExitCode = InfoTramos.GetPoligono(NumPartesH, NumPtosH, PListaNodos(0), PListaCoordenadasX(0), PListaCoordenadasY(0))
 
-                If ExitCode = -3000 Then
+                If ExitCode = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                     If NumPartesH > UBound(PListaNodos, 0) Then ReDim PListaNodos(NumPartesH + 1)
                     If NumPtosH > UBound(PListaCoordenadasX, 0) Then
                         ReDim PListaCoordenadasX(NumPtosH + 1)
@@ -667,7 +667,7 @@ Partial Public Class Parcelario
                 NumPartesH = UBound(PListaNodos, 0)
                 NumPtosH = UBound(PListaCoordenadasX, 0)
                 numDangle = InfoTramos.GetDangle(NumPartes, NumPartesH, NumPtosH, PListaNodos(0), PListaCoordenadasX(0), PListaCoordenadasY(0))
-                If numDangle = -3000 Then
+                If numDangle = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                     If NumPartesH > UBound(PListaNodos, 0) Then ReDim PListaNodos(NumPartesH + 1)
                     If NumPtosH > UBound(PListaCoordenadasX, 0) Then
                         ReDim PListaCoordenadasX(NumPtosH + 1)

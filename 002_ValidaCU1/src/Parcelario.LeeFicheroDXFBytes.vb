@@ -120,7 +120,7 @@ Partial Public Class Parcelario
                 ' A return of -3000 means the buffers were too small. nPartes and nPuntos then
                 ' hold the sizes needed, so the arrays are enlarged and the call is repeated.
                 ' ReDim without Preserve is enough because the retry fills the arrays again.
-                If a = -3000 Then
+                If a = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                     If nPartes > UBound(Partes) Then ReDim Partes(nPartes + 1)
                     If nPuntos > UBound(CoorX) Then
                         ReDim CoorX(nPuntos + 1)
@@ -155,7 +155,7 @@ Partial Public Class Parcelario
                 ' mvarShape. Polygons starting inside are ignored here.
                 While a <> 0
                     a = Tmf.GetPoligono(nPartes, nPuntos, Partes(0), CoorX(0), CoorY(0))
-                    If a = -3000 Then
+                    If a = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                         If nPartes > UBound(Partes) Then ReDim Partes(nPartes + 1)
                         If nPuntos > UBound(CoorX) Then
                             ReDim CoorX(nPuntos + 1)
@@ -195,7 +195,7 @@ Partial Public Class Parcelario
                     nPartes = UBound(Partes)
                     nPuntos = UBound(CoorX)
                     a = Tmf.GetDangle(ArrayModif, nPartes, nPuntos, Partes(0), CoorX(0), CoorY(0))
-                    If a = -3000 Then
+                    If a = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                         If nPartes > UBound(Partes) Then ReDim Partes(nPartes + 1)
                         If nPuntos > UBound(CoorX) Then
                             ReDim CoorX(nPuntos + 1)
@@ -433,7 +433,7 @@ Partial Public Class Parcelario
                         While a <> 0
                             ' Rescatamos todos los polígonos resultantes y miramos si dentro contienen un centroide de patata
                             a = Tmf.GetPoligono(nPartes, nPuntos, Partes(0), CoorX(0), CoorY(0))
-                            If a = -3000 Then
+                            If a = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                                 If nPartes > UBound(Partes) Then ReDim Partes(nPartes + 1)
                                 If nPuntos > UBound(CoorX) Then
                                     ReDim CoorX(nPuntos + 1)
@@ -634,7 +634,7 @@ Partial Public Class Parcelario
                             nPartes = UBound(Partes)
                             nPuntos = UBound(CoorX)
                             a = Tmf.GetDangle(ArrayModif, nPartes, nPuntos, Partes(0), CoorX(0), CoorY(0))
-                            If a = -3000 Then
+                            If a = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                                 If nPartes > UBound(Partes) Then ReDim Partes(nPartes + 1)
                                 If nPuntos > UBound(CoorX) Then
                                     ReDim CoorX(nPuntos + 1)

@@ -177,7 +177,7 @@ Partial Public Class Parcelario
                 npar = modCadenas.UBound(Lin, 0)
                 nptos = modCadenas.UBound(PX, 0)
                 resB = Buggy.GetTramo(i, npar, nptos, Lin(0), PX(0), PY(0))
-                If resB = -3000 Then
+                If resB = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                     If npar > modCadenas.UBound(Lin, 0) Then
                         ReDim Lin(npar + 1)
                     End If
@@ -454,7 +454,7 @@ Partial Public Class Parcelario
             Dim dist As Double
             Do While resB <> 0
                 resB = Buggy.GetPoligono(npar, nptos, Lin(0), PX(0), PY(0))
-                If resB = -3000 Then
+                If resB = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                     If npar > modCadenas.UBound(Lin, 0) Then
                         ReDim Lin(npar + 1)
                     End If

@@ -1623,7 +1623,7 @@ error_Renamed:
             ' A -3000 status is followed by growing the buffers to the sizes the call reported and
             ' calling once more. The same pattern is repeated for every GetPoligono, GetDangle and
             ' GetPoligonoCentroide call below.
-            If estado = -3000 Then
+            If estado = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                 If nglXY > UBound(poliParts) Then ReDim poliParts(nglXY + 1)
                 If ngnXY > UBound(poliPointX) Then
                     ReDim poliPointX(ngnXY + 1)
@@ -1637,7 +1637,7 @@ error_Renamed:
                 Dim Poligono2 As CatObjects.Polygon
                 While estado = 1
                     estado = Dang.GetPoligono(nglXY, ngnXY, poliParts(0), poliPointX(0), poliPointY(0))
-                    If estado = -3000 Then
+                    If estado = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                         If nglXY > UBound(poliParts) Then ReDim poliParts(nglXY + 1)
                         If ngnXY > UBound(poliPointX) Then
                             ReDim poliPointX(ngnXY + 1)
@@ -1675,7 +1675,7 @@ error_Renamed:
                 nglXY = UBound(poliParts)   'ojo que se redimensiona en el PoliCreate
                 ngnXY = UBound(poliPointX)   'ojo que se redimensiona en el PoliCreate
                 estado = Dang.GetDangle(tipoDangle, nglXY, ngnXY, poliParts(0), poliPointX(0), poliPointY(0))
-                If estado = -3000 Then
+                If estado = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                     If nglXY > UBound(poliParts) Then ReDim poliParts(nglXY + 1)
                     If ngnXY > UBound(poliPointX) Then
                         ReDim poliPointX(ngnXY + 1)
@@ -1715,7 +1715,7 @@ error_Renamed:
                     ' Each label on this floor fetches the polygon for its point; its Y may have
                     ' been moved to the surface text's Y by the matching above.
                     estado = Tram.GetPoligonoCentroide(CDbl(row("X")), CDbl(row("Y")), nglXY, ngnXY, poliParts(0), poliPointX(0), poliPointY(0))
-                    If estado = -3000 Then
+                    If estado = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                         If nglXY > UBound(poliParts) Then ReDim poliParts(nglXY + 1)
                         If ngnXY > UBound(poliPointX) Then
                             ReDim poliPointX(ngnXY + 1)

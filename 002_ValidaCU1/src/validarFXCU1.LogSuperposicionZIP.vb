@@ -216,7 +216,7 @@ L3L3:
             ' and Vertices, the arrays grow to that plus one, and the call is repeated once.
             codigoError = objTramifica.GetDangle(idDangle, nodes, Vertices, indices(0), coorX(0), coorY(0))
             'gets a list of those lines that are not connected (dangles) in order to check whether the dangle has a legal node at the end.
-            If codigoError = -3000 Then
+            If codigoError = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                 If nodes > UBound(indices) Then ReDim indices(nodes + 1)
                 If Vertices > UBound(coorX) Then
                     ReDim coorX(Vertices + 1)
@@ -240,7 +240,7 @@ L3L3:
             Do While codigoError = 1
 
                 codigoError = objTramifica.GetPoligono(nodes, Vertices, indices(0), coorX(0), coorY(0))
-                If codigoError = -3000 Then
+                If codigoError = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                     If nodes > UBound(indices) Then ReDim indices(nodes + 1)
                     If Vertices > UBound(coorX) Then
                         ReDim coorX(Vertices + 1)

@@ -1097,7 +1097,7 @@ Partial Public Class validarFXCU1
                             numPuntos = modCadenas.UBound(VectorX, 0)
                             resTram = TramLineas2.GetPoligono(numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
 
-                            If resTram = -3000 Then
+                            If resTram = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                                 'No había memoria suficiente para contener los datos de salida
                                 If numPartes > modCadenas.UBound(ComponentesPoligono, 0) Then ReDim ComponentesPoligono(numPartes + 1)
                                 If numPuntos > modCadenas.UBound(VectorX, 0) Then
@@ -1135,7 +1135,7 @@ Partial Public Class validarFXCU1
                                 ' Overlapping polygons are not added.
                                 While resTram = 1
                                     resTram = TramLineas2.GetPoligono(numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
-                                    If resTram = -3000 Then
+                                    If resTram = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                                         If numPartes > modCadenas.UBound(ComponentesPoligono, 0) Then ReDim ComponentesPoligono(numPartes + 1)
                                         If numPuntos > modCadenas.UBound(VectorX, 0) Then
                                             ReDim VectorX(numPuntos + 1)
@@ -1193,7 +1193,7 @@ Partial Public Class validarFXCU1
                                 numPartes = modCadenas.UBound(ComponentesPoligono, 0)
                                 numPuntos = modCadenas.UBound(VectorX, 0)
                                 resTram = TramLineas2.GetDangle(idDangle, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
-                                If resTram = -3000 Then
+                                If resTram = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                                     If numPartes > modCadenas.UBound(ComponentesPoligono, 0) Then ReDim ComponentesPoligono(numPartes + 1)
                                     If numPuntos > modCadenas.UBound(VectorX, 0) Then
                                         ReDim VectorX(numPuntos + 1)
@@ -1245,7 +1245,7 @@ Partial Public Class validarFXCU1
                                     ' Finds the enclosure of the locals splitter that contains
                                     ' this centroid.
                                     resTram = TramLineas1.GetPoligonoCentroide(CDbl(rowCent("X")), CDbl(rowCent("Y")), numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
-                                    If resTram = -3000 Then
+                                    If resTram = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                                         If numPartes > modCadenas.UBound(ComponentesPoligono, 0) Then ReDim ComponentesPoligono(numPartes + 1)
                                         If numPuntos > modCadenas.UBound(VectorX, 0) Then
                                             ReDim VectorX(numPuntos + 1)
@@ -1404,7 +1404,7 @@ Partial Public Class validarFXCU1
                                 numPartes = modCadenas.UBound(ComponentesPoligono, 0)
                                 numPuntos = modCadenas.UBound(VectorX, 0)
                                 resTram = TramLineas1.GetPoligono(numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
-                                If resTram = -3000 Then
+                                If resTram = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                                     If numPartes > modCadenas.UBound(ComponentesPoligono, 0) Then ReDim ComponentesPoligono(numPartes + 1)
                                     If numPuntos > modCadenas.UBound(VectorX, 0) Then
                                         ReDim VectorX(numPuntos + 1)
@@ -1434,7 +1434,7 @@ Partial Public Class validarFXCU1
                                 numPartes = modCadenas.UBound(ComponentesPoligono, 0)
                                 numPuntos = modCadenas.UBound(VectorX, 0)
                                 resTram = TramLineas1.GetDangle(idDangle, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
-                                If resTram = -3000 Then
+                                If resTram = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                                     If numPartes > modCadenas.UBound(ComponentesPoligono, 0) Then ReDim ComponentesPoligono(numPartes + 1)
                                     If numPuntos > modCadenas.UBound(VectorX, 0) Then
                                         ReDim VectorX(numPuntos + 1)

@@ -944,7 +944,7 @@ Partial Public Class validarFXCU1
                     ' loops below. Every GetPoligono, GetDangle and GetPoligonoCentroide call here
                     ' follows the same pattern.
                     resTram = Tramif1.GetPoligono(numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
-                    If resTram = -3000 Then
+                    If resTram = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                         ' Los arrays son pequeños: los ampliamos y repetimos
                         If numPartes > UBound(ComponentesPoligono, 0) Then
                             ReDim ComponentesPoligono(numPartes + 1)
@@ -973,7 +973,7 @@ Partial Public Class validarFXCU1
                         ' each enclosure as its own shape.
                         Do Until resTram <> 1
                             resTram = Tramif1.GetPoligono(numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
-                            If resTram = -3000 Then
+                            If resTram = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                                 If numPartes > UBound(ComponentesPoligono, 0) Then
                                     ReDim ComponentesPoligono(numPartes + 1)
                                 End If
@@ -1026,7 +1026,7 @@ Partial Public Class validarFXCU1
                         numPartes = UBound(ComponentesPoligono, 0)
                         numPuntos = UBound(VectorX, 0)
                         resTram = Tramif1.GetDangle(ipDxf, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
-                        If resTram = -3000 Then
+                        If resTram = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                             If numPartes > UBound(ComponentesPoligono, 0) Then
                                 ReDim ComponentesPoligono(numPartes + 1)
                             End If
@@ -1066,7 +1066,7 @@ Partial Public Class validarFXCU1
                             numPartes = UBound(ComponentesPoligono, 0)
                             numPuntos = UBound(VectorX, 0)
                             resTram = Tramif.GetPoligonoCentroide(CDbl(dr1.Item("X")), CDbl(dr1.Item("Y")), numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
-                            If resTram = -3000 Then
+                            If resTram = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                                 If numPartes > UBound(ComponentesPoligono, 0) Then
                                     ReDim ComponentesPoligono(numPartes + 1)
                                 End If
@@ -1225,7 +1225,7 @@ Partial Public Class validarFXCU1
                         numPartes = UBound(ComponentesPoligono, 0)
                         numPuntos = UBound(VectorX, 0)
                         resTram = Tramif.GetPoligono(numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
-                        If resTram = -3000 Then
+                        If resTram = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                             If numPartes > UBound(ComponentesPoligono, 0) Then
                                 ReDim ComponentesPoligono(numPartes + 1)
                             End If
@@ -1256,7 +1256,7 @@ Partial Public Class validarFXCU1
                         numPartes = UBound(ComponentesPoligono, 0)
                         numPuntos = UBound(VectorX, 0)
                         resTram = Tramif.GetDangle(ipDxf, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
-                        If resTram = -3000 Then
+                        If resTram = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                             If numPartes > UBound(ComponentesPoligono, 0) Then
                                 ReDim ComponentesPoligono(numPartes + 1)
                             End If
