@@ -2156,8 +2156,8 @@ L0:
         Dim ip1 As Integer
         Dim ip2 As Integer
         Dim ParteActual As Integer
-        Dim DPour As Double
-        Dim ModuloRest As Double
+        Dim DistLinea As Double
+        Dim DifDist As Double
 
         zone = aMax(TolPoints, TolLines)
         BufferP = New Rectangle
@@ -2204,15 +2204,15 @@ L0:
 
                                 'Vertex snaps only if distanc ein z is tolerance z/2 
 
-                                DPour = DistanciaSegunLinea(shape, p2, 0.01)
+                                DistLinea = DistanciaSegunLinea(shape, p2, 0.01)
                                 ' The gap wraps around the line length. Example: length 100,
                                 ' target 2 and candidate 97 give 95, which becomes 5.
-                                ModuloRest = Math.Abs(DistanciaLinea - DPour)
-                                If ModuloRest > shape.Length / 2 Then
-                                    ModuloRest = shape.Length - ModuloRest
+                                DifDist = Math.Abs(DistanciaLinea - DistLinea)
+                                If DifDist > shape.Length / 2 Then
+                                    DifDist = shape.Length - DifDist
                                 End If
 
-                                If ModuloRest < ToleranciaDistancia Then
+                                If DifDist < ToleranciaDistancia Then
 
                                     If ParteActual <> ExcludePart Or ip2 <> ExcludePoint Then
                                         PuntoCercano.x = p2.X
@@ -2250,13 +2250,13 @@ L0:
                     d = Point.DistanceTo(p1)
                     If (d < MinComDist) Then
 
-                        DPour = DistanciaSegunLinea(shape, p1, 0.01)
-                        ModuloRest = Math.Abs(DistanciaLinea - DPour)
-                        If ModuloRest > shape.Length / 2 Then
-                            ModuloRest = shape.Length - ModuloRest
+                        DistLinea = DistanciaSegunLinea(shape, p1, 0.01)
+                        DifDist = Math.Abs(DistanciaLinea - DistLinea)
+                        If DifDist > shape.Length / 2 Then
+                            DifDist = shape.Length - DifDist
                         End If
 
-                        If ModuloRest < ToleranciaDistancia Then
+                        If DifDist < ToleranciaDistancia Then
 
                             PuntoCercano.X = p1.X
                             PuntoCercano.Y = p1.Y
@@ -2271,14 +2271,14 @@ L0:
                     If ParteActual <> ExcludePart Or ip2 <> ExcludePoint Then
                         If PointInSegment(MinLineDist, Point, p1, p2, MinDistP, PuntoCorte) Then
 
-                            DPour = DistanciaSegunLinea(shape, PuntoCorte, 0.01)
-                            ModuloRest = Math.Abs(DistanciaLinea - DPour)
+                            DistLinea = DistanciaSegunLinea(shape, PuntoCorte, 0.01)
+                            DifDist = Math.Abs(DistanciaLinea - DistLinea)
 
-                            If ModuloRest > shape.Length / 2 Then
-                                ModuloRest = shape.Length - ModuloRest
+                            If DifDist > shape.Length / 2 Then
+                                DifDist = shape.Length - DifDist
                             End If
 
-                            If ModuloRest < ToleranciaDistancia Then
+                            If DifDist < ToleranciaDistancia Then
                                 MinLineDist = MinDistP
                                 LineaCercana.x = PuntoCorte.X
                                 LineaCercana.y = PuntoCorte.Y
@@ -2362,7 +2362,7 @@ SiguienteIp:
         Dim Pol As Polygon
         Dim ColTrozos As Collection
         Dim ColTrozos2 As Collection
-        Dim afinamiento As Boolean
+        Dim Unido As Boolean
 
         Dim PolMasQueExp As Polygon()
         Dim PolExp As Polygon()
@@ -2503,7 +2503,7 @@ SiguienteIp:
                 ' the union is a single polygon. Otherwise they are added on their own.
                 If ColTrozos2.Count <> 0 Then
                     For Each Pol In ColTrozos2
-                        afinamiento = False
+                        Unido = False
                         For Contador = ExpandeMasas.Count To 1 Step -1
                             PolAnyaDest = ExpandeMasas.Item(Contador)
                             If ShapeOverlap(Pol, PolAnyaDest, 0, False) Then
@@ -2515,13 +2515,13 @@ SiguienteIp:
                                     If ColMasaIntersect.Count = 1 Then
                                         ExpandeMasas.Remove(Contador)
                                         ExpandeMasas.Add(ColMasaIntersect.Item(1), "", "")
-                                        afinamiento = True
+                                        Unido = True
                                         Exit For
                                     End If
                                 End If
                             End If
                         Next
-                        If afinamiento = False Then ExpandeMasas.Add(Pol, "", "")
+                        If Unido = False Then ExpandeMasas.Add(Pol, "", "")
                     Next
                 End If
                 Exit Function
