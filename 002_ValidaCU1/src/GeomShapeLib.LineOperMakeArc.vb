@@ -671,8 +671,8 @@ L0:
                     If GetPoligonoExterno Is Nothing Then
                         GetPoligonoExterno = Poli
                     Else
-                        For Each newtelaSubPart As Points In Poli.Parts
-                            GetPoligonoExterno.Parts.Add(newtelaSubPart)
+                        For Each plgn As Points In Poli.Parts
+                            GetPoligonoExterno.Parts.Add(plgn)
                         Next
                     End If
                 ElseIf i = 0 Then
@@ -816,8 +816,8 @@ L1:     'error
                     If GetPoligonoExterno Is Nothing Then
                         GetPoligonoExterno = Poli
                     Else
-                        For Each newtelaSubPart As Points In Poli.Parts
-                            GetPoligonoExterno.Parts.Add(newtelaSubPart)
+                        For Each plgn As Points In Poli.Parts
+                            GetPoligonoExterno.Parts.Add(plgn)
                         Next
                     End If
                 ElseIf i = 0 Then
