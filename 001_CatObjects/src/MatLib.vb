@@ -306,7 +306,7 @@ ErrorHandler:
         Dim i As Integer, u As Double, x1(,,) As Double
         Dim v() As Double, x2() As Double, x3() As Double, x4() As Double
         Dim xa As Double, ya As Double, xaT As Double, YaT As Double
-        Dim xt As Double, yt As Double, YisoPi As Double
+        Dim xt As Double, yt As Double, Modulo As Double
         Dim Norma As Double, N1 As Double, N2 As Double
         On Error GoTo ErrorHandler
         ' Mresi is replaced by a new array even when the function later returns False.
@@ -398,9 +398,9 @@ ErrorHandler:
                 u = X_X1_Y1Y1 - Y_Y1_Y1Y1
                 N2 = X_X1_2 + Y_Y1_2
                 'calcular el coseno y seno del giro
-                YisoPi = Math.Sqrt((Norma / N2) * (Norma / N2) + (u / N2) * (u / N2))
-                Norma = Norma / YisoPi
-                u = u / YisoPi
+                Modulo = Math.Sqrt((Norma / N2) * (Norma / N2) + (u / N2) * (u / N2))
+                Norma = Norma / Modulo
+                u = u / Modulo
 
                 'calculo la traslacion
                 RI = SumY1 * N2 - Norma * SumY_Y1 - u * SumX_X1

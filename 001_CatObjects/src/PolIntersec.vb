@@ -168,7 +168,7 @@ Public Class PolIntersec
             ArrayEndPoints = New EndPoint((nSegmento * 2) - 1) {}
             i = 0
             While i <= nSegmento - 1
-                Dim norizontal As Boolean
+                Dim esVertical As Boolean
                 Dim ep1 As EndPoint
                 ep1.Medida = ArraySegmentos(i).Medida
                 ep1.Y1 = ArraySegmentos(i).Y1
@@ -181,7 +181,7 @@ Public Class PolIntersec
                 '-------------------------------------------------------------
                 '--- estudio del primer punto
                 '-------------------------------------------------------------
-                norizontal = False
+                esVertical = False
                 ' The end with the smaller X is the left end. Passing it rightwards inserts the
                 ' segment into the sweep line, and passing it leftwards removes it.
                 If ep1.Medida < ep2.Medida Then
@@ -194,7 +194,7 @@ Public Class PolIntersec
                     ' A vertical segment gets one endpoint only. It never enters the sweep line
                     ' and is matched by X in PosicionaSweepLine.
                     ep1.Direccion = TipoNodo.Vertical
-                    norizontal = True
+                    esVertical = True
                 End If
 
 
@@ -204,7 +204,7 @@ Public Class PolIntersec
                 '-------------------------------------------------------------
                 '--- determinado el punto, inserto en el sort de los puntos
                 '-------------------------------------------------------------
-                If Not norizontal Then
+                If Not esVertical Then
                     ArrayEndPoints(maxEndPoint) = ep2
                     maxEndPoint += 1
                 End If

@@ -35,9 +35,9 @@ Public Class Polygon
                 Dim pointList As List(Of List(Of List(Of Double)))
                 pointList = New List(Of List(Of List(Of Double)))
                 Dim iPoint As Integer
-                Dim soloFuera As List(Of List(Of Double))
+                Dim anillo As List(Of List(Of Double))
                 For Each part As Points In mvarParts
-                    soloFuera = New List(Of List(Of Double))
+                    anillo = New List(Of List(Of Double))
                     Dim lastPoint As Point
                     For iPoint = part.Count - 1 To 0 Step -1
                         Dim r As Point
@@ -46,7 +46,7 @@ Public Class Polygon
                         coord = New List(Of Double)
                         coord.Add(Math.Round(r.X, 8))
                         coord.Add(Math.Round(r.Y, 8))
-                        soloFuera.Add(coord)
+                        anillo.Add(coord)
                     Next iPoint
                     lastPoint = part(part.Count - 1)
                     Dim primerPoint As Point
@@ -58,9 +58,9 @@ Public Class Polygon
                         coord = New List(Of Double)
                         coord.Add(Math.Round(lastPoint.X, 8))
                         coord.Add(Math.Round(lastPoint.Y, 8))
-                        soloFuera.Add(coord)
+                        anillo.Add(coord)
                     End If
-                    pointList.Add(soloFuera)
+                    pointList.Add(anillo)
                 Next part
                 Return pointList
             Catch ex As Exception

@@ -363,31 +363,31 @@ Public Module ProjLib
         ' shift, later passes subtract the gap between the forward-transformed guess and the
         ' target point, and the loop stops early only when that gap is exactly zero. After 15
         ' rounds the last guess is returned, still with True.
-        Dim lontorre As Double = lon, lattorre As Double = lat
+        Dim lonAprox As Double = lon, latAprox As Double = lat
         Dim latRes As Double = lat, lonRes As Double = lon
 
         For intentos As Integer = 1 To 15
             Dim lonchange As Double, latchange As Double
-            If gsbread(Elipsoide, lontorre, lattorre, lonchange, latchange) Then
+            If gsbread(Elipsoide, lonAprox, latAprox, lonchange, latchange) Then
                 If latchange <> 0 Then
-                    Dim sumalat As Double = lattorre - latchange
-                    Dim sumalon As Double = lontorre - lonchange
+                    Dim sumalat As Double = latAprox - latchange
+                    Dim sumalon As Double = lonAprox - lonchange
                     If intentos = 1 Then
-                        lontorre = lonRes + sumalon     'copiamos valores validados
-                        lattorre = latRes + sumalat
+                        lonAprox = lonRes + sumalon     'copiamos valores validados
+                        latAprox = latRes + sumalat
                     Else
                         Dim deltalon As Double = lonchange - lonRes  ' ajustamos con la diferencia
-                        lontorre -= deltalon
+                        lonAprox -= deltalon
                         Dim deltalat As Double = latchange - latRes
-                        lattorre -= deltalat
+                        latAprox -= deltalat
 
                         If deltalon = 0 And deltalat = 0 Then Exit For
                     End If
                 Else
                     ' A zero latitude from the grid ends the search and returns (0, 0) with True,
                     ' not False.
-                    lattorre = 0
-                    lontorre = 0
+                    latAprox = 0
+                    lonAprox = 0
                     Exit For ' no permitimos ir debajo 
                 End If
             Else
@@ -396,8 +396,8 @@ Public Module ProjLib
                 Return False
             End If
         Next
-        latf = lattorre
-        lonf = lontorre
+        latf = latAprox
+        lonf = lonAprox
         Return True
     End Function
 
