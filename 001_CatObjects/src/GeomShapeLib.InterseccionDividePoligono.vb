@@ -1184,11 +1184,11 @@ Errores:
 
         Try
             ' 23 builds a Polygon and 22 builds a Line. Any other code returns Nothing.
-            If TipoShape <> 22 And TipoShape <> 23 Then
+            If TipoShape <> ShapeTypeConstants.moShapeTypeLine And TipoShape <> ShapeTypeConstants.moShapeTypePolygon Then
                 Return Nothing
             End If
 
-            If TipoShape = 23 Then
+            If TipoShape = ShapeTypeConstants.moShapeTypePolygon Then
                 Forma = New Polygon(NumPartes, NumPuntos, Partes, X, Y)
             Else
                 Forma = New Line(NumPartes, NumPuntos, Partes, X, Y)

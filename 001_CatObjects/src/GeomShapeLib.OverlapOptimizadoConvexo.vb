@@ -526,9 +526,9 @@ Partial Public Module GeomShapeLib
                     shp.y = Y(0)
                     Return shp
                 Case 2002, 2006
-                    Tipo = 22
+                    Tipo = ShapeTypeConstants.moShapeTypeLine
                 Case 2003, 2007
-                    Tipo = 23
+                    Tipo = ShapeTypeConstants.moShapeTypePolygon
                 Case Else
                     Throw New Exception("Entity tipo " & SdoGeom._gtype & " no programada")
             End Select

@@ -1434,11 +1434,11 @@ ErrorHandler:
       Dim Tipo As Integer
       If TypeOf nShape Is Polygon Then
          Shape_ = New Polygon
-         Tipo = 23
+         Tipo = ShapeTypeConstants.moShapeTypePolygon
       Else
          If TypeOf nShape Is Line Then
             Shape_ = New Line
-            Tipo = 22
+            Tipo = ShapeTypeConstants.moShapeTypeLine
          Else
             If TypeOf nShape Is Point Then
                Return Geograficas(nShape, NuevoElipsoide)
@@ -1461,7 +1461,7 @@ ErrorHandler:
          Next
          ' Each polygon ring is closed by appending its first point when the last point is more
          ' than 0.00001 degrees away.
-         If Tipo = 23 Then
+         If Tipo = ShapeTypeConstants.moShapeTypePolygon Then
             pPunto = New Point
             pPunto.X = nPuntos(0).X
             pPunto.Y = nPuntos(0).Y
@@ -1491,11 +1491,11 @@ ErrorHandler:
       Dim Tipo As Integer
       If TypeOf nShape Is Polygon Then
          Shape_ = New Polygon
-         Tipo = 23
+         Tipo = ShapeTypeConstants.moShapeTypePolygon
       Else
          If TypeOf nShape Is Line Then
             Shape_ = New Line
-            Tipo = 22
+            Tipo = ShapeTypeConstants.moShapeTypeLine
          Else
             If TypeOf nShape Is Point Then
                Return Cartesianas(nShape, ElipsoideOrigen)
@@ -1518,7 +1518,7 @@ ErrorHandler:
          Next
          ' Each polygon ring is closed by appending its first point when the last point is more
          ' than 0.00001 map units away.
-         If Tipo = 23 Then
+         If Tipo = ShapeTypeConstants.moShapeTypePolygon Then
             pPunto = New Point
             pPunto.X = nPuntos(0).X
             pPunto.Y = nPuntos(0).Y

@@ -34,7 +34,7 @@ Public Class iShape
         On Error GoTo L0
         ' Anything that is not a Polygon, including points, is kept as a line (22), so its rings
         ' are never closed.
-        If TypeOf shape Is Polygon Then Tipo = 23 Else Tipo = 22
+        If TypeOf shape Is Polygon Then Tipo = ShapeTypeConstants.moShapeTypePolygon Else Tipo = ShapeTypeConstants.moShapeTypeLine
         'Comportamiento para atributos gráficos
         cBorde = ncBorde
         cStyle = ncStyle
@@ -108,7 +108,7 @@ Public Class iShape
             Next
 
             'set last point of the polygons
-            If Tipo = 23 Then
+            If Tipo = ShapeTypeConstants.moShapeTypePolygon Then
                 ' Ring is closed only when first and last vertices differ. A 4-vertex ring from
                 ' (0,0) to (10,0) gets (0,0) appended, giving ce=5.
                 If points(x0 - 1).X <> points(npi).X Or points(x0 - 1).Y <> points(npi).Y Then
@@ -160,7 +160,7 @@ L0:
             Dim p As Integer
             Dim ipart, pstart As Integer
             ' Polygons with a fill colour draw no outline on this path.
-            If cRelleno <> 0 And Tipo = 23 Then
+            If cRelleno <> 0 And Tipo = ShapeTypeConstants.moShapeTypePolygon Then
                 Exit Sub
             End If
             pstart = 0
