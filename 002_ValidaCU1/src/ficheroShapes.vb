@@ -858,17 +858,17 @@ L0:
       ' Z and M data are skipped: a range pair and one value per point, done twice for types above
       ' 30.
       If ShapeType > 10 Then
-        Dim mvaMin As Double
-        mvaMin = ReadDouble(readerS)
-        mvaMin = ReadDouble(readerS)
+        Dim Temp As Double
+        Temp = ReadDouble(readerS)
+        Temp = ReadDouble(readerS)
         For iContPartes = 0 To numPoints - 1
-          mvaMin = ReadDouble(readerS)
+          Temp = ReadDouble(readerS)
         Next
         If ShapeType > 30 Then
-          mvaMin = ReadDouble(readerS)
-          mvaMin = ReadDouble(readerS)
+          Temp = ReadDouble(readerS)
+          Temp = ReadDouble(readerS)
           For iContPartes = 0 To numPoints - 1
-            mvaMin = ReadDouble(readerS)
+            Temp = ReadDouble(readerS)
           Next
         End If
       End If
@@ -1151,16 +1151,16 @@ L0:
 
 		WriteLong(writer, FileLength, True)
 		WriteLong(writer, NumeroFeatures, True)
-		Dim nByte As Byte, nCaracetes(8) As Byte, nContCaracteres As Integer
+		Dim nByte As Byte, nCaracteres(8) As Byte, nContCaracteres As Integer
 		streamS.Position = 35
 		nByte = readerS.ReadByte()
 		For nContCaracteres = 1 To 4
 			Dim nContCorte As Integer
 			For nContCorte = 1 To 8
-				nCaracetes(nContCorte) = readerS.ReadByte()
+				nCaracteres(nContCorte) = readerS.ReadByte()
 			Next
 			For nContCorte = 8 To 1 Step -1
-				writer.Write(nCaracetes(nContCorte))
+				writer.Write(nCaracteres(nContCorte))
 			Next
 		Next
 		' GRUPO 3
@@ -1495,14 +1495,14 @@ FinIndice2:
 				If MatExtent(i5).Right < 255 Then MatExtent(i5).Right = MatExtent(i5).Right + 1
 				If MatExtent(i5).Top < 255 Then MatExtent(i5).Top = MatExtent(i5).Top + 1
 			Next
-      Dim MatrixExtLeft(NumRegistrosPorNivel), MatrixExtBotto(NumRegistrosPorNivel) As Collection, MatrixExtRigth(NumRegistrosPorNivel) As Collection, MatrixExtTop(NumRegistrosPorNivel) As Collection, MatrixFeaturid(NumRegistrosPorNivel) As Collection
+      Dim MatrixExtLeft(NumRegistrosPorNivel), MatrixExtBottom(NumRegistrosPorNivel) As Collection, MatrixExtRight(NumRegistrosPorNivel) As Collection, MatrixExtTop(NumRegistrosPorNivel) As Collection, MatrixFeatureId(NumRegistrosPorNivel) As Collection
 			Dim i3 As Integer
 
-      For i3 = 1 To NumRegistrosPorNivel : MatrixExtBotto(i3) = New Collection : Next
-			For i3 = 1 To NumRegistrosPorNivel : MatrixExtRigth(i3) = New Collection : Next
+      For i3 = 1 To NumRegistrosPorNivel : MatrixExtBottom(i3) = New Collection : Next
+			For i3 = 1 To NumRegistrosPorNivel : MatrixExtRight(i3) = New Collection : Next
 			For i3 = 1 To NumRegistrosPorNivel : MatrixExtTop(i3) = New Collection : Next
 			For i3 = 1 To NumRegistrosPorNivel : MatrixExtLeft(i3) = New Collection : Next
-			For i3 = 1 To NumRegistrosPorNivel : MatrixFeaturid(i3) = New Collection : Next
+			For i3 = 1 To NumRegistrosPorNivel : MatrixFeatureId(i3) = New Collection : Next
 
       streamS.Position = 99
       Dim nada As Byte = readerS.ReadByte()
@@ -1542,7 +1542,7 @@ FinIndice2:
           If NumRegsAsignadosOK > 1 Then Exit For
         Next i4
 				Dim ext As MI_Rect = GetExtentByte(ExtentSlave.Left, ExtentSlave.Right, ExtentSlave.Bottom, ExtentSlave.Top)
-				MatrixExtLeft(NextRegistro).Add(ext.Left + 0) : MatrixExtRigth(NextRegistro).Add(ext.Right + 0) : MatrixExtBotto(NextRegistro).Add(ext.Bottom + 0) : MatrixExtTop(NextRegistro).Add(ext.Top + 0) : MatrixFeaturid(NextRegistro).Add(i3 + 0)
+				MatrixExtLeft(NextRegistro).Add(ext.Left + 0) : MatrixExtRight(NextRegistro).Add(ext.Right + 0) : MatrixExtBottom(NextRegistro).Add(ext.Bottom + 0) : MatrixExtTop(NextRegistro).Add(ext.Top + 0) : MatrixFeatureId(NextRegistro).Add(i3 + 0)
       End While
       ' Algoritmo: Meto todos los puntos
       ' Busco dentro del k-d tree todas aquellas hijas de la que está dentro. No me cabe me subo a la madre y me cabe, me meto en la madre.
@@ -1570,7 +1570,7 @@ FinIndice2:
       ' Trailing empty cells are dropped from the directory.
       Dim regUltimoRegistroSBN As Integer = NumRegistrosPorNivel
       For i3 = NumRegistrosPorNivel To 2 Step -1
-        If MatrixFeaturid(i3).Count <> 0 Then regUltimoRegistroSBN = i3 : Exit For
+        If MatrixFeatureId(i3).Count <> 0 Then regUltimoRegistroSBN = i3 : Exit For
       Next
       NumRegistrosPorNivel = regUltimoRegistroSBN
       ' Directory length in words: one 8-byte pair per cell from 2, which is 4 words each.
@@ -1585,32 +1585,32 @@ FinIndice2:
       ' and get no block.
       Dim RegistrosAsignados(NumRegistrosPorNivel) As Integer, NumRegistrosReales As Integer = 1
       For i3 = 2 To NumRegistrosPorNivel
-        If MatrixFeaturid(i3).Count > 0 Then	' Sólo escribir los que tienen elementos
+        If MatrixFeatureId(i3).Count > 0 Then	' Sólo escribir los que tienen elementos
           NumRegistrosReales = NumRegistrosReales + 1
           RegistrosAsignados(i3) = NumRegistrosReales
-          WriteLong(writerSBN, NumRegistrosReales, True, False) : WriteLong(writerSBN, MatrixFeaturid(i3).Count, True, False)
+          WriteLong(writerSBN, NumRegistrosReales, True, False) : WriteLong(writerSBN, MatrixFeatureId(i3).Count, True, False)
         Else
           WriteLong(writerSBN, 0, False, False) : WriteLong(writerSBN, 0, False, False)
         End If
       Next i3
       For i3 = 2 To NumRegistrosPorNivel
         If RegistrosAsignados(i3) <> 0 Then
-          WriteLong(writerSBN, RegistrosAsignados(i3), True, False) : WriteLong(writerSBN, MatrixFeaturid(i3).Count * 4, True, False)
-          WriteLong(writerSBX, mOffset, True, False) : WriteLong(writerSBX, MatrixFeaturid(i3).Count * 4, True, False)
-          mOffset = mOffset + 4 + MatrixFeaturid(i3).Count * 4
+          WriteLong(writerSBN, RegistrosAsignados(i3), True, False) : WriteLong(writerSBN, MatrixFeatureId(i3).Count * 4, True, False)
+          WriteLong(writerSBX, mOffset, True, False) : WriteLong(writerSBX, MatrixFeatureId(i3).Count * 4, True, False)
+          mOffset = mOffset + 4 + MatrixFeatureId(i3).Count * 4
           Dim i7 As Integer
           ' Features are written in reverse order of insertion, each as Left, Bottom, Right and
           ' Top bytes followed by the big-endian record number.
-          For i7 = MatrixFeaturid(i3).Count To 1 Step -1
+          For i7 = MatrixFeatureId(i3).Count To 1 Step -1
             nada = MatrixExtLeft(i3)(i7)
             writerSBN.Write(nada)
-            nada = MatrixExtBotto(i3)(i7)
+            nada = MatrixExtBottom(i3)(i7)
             writerSBN.Write(nada)
-            nada = MatrixExtRigth(i3)(i7)
+            nada = MatrixExtRight(i3)(i7)
             writerSBN.Write(nada)
             nada = MatrixExtTop(i3)(i7)
             writerSBN.Write(nada)
-            Dim Fid As Integer = CInt(MatrixFeaturid(i3)(i7))
+            Dim Fid As Integer = CInt(MatrixFeatureId(i3)(i7))
             WriteLong(writerSBN, Fid, True, False)
           Next i7
         End If
