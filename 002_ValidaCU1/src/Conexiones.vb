@@ -748,7 +748,7 @@ L1:
         NewField.Fieldlen = 6
         NewField.FieldDec = 2
         NewFields.Add(NewField, NewField.FieldName, "")
-        Dim Elipse As New Points
+        Dim procPuntosLinea As New Points
 
         NombreDirFinal = NoExten(NombreDirFinal)
         FichShapes.NombreFicheroShapes = NombreDirFinal & ".shp"
@@ -758,9 +758,9 @@ L1:
         FichShapes.AbrirFicheroEscritura()
         FichDBase.AbrirFicheroEscritura()
         Dim Sats As Integer = 0
-        Dim HDOP As Double = 0
-        Dim VDOP As Double = 0
-        Dim PDOP As Double = 0
+        Dim pdop As Double = 0
+        Dim dop As Double = 0
+        Dim vdop As Double = 0
 
         Dim f As StreamReader = Nothing
         On Error GoTo salida2
@@ -773,9 +773,9 @@ L1:
             If Trim(FrameTrans) <> "" Then
                 Dim CabTrama As String
                 Dim TiempoTrama As Double
-                Dim Hora, ValorTrans As String
+                Dim latNS, estado As String
                 Dim LatTrans, LonTrans As Double
-                Dim OtrosTrans As String
+                Dim longEW As String
                 Dim Rumbo1, Velo1 As Double
                 Dim Aux, FechaTrans, Aux4Trans, Aux5Trans As String
                 ' A frame whose checksum does not match gets an empty header and adds nothing.
@@ -783,11 +783,11 @@ L1:
                     CabTrama = GetFirstWord(FrameTrans, ",", True)
                     If CabTrama = "$GPRMC" Then
                         TiempoTrama = Val(GetFirstWord(FrameTrans, ",", True))
-                        ValorTrans = GetFirstWord(FrameTrans, ",", True)   'Aviso
+                        estado = GetFirstWord(FrameTrans, ",", True)   'Aviso
                         LatTrans = Val(GetFirstWord(FrameTrans, ",", True))
-                        Hora = GetFirstWord(FrameTrans, ",", True) 'Hemisferio
+                        latNS = GetFirstWord(FrameTrans, ",", True) 'Hemisferio
                         LonTrans = Val(GetFirstWord(FrameTrans, ",", True))
-                        OtrosTrans = GetFirstWord(FrameTrans, ",", True) 'Orientacion
+                        longEW = GetFirstWord(FrameTrans, ",", True) 'Orientacion
                         Dim Aux2Trans As String = GetFirstWord(FrameTrans, ",", True) 'Velocidad
                         ' An empty speed or course field stores 0 instead of making CDbl fail.
                         If Aux2Trans = "" Then
@@ -807,7 +807,7 @@ L1:
                         Aux5Trans = GetFirstWord(FrameTrans, ",", True)
 
                     ElseIf CabTrama = "$GPGSA" Then
-                        ValorTrans = GetFirstWord(FrameTrans, ",", True)  'Modo fijo
+                        estado = GetFirstWord(FrameTrans, ",", True)  'Modo fijo
                         Aux = GetFirstWord(FrameTrans, ",", True) ' Modo tracking
                         Sats = 0
                         ' Counts the non-empty fields among the twelve satellite IDs of the GSA sentence.
@@ -815,50 +815,50 @@ L1:
                             Aux = GetFirstWord(FrameTrans, ",", True)
                             If Trim(Aux) <> "" Then Sats = Sats + 1
                         Next
-                        ' GSA gives PDOP, HDOP, VDOP: as in CatObjects' copy, the filter and the ring
-                        ' use PDOP (held in HDOP) and the DOP field gets HDOP (held in VDOP).
-                        HDOP = Val(GetFirstWord(FrameTrans, ",", True))
-                        VDOP = Val(GetFirstWord(FrameTrans, ",", True))
-                        PDOP = Val(GetFirstWord(FrameTrans, ",", True))
+                        ' GSA gives PDOP, HDOP, VDOP, read into pdop, dop and vdop as in CatObjects' copy:
+                        ' the filter and the ring use PDOP and the DOP field gets HDOP.
+                        pdop = Val(GetFirstWord(FrameTrans, ",", True))
+                        dop = Val(GetFirstWord(FrameTrans, ",", True))
+                        vdop = Val(GetFirstWord(FrameTrans, ",", True))
                     End If
                 Else
                     CabTrama = ""
                 End If
-                ' A point is written only for an RMC frame with status "A" and an HDOP below 6.
-                ' HDOP comes from the most recent GSA frame and starts at 0, so RMC frames read
+                ' A point is written only for an RMC frame with status "A" and a PDOP below 6.
+                ' PDOP comes from the most recent GSA frame and starts at 0, so RMC frames read
                 ' before any GSA frame pass this test.
-                If CabTrama = "$GPRMC" And ValorTrans = "A" And HDOP < 6 Then
-                    ' Latitude arrives as ddmm.mmmm and becomes decimal degrees in Grados. For
-                    ' example, 4024.5000 gives 40 + 24.5 / 60 = 40.408333. Here Hora holds the
+                If CabTrama = "$GPRMC" And estado = "A" And pdop < 6 Then
+                    ' Latitude arrives as ddmm.mmmm and becomes decimal degrees in latitud. For
+                    ' example, 4024.5000 gives 40 + 24.5 / 60 = 40.408333. Here latNS holds the
                     ' hemisphere letter, and "S" makes the value negative.
-                    Dim Grados As Double = Math.Truncate(LatTrans / 100)
-                    LatTrans = LatTrans - Grados * 100
-                    Grados = Grados + LatTrans / 60
-                    If Hora = "S" Then
-                        Grados = -Grados
+                    Dim latitud As Double = Math.Truncate(LatTrans / 100)
+                    LatTrans = LatTrans - latitud * 100
+                    latitud = latitud + LatTrans / 60
+                    If latNS = "S" Then
+                        latitud = -latitud
                     End If
-                    ' Longitude arrives as dddmm.mmmm and ends up in decimal degrees in Minutos.
+                    ' Longitude arrives as dddmm.mmmm and ends up in decimal degrees in longitud.
                     ' For example, 00342.0000 gives 3 + 42 / 60 = 3.7. "W" makes it negative.
-                    Dim Minutos As Double = Math.Truncate(LonTrans / 100)
-                    LonTrans = LonTrans - Minutos * 100
-                    Minutos = Minutos + LonTrans / 60
-                    If OtrosTrans = "W" Then
-                        Minutos = -Minutos
+                    Dim longitud As Double = Math.Truncate(LonTrans / 100)
+                    LonTrans = LonTrans - longitud * 100
+                    longitud = longitud + LonTrans / 60
+                    If longEW = "W" Then
+                        longitud = -longitud
                     End If
                     Dim Punto1 As New CatObjects.Point
                     ' X takes the longitude and Y the latitude before the change of projection.
-                    Punto1.X = Minutos
-                    Punto1.Y = Grados
+                    Punto1.X = longitud
+                    Punto1.Y = latitud
                     ' The geographic point goes through projection -2, the same code the KML
                     ' layers use, and then into the cartesian coordinates of the iProye
                     ' projection.
                     Dim Punto2 As CatObjects.Point = ProyeccionGoogle.Geograficas(Punto1, ProyeccionGoogle.Elipsoide)
                     Dim Punto3 As CatObjects.Point = Proyeccion1.Cartesianas(Punto2, ProyeccionGoogle.Elipsoide)
                     Dim Poly1 As New CatObjects.Line
-                    ' The precision circle has 24 vertices and a radius equal to the HDOP value,
+                    ' The precision circle has 24 vertices and a radius equal to the PDOP value,
                     ' in the units of the target projection. It is written as a line shape, not as
                     ' a polygon.
-                    Poly1 = PoliAsLine(CircleAsPolygon(Punto3, HDOP, 24))
+                    Poly1 = PoliAsLine(CircleAsPolygon(Punto3, pdop, 24))
                     FichShapes.WriteShape(Poly1)
                     ' This splits hhmmss.ss into its parts. For example, 123519.45 gives 12 hours,
                     ' 35 minutes and 19.45 seconds.
@@ -871,13 +871,13 @@ L1:
                     NewFields("MINUTOS").Value = XMinutos
                     NewFields("SEGUNDOS").Value = TiempoTrama
                     NewFields("NSATELI").Value = Sats
-                    NewFields("DOP").Value = VDOP
+                    NewFields("DOP").Value = dop
                     NewFields("RUMBO").Value = Rumbo1
                     NewFields("NUDOS").Value = Velo1
                     FichDBase.WriteRecord()
                     ' Every accepted centre is kept in reading order so the track can be drawn at
                     ' the end.
-                    Elipse.Add(Punto3, "")
+                    procPuntosLinea.Add(Punto3, "")
                 End If
 
             End If
@@ -888,9 +888,9 @@ salida:
         On Error GoTo salida2
         ' The track is written only when there are two or more accepted points. It goes out as one
         ' last line record with every attribute set to 0.
-        If Elipse.Count > 1 Then
+        If procPuntosLinea.Count > 1 Then
             Dim PolyFinal As New CatObjects.Line
-            PolyFinal.Parts.Add(Elipse, "")
+            PolyFinal.Parts.Add(procPuntosLinea, "")
             FichShapes.WriteShape(PolyFinal)
             NewFields("HORAS").Value = 0
             NewFields("MINUTOS").Value = 0
