@@ -173,21 +173,21 @@ Module modKML
             ValueMap = New ValueMapRenderer
             ValueMap.Field = "Layer"
             ValueMap.ValueCount = DTStyle.Rows.Count
-            For tabla = 0 To DTStyle.Rows.Count - 1
-                ValueMap.Value(tabla) = DTStyle.Rows(tabla)("id")
-                simbol = ValueMap.Symbol(tabla)
+            For ind = 0 To DTStyle.Rows.Count - 1
+                ValueMap.Value(ind) = DTStyle.Rows(ind)("id")
+                simbol = ValueMap.Symbol(ind)
                 fuente = New Drawing.Font("Arial", 5.0F)
                 simbol.Font = fuente
                 simbol.Style = FontStyle.Regular
                 simbol.Outline = True
                 simbol.Size = 3
-                If Not DBNull.Value.Equals(DTStyle.Rows(tabla)("iconstylecolor")) Then
-                    simbol.Color = DameColorKML(DTStyle.Rows(tabla)("iconstylecolor"))
+                If Not DBNull.Value.Equals(DTStyle.Rows(ind)("iconstylecolor")) Then
+                    simbol.Color = DameColorKML(DTStyle.Rows(ind)("iconstylecolor"))
                     simbol.SymbolType = SymbolTypeConstants.moPointSymbol
                 End If
-                If Not DBNull.Value.Equals(DTStyle.Rows(tabla)("IconStyleIconhref")) Then
+                If Not DBNull.Value.Equals(DTStyle.Rows(ind)("IconStyleIconhref")) Then
                     Dim Descargar As New System.Net.WebClient
-                    Dim RemotePath As String = DTStyle.Rows(tabla)("IconStyleIconhref")
+                    Dim RemotePath As String = DTStyle.Rows(ind)("IconStyleIconhref")
                     Dim imagenIcono As Bitmap
                     Dim B() As Byte
                     Dim ImageBytes As System.IO.MemoryStream
@@ -201,15 +201,15 @@ Module modKML
                     End Try
                     simbol.Custom = imagenIcono
                 End If
-                If Not DBNull.Value.Equals(DTStyle.Rows(tabla)("linestylecolor")) Then
-                    simbol.Color = DameColorKML(DTStyle.Rows(tabla)("linestylecolor"))
+                If Not DBNull.Value.Equals(DTStyle.Rows(ind)("linestylecolor")) Then
+                    simbol.Color = DameColorKML(DTStyle.Rows(ind)("linestylecolor"))
                     simbol.SymbolType = SymbolTypeConstants.moLineSymbol
                 End If
-                If Not DBNull.Value.Equals(DTStyle.Rows(tabla)("PolyStylecolor")) Then
-                    If Not DBNull.Value.Equals(DTStyle.Rows(tabla)("linestylecolor")) Then
-                        simbol.OutlineColor = DameColorKML(DTStyle.Rows(tabla)("linestylecolor"))
+                If Not DBNull.Value.Equals(DTStyle.Rows(ind)("PolyStylecolor")) Then
+                    If Not DBNull.Value.Equals(DTStyle.Rows(ind)("linestylecolor")) Then
+                        simbol.OutlineColor = DameColorKML(DTStyle.Rows(ind)("linestylecolor"))
                     End If
-                    simbol.Color = DameColorKML(DTStyle.Rows(tabla)("PolyStylecolor"))
+                    simbol.Color = DameColorKML(DTStyle.Rows(ind)("PolyStylecolor"))
                     simbol.SymbolType = SymbolTypeConstants.moFillSymbol
                 End If
 

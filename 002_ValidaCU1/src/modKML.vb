@@ -137,16 +137,16 @@ Module modKML
                     Dim wclR As System.Net.WebClient = New System.Net.WebClient()
                     Dim Ruta = DTStyle.Rows(ind)("IconStyleIconhref")
                     Dim obtenerImagen As Byte()
-                    Dim month As Bitmap
+                    Dim imagenIcono As Bitmap
                     Try
                         obtenerImagen = DownloadDataBytes(Ruta, "GET")
                         Dim ms As System.IO.MemoryStream = New System.IO.MemoryStream(obtenerImagen)
-                        month = New Bitmap(ms)
+                        imagenIcono = New Bitmap(ms)
                     Catch ex As Exception
-                        month = Nothing
+                        imagenIcono = Nothing
                     End Try
 
-                    symbol.Custom = month
+                    symbol.Custom = imagenIcono
                 End If
 
                 If DBNull.Value.Equals(DTStyle.Rows(ind)("linestylecolor")) = False Then
