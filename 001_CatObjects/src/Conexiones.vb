@@ -677,7 +677,7 @@ hayerror:
         '          D DIfFerential, GPS en modo differencial
         Dim estado As String
         Dim pathTemp As String
-        Dim horaEpoch As Double
+        Dim VHoras As Double
         Dim horas As Integer
         Dim minutos As Integer
         Dim proyeccionmia As Proyeccion
@@ -859,12 +859,12 @@ hayerror:
                     shpXY.WriteShape(l)
 
                     ' (hh * 10000) + (mm * 100) + ss
-                    horaEpoch = Math.Truncate(TiempoTrama)
+                    VHoras = Math.Truncate(TiempoTrama)
                     ' Example: 123456.78 gives horas 12 and minutos 34, and leaves 56.78 in
                     ' TiempoTrama for SEGUNDOS.
-                    horas = Math.Truncate(horaEpoch / 10000)
-                    horaEpoch = horaEpoch - (horas * 10000)
-                    minutos = Math.Truncate(horaEpoch / 100)
+                    horas = Math.Truncate(VHoras / 10000)
+                    VHoras = VHoras - (horas * 10000)
+                    minutos = Math.Truncate(VHoras / 100)
                     TiempoTrama = TiempoTrama - (horas * 10000) - (minutos * 100)
 
                     stcCampos("HORAS").Value = horas

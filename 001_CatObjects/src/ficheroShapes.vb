@@ -230,8 +230,8 @@ Public Class ficheroShapes
                                 If ExtentShape.Right > MatExtent(IdShape).Right Then MatExtent(IdShape).Right = ExtentShape.Right
                                 If ExtentShape.Bottom < MatExtent(IdShape).Bottom Then MatExtent(IdShape).Bottom = ExtentShape.Bottom
                                 If ExtentShape.Top > MatExtent(IdShape).Top Then MatExtent(IdShape).Top = ExtentShape.Top
-                                Dim enter As Long
-                                enter = ReadLong(readerSBN, True)
+                                Dim FeatureId As Long
+                                FeatureId = ReadLong(readerSBN, True)
 
                                 cont = cont + 1
                                 Cont2 = Cont2 + 1
@@ -589,8 +589,8 @@ SalirMove:
         Dim Id As Integer
         Dim Tipo As Integer
         Try
-            Dim abc As Boolean = ifOpenWrite
-            If abc Then
+            Dim abiertoParaEscritura As Boolean = ifOpenWrite
+            If abiertoParaEscritura Then
                 ifOpen = True
                 modoEscrituraLectura = True
             End If
