@@ -476,8 +476,7 @@ End Class
         ' ODP.NET calls this through the mapping attribute for each MDSYS.SDO_GEOMETRY it
         ' reads.
         Try
-            Dim obj As IOracleCustomType = New SdoGeometry()
-            Return obj
+            Return New SdoGeometry()
         Catch ex As Exception
             ShowError("SdoGeometryFactory.microsoft.visualbasic.createobject")
         End Try

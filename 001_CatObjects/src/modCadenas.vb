@@ -18,8 +18,7 @@ Public Module modCadenas
                     Dim mini As String = modFileSystem.NoExten(NumeroComoTexto)
                     If InStr(1, mini, ",", General.CompareMethod.Binary) = 0 Then
                     Else
-                        Dim nuevo As Double = MiVal(Replace(NumeroComoTexto, ",", ""))
-                        Return nuevo
+                        Return MiVal(Replace(NumeroComoTexto, ",", ""))
                     End If
 
                 End If
@@ -28,8 +27,7 @@ Public Module modCadenas
                 Return NumeroComoTexto
             Else
                 ' Without a comma, the invariant Val is used, so only "." is a decimal separator.
-                Dim nuevo As Double = Val(NumeroComoTexto)
-                Return nuevo
+                Return Val(NumeroComoTexto)
             End If
         Catch ex As Exception
             ' After the error is reported, the function returns 0.

@@ -1512,8 +1512,7 @@ ErrorHandler:
                 sWriter.Close()
 
                 ' The POST response stream is returned open, and the caller owns closing it.
-                Dim sResponse As IO.Stream = WebReq.GetResponse.GetResponseStream
-                Return sResponse
+                Return WebReq.GetResponse.GetResponseStream
             Else
 
                 'http://www.infoq.com/es/news/2013/11/NET-web-proxy-authentication
