@@ -131,7 +131,7 @@ Module modKML
                 symbol.Size = 3
                 If DBNull.Value.Equals(DTStyle.Rows(ind)("IconStyleColor")) = False Then
                     symbol.Color = DameColorKML(DTStyle.Rows(ind)("IconStyleColor"))
-                    symbol.SymbolType = 0
+                    symbol.SymbolType = CatObjects.SymbolTypeConstants.moPointSymbol
                 End If
                 If DBNull.Value.Equals(DTStyle.Rows(ind)("IconStyleIconhref")) = False Then
                     Dim wclR As System.Net.WebClient = New System.Net.WebClient()
@@ -151,13 +151,13 @@ Module modKML
 
                 If DBNull.Value.Equals(DTStyle.Rows(ind)("linestylecolor")) = False Then
                     symbol.Color = DameColorKML(DTStyle.Rows(ind)("linestylecolor"))
-                    symbol.SymbolType = 1
+                    symbol.SymbolType = CatObjects.SymbolTypeConstants.moLineSymbol
                 End If
 
                 If DBNull.Value.Equals(DTStyle.Rows(ind)("PolyStylecolor")) = False Then
                     If DBNull.Value.Equals(DTStyle.Rows(ind)("linestylecolor")) = False Then symbol.OutlineColor = DameColorKML(DTStyle.Rows(ind)("linestylecolor"))
                     symbol.Color = DameColorKML(DTStyle.Rows(ind)("PolyStylecolor"))
-                    symbol.SymbolType = 2
+                    symbol.SymbolType = CatObjects.SymbolTypeConstants.moFillSymbol
                 End If
             Next
 
