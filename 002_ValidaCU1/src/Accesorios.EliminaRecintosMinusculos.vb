@@ -64,7 +64,7 @@ Partial Public Module Accesorios
                 Dim RecintoExp1 As Polygon
                 ' A shape is tiny when less than 0.01 of area remains after PoliExpand with minus
                 ' half the tolerance.
-                RecintoExp1 = PoliExpand(0, -(ToleranciaMinuscula / 2), 23, shp, 0.001, 0.00005)
+                RecintoExp1 = PoliExpand(0, -(ToleranciaMinuscula / 2), ShapeTypeConstants.moShapeTypePolygon, shp, 0.001, 0.00005)
                 If RecintoExp1.Area < 0.01 Then
                     bOk1 = True
                 End If

@@ -342,7 +342,7 @@ Partial Public Module Accesorios
         mindist = limdist + 1
 
         'Luego buscamos los rótulos que interseccionan con el área expandida y nos quedamos con el de menor distancia
-        r_antes = LayerRotulos.SearchShape(GeomShapeLib.PoliExpand(3, limdist, 23, GeomShapeLib.ExtentAsPolygon(CType(Parcela.Shape, Shape).Extent), 0.001, 0.00005), SearchMethodConstants.INTERSECT, "MAPA=" & Parcela.mapa & " AND TTGGSS='189401' AND FECHABAJA=99999999")
+        r_antes = LayerRotulos.SearchShape(GeomShapeLib.PoliExpand(3, limdist, ShapeTypeConstants.moShapeTypePolygon, GeomShapeLib.ExtentAsPolygon(CType(Parcela.Shape, Shape).Extent), 0.001, 0.00005), SearchMethodConstants.INTERSECT, "MAPA=" & Parcela.mapa & " AND TTGGSS='189401' AND FECHABAJA=99999999")
         Do While Not r_antes.EOF
             shape = r_antes.fields("SHAPE").Value
             ' Si es un tramo, tomo el punto inicial del mismo

@@ -162,7 +162,7 @@ Partial Public Module Accesorios
                 error_ = NewTramifi.AddPoliLinea(numparSUNAU, sistem1, sistem2, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
             Next
             error_ = NewTramifi.ConstruyePoligonos(2)
-            If error_ <> 1 Then
+            If error_ <> Tramificador.RetornosTramificador.trOK Then
                 Motivo = "ERROR al construir polígonos, código: " & error_
                 Exit Function
             End If
@@ -179,7 +179,7 @@ Partial Public Module Accesorios
                 'Grabo los poligonos para detallar el listado de tramos
                 Desdoble = False
                 error_ = NewTramifi.ConstruyePoligonos(0)
-                If error_ <> 1 Then
+                If error_ <> Tramificador.RetornosTramificador.trOK Then
                     Motivo = "ERROR al construir polígonos, código: " & error_
                     Exit Function
                 End If
@@ -192,7 +192,7 @@ Partial Public Module Accesorios
 
                 ' Each GetDangle call returns one open arc, and the loop ends on the first result
                 ' other than 1.
-                Do While error_ = 1 'Hay polígono
+                Do While error_ = Tramificador.RetornosTramificador.trOK 'Hay polígono
                     sistem1 = UBound(puntosSUNAU, 0)
                     sistem2 = UBound(XYSUNAU, 0)
                     'Scan coverage for nodes without connected arcs.
@@ -206,7 +206,7 @@ Partial Public Module Accesorios
 
                         error_ = NewTramifi.GetDangle(numparSUNAU, sistem1, sistem2, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
                     End If
-                    If error_ = 1 Then 'OK
+                    If error_ = Tramificador.RetornosTramificador.trOK Then 'OK
                         If numparSUNAU = 3 Then ' Hay dangle
                             'Tengo que hacer cada uno de los tramos para ver cual provoca
                             arcos.Add(ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU))
@@ -403,7 +403,7 @@ Partial Public Module Accesorios
 
                 ' 1 means the centroid fell inside a polygon and 0 that it fell in none. Only the
                 ' 0 case lets the scan continue, while the failure is added to Motivo.
-                If error_ = 1 Then 'OK
+                If error_ = Tramificador.RetornosTramificador.trOK Then 'OK
                     PrimerPoligono = True
                     recinto = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
                     PolyCollection.Add(recinto)
@@ -447,7 +447,7 @@ Partial Public Module Accesorios
 
                     error_ = NewTramifi.GetPoligono(sistem1, sistem2, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
                 End If
-                If error_ = 1 Then 'OK
+                If error_ = Tramificador.RetornosTramificador.trOK Then 'OK
                     recinto = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
                     ' Once any centroid has found a polygon, each polygon at distance 0 from one
                     ' already collected counts as already written and is left out of the file. It
@@ -476,7 +476,7 @@ Partial Public Module Accesorios
                 ' Only polygons with no matching centroid reach this point. Their ATRIBUTO is the
                 ' fixed marker and their coordinates come from GetCentroide, not from an ELEMPUN
                 ' point.
-                If error_ = 1 And PoliXYOK Then
+                If error_ = Tramificador.RetornosTramificador.trOK And PoliXYOK Then
                     'Grabar polígono sin coordenada y que no tiene coordenadas X ni Y (en PolyCollection hay los polígonos que sí las tienen)
 
                     dbfC.Fields("AREA").Value = recinto.Area

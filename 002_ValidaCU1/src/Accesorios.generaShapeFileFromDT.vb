@@ -373,7 +373,7 @@ Partial Public Module Accesorios
 
             shp.NombreFicheroShapes = nombreShape & ".SHP"
             shp.NombreFicheroIndex = nombreShape & ".SHX"
-            shp.TipoShape = 23
+            shp.TipoShape = ShapeTypeConstants.moShapeTypePolygon
             shp.AbrirFicheroEscritura()
             shpAbierto = shp
             dbf.NombreFichero = nombreShape & ".DBF"
