@@ -23,7 +23,7 @@ Partial Public Module ConsultaAlfa
     Private g11_nom_delegacion As String
     Private g06_CDLG As Integer
     Private g06_CMUN As Integer
-    Private G04_CHOJA As String
+    Private g06_CHOJA As String
     Private g06_nombre As String
     Private g07_CDLG As Integer
     Private g07_CMUN As Integer
@@ -426,7 +426,7 @@ errores:
 
         ' The cache key holds CodigoHoja untrimmed, so the same code with different padding is
         ' looked up again.
-        If CodigoDelegacion = g06_CDLG And CodigoMunicipio = g06_CMUN And CodigoHoja = G04_CHOJA Then
+        If CodigoDelegacion = g06_CDLG And CodigoMunicipio = g06_CMUN And CodigoHoja = g06_CHOJA Then
             Return g06_nombre
         End If
         If G_Paquete Is Nothing Then
@@ -463,7 +463,7 @@ errores:
 
         g06_CDLG = CodigoDelegacion
         g06_CMUN = CodigoMunicipio
-        G04_CHOJA = CodigoHoja
+        g06_CHOJA = CodigoHoja
         g06_nombre = Cad
         Return Cad
 errores:

@@ -537,7 +537,7 @@ Partial Public Module LibCatastro
         GetHoja_CoorXY = B2 & B3 & c2 & c3 & c4 & c5 & D7
       Case 5000
         '----------------------------------------------------------
-        Dim jjx As Integer, jjj As Integer, iix As Integer, iii As Integer
+        Dim CX As Integer, CY As Integer, RecX As Integer, RecY As Integer
         '-----------------------------------------
         'Calcular Letra:
         '-----------------------------------------
@@ -568,15 +568,15 @@ Partial Public Module LibCatastro
         Else
           D7 = "A"
         End If
-        jjx = System.Math.Truncate(b1X / 5000#) * 5000
-        jjj = System.Math.Truncate(b1Y / 2500#) * 2500
-        iix = b1X - jjx
-        iii = b1Y - jjj
+        CX = System.Math.Truncate(b1X / 5000#) * 5000
+        CY = System.Math.Truncate(b1Y / 2500#) * 2500
+        RecX = b1X - CX
+        RecY = b1Y - CY
         Dim ct As Integer
         ' Inside the 5000 x 2500 m sheet, blocks are numbered 1 to 25 from the top-left. There are
         ' five 1000 m columns and five 500 m rows, the same layout Get_CoorXY_Manzana reads back.
         ' Example: 3200 m east and 600 m north of the sheet corner gives 21 + 3 - 5 * 1 = 19.
-        ct = 21 + System.Math.Truncate(iix / 1000) - 5 * System.Math.Truncate(iii / 500)
+        ct = 21 + System.Math.Truncate(RecX / 1000) - 5 * System.Math.Truncate(RecY / 500)
         Dim cf1 As String
         If ct < 10 Then cf1 = "0" & modCadenas.Mid(ct, 2, 1) Else cf1 = modCadenas.Mid(ct, 2, 2)
         D05 = "00" & cf1 & "000"

@@ -42,7 +42,7 @@ Partial Public Module LibCatastro
         Dim Min As Double
         Dim Max As Double
         Dim AlturaEsta As Double
-        Dim PlantanOMetro As Double
+        Dim AlturasSobreEsta As Double
         Dim SoloSuelo As Boolean
         Dim BajoRasante As Boolean
 
@@ -94,7 +94,7 @@ Partial Public Module LibCatastro
         Min = 0
         Max = 0
         AlturaEsta = 0
-        PlantanOMetro = 0
+        AlturasSobreEsta = 0
         For NP = 1 To NumPlantas
             Dim UnPlanta As String
             UnPlanta = UCase(Trim(Planta(NP)))
@@ -119,7 +119,7 @@ Partial Public Module LibCatastro
                 Min = 0
                 Max = 0
                 AlturaEsta = 0
-                PlantanOMetro = 0
+                AlturasSobreEsta = 0
                 SoloSuelo = True
 
             ElseIf UnPlanta = "B" _
@@ -136,7 +136,7 @@ Partial Public Module LibCatastro
                 Min = 0.5
                 Max = 0
                 AlturaEsta = 0.5
-                PlantanOMetro = 1
+                AlturasSobreEsta = 1
                 SoloSuelo = True
 
             ElseIf UnPlanta = "CO" _
@@ -153,7 +153,7 @@ Partial Public Module LibCatastro
                 Min = 1
                 Max = 0
                 AlturaEsta = 1
-                PlantanOMetro = 1
+                AlturasSobreEsta = 1
                 SoloSuelo = True
 
             ElseIf UnPlanta = "PI" _
@@ -174,7 +174,7 @@ Partial Public Module LibCatastro
                 Min = 1
                 Max = 0
                 AlturaEsta = 0
-                PlantanOMetro = 0
+                AlturasSobreEsta = 0
                 SoloSuelo = True
 
             Else
@@ -270,14 +270,14 @@ Partial Public Module LibCatastro
                 If BajoRasante Then
                     Max = Valor * Incremento
                     Min = 0
-                    PlantanOMetro = 0
+                    AlturasSobreEsta = 0
                 Else
                     ' Half-height suffixes halve the floor count but not TotalAlturasSobre. "IVB"
                     ' adds 2 to Sobre and 4 to TotalAlturasSobre, and raises Cubierta to at least
                     ' 0.5.
                     Min = Valor * Incremento
                     Max = 0
-                    PlantanOMetro = Valor
+                    AlturasSobreEsta = Valor
                 End If
                 AlturaEsta = Incremento
             End If ' Fin de anidación de casos....
@@ -288,7 +288,7 @@ Partial Public Module LibCatastro
             ' Cubierta is the largest height of any block, not a sum. "-II+IV" gives Sobre 4, Bajo
             ' 2, Cubierta 1 and TotalAlturasSobre 4.
             If AlturaEsta > Cubierta Then Cubierta = AlturaEsta
-            TotalAlturasSobre = TotalAlturasSobre + PlantanOMetro
+            TotalAlturasSobre = TotalAlturasSobre + AlturasSobreEsta
 
         Next NP
 

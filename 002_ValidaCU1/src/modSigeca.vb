@@ -176,16 +176,16 @@ Module modSigeca
 
 
         Dim ApeNoFonsintraduccir As String
-        Dim Car_Ofend As Integer
+        Dim NumCaracteres As Integer
         Dim TmpCaracter As String
         Dim Ape1NoFon As String
         Dim Ape2NoFon As String
         Dim NomNoFon As String
         Dim EsAlfa As Integer
-        Car_Ofend = Len(ApeNoFon)
+        NumCaracteres = Len(ApeNoFon)
 
         ApeNoFonsintraduccir = ""
-        For i = 1 To Car_Ofend
+        For i = 1 To NumCaracteres
             TmpCaracter = SubStr(ApeNoFon, i, 1)
             EsAlfa = Asc(TmpCaracter)
             ' Anything other than a space, A–Z or 0–9 becomes "/". This covers the ñ already
@@ -1331,11 +1331,11 @@ fin:
             Parts = Poligono.Parts.Partes
             X = Poligono.Parts.X
             Y = Poligono.Parts.Y
-            Dim Punto As CatObjects.SdoGeometry
+            Dim SdoGeom As CatObjects.SdoGeometry
             ' The parts array and the X and Y coordinates go into the SDO_GEOMETRY parameter as
             ' they come from the polygon.
-            Punto = New CatObjects.SdoGeometry(Poligono.ShapeType, NumPar, NumPt, Parts, X, Y)
-            Comando.Parameters("GEOM").Value = Punto
+            SdoGeom = New CatObjects.SdoGeometry(Poligono.ShapeType, NumPar, NumPt, Parts, X, Y)
+            Comando.Parameters("GEOM").Value = SdoGeom
             DReader = Comando.ExecuteReader()
             DReader.Read()
             Dim Valida As String
