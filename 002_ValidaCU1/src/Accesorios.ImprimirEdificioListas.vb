@@ -51,16 +51,16 @@ Partial Public Module Accesorios
             If ColShapes IsNot Nothing AndAlso ColShapes.Count > 0 Then
                 Dim Refcat As String = Pcat1 & Pcat2
 
-                Dim CAPFCH As String
-                Dim CAPELM As String
-                Dim DestinoPredominante As String
-                Dim UsosPlanta(20) As String
-                Dim nplanta(20) As Integer
-                Dim NumeroPSemisotanos As Long
-                Dim NumeroPSotanos As Long
+                Dim CondicionCONST As String
+                Dim FechaCONSTbeginning As String
+                Dim FechaCONSTend As String
+                Dim UsoDominante(20) As String
+                Dim SupPor(20) As Integer
+                Dim NCargos As Long
+                Dim NViviendas As Long
                 Dim SuperficieConstruida As Long
 
-                ConsultaAlfa.G_DatosAlfaEdificio(Del, Mun, Pcat1, Pcat2, CAPFCH, CAPELM, DestinoPredominante, UsosPlanta, nplanta, NumeroPSemisotanos, NumeroPSotanos, SuperficieConstruida)
+                ConsultaAlfa.G_DatosAlfaEdificio(Del, Mun, Pcat1, Pcat2, CondicionCONST, FechaCONSTbeginning, FechaCONSTend, UsoDominante, SupPor, NCargos, NViviendas, SuperficieConstruida)
 
                 Dim CadMunicipio As String = Del & Mun
                 Dim cadFecha As String
@@ -100,12 +100,12 @@ Partial Public Module Accesorios
                 sw.WriteLine("      </gml:Envelope>")
                 sw.WriteLine("    </gml:boundedBy>")
                 sw.WriteLine("      <bu-core2d:beginLifespanVersion>" & cadFecha & "</bu-core2d:beginLifespanVersion>")
-                sw.WriteLine("      <bu-core2d:conditionOfConstruction>" & CAPFCH & "</bu-core2d:conditionOfConstruction>")
+                sw.WriteLine("      <bu-core2d:conditionOfConstruction>" & CondicionCONST & "</bu-core2d:conditionOfConstruction>")
                 sw.WriteLine("      <bu-core2d:dateOfConstruction>")
                 sw.WriteLine("        <bu-core2d:DateOfEvent>")
-                ' CAPELM is written as a year, followed by a fixed -01-01 date part.
-                sw.WriteLine("          <bu-core2d:beginning>" & CAPELM & "-01-01T00:00:00</bu-core2d:beginning>")
-                sw.WriteLine("          <bu-core2d:end>" & DestinoPredominante & "-01-01T00:00:00</bu-core2d:end>")
+                ' FechaCONSTbeginning is written as a year, followed by a fixed -01-01 date part.
+                sw.WriteLine("          <bu-core2d:beginning>" & FechaCONSTbeginning & "-01-01T00:00:00</bu-core2d:beginning>")
+                sw.WriteLine("          <bu-core2d:end>" & FechaCONSTend & "-01-01T00:00:00</bu-core2d:end>")
                 sw.WriteLine("        </bu-core2d:DateOfEvent>")
                 sw.WriteLine("      </bu-core2d:dateOfConstruction>")
                 ' A FechaBaja of 99999999 marks a building with no end date, which is written as a
@@ -193,16 +193,16 @@ Partial Public Module Accesorios
                 sw.WriteLine(" " & vbTab & "      <bu-core2d:referenceGeometry>true</bu-core2d:referenceGeometry>")
                 sw.WriteLine("       </bu-core2d:BuildingGeometry>")
                 sw.WriteLine("      </bu-ext2d:geometry>")
-                ' Only the use in UsosPlanta(1) is output. A "-" or an empty value is written as
+                ' Only the use in UsoDominante(1) is output. A "-" or an empty value is written as
                 ' nil.
-                If UsosPlanta(1) = "-" Or UsosPlanta(1) = "" Then
+                If UsoDominante(1) = "-" Or UsoDominante(1) = "" Then
                     sw.WriteLine("        <bu-ext2d:currentUse xsi:nil=""true"" nilReason=""other:unpopulated""></bu-ext2d:currentUse>")
                 Else
-                    sw.WriteLine("        <bu-ext2d:currentUse>" & UsosPlanta(1) & "</bu-ext2d:currentUse>")
+                    sw.WriteLine("        <bu-ext2d:currentUse>" & UsoDominante(1) & "</bu-ext2d:currentUse>")
                 End If
 
-                sw.WriteLine("      <bu-ext2d:numberOfBuildingUnits>" & NumeroPSemisotanos & "</bu-ext2d:numberOfBuildingUnits>")
-                sw.WriteLine("      <bu-ext2d:numberOfDwellings>" & NumeroPSotanos & "</bu-ext2d:numberOfDwellings>")
+                sw.WriteLine("      <bu-ext2d:numberOfBuildingUnits>" & NCargos & "</bu-ext2d:numberOfBuildingUnits>")
+                sw.WriteLine("      <bu-ext2d:numberOfDwellings>" & NViviendas & "</bu-ext2d:numberOfDwellings>")
                 sw.WriteLine("      <bu-ext2d:numberOfFloorsAboveGround xsi:nil=""true"" nilReason=""other:unpopulated""></bu-ext2d:numberOfFloorsAboveGround>")
                 Dim UrlImagenCatastro As String = "http://ovc.catastro.meh.es/OVCServWeb/OVCWcfLibres/OVCFotoFachada.svc/RecuperarFotoFachadaGet?ReferenciaCatastral="
                 sw.WriteLine("      <bu-ext2d:document>")
@@ -393,13 +393,13 @@ Partial Public Module Accesorios
 
             ' The result depends on the current culture's short date pattern. The parts are joined
             ' in reverse order of how they are read from that string.
-            Dim fehasd As String = fecha.ToShortDateString
-            Dim ano As String = GetFirstWord(fehasd, "/", True)
-            Dim mes As String = GetFirstWord(fehasd, "/", True)
-            Dim Dia As String = fehasd
+            Dim sFecha As String = fecha.ToShortDateString
+            Dim dia As String = GetFirstWord(sFecha, "/", True)
+            Dim mes As String = GetFirstWord(sFecha, "/", True)
+            Dim ano As String = sFecha
 
             ' Returns -1 on failure.
-            Return CInt(Dia & mes & ano)
+            Return CInt(ano & mes & dia)
         Catch ex As Exception
             ShowError("GetDateFechaNum", ex, True)
             Return -1
