@@ -186,10 +186,10 @@ Partial Public Module Accesorios
 
                 Dim DocBytes() As Byte = localGetBytesDocumento(CSV, 0, "")
 
-                Using DocSteam As New IO.FileStream(ruta & ".PDF", IO.FileMode.Create, IO.FileAccess.Write)
-                    DocSteam.Write(DocBytes, 0, DocBytes.Length)
-                    DocSteam.Close()
-                    DocSteam.Dispose()
+                Using DocStream As New IO.FileStream(ruta & ".PDF", IO.FileMode.Create, IO.FileAccess.Write)
+                    DocStream.Write(DocBytes, 0, DocBytes.Length)
+                    DocStream.Close()
+                    DocStream.Dispose()
                 End Using
                 Dim plImageLayer As New ImageLayer
                 plImageLayer.File = ruta & ".PDF"

@@ -32,7 +32,7 @@ Partial Public Module Accesorios
             Dim ColCampos As Collection = FicheroDBASE.Fields
 
             Dim CampoCat As Field
-            Dim NumPlano As Integer
+            Dim NinternoAnterior As Integer
 
             If NombreTabla <> "" Then
                 If Not CopiaEstructura(NombreTabla, ColCampos, conFeautureID) Then
@@ -125,10 +125,10 @@ Partial Public Module Accesorios
             FicheroDBASE.NombreFichero = NombreSinExtensionFichero & ".DBF"
             FicheroDBASE.AbrirFicheroEscritura()
 
-            ' NumPlano holds the previous FEATUREID. If two records in a row carry the same
+            ' NinternoAnterior holds the previous FEATUREID. If two records in a row carry the same
             ' FEATUREID, the export stops and returns False. Because it starts at 0, a first
             ' FEATUREID of 0 stops it as well.
-            NumPlano = 0
+            NinternoAnterior = 0
             While Not Recset.EOF
                 If frmPaciencia.G_Cancelar Then
                     CerrarSinError(FicheroSHP, FicheroDBASE)
@@ -136,7 +136,7 @@ Partial Public Module Accesorios
                 End If
                 ' Reset on every record so that a shape from the previous record is never written
                 ' again.
-                Dim VarshapeAttach As Object, NumeroPlano As Integer
+                Dim VarshapeAttach As Object, NInterno As Integer
                 VarshapeAttach = Nothing
                 For Each CampoCat In Recset.fields
                     If UCase(CampoCat.Name) <> "SHAPE" Then
@@ -152,14 +152,14 @@ Partial Public Module Accesorios
                             If conFeautureID Then
                                 Dim CampoAttac = ColCampos.Item("NINTERNO")
                                 If Not (CampoAttac Is Nothing) Then
-                                    NumeroPlano = CampoCat.Value
-                                    If NumPlano = NumeroPlano Then
+                                    NInterno = CampoCat.Value
+                                    If NinternoAnterior = NInterno Then
                                         'salgo del while no debe pasar
                                         CerrarSinError(FicheroSHP, FicheroDBASE)
                                         Exit Function
                                     End If
-                                    CampoAttac.Value = NumeroPlano
-                                    NumPlano = NumeroPlano
+                                    CampoAttac.Value = NInterno
+                                    NinternoAnterior = NInterno
                                 End If
                             End If
                         End If
@@ -202,7 +202,7 @@ Partial Public Module Accesorios
 
 
         Dim CampoCat As DataColumn
-        Dim NumPlano As Integer
+        Dim NinternoAnterior As Integer
 
         If Not CopiaEstructura(NombreTabla, ColCampos, False) Then
             SalvarComoShapeFile = False
@@ -230,12 +230,12 @@ Partial Public Module Accesorios
         FicheroDBASE.NombreFichero = NombreSinExtensionFichero & ".DBF"
         FicheroDBASE.AbrirFicheroEscritura()
 
-        NumPlano = 0
+        NinternoAnterior = 0
         ' An empty table still produces SHP, SHX and DBF files with no records.
         If Recset.Rows.Count > 0 Then
             For i As Integer = 0 To Recset.Rows.Count - 1
                 If frmPaciencia.G_Cancelar Then GoTo fallo
-                Dim VarshapeAttach As Object, NumeroPlano As Integer
+                Dim VarshapeAttach As Object, NInterno As Integer
                 For Each CampoCat In Recset.Columns
                     If UCase(CampoCat.ColumnName) <> "SHAPE" Then
                         If UCase(CampoCat.ColumnName) <> "FEATUREID" Then
@@ -244,13 +244,13 @@ Partial Public Module Accesorios
                         Else
                             If conFeautureID Then
                                 Dim CampoAttac = ColCampos.Item("NINTERNO")
-                                NumeroPlano = CInt(Recset.Rows(i).Item(CampoCat.ColumnName))
-                                If NumPlano = NumeroPlano Then
+                                NInterno = CInt(Recset.Rows(i).Item(CampoCat.ColumnName))
+                                If NinternoAnterior = NInterno Then
                                     'salgo del while no debe pasar
                                     GoTo fallo
                                 End If
-                                If CampoAttac IsNot Nothing Then CampoAttac.Value = NumeroPlano
-                                NumPlano = NumeroPlano
+                                If CampoAttac IsNot Nothing Then CampoAttac.Value = NInterno
+                                NinternoAnterior = NInterno
                             End If
                         End If
                     Else

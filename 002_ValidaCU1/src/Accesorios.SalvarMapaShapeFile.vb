@@ -15,23 +15,23 @@ Partial Public Module Accesorios
     Public Function dtInvertidoDoble(ByVal inDataRow As DataRow, ByVal dtRowOrigen As DataTable) As DataTable
         On Error GoTo ErrorHandler
 
-        Dim dtInverrtidoDoble As New DataTable
+        Dim outdt As New DataTable
         Dim dtNewRow As DataRow
         Dim dc As DataColumn
         Dim existe As Boolean
 
         'Creamos las tres columnas
 
-        dtInverrtidoDoble.Columns.Add("CAMPO", Type.GetType("System.String"))
-        dtInverrtidoDoble.Columns("CAMPO").MaxLength = 50
+        outdt.Columns.Add("CAMPO", Type.GetType("System.String"))
+        outdt.Columns("CAMPO").MaxLength = 50
 
-        dtInverrtidoDoble.Columns.Add("VALOR", Type.GetType("System.String"))
+        outdt.Columns.Add("VALOR", Type.GetType("System.String"))
         ' Assigning a longer value to this column throws an exception, so the whole call ends in
         ' ErrorHandler.
-        dtInverrtidoDoble.Columns("VALOR").MaxLength = 256
+        outdt.Columns("VALOR").MaxLength = 256
 
-        dtInverrtidoDoble.Columns.Add("VALOR_ORIGEN", Type.GetType("System.String"))
-        dtInverrtidoDoble.Columns("VALOR_ORIGEN").MaxLength = 256
+        outdt.Columns.Add("VALOR_ORIGEN", Type.GetType("System.String"))
+        outdt.Columns("VALOR_ORIGEN").MaxLength = 256
 
         ' This test passes when either argument is set; rows are only added when dtRowOrigen is
         ' set, which is checked inside the loop.
@@ -56,7 +56,7 @@ Partial Public Module Accesorios
                         If dr("campo") = dc.Caption Then
                             existe = True
                             'Metemos esta fila
-                            dtNewRow = dtInverrtidoDoble.NewRow
+                            dtNewRow = outdt.NewRow
                             dtNewRow("Campo") = dc.Caption
                             'Valor
                             If DBNull.Value.Equals(inDataRow(dc.Caption)) Then
@@ -86,7 +86,7 @@ Partial Public Module Accesorios
                     Next
                     ' Fields with no match are still listed, with "- No Existe -" in VALOR_ORIGEN.
                     If existe = False Then
-                        dtNewRow = dtInverrtidoDoble.NewRow
+                        dtNewRow = outdt.NewRow
                         'Rellenamos el registro
                         dtNewRow("Campo") = dc.Caption
                         dtNewRow("VALOR_ORIGEN") = "- No Existe -"
@@ -97,13 +97,13 @@ Partial Public Module Accesorios
                         End If
                     End If
                     'Metemos la fila en el datatable
-                    dtInverrtidoDoble.Rows.Add(dtNewRow)
+                    outdt.Rows.Add(dtNewRow)
 seguir:
                 End If
             Next
         End If
         ' Returning here keeps normal flow from reaching the handler.
-        Return dtInverrtidoDoble
+        Return outdt
 ErrorHandler:
         ' No Return follows, so the caller gets Nothing rather than a partial table.
         ShowError("Error obteniendo registro invertido doble", Nothing, False)

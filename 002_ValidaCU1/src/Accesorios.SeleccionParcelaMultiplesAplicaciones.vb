@@ -123,8 +123,8 @@ Partial Public Module Accesorios
             Dim pTemp3 As Point = ProjConsulta.Cartesianas(pTemp2, ProjActual.Elipsoide)
             Dim ProjBlom As New Proyeccion
             Dim mar1, mar2, mar3, mar4 As Double
-            Dim COMMENT As String
-            Dim iSRS, prefijoRC As String
+            Dim prefijoSRS As String
+            Dim prefijoXY, prefijoRC As String
             Dim aux As DataRow()
 
             Select Case valor
@@ -477,21 +477,21 @@ Partial Public Module Accesorios
                                 pTemp3 = ProjConsulta.Cartesianas(pTemp2, ProjActual.Elipsoide)
 
 
-                                ' COMMENT, iSRS and prefijoRC start as Nothing. An empty prefix
+                                ' prefijoSRS, prefijoXY and prefijoRC start as Nothing. An empty prefix
                                 ' column therefore adds nothing to the URL, which is built as
                                 ' pagina + SRS part + coordinates + reference.
-                                If Trim(nvl(aux(pp).Item("prefijosrs"), "")) <> "" Then COMMENT = aux(pp).Item("prefijosrs") & "EPSG:" & aux(pp).Item("SRS")
+                                If Trim(nvl(aux(pp).Item("prefijosrs"), "")) <> "" Then prefijoSRS = aux(pp).Item("prefijosrs") & "EPSG:" & aux(pp).Item("SRS")
                                 If Trim(nvl(aux(pp).Item("prefijox"), "")) <> "" Then
                                     ' A latitude can never pass 90, so a Y over 100 means the SRS
                                     ' is projected and both values are rounded to whole units. For
                                     ' example, Y = 4474123.6 gives 4474124. Otherwise the values
                                     ' are degrees and keep their decimals.
-                                    If pTemp3.Y > 100 Then iSRS = aux(pp).Item("prefijox") & Round(pTemp3.X) & aux(pp).Item("prefijoy") & Round(pTemp3.Y) Else iSRS = aux(pp).Item("prefijox") & MiStr(pTemp3.X) & aux(pp).Item("prefijoy") & MiStr(pTemp3.Y)
+                                    If pTemp3.Y > 100 Then prefijoXY = aux(pp).Item("prefijox") & Round(pTemp3.X) & aux(pp).Item("prefijoy") & Round(pTemp3.Y) Else prefijoXY = aux(pp).Item("prefijox") & MiStr(pTemp3.X) & aux(pp).Item("prefijoy") & MiStr(pTemp3.Y)
                                 End If
                                 If Trim(nvl(aux(pp).Item("prefijorc"), "")) <> "" Then prefijoRC = aux(pp).Item("prefijorc") & ObjetoParcelario.ReferenciaCatastral
 
 
-                                AbrirEnExplorador(aux(pp).Item("pagina") & COMMENT & iSRS & prefijoRC)
+                                AbrirEnExplorador(aux(pp).Item("pagina") & prefijoSRS & prefijoXY & prefijoRC)
                             End If
                         End If
                     End If

@@ -15,7 +15,7 @@ Partial Public Module Accesorios
     ''' <param name="HusoDestino"></param>
     ''' <returns></returns>
     Public Function generaShapeFileFromDTmunicipio(ByVal rutaShape As String, ByRef dtDatos As DataTable, ByRef dtErroneos As DataTable, ByVal HusoDestino As Integer) As Boolean
-        Dim TextoDelegacion As String
+        Dim TextoMunicipio As String
         Dim oTabla As DataTable, i As Integer, ExisteDelegacio As Boolean, ExisteMunicipio As Boolean, CampoDelegacio As String, CampoMunicipio As String
         Dim oShape As ficheroShapes
         Dim oDBF As CatObjects.FicheroDBASE
@@ -208,9 +208,9 @@ Partial Public Module Accesorios
                 End If
                 ' A blank delegation cell falls back to the package's delegation.
                 If TextoDelegacionBase = "" Then TextoDelegacionBase = G_Paquete.Delegacion
-                TextoDelegacion = ""
+                TextoMunicipio = ""
                 If ExisteMunicipio = True Then
-                    TextoDelegacion = oTabla.Rows(i)(CampoMunicipio).ToString()
+                    TextoMunicipio = oTabla.Rows(i)(CampoMunicipio).ToString()
                 End If
 
                 ' The source map is chosen by the row's own province. ProyeccionActual stays
@@ -261,7 +261,7 @@ Partial Public Module Accesorios
                 'Ahora el que corresopnde a la delegacio
                 LayerActual = LayersDeMunicipios(HusoPredeterminado)
                 'Buscamos todos los municipios que conectan con la delegacio
-                MunicipioAINE = MunicipioINE(TextoDelegacionBase, TextoDelegacion)
+                MunicipioAINE = MunicipioINE(TextoDelegacionBase, TextoMunicipio)
                 ' The layer is matched on province and INE municipality code, not on the input's
                 ' municipality value. Province 28 with INE code 79 gives "C_PROV=28 AND C_MUN=79".
                 Txt = "C_PROV=" & GetProvincia(TextoDelegacionBase) & " AND C_MUN=" & MunicipioAINE

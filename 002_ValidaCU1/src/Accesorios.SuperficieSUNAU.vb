@@ -79,8 +79,8 @@ Partial Public Module Accesorios
             Dim XYSUNAU() As Double = New Double(1) {}
             Dim CSUNAU() As Double = New Double(1) {}
             Dim numparSUNAU As Integer
-            Dim sistem1 As Integer
-            Dim sistem2 As Integer
+            Dim NumPartes As Integer
+            Dim NumPuntos As Integer
 
             Dim RsSUNAU As RecordSet = CAPASUNAU.SearchExpression("MAPA=" & nMapa & " AND FECHABAJA=99999999")
 
@@ -107,9 +107,9 @@ Partial Public Module Accesorios
 
             Dim col As Collection, lin As Line
 
-            Dim motivos As Collection
+            Dim colLimites As Collection
             col = New Collection()
-            motivos = New Collection()
+            colLimites = New Collection()
             While Not RsSUNAU.EOF
                 lin = RsSUNAU.Fields("Shape").Value
                 'ver tipo de SUNAU
@@ -124,18 +124,18 @@ Partial Public Module Accesorios
                         'dangle y seleccionar entre cuáles hay que buscar el desdoble
                         col.Add(lin)
                     Else
-                        PoliCreate2(lin, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
+                        PoliCreate2(lin, NumPartes, NumPuntos, puntosSUNAU, XYSUNAU, CSUNAU)
                         numparSUNAU = 3
-                        error_ = NewTramifi.AddPoliLinea(numparSUNAU, sistem1, sistem2, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
+                        error_ = NewTramifi.AddPoliLinea(numparSUNAU, NumPartes, NumPuntos, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
                     End If
                 Else
                     Dim pp As Points = lin.Parts(0)
                     If pp(0).DistanceTo(pp(1)) < tolerancia Or pp(pp.Count - 1).DistanceTo(pp(pp.Count - 2)) < tolerancia Then
-                        motivos.Add(lin)
+                        colLimites.Add(lin)
                     Else
-                        PoliCreate2(lin, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
+                        PoliCreate2(lin, NumPartes, NumPuntos, puntosSUNAU, XYSUNAU, CSUNAU)
                         numparSUNAU = 1
-                        error_ = NewTramifi.AddPoliLinea(numparSUNAU, sistem1, sistem2, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
+                        error_ = NewTramifi.AddPoliLinea(numparSUNAU, NumPartes, NumPuntos, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
                     End If
                 End If
 
@@ -148,18 +148,18 @@ Partial Public Module Accesorios
             End If
 
             col = LineasUnion(col, 0.01, 0.001)
-            motivos = LineasUnion(motivos, 0.01, 0.001)
+            colLimites = LineasUnion(colLimites, 0.01, 0.001)
 
             For Each lin In col
-                PoliCreate2(lin, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
+                PoliCreate2(lin, NumPartes, NumPuntos, puntosSUNAU, XYSUNAU, CSUNAU)
                 numparSUNAU = 3
-                error_ = NewTramifi.AddPoliLinea(numparSUNAU, sistem1, sistem2, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
+                error_ = NewTramifi.AddPoliLinea(numparSUNAU, NumPartes, NumPuntos, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
             Next
 
-            For Each lin In motivos
-                PoliCreate2(lin, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
+            For Each lin In colLimites
+                PoliCreate2(lin, NumPartes, NumPuntos, puntosSUNAU, XYSUNAU, CSUNAU)
                 numparSUNAU = 1
-                error_ = NewTramifi.AddPoliLinea(numparSUNAU, sistem1, sistem2, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
+                error_ = NewTramifi.AddPoliLinea(numparSUNAU, NumPartes, NumPuntos, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
             Next
             error_ = NewTramifi.ConstruyePoligonos(2)
             If error_ <> Tramificador.RetornosTramificador.trOK Then
@@ -167,10 +167,10 @@ Partial Public Module Accesorios
                 Exit Function
             End If
 
-            sistem1 = UBound(puntosSUNAU, 0)
-            sistem2 = UBound(XYSUNAU, 0)
+            NumPartes = UBound(puntosSUNAU, 0)
+            NumPuntos = UBound(XYSUNAU, 0)
             'Scan coverage for nodes without connected arcs.
-            error_ = NewTramifi.GetDangle(numparSUNAU, sistem1, sistem2, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
+            error_ = NewTramifi.GetDangle(numparSUNAU, NumPartes, NumPuntos, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
 
             'lo primero que hay que hacer es localizar los centroides de cada poligono 
             'y compararlo con los listados de arcos y comprobar cual falta. Los que no se asignen 
@@ -193,25 +193,25 @@ Partial Public Module Accesorios
                 ' Each GetDangle call returns one open arc, and the loop ends on the first result
                 ' other than 1.
                 Do While error_ = Tramificador.RetornosTramificador.trOK 'Hay polígono
-                    sistem1 = UBound(puntosSUNAU, 0)
-                    sistem2 = UBound(XYSUNAU, 0)
+                    NumPartes = UBound(puntosSUNAU, 0)
+                    NumPuntos = UBound(XYSUNAU, 0)
                     'Scan coverage for nodes without connected arcs.
-                    error_ = NewTramifi.GetDangle(numparSUNAU, sistem1, sistem2, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
+                    error_ = NewTramifi.GetDangle(numparSUNAU, NumPartes, NumPuntos, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
                     If error_ = Tramificador.RetornosTramificador.trBufferInsuficiente Then
-                        If sistem1 > UBound(puntosSUNAU, 0) Then ReDim puntosSUNAU(sistem1 + 1)
-                        If sistem2 > UBound(XYSUNAU, 0) Then
-                            ReDim XYSUNAU(sistem2 + 1)
-                            ReDim CSUNAU(sistem2 + 1)
+                        If NumPartes > UBound(puntosSUNAU, 0) Then ReDim puntosSUNAU(NumPartes + 1)
+                        If NumPuntos > UBound(XYSUNAU, 0) Then
+                            ReDim XYSUNAU(NumPuntos + 1)
+                            ReDim CSUNAU(NumPuntos + 1)
                         End If
 
-                        error_ = NewTramifi.GetDangle(numparSUNAU, sistem1, sistem2, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
+                        error_ = NewTramifi.GetDangle(numparSUNAU, NumPartes, NumPuntos, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
                     End If
                     If error_ = Tramificador.RetornosTramificador.trOK Then 'OK
                         If numparSUNAU = 3 Then ' Hay dangle
                             'Tengo que hacer cada uno de los tramos para ver cual provoca
-                            arcos.Add(ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU))
+                            arcos.Add(ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, NumPartes, NumPuntos, puntosSUNAU, XYSUNAU, CSUNAU))
                         Else
-                            dangles.Add(ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU))
+                            dangles.Add(ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, NumPartes, NumPuntos, puntosSUNAU, XYSUNAU, CSUNAU))
                         End If
                     End If
                 Loop 'Get Polygons
@@ -379,33 +379,33 @@ Partial Public Module Accesorios
                 Dim coordX As Double = centroideAtributo.X
                 Dim coordY As Double = centroideAtributo.Y
 
-                ' The arrays are passed through their first element, so sistem1 and sistem2 must
+                ' The arrays are passed through their first element, so NumPartes and NumPuntos must
                 ' be reset to the current upper bounds before every Tramifica call. They carry the
                 ' capacity in and the sizes out.
-                sistem1 = UBound(puntosSUNAU, 0)
-                sistem2 = UBound(XYSUNAU, 0)
+                NumPartes = UBound(puntosSUNAU, 0)
+                NumPuntos = UBound(XYSUNAU, 0)
 
                 ' Identificar polígono
-                error_ = NewTramifi.GetPoligonoCentroide(coordX, coordY, sistem1, sistem2, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
+                error_ = NewTramifi.GetPoligonoCentroide(coordX, coordY, NumPartes, NumPuntos, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
                 ' A -3000 result means the buffers were too small. The arrays are grown to the
-                ' sizes the call left in sistem1 and sistem2, plus one spare slot, and the call is
+                ' sizes the call left in NumPartes and NumPuntos, plus one spare slot, and the call is
                 ' retried once. ReDim drops the contents, which does no harm because the retry
                 ' refills them.
                 If error_ = Tramificador.RetornosTramificador.trBufferInsuficiente Then
-                    If sistem1 > UBound(puntosSUNAU, 0) Then ReDim puntosSUNAU(sistem1 + 1)
-                    If sistem2 > UBound(XYSUNAU, 0) Then
-                        ReDim XYSUNAU(sistem2 + 1)
-                        ReDim CSUNAU(sistem2 + 1)
+                    If NumPartes > UBound(puntosSUNAU, 0) Then ReDim puntosSUNAU(NumPartes + 1)
+                    If NumPuntos > UBound(XYSUNAU, 0) Then
+                        ReDim XYSUNAU(NumPuntos + 1)
+                        ReDim CSUNAU(NumPuntos + 1)
                     End If
 
-                    error_ = NewTramifi.GetPoligonoCentroide(coordX, coordY, sistem1, sistem2, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
+                    error_ = NewTramifi.GetPoligonoCentroide(coordX, coordY, NumPartes, NumPuntos, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
                 End If
 
                 ' 1 means the centroid fell inside a polygon and 0 that it fell in none. Only the
                 ' 0 case lets the scan continue, while the failure is added to Motivo.
                 If error_ = Tramificador.RetornosTramificador.trOK Then 'OK
                     PrimerPoligono = True
-                    recinto = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
+                    recinto = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, puntosSUNAU, XYSUNAU, CSUNAU)
                     PolyCollection.Add(recinto)
                     NumRecinto = NumRecinto + 1
                     Superficie = Superficie + recinto.Area
@@ -414,7 +414,7 @@ Partial Public Module Accesorios
                     dbfC.Fields("ATRIBUTO").Value = IIf(IsNull(RsSUNAU.ValorCampo("Atributo")), "", RsSUNAU.ValorCampo("Atributo"))
                     dbfC.Fields("COORX").Value = coordX
                     dbfC.Fields("COORY").Value = coordY
-                    BDC.WritePoly(ShapeTypeConstants.moShapeTypePolygon, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
+                    BDC.WritePoly(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, puntosSUNAU, XYSUNAU, CSUNAU)
                     dbfC.WriteRecord()
                 ElseIf error_ <> 0 Then
                     Motivo = "ERROR descargando polígonos, código= " & error_
@@ -428,8 +428,8 @@ Partial Public Module Accesorios
                 RsSUNAU.MoveNext()
             End While
 
-            sistem1 = UBound(puntosSUNAU, 0)
-            sistem2 = UBound(XYSUNAU, 0)
+            NumPartes = UBound(puntosSUNAU, 0)
+            NumPuntos = UBound(XYSUNAU, 0)
             'Scan coverage for nodes without connected arcs.
             error_ = 1
             Dim PoliXYOK As Boolean
@@ -437,18 +437,18 @@ Partial Public Module Accesorios
             ' error_ starts at 1 so the loop runs at least once. It ends when GetPoligono returns
             ' 0; any result other than 0 or 1 closes the output files and fails the check.
             Do While error_ 'Hay polígono
-                error_ = NewTramifi.GetPoligono(sistem1, sistem2, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
+                error_ = NewTramifi.GetPoligono(NumPartes, NumPuntos, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
                 If error_ = Tramificador.RetornosTramificador.trBufferInsuficiente Then
-                    If sistem1 > UBound(puntosSUNAU, 0) Then ReDim puntosSUNAU(sistem1 + 1)
-                    If sistem2 > UBound(XYSUNAU, 0) Then
-                        ReDim XYSUNAU(sistem2 + 1)
-                        ReDim CSUNAU(sistem2 + 1)
+                    If NumPartes > UBound(puntosSUNAU, 0) Then ReDim puntosSUNAU(NumPartes + 1)
+                    If NumPuntos > UBound(XYSUNAU, 0) Then
+                        ReDim XYSUNAU(NumPuntos + 1)
+                        ReDim CSUNAU(NumPuntos + 1)
                     End If
 
-                    error_ = NewTramifi.GetPoligono(sistem1, sistem2, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
+                    error_ = NewTramifi.GetPoligono(NumPartes, NumPuntos, puntosSUNAU(0), XYSUNAU(0), CSUNAU(0))
                 End If
                 If error_ = Tramificador.RetornosTramificador.trOK Then 'OK
-                    recinto = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
+                    recinto = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, puntosSUNAU, XYSUNAU, CSUNAU)
                     ' Once any centroid has found a polygon, each polygon at distance 0 from one
                     ' already collected counts as already written and is left out of the file. It
                     ' is still added to the count and area totals below.
@@ -485,7 +485,7 @@ Partial Public Module Accesorios
                     centroideAtributo = GetCentroide(recinto, 0)
                     dbfC.Fields("COORX").Value = centroideAtributo.X
                     dbfC.Fields("COORY").Value = centroideAtributo.Y
-                    BDC.WritePoly(ShapeTypeConstants.moShapeTypePolygon, sistem1, sistem2, puntosSUNAU, XYSUNAU, CSUNAU)
+                    BDC.WritePoly(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, puntosSUNAU, XYSUNAU, CSUNAU)
                     dbfC.WriteRecord()
                 End If
             Loop 'Get Polygons
@@ -605,10 +605,10 @@ Partial Public Module Accesorios
             ' The Exit For relies on rows ascending by IMPORTE; the result is the last zone whose
             ' IMPORTE does not exceed MaxUnit. With 10, 20 and 30 and MaxUnit 25, the zone of 20
             ' is returned; if MaxUnit is below the first value, "U60" remains.
-            For Each aaa As DataRow In vDatareper.Rows
-                If Not IsNull(aaa("importe")) Then
-                    If aaa("importe") <= MaxUnit Then
-                        zona = aaa("Zona_Valor")
+            For Each fila As DataRow In vDatareper.Rows
+                If Not IsNull(fila("importe")) Then
+                    If fila("importe") <= MaxUnit Then
+                        zona = fila("Zona_Valor")
                     Else
                         Exit For
                     End If
@@ -628,9 +628,9 @@ Partial Public Module Accesorios
                 ' Width is measured once with AllCells and then frozen with None. Later edits or
                 ' new rows then do not trigger resizing, and the user can still drag the column.
                 columna.AutoSizeMode = DataGridViewAutoSizeColumnMode.AllCells
-                Dim anno As Integer = columna.width
+                Dim ancho As Integer = columna.width
                 columna.AutoSizeMode = DataGridViewAutoSizeColumnMode.None
-                columna.Width = anno
+                columna.Width = ancho
             Next
         Catch ex As Exception
             ShowError("AjustaColumnasGrid", ex, True)
@@ -657,25 +657,25 @@ Partial Public Module Accesorios
                     tabla = New DataTable
                     Dim pos As Integer
                     Dim lin As Integer
-                    Dim lNomTabla As String
+                    Dim NombreCampo As String
                     lin = 1
                     pos = InStr(lin, cad, ";", CompareMethod.Binary)
                     Do While pos
-                        lNomTabla = UCase(Trim(Mid(cad, lin, pos - lin)))
+                        NombreCampo = UCase(Trim(Mid(cad, lin, pos - lin)))
                         ' An empty header name is replaced by CAMPO plus the semicolon position,
                         ' so unnamed columns stay distinct. Repeated non-empty names make
                         ' Columns.Add throw.
-                        If lNomTabla = "" Then lNomTabla = "CAMPO" & Trim(MiStr(pos))
-                        tabla.Columns.Add(lNomTabla, Type.GetType("System.String"))
+                        If NombreCampo = "" Then NombreCampo = "CAMPO" & Trim(MiStr(pos))
+                        tabla.Columns.Add(NombreCampo, Type.GetType("System.String"))
                         lin = pos + 1
                         pos = InStr(lin, cad, ";", CompareMethod.Binary)
                     Loop
 
-                    lNomTabla = UCase(Trim(Mid(cad, lin, Len(cad) - lin + 1)))
+                    NombreCampo = UCase(Trim(Mid(cad, lin, Len(cad) - lin + 1)))
                     ' The last field has no closing semicolon, so its fallback name uses its start
                     ' position instead.
-                    If lNomTabla = "" Then lNomTabla = "CAMPO" & Trim(MiStr(lin))
-                    tabla.Columns.Add(lNomTabla, Type.GetType("System.String"))
+                    If NombreCampo = "" Then NombreCampo = "CAMPO" & Trim(MiStr(lin))
+                    tabla.Columns.Add(NombreCampo, Type.GetType("System.String"))
 
                     primera = True
                 Else

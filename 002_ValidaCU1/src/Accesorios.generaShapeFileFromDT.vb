@@ -102,13 +102,13 @@ Partial Public Module Accesorios
             ReDim Contador(65, 910)
             ReDim ContadorRUST(65, 910)
 
-            Dim capitulo As CatObjects.MapLayer = Nothing
+            Dim LayerParcela As CatObjects.MapLayer = Nothing
 
             'Miramos si tiene el DELEGACIO y MUNICIPIO
             If resp = DialogResult.No Then
                 G_Paquete.AseguraConexion()
                 Dim mcapa As Capa = G_Paquete.Capas("PARCELARIO")
-                capitulo = mcapa.Tablas("PARCELA")
+                LayerParcela = mcapa.Tablas("PARCELA")
 
                 existeDeleg = False
                 existeMuni = False
@@ -541,13 +541,13 @@ Partial Public Module Accesorios
                             Dim wExpression As String = wCondicion & " AND FECHABAJA=99999999"
 
                             'Codigo para buscar registros
-                            If capitulo.Records.EOF Then
+                            If LayerParcela.Records.EOF Then
                                 MessageBox.Show("Se ha detectado desconexión con el equipo servidor. El programa intentará reconectar", "Parada por si apagaron base de datos", MessageBoxButtons.OK, MessageBoxIcon.Information)
                                 G_Paquete.AseguraConexion()
                             End If
                             Dim mRecordSet As CatObjects.RecordSet = Nothing
 
-                            mRecordSet = capitulo.SearchExpression(wExpression)
+                            mRecordSet = LayerParcela.SearchExpression(wExpression)
 
                             ' An empty result for a whole municipality throws, which aborts the
                             ' entire export through the Catch below.
@@ -624,7 +624,7 @@ Partial Public Module Accesorios
                             End If
                         Else
                             'Buscar directamente el registro
-                            Dim wOutlook As String
+                            Dim wCondicion As String
                             Dim rf As String
                             If existeRefCat Then
                                 rf = Trim(CStr(dT.Rows(i)("RefCat")))
@@ -637,12 +637,12 @@ Partial Public Module Accesorios
                             ' The 14-character reference is split into two 7-character halves.
                             ' Quotes are doubled so the values stay inside the SQL literals.
                             ' Without a municipality column, the search covers the whole registry.
-                            wOutlook = "PCAT1='" & Replace(Left(rf, 7), "'", "''") & "' AND PCAT2='" & Replace(Right(rf, 7), "'", "''") & "' AND FECHABAJA=99999999"
+                            wCondicion = "PCAT1='" & Replace(Left(rf, 7), "'", "''") & "' AND PCAT2='" & Replace(Right(rf, 7), "'", "''") & "' AND FECHABAJA=99999999"
                             If existeMuni Then
-                                wOutlook = "MUNICIPIO=" & CStr(CInt(MUN)) & " AND " & wOutlook
-                                wOutlook = "DELEGACIO = " & CStr(CInt(Deleg)) & " AND " & wOutlook
+                                wCondicion = "MUNICIPIO=" & CStr(CInt(MUN)) & " AND " & wCondicion
+                                wCondicion = "DELEGACIO = " & CStr(CInt(Deleg)) & " AND " & wCondicion
                             End If
-                            Dim mRecordSet As CatObjects.RecordSet = capitulo.SearchExpression(wOutlook)
+                            Dim mRecordSet As CatObjects.RecordSet = LayerParcela.SearchExpression(wCondicion)
                             If mRecordSet.EOF = False Then
 
                                 ' Delegation and municipality come from the matched registry row.

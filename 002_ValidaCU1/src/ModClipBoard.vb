@@ -521,7 +521,7 @@ L0:
 
         Console.WriteLine("AddCamposParcela " & Resto)
         Dim campos As Collection = SacarLosCampos(Resto)
-        Dim llano As String
+        Dim RefCatCompleta As String
         Dim Hoja As String
         Dim Masa As String
         Dim Parcela As String
@@ -529,12 +529,12 @@ L0:
         ' A first token of 14 or 20 characters is taken as a whole reference: 20 is cut to 14, and
         ' 14 is split 7+7 so the pair search below finds it.
         If Len(campos(1)) >= 14 Then
-            llano = campos(1)
-            If Len(llano) = 20 Then llano = Left(llano, 14)
-            If Len(llano) = 14 Then
+            RefCatCompleta = campos(1)
+            If Len(RefCatCompleta) = 20 Then RefCatCompleta = Left(RefCatCompleta, 14)
+            If Len(RefCatCompleta) = 14 Then
                 campos = New Collection
-                campos.Add(Left(llano, 7))
-                campos.Add(Right(llano, 7))
+                campos.Add(Left(RefCatCompleta, 7))
+                campos.Add(Right(RefCatCompleta, 7))
             End If
 
         End If
