@@ -180,8 +180,8 @@ Partial Public Class validarFXCU1
                     ' Index 0 stands for floor 0, the general plan. Indices 1..n are the
                     ' significant floors in ASC order.
                     Dim Plant(50) As String
-                    Dim ALTLAT(50) As String
-                    Dim nptoana(50) As String
+                    Dim aNombrePlanta(50) As String
+                    Dim aElementosPlanta(50) As String
                     Dim nusos(50) As CatObjects.Strings
                     Dim coduso2(50) As String
                     Dim SupPla(50) As Double
@@ -465,16 +465,16 @@ Partial Public Class validarFXCU1
 
                         ASCColeccionUsos.Add(Plant(pl), "", "")
 
-                        If Not COMPRUEBAasc(sr2, numLinea, ALTLAT(pl), 1) Then
+                        If Not COMPRUEBAasc(sr2, numLinea, aNombrePlanta(pl), 1) Then
                             Call GenLog(MyStreamWriterLog, ER_AlfaNumEnFicheroAsc, tramo & "El nombre de la planta en la planta significativa " & CStr(pl) & "," & VACIO, expediente)
                         End If
-                        nomPla = " en la " & NombrePlanta(pl, ALTLAT)
+                        nomPla = " en la " & NombrePlanta(pl, aNombrePlanta)
 
-                        If Not COMPRUEBAasc(sr2, numLinea, nptoana(pl), 3) Then
+                        If Not COMPRUEBAasc(sr2, numLinea, aElementosPlanta(pl), 3) Then
                             Call GenLog(MyStreamWriterLog, ER_NumericoEnFicheroAsc, tramo & "El número de usos registrados  en la planta significativa " & CStr(pl) & "," & ULTIMOCAR, expediente)
                         End If
                         nusos(pl) = New CatObjects.Strings
-                        m = Val(nptoana(pl))
+                        m = Val(aElementosPlanta(pl))
 
                         'Se leen todos los usos de la planta
                         For j = 1 To m
@@ -951,7 +951,7 @@ Partial Public Class validarFXCU1
                                 Mayor = True
                             Else
                                 rowText("SUPERFICIE") = -0.000001
-                                Call GenLog(MyStreamWriterLog, ER_CentroideSuperficie, tramo & "Falta texto de superficie para uso= " & rowText("USO") & " en " & NombrePlanta(planta, ALTLAT) & " X=" & rowText("X") & "; Y=" & rowText("Y"), expediente)
+                                Call GenLog(MyStreamWriterLog, ER_CentroideSuperficie, tramo & "Falta texto de superficie para uso= " & rowText("USO") & " en " & NombrePlanta(planta, aNombrePlanta) & " X=" & rowText("X") & "; Y=" & rowText("Y"), expediente)
                             End If
                         End If
                     Next
@@ -1033,7 +1033,7 @@ Partial Public Class validarFXCU1
                         ' Both splitters are reused, so their lines are cleared before each floor.
                         TramLineas2.Clear()
 
-                        nomPla = " en la " & NombrePlanta(pl2, ALTLAT)
+                        nomPla = " en la " & NombrePlanta(pl2, aNombrePlanta)
 
                         'Contamos los centroides y los textos de superficie de la planta
                         Dim ContCentroides As Integer = 0
@@ -1318,7 +1318,7 @@ Partial Public Class validarFXCU1
                                         'Guardamos los datos del local
                                         tablaDatosPlantas.Rows.Add()
                                         filaPlanta = tablaDatosPlantas.Rows.Count - 1
-                                        tablaDatosPlantas.Rows(filaPlanta)("plantasig") = NombrePlanta(pl2, ALTLAT)
+                                        tablaDatosPlantas.Rows(filaPlanta)("plantasig") = NombrePlanta(pl2, aNombrePlanta)
                                         tablaDatosPlantas.Rows(filaPlanta)("plantareal") = pl2
                                         usoDcha = UCase(Trim(CStr(rowCent("USO"))))
                                         ' Both use texts are cut to 25 characters. usoIzda is the

@@ -43,7 +43,7 @@ Partial Public Class validarFXCU1
         Dim miNumeroPlanta As String
         Dim rutaSinBarra As String
         Dim dirMunicipio As String
-        Dim mhs As Boolean
+        Dim tienePlantasS As Boolean
         Dim NumeroPlantasReales As Integer
         Dim SupConstruida As Double
         Dim PlantasLeidas As Integer
@@ -84,7 +84,7 @@ Partial Public Class validarFXCU1
         Dim Y As Double
         Dim TodoOKfx As Boolean
         Dim SupTexto As String
-        Dim suc As Double
+        Dim PosYtxt3 As Double
         Dim iCen As Integer, jCen As Integer
         Dim ComponentesPoligono() As Integer
         Dim VectorX() As Double
@@ -110,7 +110,7 @@ Partial Public Class validarFXCU1
         Dim vr2 As CatObjects.Polygon
         Dim vRecDXFVR As CatObjects.Polygon
         Dim coldifb As CatObjects.Collection
-        Dim ipDxf As Integer
+        Dim idDangle As Integer
         Dim Primeralinea As CatObjects.Line
         Dim puncab As CatObjects.Point, PuntoF As CatObjects.Point
         Dim Supe As Double
@@ -127,12 +127,12 @@ Partial Public Class validarFXCU1
         Dim polirecAux As CatObjects.Polygon
         Dim ptc11 As CatObjects.Point
         Dim ColSFT As CatObjects.Strings
-        Dim alrgA As Double, alrgB As Double, Suptot As Double, HcornA As Double, HcornB As Double
+        Dim maxAltSobre As Double, maxAltBajo As Double, maxAltSobreMax As Double, supSobre As Double, supBajo As Double
         Dim SupAcum As Double
         Dim False1 As Boolean
         Dim CodigoAlturas As String
         Dim sufijoRef As String
-        Dim P1a As Double, P1b As Double, P1c As Double
+        Dim altSobre As Double, altBajo As Double, altSobreMax As Double
         Dim sUsos As String
         Dim J As Integer
         Dim ptc12 As CatObjects.Point
@@ -416,10 +416,10 @@ Partial Public Class validarFXCU1
 
             ' comprobar el número de plantas en la base de datos
             If NumeroPlantasSeg = 0 And comprobarPG = True Then
-                ' Only when the .ASC declares no significant floors; mhs comes back True if the
+                ' Only when the .ASC declares no significant floors; tienePlantasS comes back True if the
                 ' stored record has floors.
-                If compruebaPlantasBD(sw, CU11_1 & CU11_2, Ruta & fileEn, mhs, restoDatos) Then
-                    If mhs = True Then
+                If compruebaPlantasBD(sw, CU11_1 & CU11_2, Ruta & fileEn, tienePlantasS, restoDatos) Then
+                    If tienePlantasS = True Then
                         GenLog(sw, validarFXCU1.ListaDeErrores.ER_NumPlantasError, prefi & "El FXCC que viene es de SOLO PG, y el que hay en BD contiene plantas significativas", Ruta & fileEn)
                     End If
                 End If
@@ -813,7 +813,7 @@ Partial Public Class validarFXCU1
                         ElseIf dtCen.Rows(jCen)("Y") <= Y + 0.8 _
                         And dtCen.Rows(jCen)("Y") >= Y - 0.05 Then
                             SupTexto = dtCen.Rows(jCen)("TEXTO")
-                            suc = dtCen.Rows(jCen)("Y")
+                            PosYtxt3 = dtCen.Rows(jCen)("Y")
                         End If
                     End If
                 Next jCen
@@ -828,7 +828,7 @@ Partial Public Class validarFXCU1
                     End If
                     If Val(SupTexto) >= 0 Then
                         dr("SUPERFICIE") = Val(SupTexto)
-                        dr("Y") = suc
+                        dr("Y") = PosYtxt3
                         TodoOKfx = True
                     Else
                         dr("SUPERFICIE") = -0.000001
@@ -1025,7 +1025,7 @@ Partial Public Class validarFXCU1
                     Do Until resTram <> 1
                         numPartes = UBound(ComponentesPoligono, 0)
                         numPuntos = UBound(VectorX, 0)
-                        resTram = Tramif1.GetDangle(ipDxf, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
+                        resTram = Tramif1.GetDangle(idDangle, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
                         If resTram = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                             If numPartes > UBound(ComponentesPoligono, 0) Then
                                 ReDim ComponentesPoligono(numPartes + 1)
@@ -1034,7 +1034,7 @@ Partial Public Class validarFXCU1
                                 ReDim VectorX(numPuntos + 1)
                                 ReDim VectorY(numPuntos + 1)
                             End If
-                            resTram = Tramif1.GetDangle(ipDxf, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
+                            resTram = Tramif1.GetDangle(idDangle, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
                         End If
                         If resTram = 1 Then coldifb.Add(GeomShapeLib.ShapeCreate2(ShapeTypeConstants.moShapeTypeLine, numPartes, numPuntos, ComponentesPoligono, VectorX, VectorY), "", "")
                     Loop
@@ -1255,7 +1255,7 @@ Partial Public Class validarFXCU1
                     Do Until resTram <> 1
                         numPartes = UBound(ComponentesPoligono, 0)
                         numPuntos = UBound(VectorX, 0)
-                        resTram = Tramif.GetDangle(ipDxf, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
+                        resTram = Tramif.GetDangle(idDangle, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
                         If resTram = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                             If numPartes > UBound(ComponentesPoligono, 0) Then
                                 ReDim ComponentesPoligono(numPartes + 1)
@@ -1264,7 +1264,7 @@ Partial Public Class validarFXCU1
                                 ReDim VectorX(numPuntos + 1)
                                 ReDim VectorY(numPuntos + 1)
                             End If
-                            resTram = Tramif.GetDangle(ipDxf, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
+                            resTram = Tramif.GetDangle(idDangle, numPartes, numPuntos, ComponentesPoligono(0), VectorX(0), VectorY(0))
                         End If
                         If resTram = 1 Then
                             ' VectorX holds the X and VectorY the Y of each vertex, so these are the
@@ -1287,11 +1287,11 @@ Partial Public Class validarFXCU1
                 End If
                 ColSFT = New CatObjects.Strings
                 ColSFT.Clear()
-                alrgA = 0
-                alrgB = 0
-                Suptot = 0
-                HcornA = 0
-                HcornB = 0
+                maxAltSobre = 0
+                maxAltBajo = 0
+                maxAltSobreMax = 0
+                supSobre = 0
+                supBajo = 0
                 ' Ordenamos el DataTable
                 dtCenUsos = Accesorios.OrdenaDataTable(dtCenUsos, "PLANTA")
 
@@ -1334,24 +1334,24 @@ Partial Public Class validarFXCU1
 
                             End If
 
-                            If LibCatastro.AlturasCU1((CodigoAlturas), P1a, P1b, 0, P1c) Then
-                                If P1c > Suptot Then
-                                    Suptot = P1c
+                            If LibCatastro.AlturasCU1((CodigoAlturas), altSobre, altBajo, 0, altSobreMax) Then
+                                If altSobreMax > maxAltSobreMax Then
+                                    maxAltSobreMax = altSobreMax
                                 End If
-                                If P1a > alrgA Then
-                                    alrgA = P1a
+                                If altSobre > maxAltSobre Then
+                                    maxAltSobre = altSobre
                                 End If
-                                If P1b > alrgB Then
-                                    alrgB = P1b
+                                If altBajo > maxAltBajo Then
+                                    maxAltBajo = altBajo
                                 End If
 
-                                ' The P1a and P1b values from AlturasCU1 are weighted by the
-                                ' centroid's surface. Example: P1a 3, P1b 1 and a surface of 100
+                                ' The altSobre and altBajo values from AlturasCU1 are weighted by the
+                                ' centroid's surface. Example: altSobre 3, altBajo 1 and a surface of 100
                                 ' add 300 and 100, so SupAcum becomes 400 on plant 0.
-                                HcornA = HcornA + P1a * MiVal(dr2.Item("Superficie"))
-                                HcornB = HcornB + P1b * MiVal(dr2.Item("Superficie"))
+                                supSobre = supSobre + altSobre * MiVal(dr2.Item("Superficie"))
+                                supBajo = supBajo + altBajo * MiVal(dr2.Item("Superficie"))
 
-                                GenLog(sw, validarFXCU1.ListaDeErrores.ER_Informacion, prefi & " - " & CodigoAlturas & " = " & P1a * MiVal(dr2.Item("Superficie")), Ruta & fileEn)
+                                GenLog(sw, validarFXCU1.ListaDeErrores.ER_Informacion, prefi & " - " & CodigoAlturas & " = " & altSobre * MiVal(dr2.Item("Superficie")), Ruta & fileEn)
                             Else
                                 If dr2.Item("Uso").ToString <> "?" Then
                                     GenLog(sw, validarFXCU1.ListaDeErrores.ER_AlturasCU1, prefi & "Código de alturas incorrecto: " & dr2.Item("Uso").ToString, Ruta & fileEn)
@@ -1364,7 +1364,7 @@ Partial Public Class validarFXCU1
                 ' SupAcum is only set on plant 0; it is the drawn built surface compared with CU15
                 ' after the loop.
                 If K1 = 0 Then
-                    SupAcum = HcornA + HcornB
+                    SupAcum = supSobre + supBajo
                 End If
 
                 If Not soloEsenciales Then
@@ -1405,12 +1405,12 @@ Partial Public Class validarFXCU1
                     End If
                 End If
 
-                ' Allows a difference of one. Example: 5 real floors in the .ASC against Suptot 3
-                ' + alrgB 1 gives 1, which is not logged; with 6 real floors the result is 2,
+                ' Allows a difference of one. Example: 5 real floors in the .ASC against maxAltSobreMax 3
+                ' + maxAltBajo 1 gives 1, which is not logged; with 6 real floors the result is 2,
                 ' which is logged. This only runs on plant 0.
-                If Math.Abs(NumeroPlantasReales - Suptot - alrgB) > 1 And K1 = 0 Then
+                If Math.Abs(NumeroPlantasReales - maxAltSobreMax - maxAltBajo) > 1 And K1 = 0 Then
                     If SoloPlantaGeneral = False Then
-                        GenLog(sw, validarFXCU1.ListaDeErrores.ER_NumPlantasError, prefi & "No hay coincidencia de alturas: Se encontraron " & (Suptot + alrgB) & " alturas en Planta General del .Dxf y " & NumeroPlantasReales & " , por contra, en el .Asc", Ruta & fileEn)
+                        GenLog(sw, validarFXCU1.ListaDeErrores.ER_NumPlantasError, prefi & "No hay coincidencia de alturas: Se encontraron " & (maxAltSobreMax + maxAltBajo) & " alturas en Planta General del .Dxf y " & NumeroPlantasReales & " , por contra, en el .Asc", Ruta & fileEn)
                     End If
                 End If
 
@@ -1427,14 +1427,14 @@ Partial Public Class validarFXCU1
                                 ptc12.Y = dr.Item("Y")
                                 If Not vr1 Is Nothing Then
                                     If vr1.IsPointIn(ptc12) = True Then
-                                        If LibCatastro.AlturasCU1(CStr(dr.Item("USO")), P1a, P1b, 0, P1c) And (dr.Item("Planta") = 0) Then
+                                        If LibCatastro.AlturasCU1(CStr(dr.Item("USO")), altSobre, altBajo, 0, altSobreMax) And (dr.Item("Planta") = 0) Then
                                             'VAMOS A POR LA PLANTA GENERAL
                                             If dr.Item("SUPERFICIE") > 10 Then
                                                 ' Adding 0.0001 pushes exact halves up before CLng's
                                                 ' banker's rounding. CLng(2.5) is 2, while
                                                 ' CLng(2.5001) is 3.
-                                                If Not P1c = 0 Then aAlturas.Add(CStr(CLng(P1c + 0.0001)))
-                                                If Not P1b = 0 Then listaAlturas.Add(CStr(CLng(P1b + 0.0001)))
+                                                If Not altSobreMax = 0 Then aAlturas.Add(CStr(CLng(altSobreMax + 0.0001)))
+                                                If Not altBajo = 0 Then listaAlturas.Add(CStr(CLng(altBajo + 0.0001)))
                                             End If
                                         End If
                                     End If
