@@ -1177,7 +1177,7 @@ error_Renamed:
         Dim entidad As String
         Dim cadZ As String
         Dim superaux As Double
-        Dim usosSobreRasante As CatObjects.Strings
+        Dim alturasBajoRasante As CatObjects.Strings
         Dim poligono As CatObjects.Polygon
         Dim plantasBajo As Integer
         Dim tipoDangle As Integer
@@ -1748,7 +1748,7 @@ error_Renamed:
                 ' Only on the general floor: units whose label lies inside the parcel outline are
                 ' checked for below-grade floors. Labels starting with "?" and subparcel codes are
                 ' skipped.
-                usosSobreRasante = New CatObjects.Strings
+                alturasBajoRasante = New CatObjects.Strings
                 For Each row As DataRow In MatrizCentroidesS.Rows
                     'omitimos los usos problematicos y las subparcelas
                     If Left(Trim(CStr(row("USO"))), 1) <> "?" And Not LibCatastro.CodigoEsSubparcela(CStr(row("USO"))) Then
@@ -1761,16 +1761,16 @@ error_Renamed:
 
                                 Dim codUsoCentroide As String = CStr(row("USO"))
 
-                                Dim atd2 As Double = 0
+                                Dim alturaCubierta As Double = 0
 
                                 ' `And` evaluates both sides, so AlturasCU1 runs for every unit
                                 ' inside the outline, even those whose Planta is not 0.
-                                If LibCatastro.AlturasCU1(codUsoCentroide, alturaSobre, alturaBajo, atd2, numeroPlanta) And row("Planta") = 0 Then
+                                If LibCatastro.AlturasCU1(codUsoCentroide, alturaSobre, alturaBajo, alturaCubierta, numeroPlanta) And row("Planta") = 0 Then
                                     If row("SUPERFICIE") > 10 Then
                                         ' Only units above 10 m² count. The 0.0001 keeps a height
                                         ' such as 2.5 from being rounded to the even 2 by CLng; it
                                         ' becomes 3.
-                                        If alturaBajo <> 0 Then usosSobreRasante.Add(CStr(CLng(alturaBajo + 0.0001)))
+                                        If alturaBajo <> 0 Then alturasBajoRasante.Add(CStr(CLng(alturaBajo + 0.0001)))
                                     End If
                                 End If
 
@@ -1784,21 +1784,21 @@ error_Renamed:
         'CREO EL KML o el GML
         Dim KMLHelmert As CatObjects.Helmert
         KMLHelmert = New CatObjects.Helmert
-        Dim tmbi As String = modFileSystem.GetDirTemp
+        Dim dirSalida As String = modFileSystem.GetDirTemp
 
-        If Right(tmbi, 1) <> "\" Then tmbi = tmbi & "\"
+        If Right(dirSalida, 1) <> "\" Then dirSalida = dirSalida & "\"
         If formato <> "GML" Then
-            tmbi = tmbi & "\KML\"
+            dirSalida = dirSalida & "\KML\"
         Else
-            tmbi = tmbi & "GML\"
+            dirSalida = dirSalida & "GML\"
         End If
 
-        If Not Directory.Exists(tmbi) Then modFileSystem.CreaDirectorio(tmbi)
-        Dim crc As String
+        If Not Directory.Exists(dirSalida) Then modFileSystem.CreaDirectorio(dirSalida)
+        Dim ficheroSalida As String
         If formato <> "GML" Then
-            crc = tmbi & modFileSystem.NoExten(NombreFicheroDXF) & ".KML"
+            ficheroSalida = dirSalida & modFileSystem.NoExten(NombreFicheroDXF) & ".KML"
         Else
-            crc = tmbi & modFileSystem.NoExten(NombreFicheroDXF) & ".GML"
+            ficheroSalida = dirSalida & modFileSystem.NoExten(NombreFicheroDXF) & ".GML"
         End If
         'COPIAR TODAS LAS IMAGENES AL TEMP
         Dim Fotos As New CatObjects.Strings
@@ -1807,14 +1807,14 @@ error_Renamed:
         Do While (FileFoto <> "")
             ' The photos are copied next to the output file because the overlays refer to them by
             ' bare file name.
-            File.Copy(Directorio & FileFoto, tmbi & FileFoto, True)
+            File.Copy(Directorio & FileFoto, dirSalida & FileFoto, True)
             Fotos.Add(FileFoto)
             FileFoto = modFileSystem.Dir() ' TRAE SIGUIENTE ELEMENTO
         Loop
 
 
         Dim codif As Encoding = System.Text.Encoding.GetEncoding(1252)
-        Dim swFile As New StreamWriter(crc, False, codif)
+        Dim swFile As New StreamWriter(ficheroSalida, False, codif)
 
         'Creamos la cabecera
         If formato <> "GML" Then
@@ -1827,7 +1827,7 @@ error_Renamed:
         End If
 
         'numero de plantas bajo rasante
-        For Each plantaUso As Object In usosSobreRasante
+        For Each plantaUso As Object In alturasBajoRasante
             ' plantasBajo ends as the largest below-grade height found on floor 0, or 0 if none
             ' was found.
             If plantasBajo < plantaUso Then plantasBajo = CInt(plantaUso)
@@ -1852,7 +1852,7 @@ error_Renamed:
         If abrirConGoogleEarth Then
             ' ShellExecute opens the file with whatever program is registered for its extension. A
             ' return of 32 or less means failure, and 31 is the no-association case.
-            If ShellExecute(0, "Open", crc, "", "", SW_SHOWNORMAL) = 31 Then
+            If ShellExecute(0, "Open", ficheroSalida, "", "", SW_SHOWNORMAL) = 31 Then
                 MessageBox.Show("No está instalado el Google Earth", "No se puede ver el KML", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
         End If
@@ -1963,9 +1963,9 @@ errror:
 
         'la latitud y longitud sera el centro
         'con huso (25800 + huso)
-        Dim uso As Integer = 25800 + LibCatastro.GetHuso(codGerencia, extnt.Left)
+        Dim codigoEPSG As Integer = 25800 + LibCatastro.GetHuso(codGerencia, extnt.Left)
         Dim ProjFrom As New CatObjects.Proyeccion
-        ProjFrom.PreDefinidas(uso, True)
+        ProjFrom.PreDefinidas(codigoEPSG, True)
 
         Dim ProjTo As New CatObjects.Proyeccion
         ProjTo.PreDefinidas(-2, True)
@@ -2554,13 +2554,13 @@ error_Renamed:
                             pts = d.Parts(0)
                             Dim Pcoord As CatObjects.Point
                             Pcoord = pts(1)
-                            Dim uso As Integer
+                            Dim codigoEPSG As Integer
                             ' The zone is taken from the second vertex's X, so each shape needs at
                             ' least two vertices. The result goes into srsName as an EPSG code.
-                            uso = 25800 + LibCatastro.GetHuso(CInt(codGerencia), Pcoord.X)
+                            codigoEPSG = 25800 + LibCatastro.GetHuso(CInt(codGerencia), Pcoord.X)
 
                             swFile.WriteLine("     <bu-ext2d:geometry2D>")
-                            swFile.WriteLine("      <gml:Polygon gml:id=""geom." & j & """ srsName=""urn:ogc:def:crs:EPSG::" & uso & """>")
+                            swFile.WriteLine("      <gml:Polygon gml:id=""geom." & j & """ srsName=""urn:ogc:def:crs:EPSG::" & codigoEPSG & """>")
 
                             swFile.WriteLine("       <gml:exterior>")
                             swFile.WriteLine("        <gml:LinearRing>")

@@ -233,8 +233,8 @@ Partial Public Class validarFXCU1
         Dim sumaSup As Integer
         Dim dr() As DataRow
 
-        Dim distancia As Double, unidades As Double
-        Dim alturaMedia As Double, alturaMedia2 As Double, SupTotCub As Double
+        Dim alturaCubierta As Double, alturaBajo As Double
+        Dim supSobre As Double, supBajo As Double, SupTotCub As Double
 
         Dim provLoc As String
         Dim codMun As String
@@ -247,7 +247,7 @@ Partial Public Class validarFXCU1
         Dim nPlanta As Integer
         Dim Planta As Integer
         Dim x2 As Integer
-        Dim alturaCU As Double
+        Dim alturaSobre As Double
 
 
         Try
@@ -313,14 +313,14 @@ Partial Public Class validarFXCU1
                     If sUso = "" Then sUso = dr(partCat)("Uso")
                 End If
 
-                ' Each area is weighted by the code's height and its units. For example, height 2
+                ' Each area is weighted by the code's heights above and below grade. For example, height 2
                 ' on 50 m² adds 100. Unknown codes add the bare area.
-                If AlturasCU1(sUso, alturaCU, unidades, distancia, 0) Then
+                If AlturasCU1(sUso, alturaSobre, alturaBajo, alturaCubierta, 0) Then
 
-                    alturaMedia = alturaMedia + (alturaCU * CDbl(dr(partCat)("Superficie")))
-                    alturaMedia2 = alturaMedia2 + (unidades * CDbl(dr(partCat)("Superficie")))
+                    supSobre = supSobre + (alturaSobre * CDbl(dr(partCat)("Superficie")))
+                    supBajo = supBajo + (alturaBajo * CDbl(dr(partCat)("Superficie")))
                 Else
-                    alturaMedia = alturaMedia + CDbl(dr(partCat)("Superficie"))
+                    supSobre = supSobre + CDbl(dr(partCat)("Superficie"))
                 End If
 
             Next
@@ -362,13 +362,13 @@ Partial Public Class validarFXCU1
             sw.WriteLine(sumaSup.ToString("0000000"))
 
             Dim Superficie As String
-            Superficie = alturaMedia.ToString("0000000.00")
+            Superficie = supSobre.ToString("0000000.00")
             sw.WriteLine(GetFirstWord(Superficie, ",", True) + GetFirstWord(Superficie, ",", True))
 
-            Superficie = alturaMedia2.ToString("0000000.00")
+            Superficie = supBajo.ToString("0000000.00")
             sw.WriteLine(GetFirstWord(Superficie, ",", True) + GetFirstWord(Superficie, ",", True))   'INCENTIVOS
 
-            Superficie = (alturaMedia + alturaMedia2).ToString("0000000.00")
+            Superficie = (supSobre + supBajo).ToString("0000000.00")
             sw.WriteLine(GetFirstWord(Superficie, ",", True) + GetFirstWord(Superficie, ",", True))
 
             SupTotCub = 0
