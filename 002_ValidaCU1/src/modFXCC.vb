@@ -310,7 +310,7 @@ Public Module modFXCC
             For i = 0 To dtFicheros.Rows.Count - 1
 
                 Dim Ninterno = CStr(dtFicheros.Rows(i).Item("Ninterno"))
-                Dim prohibidoCaracter As String
+                Dim rutaZip As String
 
 
                 Dim GuardaASC As Boolean = False
@@ -332,9 +332,9 @@ Public Module modFXCC
                             Dim bArray As Byte() = CType(CAMPOSOBJETO(0), Byte())
                             ' Every document is first written as nombre.zip in the target
                             ' folder.
-                            prohibidoCaracter = directorio & dtFicheros.Rows(i).Item("nombre") & ".zip"
+                            rutaZip = directorio & dtFicheros.Rows(i).Item("nombre") & ".zip"
                             If bArray.Length <> 0 Then
-                                Dim My_FileStream As New FileStream(prohibidoCaracter, FileMode.Create, FileAccess.Write)
+                                Dim My_FileStream As New FileStream(rutaZip, FileMode.Create, FileAccess.Write)
                                 '  Write the file
                                 My_FileStream.Write(bArray, 0, bArray.Length)
                                 '  Close the stream
@@ -351,36 +351,36 @@ Public Module modFXCC
                             Dim ficheroExtraido As String
                             Dim ficheroRenombrado As String
                             'descomprimo
-                            ficheroZIP = Left(prohibidoCaracter, Len(prohibidoCaracter) - 3) & dtFicheros.Rows(i).Item("EXTENSION")
+                            ficheroZIP = Left(rutaZip, Len(rutaZip) - 3) & dtFicheros.Rows(i).Item("EXTENSION")
                             motivoError = ""
                             BorraFichero(ficheroZIP, motivoError)
-                            If Not GzipDescompresion(prohibidoCaracter) Then
+                            If Not GzipDescompresion(rutaZip) Then
                                 Return False
                             End If
                             ' The expanded file is the .zip path without its extension
                             ' ("C:\t\P"), and it is renamed to nombre.EXTENSION.
-                            ficheroExtraido = Left(prohibidoCaracter, Len(prohibidoCaracter) - 4)
-                            ficheroRenombrado = Left(FileName(prohibidoCaracter), Len(FileName(prohibidoCaracter)) - 3) & dtFicheros.Rows(i).Item("EXTENSION")
+                            ficheroExtraido = Left(rutaZip, Len(rutaZip) - 4)
+                            ficheroRenombrado = Left(FileName(rutaZip), Len(FileName(rutaZip)) - 3) & dtFicheros.Rows(i).Item("EXTENSION")
                             My.Computer.FileSystem.RenameFile(ficheroExtraido, ficheroRenombrado)
                             Dim fechaCreacion = CDate(dtFicheros.Rows(i).Item("MODIFICACION"))
-                            File.SetLastWriteTime(Left(prohibidoCaracter, Len(prohibidoCaracter) - 3) & dtFicheros.Rows(i).Item("EXTENSION"), fechaCreacion)
+                            File.SetLastWriteTime(Left(rutaZip, Len(rutaZip) - 3) & dtFicheros.Rows(i).Item("EXTENSION"), fechaCreacion)
                         Else
                             ' Other types are stored uncompressed, so the same bytes are
                             ' written again under their real extension and the .zip copy is
                             ' deleted below.
-                            Dim My_FileStream2 As New FileStream(Left(prohibidoCaracter, Len(prohibidoCaracter) - 3) & dtFicheros.Rows(i).Item("EXTENSION"), FileMode.Create, FileAccess.Write)
+                            Dim My_FileStream2 As New FileStream(Left(rutaZip, Len(rutaZip) - 3) & dtFicheros.Rows(i).Item("EXTENSION"), FileMode.Create, FileAccess.Write)
                             '  Write the file
                             My_FileStream2.Write(CType(CAMPOSOBJETO(0), Byte()), 0, CAMPOSOBJETO(0).Length)
                             '  Close the stream
                             My_FileStream2.Close()
                             'ponemos la fecha original
                             Dim fechaCreacion = CDate(dtFicheros.Rows(i).Item("MODIFICACION"))
-                            File.SetLastWriteTime(Left(prohibidoCaracter, Len(prohibidoCaracter) - 3) & dtFicheros.Rows(i).Item("EXTENSION"), fechaCreacion)
+                            File.SetLastWriteTime(Left(rutaZip, Len(rutaZip) - 3) & dtFicheros.Rows(i).Item("EXTENSION"), fechaCreacion)
                         End If
 
                         'borramos el zip
                         motivoError = ""
-                        BorraFichero(prohibidoCaracter, motivoError)
+                        BorraFichero(rutaZip, motivoError)
 
                     Else
                         Return False
@@ -912,8 +912,8 @@ Public Module modFXCC
                 ' The type tag is characters 16–20, after the reference and one separator,
                 ' e.g. "1234567AB1234C_FOTO_1" gives "FOTO_". A 15-character name gives ""
                 ' here.
-                Dim temna = Mid(nom, 16, 5)
-                Select Case temna
+                Dim tipoDocumento = Mid(nom, 16, 5)
+                Select Case tipoDocumento
                     Case "FOTO_", "ESFE_"
                         If Not sReaderRepix Is Nothing Then
                             If Not GuardaFXCCEnOracleExp(sReaderRepix, NombreFile, Extension, FechaEdicion, FechaDesde, objParcela, Proyec, aplicacionOrigen, motivoError, validarFechas) Then Return False
@@ -930,10 +930,10 @@ Public Module modFXCC
                         motivoError = "Este tipo de documento hay que mandarlo con el formato específico de DIGITALIZA"
                         Return False
                     Case Else
-                        If temna = "" Then
+                        If tipoDocumento = "" Then
                             motivoError = "Fichero: '" & FileName(nom) & "', tiene más de 14 posiciones"
                         Else
-                            motivoError = "Fichero: '" & FileName(nom) & "', tipo de documento '" & temna & "' no es valido"
+                            motivoError = "Fichero: '" & FileName(nom) & "', tipo de documento '" & tipoDocumento & "' no es valido"
                         End If
 
                         Return False
@@ -991,7 +991,7 @@ Public Module modFXCC
     ''' delegation or municipality is rejected too.
     ''' </summary>
     Private Function validaFXCCExp(ByRef sFile As Stream, ByRef motivoError As String, objParcela As Parcelario, Nombre As String, Extension As String, ByRef sFileRepix As Stream) As Boolean
-        Dim temna As String
+        Dim tipoDocumento As String
         Try
 
             If objParcela Is Nothing Then

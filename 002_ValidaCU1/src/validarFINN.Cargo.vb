@@ -426,14 +426,14 @@ Partial Public Class validarFINN
         ' example "E1", "1111111" and "2222222" give "E1-11111112222222".
         nombreFichero = modCadenas.Trim(filas(0)("EXPCATASTRAL")) & "-" & filas(0)("PCATASTRAL1") & filas(0)("PCATASTRAL2")
         For Each lcError In col
-            Dim sobra As String
+            Dim mensaje As String
             Dim cod As Integer
             ' Each col entry has the form "message:ER_xxx", so the text is cut at the last colon to
             ' leave the message, and the ListaDeErrores member named after it gives the code. For
             ' example "... Valor: 12A:ER_Sintaxis" gives message "... Valor: 12A" and code 1.
-            sobra = modCadenas.Trim(modCadenas.Left(lcError, InStrRev(lcError, ":") - 1))
+            mensaje = modCadenas.Trim(modCadenas.Left(lcError, InStrRev(lcError, ":") - 1))
             cod = [Enum].Parse(GetType(ListaDeErrores), modCadenas.Mid(lcError, InStrRev(lcError, ":") + 1))
-            erroreshtml.insertaLinea(cod, sobra, nombreFichero)
+            erroreshtml.insertaLinea(cod, mensaje, nombreFichero)
         Next
         col = Nothing
         getDatosCargo = True

@@ -22,7 +22,7 @@ Partial Public Class validarFINN
         Dim esAlfa As Boolean
         Dim Uso As String, destino As String, Tipologia As String, Anio As String, Planta As String, Valor As String
         Dim valortrab As String
-        Dim Rsuelo As String, baja As String, Br As String, baja2005 As String, rsuelo2005 As String, br2005 As String
+        Dim resto As String, baja As String, Br As String, baja2005 As String, resto2005 As String, br2005 As String
         Dim Sql As String
 
         ' The choice of connection here also decides which SQL dialect is built below, through
@@ -106,11 +106,11 @@ Partial Public Class validarFINN
 
                         ' Only the first matching row is used, even when several rows match the
                         ' wildcard and prefix patterns.
-                        Rsuelo = nvl(mibuscor.Rows(0)("Resto"), "")
+                        resto = nvl(mibuscor.Rows(0)("Resto"), "")
                         baja = nvl(mibuscor.Rows(0)("baja"), "")
                         Br = nvl(mibuscor.Rows(0)("br"), "")
                         baja2005 = nvl(mibuscor.Rows(0)("baja2005"), "")
-                        rsuelo2005 = nvl(mibuscor.Rows(0)("resto2005"), "")
+                        resto2005 = nvl(mibuscor.Rows(0)("resto2005"), "")
                         br2005 = nvl(mibuscor.Rows(0)("br2005"), "")
 
                         ' An empty value type, value type "3" or an empty floor skips the
@@ -119,7 +119,7 @@ Partial Public Class validarFINN
                             TipoError = 0
                         Else
 
-                            miError = valorTrabajo(Anio, Planta, Rsuelo, baja, Br, baja2005, rsuelo2005, br2005)
+                            miError = valorTrabajo(Anio, Planta, resto, baja, Br, baja2005, resto2005, br2005)
 
                             ' miError is a string of permitted value-type codes, or "." for any
                             ' code. The check is a case-sensitive substring test. For example,

@@ -236,17 +236,17 @@ Partial Public Class validarFINN
 
             '------------------------------------230516 Comproamos si la referencia catastral que viene en el paq de envío tiene titular de la finca
             'en caso de no haber elemento de suelo 
-            Dim titularFincaVA As Boolean = False
+            Dim hayFachada As Boolean = False
             drSuelo = mvarSuelo.Select("PCATASTRAL1 = '" & myPCATASTRAL1 & "' AND PCATASTRAL2 = '" & myPCATASTRAL2 & "' AND EXPCATASTRAL = '" & myEXPCATASTRAL & "'")
             Dim cont As Integer = 0
             ' The loop stops at the first "FA" record.
-            While cont <> drSuelo.Length And Not titularFincaVA
-                titularFincaVA = (drSuelo(cont).Item("TipoFachada") = "FA")
+            While cont <> drSuelo.Length And Not hayFachada
+                hayFachada = (drSuelo(cont).Item("TipoFachada") = "FA")
                 cont += 1
             End While
             ' Error 138 needs at least one suelo record. A finca with no suelo records at all is
             ' not reported here.
-            If Not titularFincaVA And drSuelo.Length > 0 Then '------------230516 Si no hay regs de fachada, se muestra el error 138
+            If Not hayFachada And drSuelo.Length > 0 Then '------------230516 Si no hay regs de fachada, se muestra el error 138
                 erroreshtml.insertaLinea(138, "No hay al menos un elemento de suelo de fachada (FA) para esta finca", VSecuencia)
             End If
 

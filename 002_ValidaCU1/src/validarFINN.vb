@@ -131,7 +131,7 @@ Partial Public Class validarFINN
 
             If System.IO.File.Exists(FicheroRes) Then BorraFichero(FicheroRes)
 
-            Dim lonQueja As Integer
+            Dim lonFichero As Integer
 
             'comprobar que no se está accediendo a un archivo de red desconectado
             AseguraConexionRed(FullFile)
@@ -144,7 +144,7 @@ Partial Public Class validarFINN
 
             frmPaciencia.Show()
             frmPaciencia.Text = "Validación de FIN"
-            lonQueja = Len(FullFile)
+            lonFichero = Len(FullFile)
             ' The log uses code page 1252, the same encoding used to read the FIN file, so
             ' accented text is written unchanged.
             swLog = New System.IO.StreamWriter(rutaTemp & "ValFinn.log", False, System.Text.Encoding.GetEncoding(1252))
