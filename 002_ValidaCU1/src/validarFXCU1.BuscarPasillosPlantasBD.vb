@@ -256,11 +256,11 @@ Partial Public Class validarFXCU1
             HayPasillos = False
             If PoligonoParcelas Is Nothing = False Then
                 Dim partesPol As Integer = PoligonoParcelas.Parts.Count
-                Dim polMasPeq = GeomShapeLib.PoliExpand(ClipType.ctIntersection, 0.1, 23, PoligonoParcelas, 0.001, 0.00005)
-                Dim polExpand = GeomShapeLib.PoliExpand(ClipType.ctIntersection, -0.2, 23, PoligonoParcelas, 0.001, 0.00005)
+                Dim polMasPeq = GeomShapeLib.PoliExpand(ClipType.ctIntersection, 0.1, ShapeTypeConstants.moShapeTypePolygon, PoligonoParcelas, 0.001, 0.00005)
+                Dim polExpand = GeomShapeLib.PoliExpand(ClipType.ctIntersection, -0.2, ShapeTypeConstants.moShapeTypePolygon, PoligonoParcelas, 0.001, 0.00005)
                 If polExpand.Parts.Count > partesPol Then
                     HayPasillos = True
-                    Dim polExpand2 = GeomShapeLib.PoliExpand(ClipType.ctIntersection, 0.3, 23, polExpand, 0.001, 0.00005) 'hay pasillos
+                    Dim polExpand2 = GeomShapeLib.PoliExpand(ClipType.ctIntersection, 0.3, ShapeTypeConstants.moShapeTypePolygon, polExpand, 0.001, 0.00005) 'hay pasillos
                     Dim polDiferencia = GeomShapeLib.DiferenciaPoligonos(polMasPeq, polExpand2, 1)
                     ' Turning Nothing into an exception routes it to the Catch, which returns
                     ' False.
