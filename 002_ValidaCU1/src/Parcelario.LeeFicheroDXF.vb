@@ -43,7 +43,7 @@ Partial Public Class Parcelario
 		Dim PerimetroCU1 As CatObjects.Polygon
 		Dim SHPParcelaAsLine As CatObjects.Line
 		
-		Dim p02 As Integer
+		Dim IndEtiqueta As Integer
 		
 		Dim NumPartesH As Integer
 		Dim NumPtosH As Integer
@@ -294,28 +294,28 @@ Partial Public Class Parcelario
             For Each Linea In LineasAIncorporar
                 GeomShapeLib.PoliCreate2(Linea, NumPartesH, NumPtosH, PListaNodos, PListaCoordenadasX, PListaCoordenadasY)
 
-                Dim PuntoPMaL As New CatObjects.Point
-                PuntoPMaL.X = PListaCoordenadasX(0)
-                PuntoPMaL.Y = PListaCoordenadasY(0)
+                Dim PuntoExtremo As New CatObjects.Point
+                PuntoExtremo.X = PListaCoordenadasX(0)
+                PuntoExtremo.Y = PListaCoordenadasY(0)
 
                 ' Only the two end vertices of each merged line are snapped, and only when within
                 ' Tolerancia of the perimeter. The search radius is Tolerancia + 0.01, 0.06 at the
                 ' default, so an end that stops just short still closes against the boundary.
-                Dim distanciaC As Double = SHPParcelaAsLine.DistanceTo(PuntoPMaL)
+                Dim distanciaC As Double = SHPParcelaAsLine.DistanceTo(PuntoExtremo)
                 If distanciaC < Tolerancia Then
-                    GeomLib.SnapPoint(False, False, Tolerancia + 0.01, Tolerancia + 0.01, PuntoPMaL, SHPParcela, 22, -1, -1, 1)
-                    PListaCoordenadasX(0) = PuntoPMaL.X
-                    PListaCoordenadasY(0) = PuntoPMaL.Y
+                    GeomLib.SnapPoint(False, False, Tolerancia + 0.01, Tolerancia + 0.01, PuntoExtremo, SHPParcela, 22, -1, -1, 1)
+                    PListaCoordenadasX(0) = PuntoExtremo.X
+                    PListaCoordenadasY(0) = PuntoExtremo.Y
                 End If
 
-                PuntoPMaL.X = PListaCoordenadasX(NumPtosH - 1)
-                PuntoPMaL.Y = PListaCoordenadasY(NumPtosH - 1)
-                distanciaC = SHPParcelaAsLine.DistanceTo(PuntoPMaL)
+                PuntoExtremo.X = PListaCoordenadasX(NumPtosH - 1)
+                PuntoExtremo.Y = PListaCoordenadasY(NumPtosH - 1)
+                distanciaC = SHPParcelaAsLine.DistanceTo(PuntoExtremo)
 
                 If distanciaC < Tolerancia Then
-                    GeomLib.SnapPoint(False, False, Tolerancia + 0.01, Tolerancia + 0.01, PuntoPMaL, SHPParcela, 22, -1, -1, 1)
-                    PListaCoordenadasX(NumPtosH - 1) = PuntoPMaL.X
-                    PListaCoordenadasY(NumPtosH - 1) = PuntoPMaL.Y
+                    GeomLib.SnapPoint(False, False, Tolerancia + 0.01, Tolerancia + 0.01, PuntoExtremo, SHPParcela, 22, -1, -1, 1)
+                    PListaCoordenadasX(NumPtosH - 1) = PuntoExtremo.X
+                    PListaCoordenadasY(NumPtosH - 1) = PuntoExtremo.Y
                 End If
 
                 InfoTramos2.AddPoliLinea(1, NumPartesH, NumPtosH, PListaNodos(0), PListaCoordenadasX(0), PListaCoordenadasY(0))
@@ -375,15 +375,15 @@ Partial Public Class Parcelario
                                     Case "POINT" ' Lee 10,20
                                     Case "TEXT" ' Lee 8,10,11,20,21,40,1,50
                                         Dim param8bis As String
-                                        Dim paramcoorXBis As Double
-                                        Dim paramcoorYBis As Double
+                                        Dim EtiquetaX As Double
+                                        Dim EtiquetaY As Double
                                         Dim param10bis As Double
                                         Dim param20bis As Double
                                         Dim param11bis As Double
                                         Dim param21bis As Double
                                         Dim paramaltbis As Double
                                         Dim paramalgbis As Double
-                                        Dim param1bis As String
+                                        Dim CodigoEtiqueta As String
 
                                         Dim iAlign72 As Integer
                                         Dim iAlign73 As Integer
@@ -399,7 +399,7 @@ Partial Public Class Parcelario
                                             If Val(Trim(Code)) = 11 Then param11bis = MiVal(Valor)
                                             If Val(Trim(Code)) = 21 Then param21bis = MiVal(Valor)
                                             If Val(Trim(Code)) = 40 Then paramaltbis = MiVal(Valor)
-                                            If Val(Trim(Code)) = 1 Then param1bis = Valor
+                                            If Val(Trim(Code)) = 1 Then CodigoEtiqueta = Valor
                                             If Val(Trim(Code)) = 50 Then paramalgbis = MiVal(Valor)
                                             If Val(Trim(Code)) = 72 Then iAlign72 = MiVal(Valor)
                                             If Val(Trim(Code)) = 73 Then iAlign73 = MiVal(Valor)
@@ -410,11 +410,11 @@ Partial Public Class Parcelario
                                         ' 10/20. Any other justification is placed at the
                                         ' alignment point 11/21.
                                         If iAlign72 = 0 And iAlign73 = 0 Then
-                                            paramcoorXBis = param10bis
-                                            paramcoorYBis = param20bis
+                                            EtiquetaX = param10bis
+                                            EtiquetaY = param20bis
                                         Else
-                                            paramcoorXBis = param11bis
-                                            paramcoorYBis = param21bis
+                                            EtiquetaX = param11bis
+                                            EtiquetaY = param21bis
                                         End If
 
                                         If param8bis = "PG-AA" Then 'Puntos de Acotación
@@ -426,22 +426,22 @@ Partial Public Class Parcelario
                                                 ReDim Preserve VectorY(MAXETIQ)
                                                 ReDim Preserve VectorCodigo(MAXETIQ)
                                             End If
-                                            VectorX(NumEtiquetas) = paramcoorXBis
-                                            VectorY(NumEtiquetas) = paramcoorYBis
+                                            VectorX(NumEtiquetas) = EtiquetaX
+                                            VectorY(NumEtiquetas) = EtiquetaY
                                             Dim ESC As Boolean
                                             ' Subparcel codes are lowercased as they are. Other
                                             ' codes are trimmed and uppercased, "PTO" becomes "P"
                                             ' and an empty code becomes "?", so a blank label is
                                             ' never mistaken for a consumed one.
-                                            ESC = LibCatastro.CodigoEsSubparcela(param1bis)
+                                            ESC = LibCatastro.CodigoEsSubparcela(CodigoEtiqueta)
                                             If Not ESC Then
-                                                param1bis = UCase(Trim(param1bis))
-                                                If param1bis = "PTO" Then param1bis = "P"
-                                                If param1bis = "" Then param1bis = "?"
+                                                CodigoEtiqueta = UCase(Trim(CodigoEtiqueta))
+                                                If CodigoEtiqueta = "PTO" Then CodigoEtiqueta = "P"
+                                                If CodigoEtiqueta = "" Then CodigoEtiqueta = "?"
                                             Else
-                                                param1bis = LCase(param1bis)
+                                                CodigoEtiqueta = LCase(CodigoEtiqueta)
                                             End If
-                                            VectorCodigo(NumEtiquetas) = param1bis
+                                            VectorCodigo(NumEtiquetas) = CodigoEtiqueta
 
                                         Else
                                             ' Acotaciones de otras capas que no sean PG-AA
@@ -495,7 +495,7 @@ Partial Public Class Parcelario
                             UnCentroide.Y = VectorY(k)
                             If SHPRecinto.IsPointIn(UnCentroide) Then
                                 NumCentroides = NumCentroides + 1
-                                p02 = k
+                                IndEtiqueta = k
                             End If
                         End If
                     Next
@@ -514,7 +514,7 @@ Partial Public Class Parcelario
                                 DistanciaAlBorde = LineaRecinto.DistanceTo(UnCentroide)
                                 If DistanciaAlBorde > MayorDistancia Then
                                     MayorDistancia = DistanciaAlBorde
-                                    p02 = k
+                                    IndEtiqueta = k
                                 End If
                             End If
                         Next
@@ -527,13 +527,13 @@ Partial Public Class Parcelario
                         PosCentroide = GeomLib.GetCentroide(SHPRecinto, 0)
                         CodigoCentroide = "¿*?"
                     Else
-                        UnCentroide.X = VectorX(p02)
-                        UnCentroide.Y = VectorY(p02)
+                        UnCentroide.X = VectorX(IndEtiqueta)
+                        UnCentroide.Y = VectorY(IndEtiqueta)
                         PosCentroide = UnCentroide
-                        CodigoCentroide = VectorCodigo(p02)
+                        CodigoCentroide = VectorCodigo(IndEtiqueta)
                         ' Blanking the code marks the label as used, so it cannot be given to a
                         ' second recinto or reported later as a label without a recinto.
-                        VectorCodigo(p02) = ""
+                        VectorCodigo(IndEtiqueta) = ""
                     End If
                     If PosCentroide IsNot Nothing Then
                         POBJH = Clonar()
@@ -567,7 +567,7 @@ Partial Public Class Parcelario
 
                     Dim mindistanciaPCoor As Double
                     mindistanciaPCoor = 2
-                    p02 = 0
+                    IndEtiqueta = 0
                     LineaRecinto = GeomShapeLib.PoliAsLine(POBJ2.shape)
                     For IndC = 1 To NumEtiquetas
                         If VectorCodigo(IndC) <> "" Then
@@ -576,12 +576,12 @@ Partial Public Class Parcelario
                             Distancia = LineaRecinto.DistanceTo(UnCentroide)
                             If Distancia < mindistanciaPCoor Then
                                 mindistanciaPCoor = Distancia
-                                p02 = IndC
+                                IndEtiqueta = IndC
                             End If
                         End If
                     Next
 
-                    If p02 = 0 Then
+                    If IndEtiqueta = 0 Then
                         If mvarTipoParcela = "U" Or mvarTipoParcela = "D" Then
                             POBJ2.Constru = "?"
                         Else
@@ -601,13 +601,13 @@ Partial Public Class Parcelario
                         End If
                     Else
                         If mvarTipoParcela = "U" Or mvarTipoParcela = "D" Then
-                            POBJ2.Constru = VectorCodigo(p02)
+                            POBJ2.Constru = VectorCodigo(IndEtiqueta)
                         Else
-                            If LibCatastro.CodigoEsSubparcela(VectorCodigo(p02)) Then POBJ2.Tipo = CatObjects.declaresSDE.TiposObjetos.subparcela
-                            POBJ2.Subparcela = VectorCodigo(p02)
-                            POBJ2.Constru = VectorCodigo(p02)
+                            If LibCatastro.CodigoEsSubparcela(VectorCodigo(IndEtiqueta)) Then POBJ2.Tipo = CatObjects.declaresSDE.TiposObjetos.subparcela
+                            POBJ2.Subparcela = VectorCodigo(IndEtiqueta)
+                            POBJ2.Constru = VectorCodigo(IndEtiqueta)
                         End If
-                        VectorCodigo(p02) = ""
+                        VectorCodigo(IndEtiqueta) = ""
                     End If
                 End If
                 ' POBJ2 is Nothing only after the removal above. Removals further down leave it
@@ -639,11 +639,11 @@ Partial Public Class Parcelario
                         If Left(POBJH.Constru, 1) = "+" Then POBJH.Constru = Right(POBJH.Constru, Len(POBJH.Constru) - 1)
                     End If
 
-                    Dim params3 As String
-                    Dim params4 As Double
-                    params3 = POBJH.Constru
-                    params4 = 0
-                    If Not LibCatastro.AlturasCU1(params3, ValorK, ValorA, ValorT, params4) Then Motivo = Motivo & " Código de construcción no conforme a norma: " & POBJH.Constru
+                    Dim CodigoConstru As String
+                    Dim TotalAlturasSobre As Double
+                    CodigoConstru = POBJH.Constru
+                    TotalAlturasSobre = 0
+                    If Not LibCatastro.AlturasCU1(CodigoConstru, ValorK, ValorA, ValorT, TotalAlturasSobre) Then Motivo = Motivo & " Código de construcción no conforme a norma: " & POBJH.Constru
                     ' "SOLAR" is validated first and only then renamed to "SUELO".
                     If POBJH.Constru = "SOLAR" Then POBJH.Constru = "SUELO"
                 Else
