@@ -139,29 +139,29 @@ Partial Public Class Parcelario
             PartesOriginales.Parts.Remove(0)
             Dim Lin(1) As Integer, PX(1) As Double, PY(1) As Double
 
-            Dim Buggy As Tramificador.Tramifica
-            Buggy = New Tramificador.Tramifica
-            Buggy.Precision = 0.0005
-            Buggy.TolPuntos = 0.0095
-            Buggy.TolLineas = 0.009
-            Buggy.TolRedondeo = 0
-            Buggy.XOffset = Math.Round(mvarCoorX)
-            Buggy.YOffset = Math.Round(mvarCoorY)
-            Buggy.PrimeraLineaRigida = 1
+            Dim Tmf As Tramificador.Tramifica
+            Tmf = New Tramificador.Tramifica
+            Tmf.Precision = 0.0005
+            Tmf.TolPuntos = 0.0095
+            Tmf.TolLineas = 0.009
+            Tmf.TolRedondeo = 0
+            Tmf.XOffset = Math.Round(mvarCoorX)
+            Tmf.YOffset = Math.Round(mvarCoorY)
+            Tmf.PrimeraLineaRigida = 1
             Dim npar, nptos, resB As Integer
 
             ' The current outline goes in as type 2 and every child not deleted goes in as
             ' type 1. Deleted children take no part in the cut.
             GeomShapeLib.PoliCreate2(mvarShape, npar, nptos, Lin, PX, PY)
-            Buggy.AddPoliLinea(2, npar, nptos, Lin(0), PX(0), PY(0))
+            Tmf.AddPoliLinea(2, npar, nptos, Lin(0), PX(0), PY(0))
 
             For Each ParcelaHija In mvarHijos
                 If ParcelaHija.Estado <> e_estado.Borrada Then
                     GeomShapeLib.PoliCreate2(ParcelaHija.shape, npar, nptos, Lin, PX, PY)
-                    Buggy.AddPoliLinea(1, npar, nptos, Lin(0), PX(0), PY(0))
+                    Tmf.AddPoliLinea(1, npar, nptos, Lin(0), PX(0), PY(0))
                 End If
             Next
-            Buggy.EjecutaTramificacion()
+            Tmf.EjecutaTramificacion()
 
             Dim ColI2 As CatObjects.Collection, Lineas As CatObjects.Strings
             ColI2 = New CatObjects.Collection
@@ -176,7 +176,7 @@ Partial Public Class Parcelario
             Do While resB = 1
                 npar = modCadenas.UBound(Lin, 0)
                 nptos = modCadenas.UBound(PX, 0)
-                resB = Buggy.GetTramo(i, npar, nptos, Lin(0), PX(0), PY(0))
+                resB = Tmf.GetTramo(i, npar, nptos, Lin(0), PX(0), PY(0))
                 If resB = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                     If npar > modCadenas.UBound(Lin, 0) Then
                         ReDim Lin(npar + 1)
@@ -185,7 +185,7 @@ Partial Public Class Parcelario
                         ReDim PX(nptos + 1)
                         ReDim PY(nptos + 1)
                     End If
-                    resB = Buggy.GetTramo(i, npar, nptos, Lin(0), PX(0), PY(0))
+                    resB = Tmf.GetTramo(i, npar, nptos, Lin(0), PX(0), PY(0))
                 End If
                 If resB = 1 Then
                     ' Pieces reported with i = 1 are kept as internal lines. For the others
@@ -206,17 +206,17 @@ Partial Public Class Parcelario
 
             ' A fresh tramificador with the same settings takes the new outline as type 3. The
             ' adjusted internal lines are added as type 1 in the loop below.
-            Buggy = New Tramificador.Tramifica
-            Buggy.Precision = 0.0005
-            Buggy.TolPuntos = 0.0095
-            Buggy.TolLineas = 0.009
-            Buggy.TolRedondeo = 0
-            Buggy.XOffset = Math.Round(mvarCoorX)
-            Buggy.YOffset = Math.Round(mvarCoorY)
-            Buggy.PrimeraLineaRigida = 1
+            Tmf = New Tramificador.Tramifica
+            Tmf.Precision = 0.0005
+            Tmf.TolPuntos = 0.0095
+            Tmf.TolLineas = 0.009
+            Tmf.TolRedondeo = 0
+            Tmf.XOffset = Math.Round(mvarCoorX)
+            Tmf.YOffset = Math.Round(mvarCoorY)
+            Tmf.PrimeraLineaRigida = 1
 
             GeomShapeLib.PoliCreate2(ShapeParcelaSDE, npar, nptos, Lin, PX, PY)
-            Buggy.AddPoliLinea(3, npar, nptos, Lin(0), PX(0), PY(0))
+            Tmf.AddPoliLinea(3, npar, nptos, Lin(0), PX(0), PY(0))
 
             If SnapNodos And ColI2.Count > 0 Then
                 ColI2 = GeomShapeLib.LineasSuperposicion(ColI2, 0.0095, 0.0005)
@@ -227,7 +227,7 @@ Partial Public Class Parcelario
             Dim ExtremoNuevo As Boolean
             Dim ExtremoAntiguo As Boolean
             Dim Prese, j2 As Integer
-            Dim Distancia, Angulo, DistanciaCorregida As Double
+            Dim Distancia, DistanciaNueva, DistanciaCorregida As Double
             For Each ShLinea In ColI2
 
                 Puntos = ShLinea.Parts(0)
@@ -260,8 +260,8 @@ Partial Public Class Parcelario
                                     Distancia = GeomLib.DistanciaSegunLinea(shLineaOriginal, Punto, 0.01)
                                     cl = shapeLineaPrincipalPadre.DistanceTo(Punto)
                                     GeomLib.SnapPoint(False, False, cl + ToleranciaFiltro + 0.01, cl + 0.01, Punto, shapeLineaPrincipalPadre, 22, -1, -1, 1)
-                                    Angulo = GeomLib.DistanciaSegunLinea(shapeLineaPrincipalPadre, Punto, 0.01)
-                                    DistanciaCorregida = System.Math.Abs(Angulo - Distancia)
+                                    DistanciaNueva = GeomLib.DistanciaSegunLinea(shapeLineaPrincipalPadre, Punto, 0.01)
+                                    DistanciaCorregida = System.Math.Abs(DistanciaNueva - Distancia)
                                     If DistanciaCorregida > (shLineaOriginal.Length / 2) Then
                                         DistanciaCorregida = shLineaOriginal.Length - DistanciaCorregida
                                     End If
@@ -359,7 +359,7 @@ Partial Public Class Parcelario
                     PY(j2 + 1) = PY(j2) + Pre1.Y
                     nptos = nptos + 1
                 End If
-                Buggy.AddPoliLinea(1, npar, nptos, Lin(0), PX(0), PY(0))
+                Tmf.AddPoliLinea(1, npar, nptos, Lin(0), PX(0), PY(0))
             Next
 
             ColI2 = Nothing
@@ -379,7 +379,7 @@ Partial Public Class Parcelario
                     GeomLib.SnapPoint(False, False, cl + ToleranciaFiltro + 0.01, cl + 0.01, Punto, shLinOriginal, 22, -1, -1, 1)
                     Xnew(0) = Punto.X
                     Ynew(0) = Punto.Y
-                    Buggy.AddPoliLinea(1, 1, 2, Lin(0), Xnew(0), Ynew(0))
+                    Tmf.AddPoliLinea(1, 1, 2, Lin(0), Xnew(0), Ynew(0))
                 End If
                 If ExtremoAntiguo Then
                     Punto.X = PX(nptos - 2)
@@ -390,17 +390,17 @@ Partial Public Class Parcelario
                     GeomLib.SnapPoint(False, False, cl + ToleranciaFiltro + 0.01, cl + 0.01, Punto, shLinOriginal, 22, -1, -1, 1)
                     Xnew(0) = Punto.X
                     Ynew(0) = Punto.Y
-                    Buggy.AddPoliLinea(1, 1, 2, Lin(0), Xnew(0), Ynew(0))
+                    Tmf.AddPoliLinea(1, 1, 2, Lin(0), Xnew(0), Ynew(0))
                 End If
                 GeomShapeLib.PoliCreate2(mvarShape, npar, nptos, Lin, PX, PY)
-                Buggy.AddPoliLinea(1, npar, nptos, Lin(0), PX(0), PY(0))
+                Tmf.AddPoliLinea(1, npar, nptos, Lin(0), PX(0), PY(0))
             End If
 
-            If Buggy.EjecutaTramificacion <> 1 Then
+            If Tmf.EjecutaTramificacion <> 1 Then
                 motivo = "Error tramificando"
                 Exit Function
             End If
-            If Buggy.ConstruyePoligonos(1) <> 1 Then
+            If Tmf.ConstruyePoligonos(1) <> 1 Then
                 motivo = "Error construyendo polígonos"
                 Exit Function
             End If
@@ -416,7 +416,7 @@ Partial Public Class Parcelario
             ' INICIO---- Chapu para parcelas con centroide como hija de dos o más municipios 
             Dim cuantosI As Integer
             Dim CentroideInvalido As CatObjects.Point
-            Dim coleccinterseccur As CatObjects.Collection
+            Dim ColInterseccion As CatObjects.Collection
             For Each ParcelaHija In mvarHijos
                 If ParcelaHija.Estado <> e_estado.Borrada Then
                     nHijas = nHijas + 1
@@ -427,17 +427,17 @@ Partial Public Class Parcelario
                     ' reference point moves to the centroid of its first overlap piece. With
                     ' no overlap at all, the whole call fails.
                     If Not ShapeParcelaSDE.IsPointIn(ParcelaHija.Centroide) And EsUrba = False Then
-                        coleccinterseccur = GeomShapeLib.InterseccionPoligonos(ShapeParcelaSDE, ParcelaHija.shape, 0.001, 0.00005)
-                        If coleccinterseccur Is Nothing Then
+                        ColInterseccion = GeomShapeLib.InterseccionPoligonos(ShapeParcelaSDE, ParcelaHija.shape, 0.001, 0.00005)
+                        If ColInterseccion Is Nothing Then
                             Throw New Exception("ERROR: ColInterseccion es Nothing")
                         End If
-                        cuantosI = coleccinterseccur.Count
+                        cuantosI = ColInterseccion.Count
                         If cuantosI = 0 Then
                             motivo = motivo & " Un hijo se sale completamente del nuevo recinto: " & ArrayPadreHija(nHijas).CoorX & "  " & ArrayPadreHija(nHijas).CoorY & " " & ArrayPadreHija(nHijas).Constru
                             PlanchaShape = False
                             Exit Function
                         End If
-                        CentroideInvalido = GeomLib.GetCentroide(coleccinterseccur.Item(1), 0)
+                        CentroideInvalido = GeomLib.GetCentroide(ColInterseccion.Item(1), 0)
                         ArrayPadreHija(nHijas).CoorX = CentroideInvalido.X
                         ArrayPadreHija(nHijas).CoorY = CentroideInvalido.Y
                     End If
@@ -453,7 +453,7 @@ Partial Public Class Parcelario
             Dim pc As CatObjects.Point
             Dim dist As Double
             Do While resB <> 0
-                resB = Buggy.GetPoligono(npar, nptos, Lin(0), PX(0), PY(0))
+                resB = Tmf.GetPoligono(npar, nptos, Lin(0), PX(0), PY(0))
                 If resB = Tramificador.RetornosTramificador.trBufferInsuficiente Then
                     If npar > modCadenas.UBound(Lin, 0) Then
                         ReDim Lin(npar + 1)
@@ -462,7 +462,7 @@ Partial Public Class Parcelario
                         ReDim PX(nptos + 1)
                         ReDim PY(nptos + 1)
                     End If
-                    resB = Buggy.GetPoligono(npar, nptos, Lin(0), PX(0), PY(0))
+                    resB = Tmf.GetPoligono(npar, nptos, Lin(0), PX(0), PY(0))
                 End If
 
                 If resB = 1 Then
@@ -505,18 +505,18 @@ Partial Public Class Parcelario
 
                     ' Calculamos el más antiguo en caso de que más de 1 recinto contengan el centroide
                     If SubParcContenidas > 1 Then
-                        Dim DistAncien As Double
+                        Dim MayorDistancia As Double
                         Dim shL As CatObjects.Line
                         shL = GeomShapeLib.PoliAsLine(shpoli)
-                        DistAncien = 0
+                        MayorDistancia = 0
                         Dim t As Integer
                         For t = 1 To nHijas
                             If ArrayPadreHija(t) IsNot Nothing Then
                                 pcentro = ArrayPadreHija(t).Centroide
                                 If shpoli.IsPointIn(pcentro) Then
                                     dist = shL.DistanceTo(pcentro)
-                                    If dist > DistAncien Then
-                                        DistAncien = dist
+                                    If dist > MayorDistancia Then
+                                        MayorDistancia = dist
                                         j = t
                                     End If
                                 End If
@@ -570,7 +570,7 @@ Partial Public Class Parcelario
 
             Dim cuantasCI As Integer
             cuantasCI = ColI.Count
-            Dim AreaInfimo As Double
+            Dim DistanciaMinima As Double
             Dim PendeDeEste As Boolean
             Dim k As Integer
             ' The loop runs backwards because ColI.Remove(k) at 590 would otherwise shift
@@ -578,7 +578,7 @@ Partial Public Class Parcelario
             For k = cuantasCI To 1 Step -1
                 ParcelaHija = ColI.Item(k)
                 ' Only centroids closer than this value can be picked.
-                AreaInfimo = 9000
+                DistanciaMinima = 9000
                 If ParcelaHija.Constru = "¿*?" Then
                     j = 0
                     For i = 1 To nHijas
@@ -586,7 +586,7 @@ Partial Public Class Parcelario
                             pcentro = ArrayPadreHija(i).Centroide
                             If ParcelaHija.shape.IsPointIn(pcentro) Then
                                 dist = ParcelaHija.shape.DistanceTo(pcentro)
-                                If dist < AreaInfimo Then AreaInfimo = dist : j = i
+                                If dist < DistanciaMinima Then DistanciaMinima = dist : j = i
                             End If
                         End If
                     Next
@@ -722,15 +722,15 @@ Partial Public Class Parcelario
 
                             For Each shParcPadreHija As Parcelario In ColI
                                 If GeomShapeLib.ShapeOverlap(ArrayPadreHija(k).shape, shParcPadreHija.shape, 0, False) Then
-                                    coleccinterseccur = GeomShapeLib.InterseccionPoligonos(ArrayPadreHija(k).shape, shParcPadreHija.shape, 0.01, 0.00005)
-                                    If coleccinterseccur Is Nothing Then
+                                    ColInterseccion = GeomShapeLib.InterseccionPoligonos(ArrayPadreHija(k).shape, shParcPadreHija.shape, 0.01, 0.00005)
+                                    If ColInterseccion Is Nothing Then
                                         Throw New Exception("ERROR: ColInterseccion es Nothing")
                                     End If
-                                    For Each shpoli In coleccinterseccur
+                                    For Each shpoli In ColInterseccion
                                         colNuevosTrozos.Add(shpoli, "", "")
                                     Next
-                                    If coleccinterseccur.Count > 0 Then
-                                        ColResto = GeomShapeLib.DiferenciaMultiple((shParcPadreHija.shape), coleccinterseccur, 0.01, 0.00005)
+                                    If ColInterseccion.Count > 0 Then
+                                        ColResto = GeomShapeLib.DiferenciaMultiple((shParcPadreHija.shape), ColInterseccion, 0.01, 0.00005)
                                         If ColResto Is Nothing Then
                                             Throw New Exception("ERROR: ColResto es Nothing")
                                         End If
@@ -793,11 +793,11 @@ Partial Public Class Parcelario
                 Else
                     Padreman = ParcelaTrozada.Tag
                 End If
-                Dim motiCapullo As String
+                Dim motivoHijo As String
                 If Padreman IsNot Nothing Then ' Buscamos al padre
                     ' Miro y profundizo
-                    If Padreman.PlanchaShape(ParcelaTrozada.shape, motiCapullo, ToleranciaFiltro) = False Then
-                        motivo = motivo & motiCapullo
+                    If Padreman.PlanchaShape(ParcelaTrozada.shape, motivoHijo, ToleranciaFiltro) = False Then
+                        motivo = motivo & motivoHijo
                     End If
                 Else
                     mvarHijos.Add(ParcelaTrozada, "", "")
