@@ -296,9 +296,9 @@ Partial Public Class Parcelario
             If Conectado Then G_Paquete.LiberaConexion()
         End Try
     End Function
-    Public Function SetParus(ByVal Parus As Integer)
+    Public Function SetParcela(ByVal Parcela As Integer)
         ' Pads to five digits, so 42 becomes "00042".
-        Me.mvarParcela = Parus.ToString("00000")
+        Me.mvarParcela = Parcela.ToString("00000")
     End Function
     ''' <summary>
     ''' Switches the edit map first. The form is shown before Tabla and Objeto are set. An unknown

@@ -7,7 +7,7 @@ Partial Public Class Parcelario
     ''' Only the first row is read. An empty table fails at Rows(0) and ends up in the Catch, so the
     ''' Original snapshot below is not refreshed.
     ''' </summary>
-    Public Sub LeeDeDataTable(nTabla As String, ByRef RecordSet As DataTable)
+    Public Sub LeeDeDataTable(nTabla As String, ByRef DataTable As DataTable)
         Dim Column As DataColumn
         Dim blnTieneFeatureId As Boolean
         Try
@@ -33,7 +33,7 @@ Partial Public Class Parcelario
             End Select
 
             blnTieneFeatureId = False
-            With RecordSet
+            With DataTable
                 For Each Column In .Columns
                     Select Case UCase(Column.ColumnName)
                         ' FEATUREID wins over NINTERNO whatever the column order. NINTERNO is

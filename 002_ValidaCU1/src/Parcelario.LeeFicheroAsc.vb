@@ -115,15 +115,15 @@ Partial Public Class Parcelario
             numerousos = Val(numUsos)
             Dim LU As String
             Dim CMU As String
-            Dim supu1 As String
+            Dim ubicaciones As String
             ' Each use is three lines (LU, CMU and a location count) followed by two lines per
             ' location. The second line of each location is multiplied by LU and added to supusos.
             For i = 1 To numerousos
                 LU = ASC.ReadLine()
                 CMU = ASC.ReadLine()
-                supu1 = ASC.ReadLine()
+                ubicaciones = ASC.ReadLine()
                 Dim nubicaciones As Integer
-                nubicaciones = Val(supu1)
+                nubicaciones = Val(ubicaciones)
                 For j = 1 To nubicaciones
                     Dim p1 As String
                     Dim p2 As String
@@ -339,13 +339,13 @@ Partial Public Class Parcelario
             numerousos = Val(numUsos)
             Dim LU As String
             Dim CMU As String
-            Dim supu1 As String
+            Dim ubicaciones As String
             For i = 1 To numerousos
                 LU = ASC.ReadLine()
                 CMU = ASC.ReadLine()
-                supu1 = ASC.ReadLine()
+                ubicaciones = ASC.ReadLine()
                 Dim nubicaciones As Integer
-                nubicaciones = Val(supu1)
+                nubicaciones = Val(ubicaciones)
                 For j = 1 To nubicaciones
                     Dim p1 As String
                     Dim p2 As String
