@@ -20,7 +20,7 @@ Partial Public Class frmVALCU1
     ''' <param name="Estad">el array de estadisticas que hay que cargar</param>
     Private Function realizaCruce(ByRef rsSemilla() As DataRow, ByRef rsDestino As DataTable, ByRef validacionFINN As validarFINN, _
                                           ByRef Tipo As String, ByRef Estad() As estadistica, ByRef rutaTemp As String) As Boolean
-        Dim cadObraNueva As Boolean
+        Dim esBaja As Boolean
         Dim cadenaPcat As String
         Dim Cat1 As String
         Dim Cat2 As String
@@ -86,7 +86,7 @@ Partial Public Class frmVALCU1
             For ifich = 0 To rsSemilla.Length - 1
                 ' Reset for each property, so a failure marks only its own entry in Estad.
                 cruzaRaiz = True
-                cadObraNueva = False
+                esBaja = False
                 If Tipo = "CU1vFIN" Then
                     ' The last 14 characters of TEXTO hold the cadastral reference. Cat1 takes the
                     ' first 7 and Cat2 the last 7.
@@ -97,10 +97,10 @@ Partial Public Class frmVALCU1
                     ' so that the TEXTO = 'REFCATASTRAL:...' select can match it.
                     cadenaPcat = rsSemilla(ifich).Item("pCatastral1") & rsSemilla(ifich).Item("pCatastral2")
 
-                    ' A seed or matched row with TipoMov B sets cadObraNueva, and the whole
+                    ' A seed or matched row with TipoMov B sets esBaja, and the whole
                     ' comparison is skipped for that property.
                     If rsSemilla(ifich).Item("TipoMov") = "B" Then
-                        cadObraNueva = True
+                        esBaja = True
                     End If
                 End If
                 Cat1 = modCadenas.Left(cadenaPcat, 7)
@@ -116,7 +116,7 @@ Partial Public Class frmVALCU1
                     rsAsociado = rsDestino.Select("PCATASTRAL1 = '" & Cat1 & "' AND PCATASTRAL2 = '" & Cat2 & "'")
                     If rsAsociado.Length <> 0 Then
                         If rsAsociado(0).Item("TipoMov") = "B" Then
-                            cadObraNueva = True
+                            esBaja = True
                         End If
                     End If
                 Else
@@ -126,7 +126,7 @@ Partial Public Class frmVALCU1
                 End If
 
 
-                If Not cadObraNueva Then
+                If Not esBaja Then
                     ' A missing match is reported only in the CU1vFIN pass. The reverse pass skips
                     ' it silently.
                     If rsAsociado.Length = 0 Then
@@ -177,17 +177,17 @@ Partial Public Class frmVALCU1
                                 End If
 
                                 If rsLocales.Rows.Count <> 0 And rsLocalesFIN.Rows.Count <> 0 Then
-                                    Dim texto As Strings
+                                    Dim plantas As Strings
                                     If Tipo = "CU1vFIN" Then
                                         ' The floors to walk are always taken from the CU1 side of
                                         ' the comparison.
-                                        texto = getPlantas(rsLocales)
+                                        plantas = getPlantas(rsLocales)
                                     Else
-                                        texto = getPlantas(rsLocalesFIN)
+                                        plantas = getPlantas(rsLocalesFIN)
                                     End If
 
 
-                                    For Each item As String In texto
+                                    For Each item As String In plantas
                                         ' Same staircase and door on both sides pass (False,
                                         ' False). Same staircase but different doors pass (False,
                                         ' True). A different staircase passes (True, True). The
@@ -502,16 +502,16 @@ Partial Public Class frmVALCU1
     ''' True.
     ''' </summary>
     Private Function puertaIgual(ByVal rsLocales As DataTable, ByVal Planta As String) As Boolean
-        Dim Destino As String
+        Dim puerta As String
         Try
             puertaIgual = True
             Dim rsLocalesPlanta() As DataRow = rsLocales.Select("PLANTA = '" & Planta & "'")
             If rsLocalesPlanta.Length <> 0 Then
-                Destino = rsLocalesPlanta(0).Item("puerta")
+                puerta = rsLocalesPlanta(0).Item("puerta")
                 ' Same bound rule as in escaleraIgual: it is computed once with puertaIgual still
                 ' True, so every row on the floor is checked.
-                For i As Integer = 0 To CInt(rsLocalesPlanta.Length.ToString) - 1 And puertaIgual
-                    If rsLocalesPlanta(i).Item("PUERTA") <> Destino Then
+                For i As Integer = 0 To rsLocalesPlanta.Length - 1 And puertaIgual
+                    If rsLocalesPlanta(i).Item("PUERTA") <> puerta Then
                         puertaIgual = False
                     End If
                 Next
