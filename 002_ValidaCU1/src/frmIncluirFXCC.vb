@@ -13,7 +13,7 @@ Public Class frmIncluirFXCC
     Private Sub cmdExaminarFINN_Click(sender As Object, e As EventArgs) Handles cmdExaminarFINN.Click
 
         Dim dlg As New OpenFileDialog
-        Dim titulo As String = ""
+        Dim rutaFIN As String = ""
         Try
 
             With dlg
@@ -22,11 +22,11 @@ Public Class frmIncluirFXCC
                 .CheckFileExists = True
                 .Multiselect = False
                 .ShowDialog()
-                titulo = .FileName
+                rutaFIN = .FileName
             End With
             ' A cancelled dialog leaves FileName empty, which keeps the previous path in the
             ' textbox.
-            If titulo <> "" Then txtFicheroFINN.Text = titulo
+            If rutaFIN <> "" Then txtFicheroFINN.Text = rutaFIN
         Catch ex As Exception
             ShowError("cmdExaminarFINN_Click", ex, False)
         End Try
@@ -148,8 +148,8 @@ Public Class frmIncluirFXCC
             Call erroreshtml.insertaLinea(LEVEL_ERROR.LEVEL_GRAVE, "La función de búsqueda de FXCC 'BUSCARfxcU1' ha retornado errores", "Errores")
 
 
-            For Each desc As String In listaRutas
-                If EscribeCu1FIN(desc, nodo, xmlDoc, erroreshtml) = False Then
+            For Each ruta As String In listaRutas
+                If EscribeCu1FIN(ruta, nodo, xmlDoc, erroreshtml) = False Then
                 End If
             Next
 
@@ -209,8 +209,8 @@ Public Class frmIncluirFXCC
             Fichero = Dir(DirectorioInicio & "*.*", FileAttribute.ReadOnly)
             While Len(Fichero) <> 0
 
-                Dim ificherounidad = UCase(modCadenas.Right(Fichero, 3))
-                If ificherounidad = "ASC" Then
+                Dim extension = UCase(modCadenas.Right(Fichero, 3))
+                If extension = "ASC" Then
                     If Not (GetAttr(DirectorioInicio & Fichero) And FileAttribute.Directory) Then
                         listaRutas.Add(DirectorioInicio & Fichero)
                     End If
@@ -592,10 +592,10 @@ ErrFunc:
             sr.Dispose()
         Else
             Dim sr As StreamReader = New StreamReader(strFileName)
-            Dim i As String
+            Dim linea As String
             While sr.EndOfStream = False
-                i = sr.ReadLine()
-                strData = strData & i & vbCrLf
+                linea = sr.ReadLine()
+                strData = strData & linea & vbCrLf
             End While
 
             sr.Close()

@@ -258,18 +258,18 @@ Partial Public Class frmVALCU1
 
     Private Sub cmdExaminarFINN_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdExaminarFINN.Click
         Try
-            Dim pathAccess As String
+            Dim rutaFIN As String
             Dim dlgComun1 As New OpenFileDialog
             With dlgComun1
                 .Title = "Seleccione un fichero FIN"
                 .Filter = "Todos los ficheros|*.*"
                 .ShowDialog()
-                pathAccess = .FileName
+                rutaFIN = .FileName
             End With
 
 
             ' FileName is empty when the dialog is cancelled, so the current path is kept.
-            If pathAccess <> "" Then txtFicheroFINN.Text = pathAccess
+            If rutaFIN <> "" Then txtFicheroFINN.Text = rutaFIN
         Catch ex As Exception
             ShowError("cmdExaminarFINN_Click", ex, False)
         End Try
