@@ -211,7 +211,7 @@ Partial Public Class Parcelario
                     BuscarMas = True 'En el urbano buscamos mas porque hay riesgo de no encontrarlas todas
                     ' Urban parcels search an enlarged area built from the bounding box. If that
                     ' expansion yields Nothing, the search uses the parcel's own shape.
-                    polyBusca = GeomShapeLib.PoliExpand(3, 15.0#, 23, GeomShapeLib.ExtentAsPolygon(polyBusca.Extent), 0.001, 0.00005)
+                    polyBusca = GeomShapeLib.PoliExpand(3, 15.0#, ShapeTypeConstants.moShapeTypePolygon, GeomShapeLib.ExtentAsPolygon(polyBusca.Extent), 0.001, 0.00005)
                     If polyBusca Is Nothing Then polyBusca = Me.mvarShape
                 End If
 

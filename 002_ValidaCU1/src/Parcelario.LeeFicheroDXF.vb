@@ -303,7 +303,7 @@ Partial Public Class Parcelario
                 ' default, so an end that stops just short still closes against the boundary.
                 Dim distanciaC As Double = SHPParcelaAsLine.DistanceTo(PuntoExtremo)
                 If distanciaC < Tolerancia Then
-                    GeomLib.SnapPoint(False, False, Tolerancia + 0.01, Tolerancia + 0.01, PuntoExtremo, SHPParcela, 22, -1, -1, 1)
+                    GeomLib.SnapPoint(False, False, Tolerancia + 0.01, Tolerancia + 0.01, PuntoExtremo, SHPParcela, ShapeTypeConstants.moShapeTypeLine, -1, -1, 1)
                     PListaCoordenadasX(0) = PuntoExtremo.X
                     PListaCoordenadasY(0) = PuntoExtremo.Y
                 End If
@@ -313,7 +313,7 @@ Partial Public Class Parcelario
                 distanciaC = SHPParcelaAsLine.DistanceTo(PuntoExtremo)
 
                 If distanciaC < Tolerancia Then
-                    GeomLib.SnapPoint(False, False, Tolerancia + 0.01, Tolerancia + 0.01, PuntoExtremo, SHPParcela, 22, -1, -1, 1)
+                    GeomLib.SnapPoint(False, False, Tolerancia + 0.01, Tolerancia + 0.01, PuntoExtremo, SHPParcela, ShapeTypeConstants.moShapeTypeLine, -1, -1, 1)
                     PListaCoordenadasX(NumPtosH - 1) = PuntoExtremo.X
                     PListaCoordenadasY(NumPtosH - 1) = PuntoExtremo.Y
                 End If

@@ -259,7 +259,7 @@ Partial Public Class Parcelario
                     ' outline is snapped onto it with Tolerancia + 0.01 (0.06 with the default),
                     ' so the line meets the perimeter instead of leaving a dangle.
                     If dis < Tolerancia Then
-                        GeomLib.SnapPoint(False, False, Tolerancia + 0.01, Tolerancia + 0.01, pt, mvarShape, 22, -1, -1, 1)
+                        GeomLib.SnapPoint(False, False, Tolerancia + 0.01, Tolerancia + 0.01, pt, mvarShape, ShapeTypeConstants.moShapeTypeLine, -1, -1, 1)
                         CoorX(0) = pt.X
                         CoorY(0) = pt.Y
                     End If
@@ -269,7 +269,7 @@ Partial Public Class Parcelario
                     pt.Y = CoorY(nPuntos - 1)
                     dis = LineaPg.DistanceTo(pt)
                     If dis < Tolerancia Then
-                        GeomLib.SnapPoint(False, False, Tolerancia + 0.01, Tolerancia + 0.01, pt, mvarShape, 22, -1, -1, 1)
+                        GeomLib.SnapPoint(False, False, Tolerancia + 0.01, Tolerancia + 0.01, pt, mvarShape, ShapeTypeConstants.moShapeTypeLine, -1, -1, 1)
                         CoorX(nPuntos - 1) = pt.X
                         CoorY(nPuntos - 1) = pt.Y
                     End If

@@ -259,7 +259,7 @@ Partial Public Class Parcelario
                                     ' TENEMOS QUE ANCLARLO EN MAS DE UN PUNTO
                                     Distancia = GeomLib.DistanciaSegunLinea(shLineaOriginal, Punto, 0.01)
                                     cl = shapeLineaPrincipalPadre.DistanceTo(Punto)
-                                    GeomLib.SnapPoint(False, False, cl + ToleranciaFiltro + 0.01, cl + 0.01, Punto, shapeLineaPrincipalPadre, 22, -1, -1, 1)
+                                    GeomLib.SnapPoint(False, False, cl + ToleranciaFiltro + 0.01, cl + 0.01, Punto, shapeLineaPrincipalPadre, ShapeTypeConstants.moShapeTypeLine, -1, -1, 1)
                                     DistanciaNueva = GeomLib.DistanciaSegunLinea(shapeLineaPrincipalPadre, Punto, 0.01)
                                     DistanciaCorregida = System.Math.Abs(DistanciaNueva - Distancia)
                                     If DistanciaCorregida > (shLineaOriginal.Length / 2) Then
@@ -273,7 +273,7 @@ Partial Public Class Parcelario
                                     If DistanciaCorregida > ((shLineaOriginal.Length / 10) + MaxDesviacion) Then
                                         Punto.X = PX(i)
                                         Punto.Y = PY(i)
-                                        GeomLib.SnapPointDistancia(Distancia, (shLineaOriginal.Length / 10) + MaxDesviacion, False, False, shLineaOriginal.Length, shLineaOriginal.Length, Punto, shapeLineaPrincipalPadre, 22, -1, -1, -1)
+                                        GeomLib.SnapPointDistancia(Distancia, (shLineaOriginal.Length / 10) + MaxDesviacion, False, False, shLineaOriginal.Length, shLineaOriginal.Length, Punto, shapeLineaPrincipalPadre, ShapeTypeConstants.moShapeTypeLine, -1, -1, -1)
                                     End If
                                     PX(i) = Punto.X
                                     PY(i) = Punto.Y
@@ -283,7 +283,7 @@ Partial Public Class Parcelario
                                     ' which are the parts left after Parts(0) is removed at
                                     ' 130.
                                     cl = PartesOriginales.DistanceTo(Punto)
-                                    GeomLib.SnapPoint(False, True, cl + ToleranciaFiltro + 0.01, cl + 0.01, Punto, PartesOriginales, 22, -1, -1, 1)
+                                    GeomLib.SnapPoint(False, True, cl + ToleranciaFiltro + 0.01, cl + 0.01, Punto, PartesOriginales, ShapeTypeConstants.moShapeTypeLine, -1, -1, 1)
                                     PX(i) = Punto.X
                                     PY(i) = Punto.Y
                                 End If
@@ -376,7 +376,7 @@ Partial Public Class Parcelario
                     Xnew(1) = Punto.X
                     Ynew(1) = Punto.Y
                     cl = shLinOriginal.DistanceTo(Punto)
-                    GeomLib.SnapPoint(False, False, cl + ToleranciaFiltro + 0.01, cl + 0.01, Punto, shLinOriginal, 22, -1, -1, 1)
+                    GeomLib.SnapPoint(False, False, cl + ToleranciaFiltro + 0.01, cl + 0.01, Punto, shLinOriginal, ShapeTypeConstants.moShapeTypeLine, -1, -1, 1)
                     Xnew(0) = Punto.X
                     Ynew(0) = Punto.Y
                     Tmf.AddPoliLinea(1, 1, 2, Lin(0), Xnew(0), Ynew(0))
@@ -387,7 +387,7 @@ Partial Public Class Parcelario
                     Xnew(1) = Punto.X
                     Ynew(1) = Punto.Y
                     cl = shLinOriginal.DistanceTo(Punto)
-                    GeomLib.SnapPoint(False, False, cl + ToleranciaFiltro + 0.01, cl + 0.01, Punto, shLinOriginal, 22, -1, -1, 1)
+                    GeomLib.SnapPoint(False, False, cl + ToleranciaFiltro + 0.01, cl + 0.01, Punto, shLinOriginal, ShapeTypeConstants.moShapeTypeLine, -1, -1, 1)
                     Xnew(0) = Punto.X
                     Ynew(0) = Punto.Y
                     Tmf.AddPoliLinea(1, 1, 2, Lin(0), Xnew(0), Ynew(0))
