@@ -518,7 +518,7 @@ Public Class frmIncluirFXCC
                 Nodo.AppendChild(Elementfxcc)
             Case Else
 
-                Dim root As XmlElement = CType(xmlDoc("finentrada"), XmlElement)
+                Dim root As XmlElement = xmlDoc("finentrada")
                 Dim atributoEncontrado As Boolean = False
 
                 Dim i As Long
