@@ -426,7 +426,7 @@ Partial Public Class Parcelario
                         nPartes = UBound(Partes)
                         nPuntos = UBound(CoorX)
                         Dim PuntoPg As Point
-                        Dim ConstruccionConCentroideYEnviada As Integer
+                        Dim IndEtiqueta As Integer
                         a = 1
                         ' Each polygon of the combined result becomes a child and is matched with
                         ' the label points that fall inside it.
@@ -453,7 +453,7 @@ Partial Public Class Parcelario
                                         PuntoPg.Y = coorY1(i)
                                         If PgP.IsPointIn(PuntoPg) Then
                                             NumCentroides = NumCentroides + 1
-                                            ConstruccionConCentroideYEnviada = i
+                                            IndEtiqueta = i
                                         End If
                                     End If
                                 Next i
@@ -472,7 +472,7 @@ Partial Public Class Parcelario
                                                 dis = LineaPgP.DistanceTo(PuntoPg)
                                                 If dis > distmin Then
                                                     distmin = dis
-                                                    ConstruccionConCentroideYEnviada = i
+                                                    IndEtiqueta = i
                                                 End If
                                             End If
                                         End If
@@ -484,13 +484,13 @@ Partial Public Class Parcelario
                                     CentroidePg = GeomLib.GetCentroide(PgP, 0)
                                     refPar = "¿*?"
                                 Else
-                                    PuntoPg.X = coorX1(ConstruccionConCentroideYEnviada)
-                                    PuntoPg.Y = coorY1(ConstruccionConCentroideYEnviada)
+                                    PuntoPg.X = coorX1(IndEtiqueta)
+                                    PuntoPg.Y = coorY1(IndEtiqueta)
                                     CentroidePg = PuntoPg
-                                    refPar = ref(ConstruccionConCentroideYEnviada)
+                                    refPar = ref(IndEtiqueta)
                                     ' The label is cleared once used, so no other polygon can take
                                     ' it. Later loops skip every empty entry.
-                                    ref(ConstruccionConCentroideYEnviada) = ""
+                                    ref(IndEtiqueta) = ""
                                 End If
                                 If Not CentroidePg Is Nothing Then
                                     Dim Hijo As Parcelario = Me.Clonar
@@ -524,7 +524,7 @@ Partial Public Class Parcelario
                                 ' boundary can be attached to an unlabelled polygon. The nearest
                                 ' one wins.
                                 dist = 2
-                                ConstruccionConCentroideYEnviada = 0
+                                IndEtiqueta = 0
                                 Lin1 = PoliAsLine(hijo1.shape)
                                 For i = 1 To Construcciones
                                     If ref(i) <> "" Then
@@ -533,7 +533,7 @@ Partial Public Class Parcelario
                                         dis = Lin1.DistanceTo(PuntoPg)
                                         If dis < dist Then
                                             dist = dis
-                                            ConstruccionConCentroideYEnviada = i
+                                            IndEtiqueta = i
                                         End If
                                     End If
                                 Next i
@@ -541,7 +541,7 @@ Partial Public Class Parcelario
                                 ' or "   0" (otherwise). A centroid inside the outline is
                                 ' reported. A centroid that lies only in the hole-free outline
                                 ' marks a hole, and that polygon is dropped without a message.
-                                If ConstruccionConCentroideYEnviada = 0 Then
+                                If IndEtiqueta = 0 Then
                                     If mvarTipoParcela = "U" Or mvarTipoParcela = "D" Then
                                         hijo1.Constru = "?"
                                     Else
@@ -562,13 +562,13 @@ Partial Public Class Parcelario
                                     End If
                                 Else
                                     If mvarTipoParcela = "U" Or mvarTipoParcela = "D" Then
-                                        hijo1.Constru = ref(ConstruccionConCentroideYEnviada)
+                                        hijo1.Constru = ref(IndEtiqueta)
                                     Else
-                                        If CodigoEsSubparcela(ref(ConstruccionConCentroideYEnviada)) Then hijo1.Tipo = declaresSDE.TiposObjetos.Subparcela
-                                        hijo1.Subparcela = ref(ConstruccionConCentroideYEnviada)
-                                        hijo1.Constru = ref(ConstruccionConCentroideYEnviada)
+                                        If CodigoEsSubparcela(ref(IndEtiqueta)) Then hijo1.Tipo = declaresSDE.TiposObjetos.Subparcela
+                                        hijo1.Subparcela = ref(IndEtiqueta)
+                                        hijo1.Constru = ref(IndEtiqueta)
                                     End If
-                                    ref(ConstruccionConCentroideYEnviada) = ""
+                                    ref(IndEtiqueta) = ""
                                 End If
                             End If
                             ' Outside urban parcels, a child whose centroid lies outside the

@@ -787,16 +787,16 @@ Partial Public Class Parcelario
 
             Dim ParcelaTrozada As Parcelario
             For Each ParcelaTrozada In ColI
-                Dim Padreman As Parcelario
+                Dim Padre As Parcelario
                 If ParcelaTrozada.Tag Is Nothing Then
-                    Padreman = Nothing
+                    Padre = Nothing
                 Else
-                    Padreman = ParcelaTrozada.Tag
+                    Padre = ParcelaTrozada.Tag
                 End If
                 Dim motivoHijo As String
-                If Padreman IsNot Nothing Then ' Buscamos al padre
+                If Padre IsNot Nothing Then ' Buscamos al padre
                     ' Miro y profundizo
-                    If Padreman.PlanchaShape(ParcelaTrozada.shape, motivoHijo, ToleranciaFiltro) = False Then
+                    If Padre.PlanchaShape(ParcelaTrozada.shape, motivoHijo, ToleranciaFiltro) = False Then
                         motivo = motivo & motivoHijo
                     End If
                 Else
