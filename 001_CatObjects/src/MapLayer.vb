@@ -492,7 +492,7 @@ Public Class MapLayer
                 Dim searchRecset = New RecSetDirect
 
                 If mvarSoloLectura = True Then
-                    SearchExpression.SoloLectura = True
+                    searchRecset.SoloLectura = True
                 End If
                 If mvarGeodataSet IsNot Nothing Then
                     If FilterExpression <> "" Then
@@ -557,7 +557,7 @@ Public Class MapLayer
                 If mvarGeodataSet.TipoConexion <> ConectionType.CatSDO Then Throw New Exception("No soportado")
                 Dim searchRecset = New RecSetDirect
                 If mvarSoloLectura = True Then
-                    SearchShape.SoloLectura = True
+                    searchRecset.SoloLectura = True
                 End If
                 If mvarGeodataSet IsNot Nothing Then
                     If FilterExpression <> "" Then
