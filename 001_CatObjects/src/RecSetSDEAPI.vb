@@ -1705,7 +1705,7 @@ salir:
                         ErrNum = declaresSDE.SE_stream_set_shape(rem_stream, i, rem_shape)
                     Else
                         Dim aux As Double
-                        aux = aux = mvarFields.Item(rem_fields.Item(i).fieldname).Value
+                        aux = mvarFields.Item(rem_fields.Item(i).fieldname).Value
                         ErrNum = declaresSDE.SE_stream_set_double(rem_stream, i, aux)
                     End If
                     If ErrNum Then
