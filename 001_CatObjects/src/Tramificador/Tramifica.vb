@@ -57,11 +57,11 @@ Namespace Tramificador
         ' imported above).
 
         ''' <summary>
-        ''' Returns a new handle as Integer without storing it in mvarObjeto, so this instance keeps
-        ''' using its own object.
+        ''' Returns a new handle without storing it in mvarObjeto, so this instance keeps using its
+        ''' own object.
         ''' </summary>
-        Public Function CreaObjetoVacio() As Integer
-            CreaObjetoVacio = CType(mvarCreaObjetoVacio(), Integer)
+        Public Function CreaObjetoVacio() As IntPtr
+            CreaObjetoVacio = mvarCreaObjetoVacio()
         End Function
         Public Function Clear() As Integer
             Try

@@ -50,11 +50,11 @@ Friend Class Tramifica
     Private Declare Function mvarSetPrimeraLineaRigida Lib "tramificador" Alias "SetPrimeraLineaRigida" (ByVal objeto As IntPtr, ByVal PrimeraLineaRigida As Integer) As Integer
 
     ''' <summary>
-    ''' The new handle is returned to the caller narrowed to Integer and is not stored in
-    ''' mvarObjeto, so this instance keeps using its own handle.
+    ''' The new handle is returned to the caller and is not stored in mvarObjeto, so this
+    ''' instance keeps using its own handle.
     ''' </summary>
-    Public Function CreaObjetoVacio() As Integer
-        Return CInt(mvarCreaObjetoVacio())
+    Public Function CreaObjetoVacio() As IntPtr
+        Return mvarCreaObjetoVacio()
     End Function
     Public Function Clear() As Integer
         Try
