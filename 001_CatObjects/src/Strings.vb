@@ -92,7 +92,12 @@ Public Class Strings
             Dim i As Object
 
 
-            mCol.Sort()
+            If sortOrder = StringsOrderConstants.moAsciiOrderAscending Or sortOrder = StringsOrderConstants.moAsciiOrderDescending Then
+                mCol.Sort(StringComparer.Ordinal)
+            Else
+                mCol.Sort()
+            End If
+            If sortOrder = StringsOrderConstants.moLexicalOrderDescending Or sortOrder = StringsOrderConstants.moAsciiOrderDescending Then mCol.Reverse()
             ' Sorting moves items, so the positions in keys are rebuilt. keys.Count equals the
             ' index of the item being added.
             keys.Clear()

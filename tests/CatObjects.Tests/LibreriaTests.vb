@@ -362,4 +362,16 @@ Public Class LibreriaTests
         Dim linea As New Line(2, 4, {0, 2}, {0.0, 1, 5, 6}, {0.0, 0, 0, 0})
         Assert.Equal("MULTILINESTRING ((0 0 , 1 0) , (5 0 , 6 0))", linea.ToText)
     End Sub
+
+    ''' <summary>
+    ''' Strings sorted in descending order; the order was ignored and the list came ascending.
+    ''' </summary>
+    <Fact>
+    Public Sub StringsSortedDescending()
+        Dim s As New CatObjects.Strings
+        For Each t In {"b", "a", "c"} : s.Add(t) : Next
+        s.Sort(StringsOrderConstants.moLexicalOrderDescending)
+        Assert.Equal({"c", "b", "a"}, s.Cast(Of String))
+        Assert.Equal(0, s.Find("C"))
+    End Sub
 End Class
