@@ -35,7 +35,8 @@ Public Class Symbol
         If AEPString <> "" Then
             mvarColor = Val(GetFirstWord(AEPString, "^", True))
             ' Arguments are evaluated left to right, so the font name is read before the size.
-            Dim mvarFont As New Drawing.Font(GetFirstWord(AEPString, "^", True), Val(GetFirstWord(AEPString, "^", True)))
+            ' The text holds no style or unit, so those of the font from New() are kept.
+            Dim mvarFont As New Drawing.Font(GetFirstWord(AEPString, "^", True), Val(GetFirstWord(AEPString, "^", True)), Me.mvarFont.Style, Me.mvarFont.Unit)
             Me.mvarFont = mvarFont
             mvarSymbolType = Val(GetFirstWord(AEPString, "^", True))
             Dim aux As Integer = Val(GetFirstWord(AEPString, "^", True))

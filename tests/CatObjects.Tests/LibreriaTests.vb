@@ -374,4 +374,13 @@ Public Class LibreriaTests
         Assert.Equal({"c", "b", "a"}, s.Cast(Of String))
         Assert.Equal(0, s.Find("C"))
     End Sub
+
+    ''' <summary>
+    ''' A default symbol read back from its text keeps its font; it came back in points and not bold.
+    ''' </summary>
+    <Fact>
+    Public Sub SymbolFontThroughItsText()
+        Dim s As New Symbol
+        Assert.Equal(s.Font, New Symbol(s.GetAEPString()).Font)
+    End Sub
 End Class
