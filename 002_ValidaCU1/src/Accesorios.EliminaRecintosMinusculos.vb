@@ -93,11 +93,11 @@ Partial Public Module Accesorios
                 End If
             End If
 
-            ' Four groups: tiny and inside the parcel (kept as is), tiny and outside (merged
-            ' first), normal and inside (merge targets), normal and outside (merged second).
+            ' Four groups: tiny and inside the parcel (merged second), tiny and outside (merged
+            ' first), normal and inside (merge targets), normal and outside (kept as is).
             If bOk1 Then
                 If bOK2 Then
-                    ColMinusculas.Add(c, "", "")
+                    ColUsoMinusculo.Add(c, "", "")
                 Else
                     ColMinusculasError.Add(c, "", "")
                 End If
@@ -105,7 +105,7 @@ Partial Public Module Accesorios
                 If bOK2 Then
                     ColSinMinusculas.Add(c, "", "")
                 Else
-                    ColUsoMinusculo.Add(c, "", "")
+                    ColMinusculas.Add(c, "", "")
                 End If
             End If
         Next
@@ -421,7 +421,7 @@ Partial Public Module Accesorios
         'Todas iguales
         EliminaRecintosMinusculos = New Collection
         ' Merged shapes live in the neighbours, so the result is the normal set followed by the
-        ' untouched tiny enclosures inside the parcel.
+        ' untouched normal enclosures outside the parcel.
         For Each c As [Object] In ColSinMinusculas
             EliminaRecintosMinusculos.Add(c, "", "")
         Next
@@ -432,7 +432,7 @@ Partial Public Module Accesorios
             Next
         End If
 
-        ' Tiny enclosures inside the parcel are never merged; they are returned unchanged.
+        ' Normal enclosures outside the parcel are never merged; they are returned unchanged.
         For Each c As [Object] In ColMinusculas
             EliminaRecintosMinusculos.Add(c, "", "")
         Next

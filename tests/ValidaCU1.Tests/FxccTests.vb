@@ -221,4 +221,22 @@ Public Class FxccTests
             End Try
         End Using
     End Sub
+
+    Private Shared Function Rectangulo(x0 As Double, y0 As Double, x1 As Double, y1 As Double) As Polygon
+        Return New Polygon(1, 5, {0}, {x0, x0, x1, x1, x0}, {y0, y1, y1, y0, y0})
+    End Function
+
+    ''' <summary>
+    ''' EliminaRecintosMinusculos with no parcel shape: a 0.2 m strip beside a 10 m square is merged
+    ''' into it.
+    ''' </summary>
+    <Fact>
+    Public Sub RecintoMinusculoUnidoAlVecino()
+        Dim recintos As New CatObjects.Collection
+        recintos.Add(New Parcelario With {.shape = Rectangulo(0, 0, 10, 10)})
+        recintos.Add(New Parcelario With {.shape = Rectangulo(10, 0, 10.2, 10)})
+        Dim r = EliminaRecintosMinusculos(recintos, 1, 0.01)
+        Assert.Equal(1, r.Count)
+        Assert.Equal(102, Math.Abs(r.Item(1).shape.Area), 3)
+    End Sub
 End Class
