@@ -450,7 +450,7 @@ Partial Public Module Accesorios
                 If error_ = Tramificador.RetornosTramificador.trOK Then 'OK
                     recinto = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, puntosSUNAU, XYSUNAU, CSUNAU)
                     ' Once any centroid has found a polygon, each polygon at distance 0 from one
-                    ' already collected counts as already written and is left out of the file. It
+                    ' found by a centroid counts as already written and is left out of the file. It
                     ' is still added to the count and area totals below.
                     If PrimerPoligono Then
                         PoliXYOK = True
@@ -460,7 +460,6 @@ Partial Public Module Accesorios
                                 Exit For
                             End If
                         Next
-                        PolyCollection.Add(recinto)
                     Else
                         'No hay poligonos con coordenadas X e Y
                         PoliXYOK = True

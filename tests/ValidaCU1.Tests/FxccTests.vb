@@ -239,4 +239,41 @@ Public Class FxccTests
         Assert.Equal(1, r.Count)
         Assert.Equal(102, Math.Abs(r.Item(1).shape.Area), 3)
     End Sub
+
+    ''' <summary>
+    ''' SuperficieSUNAU on a sheet (shapefiles LIMITES and ELEMPUN) of three squares, the first with
+    ''' a centroid: the two without one share a border, and both are written to SUNAU1.
+    ''' </summary>
+    <Fact>
+    Public Sub SuperficieSUNAUConDosRecintosSinCentroide()
+        Dim d = NuevaCarpeta(), temp = NuevaCarpeta()
+        For Each capa In {"LIMITES", "ELEMPUN"}
+            Dim shp As New ficheroShapes With {.NombreFicheroShapes = Path.Combine(d, capa & ".SHP"), .NombreFicheroIndex = Path.Combine(d, capa & ".SHX")}
+            Dim dbf As New FicheroDBASE With {.NombreFichero = Path.Combine(d, capa & ".DBF")}
+            For Each c In {"MAPA", "FECHABAJA", "TTGGSS", "ATRIBUTO"}
+                dbf.Fields.Add(New dBASEField With {.FieldName = c, .FieldType = If(c = "MAPA" OrElse c = "FECHABAJA", "N", "C"), .Fieldlen = 8}, c)
+            Next
+            Dim formas As Shape() = {New Point With {.X = 5, .Y = 5}}
+            If capa = "LIMITES" Then formas = {New Line(1, 5, {0}, {0.0, 0, 10, 10, 0}, {0.0, 10, 10, 0, 0}), New Line(1, 5, {0}, {20.0, 20, 40, 40, 20}, {0.0, 10, 10, 0, 0}), New Line(1, 2, {0}, {30.0, 30}, {0.0, 10})}
+            shp.TipoShape = formas(0).ShapeType
+            shp.AbrirFicheroEscritura() : dbf.AbrirFicheroEscritura()
+            For Each f In formas
+                dbf.Fields("MAPA").Value = 1 : dbf.Fields("FECHABAJA").Value = 99999999 : dbf.Fields("ATRIBUTO").Value = "A"
+                dbf.Fields("TTGGSS").Value = If(capa = "LIMITES", "111101", "115101")
+                shp.WriteShape(f) : dbf.WriteRecord()
+            Next
+            shp.CerrarFichero() : dbf.CerrarFichero()
+        Next
+        Dim antes = G_DirectorioTemporal
+        G_DirectorioTemporal = temp
+        Try
+            Dim n As Integer, superficie As Double, motivo As String = Nothing
+            Assert.True(SuperficieSUNAU("", New DataConnection With {.Database = d}, 1, n, superficie, motivo), motivo)
+            Assert.Equal(3, n)
+            ' The index: a 100-byte header and 8 bytes a polygon.
+            Assert.Equal(100L + 3 * 8, New FileInfo(Path.Combine(temp, "SUNAU1.SHX")).Length)
+        Finally
+            G_DirectorioTemporal = antes
+        End Try
+    End Sub
 End Class
