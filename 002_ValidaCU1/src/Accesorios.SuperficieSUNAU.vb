@@ -649,8 +649,7 @@ Partial Public Module Accesorios
         Dim primera As Boolean = False
      
         Do While Not datosF.EndOfStream
-            ' Each line keeps a trailing CRLF, which reaches the last field and AddCamposTablaCSV.
-            cad = datosF.ReadLine & vbCrLf
+            cad = datosF.ReadLine
             If InStr(1, cad, ";", CompareMethod.Binary) Then
                 If Not primera Then 'Crea la tabla
                     tabla = New DataTable

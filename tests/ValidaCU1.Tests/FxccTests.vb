@@ -276,4 +276,14 @@ Public Class FxccTests
             G_DirectorioTemporal = antes
         End Try
     End Sub
+
+    ''' <summary>GetCSVAsDatatable: the last field of a row holds its text alone.</summary>
+    <Fact>
+    Public Sub CsvUltimoCampo()
+        Dim csv = Path.Combine(NuevaCarpeta(), "datos.csv")
+        File.WriteAllText(csv, "A;B" & ControlChars.CrLf & "1;2" & ControlChars.CrLf)
+        Dim t = GetCSVAsDatatable(csv)
+        Assert.Equal({"A", "B"}, t.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal("2", t.Rows(0)("B"))
+    End Sub
 End Class
