@@ -81,7 +81,8 @@ Partial Public Module Accesorios
                                     campo.FieldDec = 0
                                 Else
                                     ' A NUMBER with no declared precision or scale gets 0 for
-                                    ' both.
+                                    ' both here; a length still 0 below takes the column's
+                                    ' data_length.
                                     campo.Fieldlen = nvl(rs.Rows(fila)("data_precision"), 0)
                                     campo.FieldDec = nvl(rs.Rows(fila)("data_scale"), 0)
 
@@ -112,6 +113,7 @@ Partial Public Module Accesorios
                                     If campo.FieldName = "VCGARTIPO2" Then campo.FieldName = "VCGARTIP2"
                                     If campo.FieldName = "VCGARESTA2" Then campo.FieldName = "VCGAREST2"
                                 End If
+                                If campo.Fieldlen = 0 Then campo.Fieldlen = rs.Rows(fila)("data_length")
                                 'Adiciona el campo
                                 campos.Add(campo, rs.Rows(fila)("Column_name"), "")
                                 ' Names longer than 9 characters are truncated after the field is
