@@ -450,7 +450,7 @@ Partial Public Module Accesorios
                 If error_ = Tramificador.RetornosTramificador.trOK Then 'OK
                     recinto = ShapeCreate2(ShapeTypeConstants.moShapeTypePolygon, NumPartes, NumPuntos, puntosSUNAU, XYSUNAU, CSUNAU)
                     ' Once any centroid has found a polygon, each polygon at distance 0 from one
-                    ' already collected counts as already written and is left out of the file. It
+                    ' found by a centroid counts as already written and is left out of the file. It
                     ' is still added to the count and area totals below.
                     If PrimerPoligono Then
                         PoliXYOK = True
@@ -460,7 +460,6 @@ Partial Public Module Accesorios
                                 Exit For
                             End If
                         Next
-                        PolyCollection.Add(recinto)
                     Else
                         'No hay poligonos con coordenadas X e Y
                         PoliXYOK = True
@@ -650,8 +649,7 @@ Partial Public Module Accesorios
         Dim primera As Boolean = False
      
         Do While Not datosF.EndOfStream
-            ' Each line keeps a trailing CRLF, which reaches the last field and AddCamposTablaCSV.
-            cad = datosF.ReadLine & vbCrLf
+            cad = datosF.ReadLine
             If InStr(1, cad, ";", CompareMethod.Binary) Then
                 If Not primera Then 'Crea la tabla
                     tabla = New DataTable

@@ -221,4 +221,69 @@ Public Class FxccTests
             End Try
         End Using
     End Sub
+
+    Private Shared Function Rectangulo(x0 As Double, y0 As Double, x1 As Double, y1 As Double) As Polygon
+        Return New Polygon(1, 5, {0}, {x0, x0, x1, x1, x0}, {y0, y1, y1, y0, y0})
+    End Function
+
+    ''' <summary>
+    ''' EliminaRecintosMinusculos with no parcel shape: a 0.2 m strip beside a 10 m square is merged
+    ''' into it.
+    ''' </summary>
+    <Fact>
+    Public Sub RecintoMinusculoUnidoAlVecino()
+        Dim recintos As New CatObjects.Collection
+        recintos.Add(New Parcelario With {.shape = Rectangulo(0, 0, 10, 10)})
+        recintos.Add(New Parcelario With {.shape = Rectangulo(10, 0, 10.2, 10)})
+        Dim r = EliminaRecintosMinusculos(recintos, 1, 0.01)
+        Assert.Equal(1, r.Count)
+        Assert.Equal(102, Math.Abs(r.Item(1).shape.Area), 3)
+    End Sub
+
+    ''' <summary>
+    ''' SuperficieSUNAU on a sheet (shapefiles LIMITES and ELEMPUN) of three squares, the first with
+    ''' a centroid: the two without one share a border, and both are written to SUNAU1.
+    ''' </summary>
+    <Fact>
+    Public Sub SuperficieSUNAUConDosRecintosSinCentroide()
+        Dim d = NuevaCarpeta(), temp = NuevaCarpeta()
+        For Each capa In {"LIMITES", "ELEMPUN"}
+            Dim shp As New ficheroShapes With {.NombreFicheroShapes = Path.Combine(d, capa & ".SHP"), .NombreFicheroIndex = Path.Combine(d, capa & ".SHX")}
+            Dim dbf As New FicheroDBASE With {.NombreFichero = Path.Combine(d, capa & ".DBF")}
+            For Each c In {"MAPA", "FECHABAJA", "TTGGSS", "ATRIBUTO"}
+                dbf.Fields.Add(New dBASEField With {.FieldName = c, .FieldType = If(c = "MAPA" OrElse c = "FECHABAJA", "N", "C"), .Fieldlen = 8}, c)
+            Next
+            Dim formas As Shape() = {New Point With {.X = 5, .Y = 5}}
+            If capa = "LIMITES" Then formas = {New Line(1, 5, {0}, {0.0, 0, 10, 10, 0}, {0.0, 10, 10, 0, 0}), New Line(1, 5, {0}, {20.0, 20, 40, 40, 20}, {0.0, 10, 10, 0, 0}), New Line(1, 2, {0}, {30.0, 30}, {0.0, 10})}
+            shp.TipoShape = formas(0).ShapeType
+            shp.AbrirFicheroEscritura() : dbf.AbrirFicheroEscritura()
+            For Each f In formas
+                dbf.Fields("MAPA").Value = 1 : dbf.Fields("FECHABAJA").Value = 99999999 : dbf.Fields("ATRIBUTO").Value = "A"
+                dbf.Fields("TTGGSS").Value = If(capa = "LIMITES", "111101", "115101")
+                shp.WriteShape(f) : dbf.WriteRecord()
+            Next
+            shp.CerrarFichero() : dbf.CerrarFichero()
+        Next
+        Dim antes = G_DirectorioTemporal
+        G_DirectorioTemporal = temp
+        Try
+            Dim n As Integer, superficie As Double, motivo As String = Nothing
+            Assert.True(SuperficieSUNAU("", New DataConnection With {.Database = d}, 1, n, superficie, motivo), motivo)
+            Assert.Equal(3, n)
+            ' The index: a 100-byte header and 8 bytes a polygon.
+            Assert.Equal(100L + 3 * 8, New FileInfo(Path.Combine(temp, "SUNAU1.SHX")).Length)
+        Finally
+            G_DirectorioTemporal = antes
+        End Try
+    End Sub
+
+    ''' <summary>GetCSVAsDatatable: the last field of a row holds its text alone.</summary>
+    <Fact>
+    Public Sub CsvUltimoCampo()
+        Dim csv = Path.Combine(NuevaCarpeta(), "datos.csv")
+        File.WriteAllText(csv, "A;B" & ControlChars.CrLf & "1;2" & ControlChars.CrLf)
+        Dim t = GetCSVAsDatatable(csv)
+        Assert.Equal({"A", "B"}, t.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal("2", t.Rows(0)("B"))
+    End Sub
 End Class
