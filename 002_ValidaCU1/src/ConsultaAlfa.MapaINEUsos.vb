@@ -87,11 +87,13 @@ Partial Public Module ConsultaAlfa
                 End With
             End If
         Finally
-            ' The Finally runs on every exit, including Return False and exceptions, and stores
-            ' whatever the two ByRef arguments hold at that point.
-            G_retencionduraAlfa_delegacion = CodigoDelegacion
-            G_retencionduraAlfa_municipio = CodigoMunicipio
-            G_retencionduraAlfa_mapa = mapa
+            ' The Finally runs on every exit, but only a map found (True) is cached: after Return
+            ' False or an exception the next call for the same map asks again.
+            If DelMunMapa Then
+                G_retencionduraAlfa_delegacion = CodigoDelegacion
+                G_retencionduraAlfa_municipio = CodigoMunicipio
+                G_retencionduraAlfa_mapa = mapa
+            End If
         End Try
 
     End Function

@@ -13,4 +13,27 @@ Public Class UsosTests
         Assert.True(UsoValido("AAP.1"))
         Assert.False(UsoValido("XYZ"))
     End Sub
+
+    ''' <summary>A package whose map table has no row for any map.</summary>
+    Public Class PaqueteSinMapas
+        Public TipoCartoConnector As String = "SHP", ODBCCartoConnector As Object, Filtro As String = "1 = 1", EOF As Boolean = True
+        Public Function TablaMapa() As Object
+            Return Me
+        End Function
+        Public Function SearchExpression(sWhere As String) As Object
+            Return Me
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub DelMunMapaNoDaPorHalladoUnMapaQueNoEsta()
+        Dim del = 3, mun = 4
+        G_Paquete = New PaqueteSinMapas
+        Try
+            Assert.False(DelMunMapa(7, del, mun))
+            Assert.False(DelMunMapa(7, del, mun))
+        Finally
+            G_Paquete = Nothing
+        End Try
+    End Sub
 End Class
