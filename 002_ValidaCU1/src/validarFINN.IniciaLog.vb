@@ -783,6 +783,7 @@ Partial Public Class validarFINN
         listaErrores(180).Nivel = LEVEL_ERROR.LEVEL_LEVE
         erroreshtml.setElemListaErrores(180, listaErrores(180).Descripcion, listaErrores(180).Nivel)
 
+        listaErrores(181).Descripcion = "La finca viene con tipo de movimiento ALTA y tiene referencia tipo Diseminado."
         listaErrores(181).Nivel = LEVEL_ERROR.LEVEL_GRAVE
         erroreshtml.setElemListaErrores(181, listaErrores(181).Descripcion, listaErrores(181).Nivel)
 

@@ -101,6 +101,19 @@ Public Class FinTests
     End Sub
 
     <Fact>
+    Public Sub Fin98AltaDeDiseminadoConSuDescripcion()
+        ' FIN98.txt as the alta (A) of a parcel whose two reference halves start with 00: the
+        ' error view describes that error.
+        Dim lineas = File.ReadAllLines(Path.Combine(Datos, "FIN98.txt"), Ansi).Select(Function(l) l.Replace("9872023VH5797S", "0072023005797S")).ToArray()
+        Mid(lineas(1), 535, 1) = "A"
+        Dim fin = Path.Combine(NuevaCarpeta(), "FIN98.txt"), trabajo = NuevaCarpeta()
+        File.WriteAllLines(fin, lineas, Ansi)
+        Valida(fin, trabajo)
+        Ventana()
+        Assert.Contains("La finca viene con tipo de movimiento ALTA y tiene referencia tipo Diseminado.", Pagina(Path.Combine(trabajo, "ValidaFIN", "VistaErroresTipo.htm")))
+    End Sub
+
+    <Fact>
     Public Sub Fin2006SinDeclaracionXml()
         Dim fin = Path.Combine(NuevaCarpeta(), "FIN06.xml")
         File.WriteAllText(fin, File.ReadAllText(Path.Combine(Datos, "FIN06.xml")).Replace("<?xml version=""1.0"" encoding=""UTF-8""?>", ""))
