@@ -200,7 +200,7 @@ Public Class gestorErrores
             'Mantener maximo nivel error.
             If nivel > mvarMaxError Then mvarMaxError = nivel
 
-            mvarErrores.Rows.Add(Val(nivel), desc, elemento)
+            mvarErrores.Rows.Add(Val(nivel), elemento, desc)
             insertaError = True
         Catch ex As Exception
             insertaError = False
@@ -277,13 +277,13 @@ Public Class gestorErrores
             Dim seguirLinea As Boolean
             Dim contError As Integer
 
-            'Creamos una copia de la tabla temporal interna
+            'Creamos una copia vacía (solo las columnas) de la tabla temporal interna
             Dim tmpErrores As New DataTable
             tmpErrores.Columns.Add("NIVEL")
             tmpErrores.Columns.Add("NOMBRE")
             tmpErrores.Columns.Add("TEXTO")
 
-            tmpErrores = mvarErrores.Copy
+            tmpErrores = mvarErrores.Clone
 
 
             aFicParcelas = New System.IO.StreamWriter(mvarRutaLOG & "\VistaParcelas.htm", False, System.Text.Encoding.GetEncoding(1252))

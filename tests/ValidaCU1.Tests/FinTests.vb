@@ -114,6 +114,22 @@ Public Class FinTests
     End Sub
 
     <Fact>
+    Public Sub InformeExcelDaCadaErrorUnaVez()
+        Dim gestor As New gestorErrores With {.getRutaInforme = NuevaCarpeta()}
+        gestor.setElemListaErrores(5, "5 - Error de prueba", LEVEL_ERROR.LEVEL_GRAVE)
+        gestor.insertaLinea(5, "Falta la fachada", "12345-9872023VH5797S")
+        Assert.True(gestor.generarInforme("", "Validación FIN"))
+        Assert.Single(RegularExpressions.Regex.Matches(File.ReadAllText(Path.Combine(gestor.getRutaInforme, "InformeExcel.xml"), Ansi), "Falta la fachada"))
+    End Sub
+
+    <Fact>
+    Public Sub InsertaErrorGuardaElElementoComoNombre()
+        Dim gestor As New gestorErrores
+        Assert.True(gestor.insertaError(LEVEL_ERROR.LEVEL_GRAVE, "Falta la fachada", "12345-9872023VH5797S"))
+        Assert.Equal("12345-9872023VH5797S", gestor.getErrores().Rows(0)("NOMBRE"))
+    End Sub
+
+    <Fact>
     Public Sub Fin2006SinDeclaracionXml()
         Dim fin = Path.Combine(NuevaCarpeta(), "FIN06.xml")
         File.WriteAllText(fin, File.ReadAllText(Path.Combine(Datos, "FIN06.xml")).Replace("<?xml version=""1.0"" encoding=""UTF-8""?>", ""))
