@@ -44,8 +44,9 @@ Partial Public Class validarFINN
             End If
             ' Only users with a change in the last ten days are offered. AddDays(-10) keeps
             ' the current time of day, so the cutoff is exactly 10×24 hours back. The date is
-            ' inserted as text, so to_date reads it with the session's default date format.
-            sSQL = "Select DISTINCT USUARIO from " & sNombreTabla & "INTERCAMBIO_CATASTRO where MODIFICACION > to_date('" & Date.Now.AddDays(-10) & "')"
+            ' written as yyyymmddhhmiss and read with an explicit to_date format, so the literal
+            ' does not depend on regional or session settings.
+            sSQL = "Select DISTINCT USUARIO from " & sNombreTabla & "INTERCAMBIO_CATASTRO where MODIFICACION > to_date('" & Date.Now.AddDays(-10).ToString("yyyyMMddHHmmss", System.Globalization.CultureInfo.InvariantCulture) & "','YYYYMMDDHH24MISS')"
             dtResultados = New DataTable
             dtResultados = modRutinasOracle.ejecutaQuery(sSQL, G_Paquete.ODBCAlfaConnector, 0, False)
             fBuscadorRC = New frmSeleccionarUno()
@@ -85,8 +86,8 @@ Partial Public Class validarFINN
             fBuscadorRC.setRecordSet(dtResultados)
             fBuscadorRC.CampoBusqueda = "Modificacion"
             fBuscadorRC.MultiSelect = True
-            ' The grid is bound before the dialog opens, and the loop below reads the grid's
-            ' data source after the dialog closes.
+            ' The grid is bound before the dialog opens, and the loop below reads the rows the
+            ' user selected after the dialog closes.
             fBuscadorRC.dgvGrid.DataSource = fBuscadorRC.RegistroSeleccionado
             odtResultado = New DataTable
             ' The reference is the two 7-character parts joined, so 14 is the widest value the
@@ -97,10 +98,9 @@ Partial Public Class validarFINN
             If fBuscadorRC.RegistroSeleccionado IsNot Nothing Then
                 Dim sUnaRC, sOtraRC As String
                 Dim iLineaActual As Integer
-                ' The loop reads the rows of whatever table the grid is bound to when the
-                ' dialog closes. RegistroSeleccionado only decides whether any rows are read
-                ' at all. The late-bound ".rows" call works only while Option Strict is off.
-                For Each drParcela As DataRow In fBuscadorRC.dgvGrid.DataSource.rows
+                ' The loop reads only the rows the user selected, which Aceptar copies into
+                ' RegistroSeleccionado with the columns of the grid's table.
+                For Each drParcela As DataRow In fBuscadorRC.RegistroSeleccionado.Rows
                     ' Assigning DBNull to a String throws InvalidCastException. That jumps to
                     ' the Catch, and the function returns the rows added before the failing
                     ' one.
