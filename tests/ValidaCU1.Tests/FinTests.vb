@@ -101,6 +101,35 @@ Public Class FinTests
     End Sub
 
     <Fact>
+    Public Sub Fin98AltaDeDiseminadoConSuDescripcion()
+        ' FIN98.txt as the alta (A) of a parcel whose two reference halves start with 00: the
+        ' error view describes that error.
+        Dim lineas = File.ReadAllLines(Path.Combine(Datos, "FIN98.txt"), Ansi).Select(Function(l) l.Replace("9872023VH5797S", "0072023005797S")).ToArray()
+        Mid(lineas(1), 535, 1) = "A"
+        Dim fin = Path.Combine(NuevaCarpeta(), "FIN98.txt"), trabajo = NuevaCarpeta()
+        File.WriteAllLines(fin, lineas, Ansi)
+        Valida(fin, trabajo)
+        Ventana()
+        Assert.Contains("La finca viene con tipo de movimiento ALTA y tiene referencia tipo Diseminado.", Pagina(Path.Combine(trabajo, "ValidaFIN", "VistaErroresTipo.htm")))
+    End Sub
+
+    <Fact>
+    Public Sub InformeExcelDaCadaErrorUnaVez()
+        Dim gestor As New gestorErrores With {.getRutaInforme = NuevaCarpeta()}
+        gestor.setElemListaErrores(5, "5 - Error de prueba", LEVEL_ERROR.LEVEL_GRAVE)
+        gestor.insertaLinea(5, "Falta la fachada", "12345-9872023VH5797S")
+        Assert.True(gestor.generarInforme("", "Validación FIN"))
+        Assert.Single(RegularExpressions.Regex.Matches(File.ReadAllText(Path.Combine(gestor.getRutaInforme, "InformeExcel.xml"), Ansi), "Falta la fachada"))
+    End Sub
+
+    <Fact>
+    Public Sub InsertaErrorGuardaElElementoComoNombre()
+        Dim gestor As New gestorErrores
+        Assert.True(gestor.insertaError(LEVEL_ERROR.LEVEL_GRAVE, "Falta la fachada", "12345-9872023VH5797S"))
+        Assert.Equal("12345-9872023VH5797S", gestor.getErrores().Rows(0)("NOMBRE"))
+    End Sub
+
+    <Fact>
     Public Sub Fin2006SinDeclaracionXml()
         Dim fin = Path.Combine(NuevaCarpeta(), "FIN06.xml")
         File.WriteAllText(fin, File.ReadAllText(Path.Combine(Datos, "FIN06.xml")).Replace("<?xml version=""1.0"" encoding=""UTF-8""?>", ""))
