@@ -484,7 +484,7 @@ Partial Public Class Parcelario
             Return mvarNumeroOriginal
         End Get
     End Property
-    ReadOnly Property NumeroDupOriginal() As Integer
+    ReadOnly Property NumeroDupOriginal() As String
         Get
             Return mvarNumeroDupOriginal
         End Get
