@@ -455,7 +455,7 @@ Partial Public Class Parcelario
         End Try
     End Function
 
-    Private Sub CompruebaSuperficiesASC(ByVal SupParcela As String, ByVal SupSobre As String, ByVal SupBajo As String, ByVal Suptotal As String, ByVal SupUsos As Integer)
+    Private Sub CompruebaSuperficiesASC(ByVal SupParcela As String, ByRef SupSobre As String, ByRef SupBajo As String, ByRef Suptotal As String, ByVal SupUsos As Integer)
 
         ' A zero or blank total, one that already has a separator, or one shorter than 8
         ' characters is left as given.
