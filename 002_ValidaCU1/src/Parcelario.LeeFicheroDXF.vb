@@ -9,7 +9,7 @@ Partial Public Class Parcelario
 	''' Reads one parcel's DXF, builds its outline from PG-LP and its child recintos from
 	''' PG-LI/PG-LS, and matches them to PG-AA labels. Any Exit Function returns False, with the
 	''' reason in Motivo when one was set. Motivo gathers every problem found, separated by spaces
-	''' or line breaks.
+	''' or line breaks, and the function returns True only when Motivo ends empty.
 	''' </summary>
 	Public Function LeeFicheroDXF(ByVal FicheroCU1 As String, ByRef Motivo As String, Optional ByVal Tolerancia As Double = 0.05) As Boolean
 		
@@ -697,8 +697,6 @@ Partial Public Class Parcelario
             mvarCoorY = UnCentroide.Y
 
             If Motivo = "" Then ExitCode_Renamed = True
-
-            ExitCode_Renamed = True
 
 
         Catch excep As Exception
