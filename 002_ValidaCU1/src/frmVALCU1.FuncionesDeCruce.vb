@@ -307,6 +307,7 @@ Partial Public Class frmVALCU1
                 objFSO1.Dispose()
             End If
             swTXT.Close()
+            realizaCruce = True
 
         Catch ex As Exception
             realizaCruce = False
