@@ -244,14 +244,15 @@ Public Module ProjLib
     End Function
 
     Sub PHI4(ByVal ECCNTS As Double, ByVal E0 As Double, ByVal E1 As Double, ByVal E2 As Double,
-                       ByVal E3 As Double, ByVal a As Double, ByVal b As Double, ByVal C As Double,
-                       ByVal ECODE As Integer, ByVal RESULT As Integer)
+                       ByVal E3 As Double, ByVal a As Double, ByVal b As Double, ByRef C As Double,
+                       ByRef ECODE As Integer, ByRef RESULT As Double)
         Const PV5 = 0.00000000001
         Const N_ITER = 15
         Dim phi, t, s, M, m0, sc2s, SC2, cl, cb, n, r, dphi As Double
         Dim i As Integer
         ' Newton iteration from phi = a. It stops when a step is 1e-11 or less, or after 15
         ' rounds.
+        ECODE = ZERO
         phi = a
         For i = 1 To N_ITER
             s = Math.Sin(phi)
@@ -266,8 +267,8 @@ Public Module ProjLib
             cb = TWO * (a - M) * (C * m0 - TWO / SC2) - TWO * m0
             dphi = sc2s / (cl + cb)
             phi += dphi
-            If (Math.Abs(dphi) <= PV5) Then Exit Sub
             RESULT = phi
+            If (Math.Abs(dphi) <= PV5) Then Exit Sub
         Next
 
         ECODE = 24

@@ -86,4 +86,18 @@ Public Class GeometryTests
         Assert.True(leido)
         Assert.Equal(41, CType(lineas.SearchExpression("").fields("SHAPE").Value, Line).Extent.Top, 6)
     End Sub
+
+    ''' <summary>
+    ''' PHI4, the polyconic inverse, gave back neither latitude, C nor code (all by value, the
+    ''' latitude an Integer). Here on the unit sphere, from the point at latitude 0.7, longitude 0.1.
+    ''' </summary>
+    <Fact>
+    Public Sub Phi4GivesBackLatitudeAndC()
+        Dim E = 0.1 * Math.Sin(0.7), x = Math.Sin(E) / Math.Tan(0.7), y = 0.7 + (1 - Math.Cos(E)) / Math.Tan(0.7)
+        Dim C, lat As Double, codigo = 5
+        ProjLib.PHI4(0, 1, 0, 0, 0, y, y * y + x * x, C, codigo, lat)
+        Assert.Equal(0.7, lat, 9)
+        Assert.Equal(Math.Tan(0.7), C, 9)
+        Assert.Equal(0, codigo)
+    End Sub
 End Class
