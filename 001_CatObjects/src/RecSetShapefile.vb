@@ -1190,11 +1190,42 @@ Public Class RecSetShapefile
 
                     ShapeCumpleCondicion = GeomShapeLib.ShapeOverlapOptimizado(mvarPolInterSec, mvarShapeBusqueda, ShapeActual, 0)
 
-                ' Makes the same call as moAreaIntersect.
+                ' Starts with the same call as moAreaIntersect, but overlapping is not enough: every
+                ' point of a multipoint, and every piece of a line or polygon left once the search
+                ' shape's outline cuts it, must lie in the search shape. Nothing lies in a point.
                 Case SearchMethodConstants.moContaining
                     'El actual esta contenido en el argumento
 
                     ShapeCumpleCondicion = GeomShapeLib.ShapeOverlapOptimizado(mvarPolInterSec, mvarShapeBusqueda, ShapeActual, 0)
+                    If ShapeCumpleCondicion And ShapeActual.shapetype <> ShapeTypeConstants.moShapeTypePoint Then
+                        Dim Trozos As Object = ShapeActual
+                        If ShapeActual.shapetype <> ShapeTypeConstants.moShapeTypeMultipoint Then
+                            If mvarShapeBusqueda.shapetype = ShapeTypeConstants.moShapeTypePoint Then Return False
+                            Dim Contorno As Object = mvarShapeBusqueda
+                            If TypeOf Contorno Is Rectangle Then Contorno = GeomShapeLib.ExtentAsPolygon(Contorno)
+                            If TypeOf Contorno Is Multipolygon Then
+                                Contorno = New Polygon
+                                For Each Pol As Polygon In mvarShapeBusqueda.Polygons
+                                    For Each Parte As Points In Pol.Parts
+                                        Contorno.Parts.Add(Parte)
+                                    Next
+                                Next
+                            End If
+                            Trozos = GeomShapeLib.LineOper(3, 0.0099, ShapeActual, Contorno)
+                        End If
+                        For Each Trozo As Object In Trozos
+                            Dim Punto As Point
+                            ' A piece is tested at the middle of its first segment, never at its ends.
+                            If TypeOf Trozo Is Point Then
+                                Punto = Trozo
+                            Else
+                                Punto = New Point
+                                Punto.X = (Trozo.Parts.X(0) + Trozo.Parts.X(1)) / 2
+                                Punto.Y = (Trozo.Parts.Y(0) + Trozo.Parts.Y(1)) / 2
+                            End If
+                            If Not GeomShapeLib.ShapeOverlapOptimizado(mvarPolInterSec, mvarShapeBusqueda, Punto, 0) Then Return False
+                        Next
+                    End If
 
 
                 Case SearchMethodConstants.moPointinPolygon

@@ -42,8 +42,9 @@ Public Class LibreriaTests
     End Sub
 
     ''' <summary>
-    ''' Also catches AddGeoDataset writing its fields with no length (the values were lost) and
-    ''' the path functions that took only a backslash (a "/" path did not open).
+    ''' Also catches AddGeoDataset writing its fields with no length (the values were lost), the
+    ''' path functions that took only a backslash (a "/" path did not open) and the containing
+    ''' search that gave every shape the search shape overlapped.
     ''' </summary>
     <Fact>
     Public Sub ShapefileCreatedOpenedQueriedAndRead()
@@ -64,6 +65,9 @@ Public Class LibreriaTests
         capa = Conexiones.ConectaShapefile(fichero, False)
         Assert.Equal(2, capa.Records.Count)
         Assert.Equal("Agrario", capa.SearchShape(P(150, 50), SearchMethodConstants.moPointInPolygon, "").fields("USO").Value)
+        Dim dentro = capa.SearchShape(GeometryTests.Cuadrado(-10, -10, 150), SearchMethodConstants.moContaining, "").GetDataTable()
+        Assert.Equal(1, dentro.Rows.Count)
+        Assert.Equal("Residencial", dentro.Rows(0)("USO"))
         Dim tabla = capa.SearchExpression("USO = 'Residencial'").GetDataTable()
         Assert.Equal(1, tabla.Rows.Count)
         Assert.Equal(0, CType(tabla.Rows(0)("SHAPE"), Polygon).Extent.Left, 6)
