@@ -490,9 +490,9 @@ errores:
         Longtexto = Len(texto)
 
         For Caracter = 1 To Longtexto
-            ' Compares character codes, since no Option Compare Text is set. The Á to Ù range
+            ' Compares character codes, since no Option Compare Text is set. The Á to Ü range
             ' includes Ñ.
-            If (Mid(texto, Caracter, 1) >= "A" And Mid(texto, Caracter, 1) <= "Z") Or (Mid(texto, Caracter, 1) >= "Á" And Mid(texto, Caracter, 1) <= "Ù") Or (Mid(texto, Caracter, 1) >= "0" And Mid(texto, Caracter, 1) <= "9") Or Mid(texto, Caracter, 1) = "ª" Or Mid(texto, Caracter, 1) = "º" Then
+            If (Mid(texto, Caracter, 1) >= "A" And Mid(texto, Caracter, 1) <= "Z") Or (Mid(texto, Caracter, 1) >= "Á" And Mid(texto, Caracter, 1) <= "Ü") Or (Mid(texto, Caracter, 1) >= "0" And Mid(texto, Caracter, 1) <= "9") Or Mid(texto, Caracter, 1) = "ª" Or Mid(texto, Caracter, 1) = "º" Then
                 ' Caracteres OK
                 SoloCaracteresPermitidos = SoloCaracteresPermitidos & Mid(texto, Caracter, 1)
             Else

@@ -36,4 +36,9 @@ Public Class UsosTests
             G_Paquete = Nothing
         End Try
     End Sub
+
+    <Fact>
+    Public Sub SoloCaracteresPermitidosGuardaLaUAcentuadaYConDieresis()
+        Assert.Equal("ÚLTIMO PINGÜINO", SoloCaracteresPermitidos("último pingüino"))
+    End Sub
 End Class
