@@ -106,7 +106,7 @@ Partial Public Module ConsultaAlfa
 				sCodVia = " and via = " & CodVia
 			End If
 			If Host = "?" Then Host = NombreHost(Delegacion, Municipio)
-			QueryVia = "select a.*, '" & Host & "' as NOMBREHOST" & " from " & G_Paquete.PrefijoODBCAlfaConnector & "via a" & Host & " " & _
+			QueryVia = "select a.*, '" & Host & "' as NOMBREHOST" & " from " & G_Paquete.PrefijoODBCAlfaConnector & "via" & Host & " a " & _
 						"where DELEGACION = " & Delegacion & " and MUNICIPIO = " & Municipio & sCodVia
 		Catch ex As Exception
 			' Callers get an empty string instead of an exception when building the text fails.

@@ -16,7 +16,7 @@ Public Class UsosTests
 
     ''' <summary>A package whose map table has no row for any map.</summary>
     Public Class PaqueteSinMapas
-        Public TipoCartoConnector As String = "SHP", ODBCCartoConnector As Object, Filtro As String = "1 = 1", EOF As Boolean = True
+        Public TipoCartoConnector As String = "SHP", ODBCCartoConnector As Object, Filtro As String = "1 = 1", PrefijoODBCAlfaConnector As String = "", EOF As Boolean = True
         Public Function TablaMapa() As Object
             Return Me
         End Function
@@ -40,5 +40,15 @@ Public Class UsosTests
     <Fact>
     Public Sub SoloCaracteresPermitidosGuardaLaUAcentuadaYConDieresis()
         Assert.Equal("ÚLTIMO PINGÜINO", SoloCaracteresPermitidos("último pingüino"))
+    End Sub
+
+    <Fact>
+    Public Sub QueryViaPoneElHostTrasLaTabla()
+        G_Paquete = New PaqueteSinMapas
+        Try
+            Assert.Contains(" from via@srv a where", QueryVia(3, 4, 5, "@srv"))
+        Finally
+            G_Paquete = Nothing
+        End Try
     End Sub
 End Class
