@@ -335,7 +335,7 @@ Partial Public Class frmVALCU1
                         fechaBajasDesde = DTPicker1.Value
                         fechaBajasHasta = DTPicker2.Value
                     End If
-                    validacionFXCU1.validaFXCU1Oracle(chkTopologia.Checked, chkSoloEsenciales.Checked, chkNoValidarDXF.Checked, chkSoloPlantaGeneral.Checked, chkKML.Checked, optMasivo.Checked, txtMunicipioOra.Text, Nothing, Nothing, True, "", False)
+                    validacionFXCU1.validaFXCU1Oracle(chkTopologia.Checked, chkSoloEsenciales.Checked, chkNoValidarDXF.Checked, chkSoloPlantaGeneral.Checked, chkKML.Checked, optMasivo.Checked, txtMunicipioOra.Text, fechaBajasDesde, fechaBajasHasta, True, "", False)
                 Else
                     validacionFXCU1.validaFXCU1ZIP(txtDirectorio.Text, ChkEstrucDir.Checked, chkTopologia.Checked, chkSoloEsenciales.Checked, chkNoValidarDXF.Checked, chkSoloPlantaGeneral.Checked, chkKML.Checked, tablaDatosMunicipio, optMasivo.Checked)
 
