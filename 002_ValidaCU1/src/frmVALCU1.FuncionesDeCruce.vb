@@ -84,9 +84,11 @@ Partial Public Class frmVALCU1
             swTXT = New System.IO.StreamWriter(IO.Path.ChangeExtension(rutaInform, ".txt"), False, System.Text.Encoding.GetEncoding(1252))
 
             For ifich = 0 To rsSemilla.Length - 1
-                ' Reset for each property, so a failure marks only its own entry in Estad.
+                ' Reset for each property, so a failure marks only its own entry in Estad and a
+                ' read error skips only its own comparison.
                 cruzaRaiz = True
                 esBaja = False
+                FicheroError = ""
                 If Tipo = "CU1vFIN" Then
                     ' The last 14 characters of TEXTO hold the cadastral reference. Cat1 takes the
                     ' first 7 and Cat2 the last 7.
@@ -160,6 +162,8 @@ Partial Public Class frmVALCU1
                                     rsLocales = libFXCU1.LeeLocalesAsc(rsAsociado(i).Item("Nombre") & ".ASC", FicheroError, True, True, Nothing)
                                     tratarRSLocalesFXCC(rsLocales)
                                 End If
+                                ' Premises that could not be read (Nothing) leave this record uncrossed.
+                                If rsLocales Is Nothing Or rsLocalesFIN Is Nothing Then Continue For
                                 If rsLocales.Rows.Count = 0 And rsLocalesFIN.Rows.Count = 0 Then
                                     'como no hay ningun local no se toca el resultado del cruce
                                 End If

@@ -128,6 +128,31 @@ Public Class CruceTests
     End Sub
 
     ''' <summary>
+    ''' A copy of the agreeing pair with the differing parcel added (its FIN records, lines of 720
+    ''' characters and CRLF, before the trailer; its FXCC), where 9872023's FIN premise has a surface
+    ''' that is not a number and its ASC an undated revision: the pass from the FIN skips 9872023
+    ''' and still crosses 9872024's premises.
+    ''' </summary>
+    <Fact>
+    Public Sub CruceDesdeFinSigueTrasUnaFincaIlegible()
+        Using g As New GuardaCruce, f As New frmVALCU1
+            Dim copia = CopiaCoinciden(g, "DosFincas"), trabajo = Path.Combine(g.Temp, "Trabajo"), otra = Path.Combine(Datos, "Difieren", "FXCC", "9872024VH5797S")
+            Directory.CreateDirectory(trabajo)
+            Dim fin = Path.Combine(copia, "FIN98.txt")
+            File.WriteAllText(fin, File.ReadAllText(fin, Ansi).Replace("N0000200", "N00002X0").Insert(3610, File.ReadAllText(Path.Combine(Datos, "Difieren", "FIN98.txt"), Ansi).Substring(722, 2888)), Ansi)
+            Directory.CreateDirectory(Path.Combine(copia, "FXCC", "9872024VH5797S"))
+            For Each fichero In Directory.GetFiles(otra)
+                File.Copy(fichero, Path.Combine(copia, "FXCC", "9872024VH5797S", Path.GetFileName(fichero)))
+            Next
+            Dim asc = Path.Combine(copia, "FXCC", "9872023VH5797S", "9872023VH5797S.ASC")
+            File.WriteAllText(asc, File.ReadAllText(asc, Ansi).Replace("15/03/24", "150324"), Ansi)
+            f.Show()
+            Cruza(f, copia, trabajo)
+            Assert.Contains("9872024VH5797S", File.ReadAllText(Path.Combine(trabajo, "CruceLocalesFINvsCU1.txt"), Ansi))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' A copy of the agreeing pair whose DXF labels its one piece "I+", an empty height block, and
     ''' puts a second label "V" in it: the notice that the DXF cannot be read for the subparcel cross
     ''' gives both reasons, the later not replacing the earlier.
