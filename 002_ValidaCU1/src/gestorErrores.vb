@@ -697,7 +697,7 @@ Public Class gestorErrores
                   "<font face='Verdana' size='2'><a name='" & QuitaCaracteresRaros(FileName(ficheroActual)) & "'><b>" & FileName(ficheroActual) & "</b></a></font></td>" & _
                   "<td width='20%' align='left' bgcolor='DEEBF5'><font color='FFFFFF' face='Verdana' size='2'>&nbsp;</td>" & _
                   "<td width='50%' align='left' bgcolor='DEEBF5'><font color='FFFFFF' face='Verdana' size='2'>" & _
-                  "<a href='HTML\" & QuitaCaracteresRaros(FileName(ficheroActual)) & ".htm'>Ver datos del fichero</a></font></td>" & _
+                  "<a href='HTML\" & QuitaCaracteresRaros(NoExten(FileName(ficheroActual))) & ".htm'>Ver datos del fichero</a></font></td>" & _
                   "</tr>"
     End Sub
 

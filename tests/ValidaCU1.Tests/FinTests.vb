@@ -153,6 +153,17 @@ Public Class FinTests
     End Sub
 
     <Fact>
+    Public Sub Fin2006FueraDelEsquemaEnlazaSuPagina()
+        ' The schema's error is listed under the file, FIN06.xml; its link leads to its page.
+        Dim fin = Path.Combine(NuevaCarpeta(), "FIN06.xml"), trabajo = NuevaCarpeta()
+        File.WriteAllText(fin, File.ReadAllText(Path.Combine(Datos, "FIN06.xml")).Replace("</exp>", "</exp><nada/>"))
+        Valida(fin, trabajo)
+        Ventana()
+        Dim enlace = RegularExpressions.Regex.Match(File.ReadAllText(Path.Combine(trabajo, "ValidaFIN", "VistaParcelas.htm"), Ansi), "href='HTML\\(FIN06[^']*)'").Groups(1).Value
+        Assert.True(File.Exists(Path.Combine(trabajo, "ValidaFIN", "HTML", enlace)), enlace)
+    End Sub
+
+    <Fact>
     Public Sub FxccDentroDeFin2006()
         Dim trabajo = NuevaCarpeta()
         Dim vistos = Valida(Path.Combine(Datos, "FIN06_FXCC.xml"), trabajo, True)
