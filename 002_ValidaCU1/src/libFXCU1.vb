@@ -657,7 +657,7 @@ error_Renamed:
             If Len(SupBajo) > 7 Then SupBajo = Left(SupBajo, 7) & "." & Right(SupBajo, Len(SupBajo) - 7)
         End If
     End Sub
-    Public Function ExtraeCodigosPlantas(ByVal NombrePlanta As String, ByVal NumPlantasReales As Integer) As String
+    Public Function ExtraeCodigosPlantas(ByVal NombrePlanta As String, ByRef NumPlantasReales As Integer) As String
 
         'Jamás debe devolver COMUN como codigoplanta
         Dim strAux As String
@@ -746,6 +746,18 @@ error_Renamed:
             End If
         Loop
         strAux = Trim(Codigos)
+        ' Given a count of 0, it is set to the floors named: each code but A, Y and I, and a
+        ' range "01 A 03" counts 3.
+        If NumPlantasReales = 0 Then
+            Dim cods() As String = strAux.Split(" "c)
+            For k As Integer = 0 To cods.Length - 1
+                If cods(k) = "A" And k > 0 And k < cods.Length - 1 Then
+                    NumPlantasReales = NumPlantasReales + Val(cods(k + 1)) - Val(cods(k - 1)) - 1
+                ElseIf cods(k) <> "Y" And cods(k) <> "I" And cods(k) <> "" Then
+                    NumPlantasReales = NumPlantasReales + 1
+                End If
+            Next
+        End If
 
         'Las plantas iguales con 2 digitos SIEMPRE
         Dim strNombPlanta As String = ""
@@ -1062,14 +1074,23 @@ error_Renamed:
     End Sub
 
     ''' <summary>
-    ''' Unlike dameDestinoPS, codes here are not collapsed to their first letter. Only an exact
-    ''' one-letter code such as "C" maps to its family name, and "C01" ends in Case Else.
+    ''' As in dameDestinoPS, codes are collapsed to their family's first letter, so "C01" maps
+    ''' to "Comercio".
     ''' </summary>
     Private Function dameTipoLocal(ByVal usoCentroide As String) As String
 
         usoCentroide = UCase(Trim(usoCentroide))
         usoCentroide = GetFirstWord(usoCentroide, ".", True)
         usoCentroide = Left(usoCentroide, 3)
+        If Left(usoCentroide, 1) = "C" And usoCentroide <> "COM" Then usoCentroide = "C"
+        If Left(usoCentroide, 1) = "E" And usoCentroide <> "ESC" Then usoCentroide = "E"
+        If Left(usoCentroide, 1) = "G" Then usoCentroide = "G"
+        If Left(usoCentroide, 1) = "I" Then usoCentroide = "I"
+        If Left(usoCentroide, 1) = "K" And usoCentroide <> "KPS" Then usoCentroide = "K"
+        If Left(usoCentroide, 1) = "O" Then usoCentroide = "O"
+        If Left(usoCentroide, 1) = "P" And usoCentroide <> "PTO" And usoCentroide <> "POR" Then usoCentroide = "P"
+        If Left(usoCentroide, 1) = "T" And usoCentroide <> "TZA" Then usoCentroide = "T"
+        If Left(usoCentroide, 1) = "Y" And usoCentroide <> "YSP" Then usoCentroide = "Y"
 
         Select Case usoCentroide
             ' COMUNES
@@ -2780,6 +2801,7 @@ error_Renamed:
                 Dim strReferen As String
                 If aCajonTP.Length <> 0 Then
                     TextoCajonTP = CStr(aCajonTP(0)("texto"))
+                    plantasIguales = 0
                     strReferen = ExtraeCodigosPlantas(TextoCajonTP, plantasIguales)
                 Else
                     TextoCajonTP = "PLANTA " & CodPlanta

@@ -222,6 +222,44 @@ Public Class FxccTests
         End Using
     End Sub
 
+    ''' <summary>The clean parcel copied to a new folder, its DXF text changed by cambio, without its ASC if sinAsc.</summary>
+    Private Function ParcelaCambiada(cambio As Func(Of String, String), Optional sinAsc As Boolean = False) As String
+        Dim origen = NuevaCarpeta(), d = Path.Combine(origen, "9872023VH5797S")
+        Directory.CreateDirectory(d)
+        For Each f In Directory.GetFiles(Path.Combine(Datos, "Carpeta", "9872023VH5797S"))
+            If Not (sinAsc AndAlso f.EndsWith(".ASC")) Then File.Copy(f, Path.Combine(d, Path.GetFileName(f)))
+        Next
+        Dim dxf = Path.Combine(d, "9872023VH5797S.DXF")
+        File.WriteAllText(dxf, cambio(File.ReadAllText(dxf)))
+        Return origen
+    End Function
+
+    ''' <summary>chkKML with a three-letter commercial use (CAL): described as Comercio, as coloured.</summary>
+    <Fact>
+    Public Sub OpcionKMLUsoDeTresLetras()
+        Dim origen = ParcelaCambiada(Function(t) t.Replace(ControlChars.Lf & "1" & ControlChars.CrLf & "V" & ControlChars.Cr, ControlChars.Lf & "1" & ControlChars.CrLf & "CAL" & ControlChars.Cr))
+        Dim r = Valida(origen, False, NuevaCarpeta(), Sub(f) Ctl(Of CheckBox)(f, "chkKML").Checked = True)
+        Dim kml = File.ReadAllText(Path.Combine(r.Temp, "KML", "9872023VH5797S.KML"), Ansi)
+        Assert.Contains("<styleUrl>#comercio</styleUrl>", kml)
+        Assert.Contains("<description>Comercio - Sup:", kml)
+    End Sub
+
+    ''' <summary>
+    ''' chkGenerarASC on a DXF without ASC whose floor 1 has the TP text "PLANTAS 1 A 3": the ASC
+    ''' written gives that floor 3 equal floors.
+    ''' </summary>
+    <Fact>
+    Public Sub AscGeneradoConTextoDePlantas()
+        Dim n = ControlChars.CrLf
+        Dim origen = ParcelaCambiada(Function(t) t.Replace("0" & n & "ENDSEC", String.Join(n, {"0", "TEXT", "8", "PS01-TP", "10", "725030.00", "20", "4372005.00", "1", "PLANTAS 1 A 3", "0", "ENDSEC"})), True)
+        Valida(origen, False, NuevaCarpeta(), Sub(f)
+            Ctl(Of CheckBox)(f, "chkGenerarASC").Checked = True
+            Ctl(Of TextBox)(f, "txtDel").Text = "46" : Ctl(Of TextBox)(f, "txtMun").Text = "250" : Ctl(Of TextBox)(f, "txtNombreMun").Text = "VALENCIA"
+        End Sub)
+        Dim asc = File.ReadAllLines(Path.Combine(origen, "9872023VH5797S", "9872023VH5797S.ASC"), Ansi).ToList()
+        Assert.Equal("03", asc(asc.IndexOf("PLANTAS 1 A 3") - 1))
+    End Sub
+
     Private Shared Function Rectangulo(x0 As Double, y0 As Double, x1 As Double, y1 As Double) As Polygon
         Return New Polygon(1, 5, {0}, {x0, x0, x1, x1, x0}, {y0, y1, y1, y0, y0})
     End Function
