@@ -17,10 +17,10 @@ Partial Public Class validarFXCU1
             pal = GetFirstWord(pal, ".", True)
 
             pal = Left(pal, 3)
-            ' COM, KPS, PTO, POR and TZA keep all three letters. Codes starting with A, V, M or R
-            ' are not reduced, so "VIV" falls to Case Else.
+            ' COM, ESC, KPS, PTO, POR, TZA and YSP keep all three letters. Codes starting with A,
+            ' V, M or R are not reduced, so "VIV" falls to Case Else.
             If Left(pal, 1) = "C" And pal <> "COM" Then pal = "C"
-            If Left(pal, 1) = "E" Then pal = "E"
+            If Left(pal, 1) = "E" And pal <> "ESC" Then pal = "E"
             If Left(pal, 1) = "G" Then pal = "G"
             If Left(pal, 1) = "I" Then pal = "I"
 
@@ -28,7 +28,7 @@ Partial Public Class validarFXCU1
             If Left(pal, 1) = "O" Then pal = "O"
             If Left(pal, 1) = "P" And pal <> "PTO" And pal <> "POR" Then pal = "P"
             If Left(pal, 1) = "T" And pal <> "TZA" Then pal = "T"
-            If Left(pal, 1) = "Y" Then pal = "Y"
+            If Left(pal, 1) = "Y" And pal <> "YSP" Then pal = "Y"
 
             pintaSuelo = True
             pintaTecho = True
@@ -175,8 +175,16 @@ Partial Public Class validarFXCU1
         usoCentroide = Left(usoCentroide, 3)
 
         pal = usoCentroide
-        ' Codes are not reduced to one letter here, so "CAL" returns "Local" while dameDestinoPS
-        ' colours it as comercio.
+        ' The families are reduced to one letter as in dameDestinoPS, so "CAL" is "Comercio".
+        If Left(pal, 1) = "C" And pal <> "COM" Then pal = "C"
+        If Left(pal, 1) = "E" And pal <> "ESC" Then pal = "E"
+        If Left(pal, 1) = "G" Then pal = "G"
+        If Left(pal, 1) = "I" Then pal = "I"
+        If Left(pal, 1) = "K" And pal <> "KPS" Then pal = "K"
+        If Left(pal, 1) = "O" Then pal = "O"
+        If Left(pal, 1) = "P" And pal <> "PTO" And pal <> "POR" Then pal = "P"
+        If Left(pal, 1) = "T" And pal <> "TZA" Then pal = "T"
+        If Left(pal, 1) = "Y" And pal <> "YSP" Then pal = "Y"
         Select Case pal
             Case "COM", "ACC", "ESC"
                 Return "Local COMUN"
@@ -392,11 +400,12 @@ Partial Public Class validarFXCU1
                 Dim sPub As String
                 Dim numLineas As Integer
                 Dim sCodigos As String
-                ' Without a TP text, the floor gets a generic name and a count of 1.
+                ' A TP text gives the count of the floors it names; without one, the floor gets a
+                ' generic name and a count of 1.
                 dPub = dtCentroides.Select("PLANTA = " + Planta.ToString + " AND TIPO = 'TP'")
                 If dPub.Length <> 0 Then
                     sPub = dPub(0)("texto")
-
+                    x = 0
                     sCodigos = ExtraeCodigosPlantas(sPub, x)
                 Else
                     sPub = "PLANTA " + Planta.ToString
