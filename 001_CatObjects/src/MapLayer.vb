@@ -22,11 +22,6 @@ Public Class MapLayer
     Private mvarFilterExpression As String
     Private mvarFilterTables As Strings
     Private Const Resolucion As Double = 2.64583653846154
-    ''' <summary>
-    ''' This field is shared by DibujaImagen and DibujaBMP, so a search started by one
-    ''' overwrites the recordset the other is iterating.
-    ''' </summary>
-    Private tmpCatRecset As RecordSet  ' recordset temporal usado para realizar los searchs de los dibujarBMP
     Private mvarExtentZoomActual As Rectangle ' extent del ultimo bmp dibujado
     Private mvarEscalaZoomActual As Double ' ultima escala del bmp dibujado
     Private mvarFinDibujoBmp As Boolean 'control de final del dibujo asincrono
@@ -43,7 +38,8 @@ Public Class MapLayer
     ''' <summary>
     ''' For shapefile connections, each new search calls Dispose on the recordset returned by
     ''' the previous search, and UpdateCampo does the same. A caller must finish with one result
-    ''' before searching this layer again.
+    ''' before searching this layer again. DibujaImagen and DibujaBMP take their own result out
+    ''' of it, so a search made while they draw does not dispose the recordset they iterate.
     ''' </summary>
     Private mvarRecsetAnterior As RecSetShapefile 'guarda el acceso a la recordset devuelta en la capa anterior
     Private mvarExtentHuso As Rectangle
@@ -143,9 +139,8 @@ Public Class MapLayer
         Me.GeoDataSet = nuevoGeoDataSet
     End Sub
     ''' <summary>
-    ''' This constructor sets mvarGeodataSet directly rather than through the GeoDataSet
-    ''' property. This layer's Name stays empty, ShapeType stays 0 and the symbol type is left
-    ''' unset.
+    ''' This layer takes the new GeoDataSet through the GeoDataSet property, so its shape type
+    ''' and symbol type come from it, and is then named after the table and given its symbol.
     ''' </summary>
     Public Sub New(ByVal nombreLayer As String, ByVal tipoShape As ShapeTypeConstants, Conexion As DataConnection)
         mvarSymbol = New Symbol
@@ -185,7 +180,7 @@ Public Class MapLayer
             mvarGeodataSet.Extent = New Rectangle
             mvarGeodataSet.Connection = Conexion
             mvarGeodataSet.TipoConexion = ConectionType.CatSDO
-            Dim NuevaCapa As New MapLayer
+            Dim NuevaCapa As MapLayer = Me
             NuevaCapa.GeoDataSet = mvarGeodataSet
             NuevaCapa.Name = shapeTable
             If NuevaCapa.ShapeType = ShapeTypeConstants.moShapeTypePolygon Then
@@ -463,9 +458,9 @@ Public Class MapLayer
                         If expression = "" Then
                             expression = FilterExpression
                         Else
-                            ' Only the caller's expression is parenthesised. For example,
-                            ' filter "A=1" and expression "B=2" give "A=1 AND (B=2)".
-                            expression = FilterExpression & " AND (" & expression & ")"
+                            ' Both are parenthesised, so an OR in either stays grouped. For
+                            ' example, filter "A=1" and expression "B=2" give "(A=1) AND (B=2)".
+                            expression = "(" & FilterExpression & ") AND (" & expression & ")"
                         End If
                     End If
                     ShowInfo("SearchExpression - Tabla:" & mvarGeodataSet.TablaName & ", query = " & expression)
@@ -536,7 +531,7 @@ Public Class MapLayer
                         If expression = "" Then
                             expression = FilterExpression
                         Else
-                            expression = FilterExpression & " AND (" & expression & ")"
+                            expression = "(" & FilterExpression & ") AND (" & expression & ")"
                         End If
                     End If
                     ShowInfo("SearchShape - Tabla:" & mvarGeodataSet.TablaName & ", Query = " & expression)
@@ -621,6 +616,7 @@ Public Class MapLayer
     Public Sub DibujaImagen(ByRef MapaDibujo As ObjPrinter, ByVal OrigiX As Integer, ByVal OrigiY As Integer, ByVal Ancho As Integer, ByVal Alto As Integer, ByVal Extension As Rectangle, ByVal Escala As Double)
         Dim ExtentIncrementado As Rectangle
         Dim ExtensionReducida As Rectangle
+        Dim tmpCatRecset As RecordSet
 
         Try
             ExtentIncrementado = New Rectangle
@@ -663,10 +659,11 @@ Public Class MapLayer
                 Dim iTmpPoli = mvar_Helmert.iPolyMove(tmpPoli)
                 tmpCatRecset = SearchShape(iTmpPoli, SearchMethodConstants.moExtentOverlap, mvarFilterExpression)
             End If
+            mvarRecsetAnterior = Nothing
 
             Do While Not tmpCatRecset.EOF
                 ' DoEvents lets other handlers run mid-loop, including ones that start another
-                ' draw and replace tmpCatRecset.
+                ' draw, which searches into a recordset of its own.
                 Application.DoEvents()
                 Dim tmpColG As New Collection
                 Dim tmpObj As Object = tmpCatRecset.fields("SHAPE").Value
@@ -764,6 +761,9 @@ Public Class MapLayer
     ''' </summary>
     Public Sub DibujaBMP(ByVal bmpAncho As Integer, ByVal bmpAlto As Integer, ByVal Extension As Rectangle _
     , ByVal Escala As Double, ByVal forzarDibujado As Boolean)
+        Dim tmpCatRecset As RecordSet
+        Dim miObjPrinter As ObjPrinter = Nothing
+        Dim bmpDib As cDIBSection = Nothing
         Try
             mvarCancelarBmp = False
             If mvarExtentZoomActual Is Nothing Then Return
@@ -780,8 +780,7 @@ Public Class MapLayer
                 If bmpAlto = 0 Or bmpAncho = 0 Then Return
                 mvarFinDibujoBmp = False
 
-                Dim miObjPrinter As New ObjPrinter
-                Dim bmpDib As cDIBSection
+                miObjPrinter = New ObjPrinter
                 bmpDib = miObjPrinter.CreaBMPTransparente(bmpAncho, bmpAlto, Resolucion)
 
                 ' The drawing area is the bitmap size multiplied by Resolucion, the same
@@ -804,6 +803,7 @@ Public Class MapLayer
                     Dim iTmpPoli = mvar_Helmert.iPolyMove(tmpPoli)
                     tmpCatRecset = SearchShape(iTmpPoli, SearchMethodConstants.moExtentOverlap, mvarFilterExpression)
                 End If
+                mvarRecsetAnterior = Nothing
                 Do While Not tmpCatRecset.EOF
                     ' CancelaBmp is checked once per record. Setting it True during the loop
                     ' stops drawing at the next record.
@@ -887,6 +887,11 @@ Public Class MapLayer
             ' On failure the drawing is still marked finished, so FindibujoBmp does not stay
             ' False after an exception.
             mvarFinDibujoBmp = True
+        Finally
+            ' A drawing cancelled mid-loop or after it, or failed, releases the printer and
+            ' the DIB section here too.
+            If miObjPrinter IsNot Nothing Then miObjPrinter.Dispose()
+            If bmpDib IsNot Nothing Then bmpDib.Dispose()
         End Try
         ' Every pass that reaches the end leaves CancelaBmp True, including one that finished
         ' normally. The next DibujaBMP call resets it to False at the start.

@@ -42,8 +42,23 @@ Public Class LibreriaTests
     End Sub
 
     ''' <summary>
-    ''' Also catches AddGeoDataset writing its fields with no length (the values were lost) and
-    ''' the path functions that took only a backslash (a "/" path did not open).
+    ''' Counts the shapes drawn and, at the first, has the layer draw its bitmap, as a repaint
+    ''' during the draw's DoEvents does.
+    ''' </summary>
+    Friend Class Interrumpida
+        Inherits ObjPrinter
+        Public Capa As MapLayer, Trazos As Integer
+        Public Overrides Sub DrawShapeXY(TipoShape As Integer, NumPartes As Integer, NumPuntos As Integer, Partes() As Integer, XP() As Double, YP() As Double, Symbol As Symbol)
+            Trazos += 1
+            If Trazos = 1 Then Capa.DibujaBMP(20, 10, Capa.Extent, 5000, True)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Also catches AddGeoDataset writing its fields with no length (the values were lost), the
+    ''' path functions that took only a backslash (a "/" path did not open), a draw that a bitmap
+    ''' draw of the layer broke into (it stopped at that shape) and a layer filter with an OR,
+    ''' whose last term alone was joined to the expression.
     ''' </summary>
     <Fact>
     Public Sub ShapefileCreatedOpenedQueriedAndRead()
@@ -67,6 +82,11 @@ Public Class LibreriaTests
         Dim tabla = capa.SearchExpression("USO = 'Residencial'").GetDataTable()
         Assert.Equal(1, tabla.Rows.Count)
         Assert.Equal(0, CType(tabla.Rows(0)("SHAPE"), Polygon).Extent.Left, 6)
+        Dim prn As New Interrumpida With {.Capa = capa, .Lienzo = Drawing.Graphics.FromImage(New Drawing.Bitmap(200, 100))}
+        capa.DibujaImagen(prn, 0, 0, 200, 100, capa.Extent, 5000)
+        Assert.Equal(2, prn.Trazos)
+        capa.FilterExpression = "USO = 'Residencial' OR USO = 'Agrario'"
+        Assert.Equal(1, capa.SearchExpression("USO = 'Agrario'").GetDataTable().Rows.Count)
         capa.Dispose()
     End Sub
 
