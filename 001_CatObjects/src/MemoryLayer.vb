@@ -134,9 +134,9 @@ Public Class MemoryLayer
 						If expression = "" Then
 							expression = FilterExpression
 						Else
-							' The filter always applies. The caller's expression is
-							' parenthesised so its own operators stay grouped.
-							expression = FilterExpression & " AND (" & expression & ")"
+							' The filter always applies. The filter and the caller's
+							' expression are parenthesised so their own operators stay grouped.
+							expression = "(" & FilterExpression & ") AND (" & expression & ")"
 						End If
 					End If
 					Dim rs As New RecSetGDAL
@@ -199,7 +199,7 @@ Public Class MemoryLayer
 						If expression = "" Then
 							expression = FilterExpression
 						Else
-							expression = FilterExpression & " AND (" & expression & ")"
+							expression = "(" & FilterExpression & ") AND (" & expression & ")"
 						End If
 					End If
 

@@ -256,7 +256,8 @@ Public Class LibreriaTests
 
     ''' <summary>
     ''' A point of a layer in memory that Update moves to the left is found at its new place; it
-    ''' went back to its old place in the layer's list, ordered by X, and was missed there.
+    ''' went back to its old place in the layer's list, ordered by X, and was missed there. Also
+    ''' catches a layer filter with an OR, whose last term alone was joined to the expression.
     ''' </summary>
     <Fact>
     Public Sub MemoryLayerFindsAPointWhereUpdateMovedIt()
@@ -272,6 +273,8 @@ Public Class LibreriaTests
         Dim hallado = capa.SearchShape(P(-5, 0), SearchMethodConstants.moExtentOverlap, "")
         Assert.False(hallado.EOF)
         Assert.Equal(1, hallado.fields("N").Value)
+        capa.FilterExpression = "N = 0 OR N = 1"
+        Assert.Equal(0, capa.SearchExpression("N = 2").GetDataTable().Rows.Count)
     End Sub
 
     Friend Class VistaPrevia
