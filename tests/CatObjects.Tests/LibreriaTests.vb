@@ -42,9 +42,24 @@ Public Class LibreriaTests
     End Sub
 
     ''' <summary>
+    ''' Counts the shapes drawn and, at the first, has the layer draw its bitmap, as a repaint
+    ''' during the draw's DoEvents does.
+    ''' </summary>
+    Friend Class Interrumpida
+        Inherits ObjPrinter
+        Public Capa As MapLayer, Trazos As Integer
+        Public Overrides Sub DrawShapeXY(TipoShape As Integer, NumPartes As Integer, NumPuntos As Integer, Partes() As Integer, XP() As Double, YP() As Double, Symbol As Symbol)
+            Trazos += 1
+            If Trazos = 1 Then Capa.DibujaBMP(20, 10, Capa.Extent, 5000, True)
+        End Sub
+    End Class
+
+    ''' <summary>
     ''' Also catches AddGeoDataset writing its fields with no length (the values were lost), the
-    ''' path functions that took only a backslash (a "/" path did not open) and the containing
-    ''' search that gave every shape the search shape overlapped.
+    ''' path functions that took only a backslash (a "/" path did not open), the containing
+    ''' search that gave every shape the search shape overlapped, a draw that a bitmap
+    ''' draw of the layer broke into (it stopped at that shape) and a layer filter with an OR,
+    ''' whose last term alone was joined to the expression.
     ''' </summary>
     <Fact>
     Public Sub ShapefileCreatedOpenedQueriedAndRead()
@@ -71,6 +86,11 @@ Public Class LibreriaTests
         Dim tabla = capa.SearchExpression("USO = 'Residencial'").GetDataTable()
         Assert.Equal(1, tabla.Rows.Count)
         Assert.Equal(0, CType(tabla.Rows(0)("SHAPE"), Polygon).Extent.Left, 6)
+        Dim prn As New Interrumpida With {.Capa = capa, .Lienzo = Drawing.Graphics.FromImage(New Drawing.Bitmap(200, 100))}
+        capa.DibujaImagen(prn, 0, 0, 200, 100, capa.Extent, 5000)
+        Assert.Equal(2, prn.Trazos)
+        capa.FilterExpression = "USO = 'Residencial' OR USO = 'Agrario'"
+        Assert.Equal(1, capa.SearchExpression("USO = 'Agrario'").GetDataTable().Rows.Count)
         capa.Dispose()
     End Sub
 
@@ -240,7 +260,8 @@ Public Class LibreriaTests
 
     ''' <summary>
     ''' A point of a layer in memory that Update moves to the left is found at its new place; it
-    ''' went back to its old place in the layer's list, ordered by X, and was missed there.
+    ''' went back to its old place in the layer's list, ordered by X, and was missed there. Also
+    ''' catches a layer filter with an OR, whose last term alone was joined to the expression.
     ''' </summary>
     <Fact>
     Public Sub MemoryLayerFindsAPointWhereUpdateMovedIt()
@@ -256,6 +277,8 @@ Public Class LibreriaTests
         Dim hallado = capa.SearchShape(P(-5, 0), SearchMethodConstants.moExtentOverlap, "")
         Assert.False(hallado.EOF)
         Assert.Equal(1, hallado.fields("N").Value)
+        capa.FilterExpression = "N = 0 OR N = 1"
+        Assert.Equal(0, capa.SearchExpression("N = 2").GetDataTable().Rows.Count)
     End Sub
 
     Friend Class VistaPrevia
