@@ -265,7 +265,7 @@ Partial Public Class frmVALCU1
                                 fechaBajasDesde = DTPicker1.Value
                                 fechaBajasHasta = DTPicker2.Value
                             End If
-                            validacionFXCU1.validaFXCU1Oracle(chkTopologia.Checked, chkSoloEsenciales.Checked, chkNoValidarDXF.Checked, chkSoloPlantaGeneral.Checked, chkGenerarASC.Checked, optMasivo.Checked, txtMunicipioOra.Text, fechaBajasDesde, fechaBajasHasta, True, "", False)
+                            validacionFXCU1.validaFXCU1Oracle(chkTopologia.Checked, chkSoloEsenciales.Checked, chkNoValidarDXF.Checked, chkSoloPlantaGeneral.Checked, chkKML.Checked, optMasivo.Checked, txtMunicipioOra.Text, fechaBajasDesde, fechaBajasHasta, True, "", False)
                         End If
 
                         ' Reads validacionFXCU1.erroreshtml.getErrores, which is filled by the
